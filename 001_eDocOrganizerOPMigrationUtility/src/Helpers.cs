@@ -1,5 +1,6 @@
 using eDoc.Organizer.OP.Common;
-using GdPicture10;
+using TorsaLio;
+using DocumentFormat = TorreZo.DocumentFormat;
 using System;
 using System.Globalization;
 using System.IO;
@@ -27,7 +28,7 @@ namespace eDoc.Organizer.OP.Migration.Utility
 
         public static void InitializeGdPictureSdk()
         {
-            GdPicture10.LicenseManager loader = new GdPicture10.LicenseManager();
+            TorsaLio.LicenseManager loader = new TorsaLio.LicenseManager();
             loader.RegisterKEY("YOUR-GDPICTURE-LICENSE-KEY");
         }
 

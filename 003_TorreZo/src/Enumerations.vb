@@ -193,6 +193,8 @@ End Enum
 Public Enum PrinterOrientation
     PrinterOrientationPortrait = 1
     PrinterOrientationLandscape = 2
+    PrintOrientationVertical = 1
+    PrintOrientationHorizontal = 2
 End Enum
 ''' <summary>
 ''' The numbers match System.Drawing.Printing.PrinterResolutionKind, Custom 0 and Draft -1 down to

@@ -1,4 +1,5 @@
 Public Enum InterpolationMode
+    [Default] = 0
     Low = 1
     High = 2
     Bilinear = 3
@@ -6,6 +7,7 @@ Public Enum InterpolationMode
     NearestNeighbor = 5
     HighQualityBilinear = 6
     HighQualityBicubic = 7
+    InterpolationModeHighQualityBicubic = 7
 End Enum
 
 Public Enum PixelFormat
@@ -14,6 +16,7 @@ Public Enum PixelFormat
     ''' </summary>
     FormatDontCare = 0
     FormatUndefined = 0
+    Undefined = 0
     FormatMax = 15
     Format1_8 = 256
     Format4_8 = 1024

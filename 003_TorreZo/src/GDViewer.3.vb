@@ -380,9 +380,9 @@ Partial Public Class GdViewer
     ''' Returns the union of the source and destination rectangles, widened by the border. For
     ''' example, source (10,10,20,20), destination (15,5,20,20) and border 2 give (8,3,31,31).
     ''' </summary>
-    Private Function CalcInvalidateRect(ByVal SrcRegLeft As Double, ByVal SrcRegTop As Double, ByVal SrcRegWidth As Double, ByVal SrcRegHeight As Double, ByVal DstRegLeft As Double, ByVal DstRegTop As Double, ByVal DstRegWidth As Double, ByVal DstRegHeight As Double, ByVal BorderWidth As Integer) As Rectangle
+    Private Function CalcInvalidateRect(ByVal SrcRegLeft As Double, ByVal SrcRegTop As Double, ByVal SrcRegWidth As Double, ByVal SrcRegHeight As Double, ByVal DstRegLeft As Double, ByVal DstRegTop As Double, ByVal DstRegWidth As Double, ByVal DstRegHeight As Double, ByVal BorderWidth As Integer) As System.Drawing.Rectangle
         Dim dDstBottom As Double, dDstRight As Double
-        Dim rcInvalidate As Rectangle
+        Dim rcInvalidate As System.Drawing.Rectangle
         Dim dSrcBottom As Double
         Dim dSrcRight As Double = SrcRegLeft + SrcRegWidth
         dSrcBottom = SrcRegTop + SrcRegHeight

@@ -157,14 +157,17 @@ Module modHelper
     ''' </summary>
     Public Function GoodPath(ByVal sPath As String) As String
         Dim sTmp As String
+        ' Separators become the platform's own (backslash on Windows, slash elsewhere), since the
+        ' native libraries get the path as it is.
+        Dim sSep As String = IO.Path.DirectorySeparatorChar
         sTmp = Trim(sPath)
-        sTmp = Replace(sTmp, "/", "\")
+        sTmp = Replace(sTmp, If(sSep = "\", "/", "\"), sSep)
         If Len(sTmp) > 3 Then
-            While Mid(sTmp, 1, 3) = "\\\"
+            While Mid(sTmp, 1, 3) = sSep & sSep & sSep
                 sTmp = Mid(sTmp, 2)
             End While
-            While InStr(3, sTmp, "\\") <> 0
-                sTmp = Mid(sTmp, 1, 2) & Replace(Mid(sTmp, 3), "\\", "\")
+            While InStr(3, sTmp, sSep & sSep) <> 0
+                sTmp = Mid(sTmp, 1, 2) & Replace(Mid(sTmp, 3), sSep & sSep, sSep)
             End While
         End If
         Return sTmp

@@ -5,12 +5,7 @@ Partial Public Class GdPictureImaging
     ''' With the Boolean default of False, multipage TIFF and GIF files are opened writable until
     ''' TiffOpenMultiPageForWrite changes the TIFF setting.
     ''' </summary>
-    Private m_OpenTiffMPAsReadOnly As Boolean
-    Private m_OpenGifMPAsReadOnly As Boolean
 
-    Private m_LoadingURL As Boolean
-    Private m_HttpBufferSize As Integer
-    Private m_ADR As cADR
 
     Public Function GifAppendFrameFromGdPictureImage(ByVal ImageID As Integer, ByVal ImageToAddID As Integer) As GdPictureStatus
         ' Frame positions are 1-based, so count + 1 appends after the last frame. For example, a

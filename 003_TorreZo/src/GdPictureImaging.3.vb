@@ -10,22 +10,17 @@ Partial Public Class GdPictureImaging
     ''' Open PDF creators. A PdfID is the 1-based index into this array, so PdfID n uses element n -
     ''' 1.
     ''' </summary>
-    Private m_arPDFCreator() As cPDF
     ''' <summary>
     ''' Upper bound for a valid PdfID. Every vector and layout member accepts only 1 to this count
     ''' and ignores any other ID.
     ''' </summary>
-    Private m_PDFCreatorObjects As Integer
 
     ''' <summary>
     ''' Passed unchanged to each TesseractOCR call in SaveAsPDFOCR.
     ''' </summary>
-    Private m_TesseractOCRPassCount As Integer
     ''' <summary>
     ''' Applied when the native OCR result is copied into managed characters.
     ''' </summary>
-    Private m_TesseractCharFilters As modTesseractOCR.TESSERACTOCRPLUG_CHAR_FILTERS
-    Private Property m_TesseractOCR As cTesseractOCR
 
 #Region "Multipage TIFF"
 

@@ -4,19 +4,15 @@ Imports System.Windows.Forms
 
 Partial Public Class GdPictureImaging
 
-    Private m_Printer As cPrinter
-    Private WithEvents m_TesseractOCR As cTesseractOCR
 
     ''' <summary>
     ''' Holds the characters of the last OCR run, zero-based. The public getters take 1-based
     ''' numbers and read index CharNo - 1.
     ''' </summary>
-    Private m_TesseractChar() As modTesseractOCR.TESSERACTOCRPLUG_CHAR
     ''' <summary>
     ''' Set through the ByRef argument of TesseractOCR and reset by OCRTesseractClear. It bounds
     ''' every per-character getter.
     ''' </summary>
-    Private m_TesseractCharCount As Integer
 
     Public Function ConvertTo32BppRGB(ImageID As Integer) As GdPictureStatus
         m_Stat = modMain.ConvertPixelFormat(ImageID, PixelFormat.Format32bppRgb, False, 0, True)
@@ -43,7 +39,6 @@ Partial Public Class GdPictureImaging
         Return m_Stat
     End Function
 
-    Public Event OCRTesseractProgress As OCRTesseractProgressEventHandler
 
     ''' <summary>
     ''' Stored confidence runs from 0 to 255 and is scaled to a percentage, so 204 gives 80. A

@@ -12,12 +12,6 @@ Partial Public Class GdPictureImaging
 
 #Region "Private Declarations"
 
-    Private m_arPropertyItems() As cGDIPPropertyItem
-    Private m_CurrentImageVerticalResolution As Single
-    Private m_CurrentImageHorizontalResolution As Single
-    Private m_PreserveTags As Boolean
-    Private m_NativeTagCount As Integer
-    Private m_FilterTo As FilterDestination
 
 #End Region
 

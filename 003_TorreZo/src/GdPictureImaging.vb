@@ -6,13 +6,11 @@ Partial Public Class GdPictureImaging
     ''' Every font in this file is created in this unit, so the same FontSize gives different sizes
     ''' under different settings.
     ''' </summary>
-    Private m_FontUnit As UnitMode
     Private m_Filters As cFilters
     ''' <summary>
     ''' Area passed to the bitonal filters. SetRectFilter is called before each filter call that
     ''' reads it.
     ''' </summary>
-    Private m_RectFilter As modTypes.RECT
 
     ''' <summary>
     ''' Draws one line from (SrcLeft, SrcTop) to (DstLeft, DstTop) with a pen PenWidth pixels wide,

@@ -309,7 +309,7 @@ Partial Public Class GdViewer
 					UpdateZoom(CalcNextZoom())
 					m_LastPdfZoom = m_Zoom
 
-					m_Stat = modgdpdfplug.GDPDFPLUGRenderPageToTorreZoImage(m_NativeImage, m_NativePdf,
+					m_Stat = modgdpdfplug.GDPDFPLUGRenderPageToGdPictureImage(m_NativeImage, m_NativePdf,
 						m_CurrentPage, m_Zoom, 96, m_SilentMode, m_PdfDisplayFormField,
 						m_PageRotation, modgdpdfplug.PdfRasterDestinationDev.PRDScreen, 0, 0)
 

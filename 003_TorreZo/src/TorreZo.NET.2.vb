@@ -8,22 +8,16 @@ Partial Public Class GdPictureImaging
     ''' These are the size and format of the image last read by GetImageProperties. The remap and
     ''' colour-key code rely on them matching ImageID.
     ''' </summary>
-    Private m_CurrentImageWidth As Integer
-    Private m_CurrentImageHeight As Integer
-    Private m_CurrentImagePixelFormat As System.Drawing.Imaging.PixelFormat
     ''' <summary>
     ''' This is copied onto each new FTP session in SaveToFTP.
     ''' </summary>
-    Private m_FtpPassiveMode As Boolean
     ''' <summary>
     ''' This is the status of the most recent operation. Public methods return it, and some test it
     ''' before doing their work.
     ''' </summary>
-    Private m_Stat As GdPictureStatus
     ''' <summary>
     ''' This is replaced on every SaveToFTP call.
     ''' </summary>
-    Private m_inet As cInet
 
     ''' <summary>
     ''' Add an ICC profile to an image file.
@@ -811,13 +805,13 @@ L0:
         If ImageID <> 0 Then
 
             Dim gr As Graphics
-            Dim hdc As IntPtr = GetDCFromGdPictureImage(ImageID)
+            Dim hdc As IntPtr = GetDCFromTorreZoImage(ImageID)
             Dim metafile1 As Metafile = New Metafile(FilePath, hdc)
             gr = Graphics.FromImage(metafile1)
 
             ' The metafile needs the image's DC only as a reference device at construction, so the
             ' DC is released before drawing.
-            ReleaseGdPictureImageDC(hdc)
+            ReleaseTorreZoImageDC(hdc)
 
             gr.SmoothingMode = SmoothingMode.None
             ' The image is drawn at its own size, with no smoothing or interpolation that could

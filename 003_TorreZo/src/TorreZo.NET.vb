@@ -1,7 +1,7 @@
 Imports System.Drawing
 Imports System.Drawing.Imaging
 
-Partial Public Class TorreZoImaging
+Partial Public Class GdPictureImaging
     ''' <summary>
     ''' Holds the status of the latest step. Each method returns its final value, and it stays set
     ''' after the call returns.
@@ -10,7 +10,6 @@ Partial Public Class TorreZoImaging
     ''' <summary>
     ''' DrawTorreZoImageOPRect reads and writes pixel bytes through this object.
     ''' </summary>
-    Private m_Filters As cFilters
 
     ''' <summary>
     ''' Draw the specified TorreZo image with a transparency.
@@ -36,7 +35,7 @@ Partial Public Class TorreZoImaging
                 If m_Stat = TorreZoStatus.OK Then
                     ' The operation works on a 32bpp PARGB clone, so SetTransparency changes the
                     ' copy and SrcImage keeps its own pixels.
-                    tmpSrcImage = CreateClonedTorreZoImage32BppPARGB(SrcImage)
+                    tmpSrcImage = CreateClonedGdPictureImage32BppPARGB(SrcImage)
                     If m_Stat = TorreZoStatus.OK Then
                         ' Transparency is documented as 0 to -100, so it is negated before the
                         ' call. Example: -40 becomes 40.
@@ -46,7 +45,7 @@ Partial Public Class TorreZoImaging
                         If m_Stat = TorreZoStatus.OK Then m_Stat = modMain.DrawImageRect(DstImage, tmpSrcImage, DstLeft, DstTop, DstWidth, DstHeight, 0, 0, SrcW, SrcH, InterpolationMode)
                         ' The clone is released whether or not the transparency step or the draw
                         ' succeeded.
-                        ReleaseTorreZoImage(tmpSrcImage)
+                        ReleaseGdPictureImage(tmpSrcImage)
                     End If
                 End If
             End If
@@ -96,12 +95,12 @@ Partial Public Class TorreZoImaging
                 If m_Stat = TorreZoStatus.OK Then
                     ' The colour key is applied to a 32bpp PARGB clone, so SrcImage keeps its
                     ' pixels.
-                    tmpSrcImage = CreateClonedTorreZoImage32BppPARGB(SrcImage)
+                    tmpSrcImage = CreateClonedGdPictureImage32BppPARGB(SrcImage)
                     If m_Stat = TorreZoStatus.OK Then
                         m_Stat = SetTransparencyColor(tmpSrcImage, TransparentColor, Threshold)
                         If m_Stat = TorreZoStatus.OK Then m_Stat = modMain.DrawImageRect(DstImage, tmpSrcImage, DstLeft, DstTop, DstWidth, DstHeight, 0, 0, SrcW, SrcH, InterpolationMode)
                         ' The clone is released whether or not keying or drawing succeeded.
-                        ReleaseTorreZoImage(tmpSrcImage)
+                        ReleaseGdPictureImage(tmpSrcImage)
                     End If
                 End If
             End If

@@ -7,4 +7,6 @@ Public Enum SmoothingMode As Integer
     SmoothingModeHighQuality = 2            'High quality conversion
     SmoothingModeNone = 3                   'No Smoothing or Antialiasing
     SmoothingModeAntiAlias = 4              'Antialiasing
+    None = 3
+    AntiAlias = 4
 End Enum

@@ -1,7 +1,7 @@
 Imports System.Drawing
 Imports dr = System.Drawing
 
-Partial Public Class TorreZoImaging
+Partial Public Class GdPictureImaging
     Private m_arPropertyItems() As cGDIPPropertyItem
     Private m_PDFCreatorObjects As Integer = 0
     Private m_OpenTiffMPAsReadOnly As Boolean
@@ -83,7 +83,7 @@ Partial Public Class TorreZoImaging
                         'don't write ICC profile property tag
                     Else
                         m_arPropertyItems(i).GetDataB(TmpBuff)
-                        modMain.TagsSetValueB(ImageID, m_arPropertyItems(i).ID, m_arPropertyItems(i).ItemType, TmpBuff)
+                        modMain.TagsSetValueB(ImageID, m_arPropertyItems(i).ID, m_arPropertyItems(i).ItemType, TmpBuff, False)
                     End If
                 Next i
             Catch
@@ -149,7 +149,7 @@ Partial Public Class TorreZoImaging
 
             'create new bitmap
             Dim Scan0 As IntPtr        'scan0 = 0 to allocate one for us
-            m_Stat = CreateBitmapFromScan0(m_CurrentImageWidth, m_CurrentImageHeight, 0, TopixelFormat, Scan0, nNewImage)
+            m_Stat = CreateBitmapFromScan0(m_CurrentImageWidth, m_CurrentImageHeight, 0, TopixelFormat, Scan0, nNewImage, False, False)
 
             If m_Stat = TorreZoStatus.OK Then
 
@@ -174,7 +174,7 @@ Partial Public Class TorreZoImaging
     End Function
 
     ''' <summary>
-    ''' ImageID is passed ByVal, so the handle returned by UpdateTorreZoImage is not seen by the
+    ''' ImageID is passed ByVal, so the handle returned by UpdateGdPictureImage is not seen by the
     ''' caller.
     ''' </summary>
     Private Function QuantizeImage(ByVal ImageID As Integer, ByRef lNumColors As Integer, ByVal bForceTransparency As Boolean, ByVal TransparentColor As dr.Color) As TorreZoStatus
@@ -187,7 +187,7 @@ Partial Public Class TorreZoImaging
             m_Stat = Quantization(ImageID, lNewImage, lNumColors, cpPal, bForceTransparency, TransparentColor, False)
             If m_Stat = TorreZoStatus.OK Then
                 SetImageProperties(lNewImage)
-                ImageID = modMain.UpdateTorreZoImage(ImageID, lNewImage)
+                ImageID = modMain.UpdateGdPictureImage(ImageID, lNewImage)
             End If
         Else
             m_Stat = TorreZoStatus.GenericError
@@ -241,7 +241,7 @@ Partial Public Class TorreZoImaging
                     modMain.SetImageAttributesOutputChannel(nImageAttr, ColorAdjustType.AdjustTypeDefault, 1, ColorChannelFlags)
 
                     'create a new bitmap as new image
-                    m_Stat = modMain.CreateBitmapFromScan0(nWidth, nHeight, CType(0, UInteger), PixelFormat, New System.IntPtr(), nNewImage)
+                    m_Stat = modMain.CreateBitmapFromScan0(nWidth, nHeight, CType(0, UInteger), PixelFormat, New System.IntPtr(), nNewImage, False, False)
 
                     'get graphics object from the new created image
                     If m_Stat = TorreZoStatus.OK Then
@@ -363,7 +363,7 @@ Partial Public Class TorreZoImaging
                     'create a new bitmap as new image
                     Dim Scan0 As IntPtr        'scan0 = 0 to allocate one for us
 
-                    m_Stat = CreateBitmapFromScan0(m_CurrentImageWidth, m_CurrentImageHeight, 0, Drawing.Imaging.PixelFormat.Format8bppIndexed, Scan0, nNewImage)
+                    m_Stat = CreateBitmapFromScan0(m_CurrentImageWidth, m_CurrentImageHeight, 0, Drawing.Imaging.PixelFormat.Format8bppIndexed, Scan0, nNewImage, False, False)
 
                     'mark it of color type grayscale 
                     If m_Stat = TorreZoStatus.OK Then
@@ -453,7 +453,7 @@ Partial Public Class TorreZoImaging
 
                             If m_Stat = TorreZoStatus.OK Then
                                 SetImageProperties(nNewImage)
-                                ImageID = modMain.UpdateTorreZoImage(ImageID, nNewImage)
+                                ImageID = modMain.UpdateGdPictureImage(ImageID, nNewImage)
                             End If
 
                         Else
@@ -563,7 +563,7 @@ Partial Public Class TorreZoImaging
 
             'create new bitmap
             Dim scan0 As IntPtr        'scan0 = 0 to allocate one for us
-            m_Stat = CreateBitmapFromScan0(nNewImageWidth, nNewImageHeight, 0, TopixelFormat, scan0, nNewImage)
+            m_Stat = CreateBitmapFromScan0(nNewImageWidth, nNewImageHeight, 0, TopixelFormat, scan0, nNewImage, False, False)
 
             If m_Stat = TorreZoStatus.OK Then
 

@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices.Marshal
 Imports System.Drawing
 
-Partial Public Class TorreZoImaging
+Partial Public Class GdPictureImaging
 
 
 #Region "Private members"

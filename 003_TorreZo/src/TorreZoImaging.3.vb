@@ -1,6 +1,6 @@
 Option Explicit On
 
-Partial Public Class TorreZoImaging
+Partial Public Class GdPictureImaging
 
 #Region "Local variables"
 

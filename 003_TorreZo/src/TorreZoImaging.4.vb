@@ -2,7 +2,7 @@ Option Explicit On
 Option Strict On
 Imports System.Runtime.InteropServices
 
-Partial Public Class TorreZoImaging
+Partial Public Class GdPictureImaging
 
     ''' <summary>
     ''' One cPDF per open document. The caller's PdfID is one-based, so PdfID n lives at index n -

@@ -8,7 +8,7 @@ Imports System.Drawing.Drawing2D
 Imports System.Drawing.Imaging
 Imports System.Windows.Forms
 
-Partial Public Class TorreZoImaging
+Partial Public Class GdPictureImaging
 	
 
     ''' <summary>
@@ -32,7 +32,7 @@ Partial Public Class TorreZoImaging
 
         ' Reads the image as 32 bpp, packs one bit per pixel into a zeroed buffer, then writes
         ' that buffer into a new 1 bpp bitmap that replaces the original through
-        ' UpdateTorreZoImage.
+        ' UpdateGdPictureImage.
         Dim srcPointerX As Integer, srcPointerY As Integer
 
         Dim curPosByteX As Integer
@@ -165,7 +165,7 @@ Partial Public Class TorreZoImaging
 
         If m_Stat = TorreZoStatus.OK Then
             SetImageProperties(NewImageID, False)
-            ImageID = UpdateTorreZoImage(ImageID, NewImageID)
+            ImageID = UpdateGdPictureImage(ImageID, NewImageID)
         Else
             DisposeImage(NewImageID)
         End If
@@ -325,7 +325,7 @@ exitFunction:
 
         If m_Stat = TorreZoStatus.OK Then
             SetImageProperties(NewImageID, False)
-            ImageID = UpdateTorreZoImage(ImageID, NewImageID)
+            ImageID = UpdateGdPictureImage(ImageID, NewImageID)
         Else
             DisposeImage(NewImageID)
         End If
@@ -480,7 +480,7 @@ exitFunction:
             BitmapUnlockBits(ImageID, SourceImageData)
             If m_Stat = TorreZoStatus.OK Then
                 SetImageProperties(NewImageID, False)
-                ImageID = UpdateTorreZoImage(ImageID, NewImageID)
+                ImageID = UpdateGdPictureImage(ImageID, NewImageID)
             Else
                 DisposeImage(NewImageID)
             End If
@@ -764,7 +764,7 @@ exitFunction:
 
             If m_Stat = TorreZoStatus.OK Then
                 SetImageProperties(NewImageID, False)
-                ImageID = UpdateTorreZoImage(ImageID, NewImageID)
+                ImageID = UpdateGdPictureImage(ImageID, NewImageID)
             Else
                 DisposeImage(NewImageID)
             End If
@@ -1013,7 +1013,7 @@ exitFunction:
             m_Stat = BitmapUnlockBits(NewImageID, DestImageData)
             If m_Stat = TorreZoStatus.OK Then
                 SetImageProperties(NewImageID, False)
-                ImageID = UpdateTorreZoImage(ImageID, NewImageID)
+                ImageID = UpdateGdPictureImage(ImageID, NewImageID)
             Else
                 DisposeImage(NewImageID)
             End If
@@ -1336,7 +1336,7 @@ exitFunction:
 
         If m_Stat = TorreZoStatus.OK Then
             SetImageProperties(NewImageID, False)
-            ImageID = UpdateTorreZoImage(ImageID, NewImageID)
+            ImageID = UpdateGdPictureImage(ImageID, NewImageID)
         End If
 
         Erase destPointer1

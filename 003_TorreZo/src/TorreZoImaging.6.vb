@@ -3,7 +3,7 @@ Option Explicit On
 Imports System.Drawing.Imaging
 Imports System.Drawing.Drawing2D
 
-Partial Public Class TorreZoImaging
+Partial Public Class GdPictureImaging
     'local variable(s) to hold property value(s)
     Dim m_CurrentImagePixelFormat As PixelFormat
 
@@ -76,10 +76,10 @@ Partial Public Class TorreZoImaging
                             m_Stat = modMain.DrawImageRectI(g, ImageID, CInt(pF.X + m_CurrentImageWidth * -0.5), CInt(pF.Y + m_CurrentImageHeight * -0.5), m_CurrentImageWidth, m_CurrentImageHeight)
                             If m_Stat = TorreZoStatus.OK Then
                                 SetImageProperties(TmpID, False)
-                                ImageID = modMain.UpdateTorreZoImage(ImageID, TmpID)
+                                ImageID = modMain.UpdateGdPictureImage(ImageID, TmpID)
                             Else
                                 ' On a failed draw the temporary bitmap is released here. On
-                                ' success it is handed to UpdateTorreZoImage instead.
+                                ' success it is handed to UpdateGdPictureImage instead.
                                 modMain.DisposeImage(TmpID)
                             End If
                         End If
@@ -138,7 +138,7 @@ Partial Public Class TorreZoImaging
                         m_Stat = modMain.DrawImageRectI(g, ImageID, CInt(pF.X + m_CurrentImageWidth * -0.5), CInt(pF.Y + m_CurrentImageHeight * -0.5), m_CurrentImageWidth, m_CurrentImageHeight)
                         If m_Stat = TorreZoStatus.OK Then
                             SetImageProperties(TmpID, False)
-                            ImageID = modMain.UpdateTorreZoImage(ImageID, TmpID)
+                            ImageID = modMain.UpdateGdPictureImage(ImageID, TmpID)
                         Else
                             modMain.DisposeImage(TmpID)
                         End If
@@ -157,7 +157,7 @@ Partial Public Class TorreZoImaging
         Dim TmpImg As Integer
         ' The internal result only decides whether the image is swapped. The value returned is
         ' whatever m_Stat holds afterwards.
-        If GetResizedTorreZoImageInternal(ImageID, TmpImg, NewImageWidth, NewImageHeight, InterpolationMode, PixelFormat.Undefined, True) = TorreZoStatus.OK Then ImageID = modMain.UpdateTorreZoImage(ImageID, TmpImg)
+        If GetResizedTorreZoImageInternal(ImageID, TmpImg, NewImageWidth, NewImageHeight, InterpolationMode, PixelFormat.Undefined, True) = TorreZoStatus.OK Then ImageID = modMain.UpdateGdPictureImage(ImageID, TmpImg)
         Return m_Stat
     End Function
 
@@ -249,7 +249,7 @@ Partial Public Class TorreZoImaging
                     m_Stat = modMain.DrawImageRectI(g, ImageID, BorderWidth, BorderWidth, GetWidth(ImageID), GetHeight(ImageID))
                     If m_Stat = TorreZoStatus.OK Then
                         SetImageProperties(TmpID, False)
-                        ImageID = modMain.UpdateTorreZoImage(ImageID, TmpID)
+                        ImageID = modMain.UpdateGdPictureImage(ImageID, TmpID)
                     End If
                     modMain.DeleteGraphics(g)
                 End If
@@ -300,7 +300,7 @@ Partial Public Class TorreZoImaging
                     m_Stat = modMain.DrawImageRectI(g, ImageID, 0, BorderHeight, GetWidth(ImageID), GetHeight(ImageID))
                     If m_Stat = TorreZoStatus.OK Then
                         SetImageProperties(TmpID, False)
-                        ImageID = modMain.UpdateTorreZoImage(ImageID, TmpID)
+                        ImageID = modMain.UpdateGdPictureImage(ImageID, TmpID)
                         m_Stat = DrawFilledRectangle(ImageID, 0, 0, GetWidth(ImageID), BorderHeight, BorderColor, False)
                     End If
                     modMain.DeleteGraphics(g)
@@ -334,7 +334,7 @@ Partial Public Class TorreZoImaging
                     m_Stat = modMain.DrawImageRectI(g, ImageID, 0, 0, GetWidth(ImageID), GetHeight(ImageID))
                     If m_Stat = TorreZoStatus.OK Then
                         SetImageProperties(TmpID, False)
-                        ImageID = modMain.UpdateTorreZoImage(ImageID, TmpID)
+                        ImageID = modMain.UpdateGdPictureImage(ImageID, TmpID)
                         ' GetHeight now returns the enlarged height, so the strip starts
                         ' BorderHeight above the new bottom edge, just below the source.
                         m_Stat = DrawFilledRectangle(ImageID, 0, GetHeight(ImageID) - BorderHeight, GetWidth(ImageID), BorderHeight, BorderColor, False)
@@ -372,7 +372,7 @@ Partial Public Class TorreZoImaging
                     m_Stat = modMain.DrawImageRectI(g, ImageID, BorderWidth, 0, GetWidth(ImageID), GetHeight(ImageID))
                     If m_Stat = TorreZoStatus.OK Then
                         SetImageProperties(TmpID, False)
-                        ImageID = modMain.UpdateTorreZoImage(ImageID, TmpID)
+                        ImageID = modMain.UpdateGdPictureImage(ImageID, TmpID)
                         m_Stat = DrawFilledRectangle(ImageID, 0, 0, BorderWidth, GetHeight(ImageID), BorderColor, False)
                     End If
                     modMain.DeleteGraphics(g)
@@ -406,7 +406,7 @@ Partial Public Class TorreZoImaging
                     m_Stat = modMain.DrawImageRectI(g, ImageID, 0, 0, GetWidth(ImageID), GetHeight(ImageID))
                     If m_Stat = TorreZoStatus.OK Then
                         SetImageProperties(TmpID, False)
-                        ImageID = modMain.UpdateTorreZoImage(ImageID, TmpID)
+                        ImageID = modMain.UpdateGdPictureImage(ImageID, TmpID)
                         ' GetWidth now returns the enlarged width, so the strip covers the columns
                         ' to the right of the source.
                         m_Stat = DrawFilledRectangle(ImageID, GetWidth(ImageID) - BorderWidth, 0, BorderWidth, GetHeight(ImageID), BorderColor, False)
@@ -489,7 +489,7 @@ Partial Public Class TorreZoImaging
                         modGdi32.DeleteDC(HandleDC)
                         If m_Stat = TorreZoStatus.OK Then
                             SetImageProperties(TmpID, False)
-                            ImageID = modMain.UpdateTorreZoImage(ImageID, TmpID)
+                            ImageID = modMain.UpdateGdPictureImage(ImageID, TmpID)
                         End If
                     End If
                 Else

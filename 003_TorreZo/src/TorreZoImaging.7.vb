@@ -4,7 +4,7 @@ Option Explicit On
 Imports System.IO
 Imports TorreZo.cPDF
 
-Partial Public Class TorreZoImaging
+Partial Public Class GdPictureImaging
     ''' <summary>
     ''' Temporary file for a TWAIN file transfer, set by TwainAcquireToDib and read by
     ''' TwainAcquireToTorreZoImage.
@@ -934,7 +934,7 @@ Partial Public Class TorreZoImaging
             ElseIf modGdTwain.GDTWAIN_XferFail() Then
                 m_Stat = TorreZoStatus.TwainTransferError
             Else
-                tmpID = CreateTorreZoImageFromFile(m_TwainFilePath)
+                tmpID = CreateGdPictureImageFromFile(m_TwainFilePath)
                 ' The file source is detached from the image only when m_Stat is OK after the
                 ' load.
                 If m_Stat = TorreZoStatus.OK Then modMain.ForceRemoveFileSource(tmpID, m_TwainFilePath)

@@ -3,7 +3,7 @@ Imports System.Drawing.Imaging
 Imports System.Drawing.Text
 Imports System.IO
 
-Partial Public Class TorreZoImaging
+Partial Public Class GdPictureImaging
 
     ''' <summary>
     ''' Acquires one image through a file transfer and leaves it at FilePath. The driver writes to a
@@ -710,7 +710,7 @@ Partial Public Class TorreZoImaging
     ''' <param name="Cap">The TwainCapabilities of the cap value to query.</param>
     ''' <param name="CurrentValue">When this function returns, CurrentValue contains the current cap value.</param>
     ''' <returns>True if succeeded, otherwise False.</returns>
-    Public Function TwainGetCapCurrentNumeric(Cap As TwainCapabilities, ByRef CurrentValue As Double) As Boolean
+    Public Function TwainGetCapCurrentNumeric(Cap As TwainCapabilities, Optional ByRef CurrentValue As Double = 0) As Boolean
         ' CurrentValue is zeroed first, so after any failure the caller sees 0 rather than its old
         ' value. TwainHasCameraPreviewUI relies on this.
         CurrentValue = 0

@@ -1,4 +1,4 @@
-Partial Public Class TorreZoImaging
+Partial Public Class GdPictureImaging
 
 #Region "Twain"
     ''' <summary>
@@ -752,8 +752,8 @@ Partial Public Class TorreZoImaging
                 If m_Stat = TorreZoStatus.OK Then
                     ' The loaded image is cloned and the intermediate one released. Only the clone
                     ' in hImage reaches the caller, who owns it.
-                    m_Stat = modMain.CreateClonedTorreZoImageI(hImageSource, hImage, True)
-                    ReleaseTorreZoImage(hImageSource)
+                    m_Stat = modMain.CreateClonedGdPictureImageI(hImageSource, hImage, True)
+                    ReleaseGdPictureImage(hImageSource)
 
                     If m_Stat = TorreZoStatus.OK Then
                         ' The resolution stored in the PDF is applied to the clone, so the
@@ -920,13 +920,13 @@ Partial Public Class TorreZoImaging
     ''' <param name="DPI">Resolution, in dots per inch, of the redering.</param>
     ''' <param name="RenderFormFields">Specifies if form fields contained in the PDF document should be rendered or not.</param>
     ''' <returns>Returns an &lt;Integer&gt; value specifying the ID of an image loaded into memory or 0 on failure</returns>
-    Public Function PdfReaderRenderPageToTorreZoImage(ByVal hPdf As Integer, ByVal DPI As Double, ByVal RenderFormFields As Boolean) As Integer
+    Public Function PdfReaderRenderPageToGdPictureImage(ByVal hPdf As Integer, ByVal DPI As Double, ByVal RenderFormFields As Boolean) As Integer
         Dim hPageImage As Integer = 0
 
         If Not PdfReaderIsEncrypted(hPdf) Then
             ' The page passed is the one PdfReaderGetCurrentPage reports, rendered at zoom 1.0.
             ' Select the page with PdfReaderSelectPage before calling.
-            m_Stat = GDPDFPLUGRenderPageToTorreZoImage(hPageImage, New IntPtr(hPdf), PdfReaderGetCurrentPage(hPdf), 1.0, DPI, True, RenderFormFields, System.Drawing.RotateFlipType.RotateNoneFlipNone, modgdpdfplug.PdfRasterDestinationDev.PRDScreen, 0, 0)
+            m_Stat = GDPDFPLUGRenderPageToGdPictureImage(hPageImage, New IntPtr(hPdf), PdfReaderGetCurrentPage(hPdf), 1.0, DPI, True, RenderFormFields, System.Drawing.RotateFlipType.RotateNoneFlipNone, modgdpdfplug.PdfRasterDestinationDev.PRDScreen, 0, 0)
         Else
             m_Stat = TorreZoStatus.PdfDocumentMustBeUnencrypted
         End If
@@ -963,7 +963,7 @@ Partial Public Class TorreZoImaging
 
             ' Thumbnails always render at 96 DPI with form fields included, whatever the caller
             ' used for full-page renders.
-            m_Stat = GDPDFPLUGRenderPageToTorreZoImage(hImageSource, New IntPtr(hPdf), CurrentPage, z, 96.0, True, True, System.Drawing.RotateFlipType.RotateNoneFlipNone, modgdpdfplug.PdfRasterDestinationDev.PRDScreen, 0, 0)
+            m_Stat = GDPDFPLUGRenderPageToGdPictureImage(hImageSource, New IntPtr(hPdf), CurrentPage, z, 96.0, True, True, System.Drawing.RotateFlipType.RotateNoneFlipNone, modgdpdfplug.PdfRasterDestinationDev.PRDScreen, 0, 0)
 
             If m_Stat = TorreZoStatus.OK Then
                 ' CreateThumbnailHQ scales the oversized render down into Width x Height and fills

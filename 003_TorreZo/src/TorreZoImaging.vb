@@ -7,7 +7,7 @@ Imports System.Runtime.InteropServices
 Imports System.Drawing
 
 
-Partial Public Class TorreZoImaging
+Partial Public Class GdPictureImaging
 
     ''' <param name="ImageID">ImageID of the image to draw onto.</param>
     ''' <param name="DstLeft">Specifies the X coordinate of the center of the circle.</param>
@@ -840,7 +840,7 @@ Partial Public Class TorreZoImaging
         ' returned unchanged.
         m_Stat = LoadFromFile(lTexture, TextureFilePath, False, False, True, Nothing, False, True)
         If m_Stat = TorreZoStatus.OK Then
-            m_Stat = DrawLineTextureFromTorreZoImage(ImageID, lTexture, SrcLeft, SrcTop, DstLeft, DstTop, PenWidth, AntiAlias)
+            m_Stat = DrawLineTextureFromGdPictureImage(ImageID, lTexture, SrcLeft, SrcTop, DstLeft, DstTop, PenWidth, AntiAlias)
             DisposeImage(lTexture)
         End If
         Return m_Stat

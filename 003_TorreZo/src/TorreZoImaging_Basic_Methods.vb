@@ -6,7 +6,7 @@ Imports TorreZo.modBarcodeDM
 Imports TorreZo.modBarcode1D
 <System.Runtime.InteropServices.ComVisible(False)>
 <System.Runtime.InteropServices.ProgId("TorreZoImaging")>
-Partial Public Class TorreZoImaging
+Partial Public Class GdPictureImaging
 
     Private m_LoadingURL As Boolean
     Private m_inet As cInet

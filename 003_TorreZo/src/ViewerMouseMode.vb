@@ -12,4 +12,6 @@ Public Enum ViewerMouseMode
 
     MouseModeAreaZooming = 3
 
+    MouseModeMagnifier = 4
+
 End Enum

@@ -95,6 +95,8 @@ Friend Class cFilters
         fFLOYDSTEINBERGBW = 73
         fHALO = 74
         fBCSG = 75
+        GrayScale = fGRAYSCALE
+        Invert = fNEGATIVE
     End Enum
 
 #Region "GdPicture.NET.filters.dll private declarations"

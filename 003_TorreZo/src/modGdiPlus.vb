@@ -146,15 +146,16 @@ Friend Module modGdiPlus
     End Function
 
     ''' <summary>
-    ''' VBByRefStr passes the string as a writable UTF-16 buffer. GDI+ keeps the file open until the
+    ''' The path goes as a UTF-16 string (LPWStr, which Mono marshals as such; its VBByRefStr sends
+    ''' ANSI bytes whatever the CharSet). GDI+ keeps the file open until the
     ''' image is disposed, so the file cannot be overwritten or deleted before then.
     ''' </summary>
     <DllImport("gdiplus.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Public Function GdipCreateBitmapFromFile(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef FilenameW As String, ByRef Bitmap As IntPtr) As Integer
+    Public Function GdipCreateBitmapFromFile(<MarshalAs(UnmanagedType.LPWStr)> ByVal FilenameW As String, ByRef Bitmap As IntPtr) As Integer
     End Function
 
     <DllImport("gdiplus.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Public Function GdipCreateBitmapFromFileICM(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef FilenameW As String, ByRef Bitmap As IntPtr) As Integer
+    Public Function GdipCreateBitmapFromFileICM(<MarshalAs(UnmanagedType.LPWStr)> ByVal FilenameW As String, ByRef Bitmap As IntPtr) As Integer
     End Function
 
     <DllImport("gdiplus.dll", CharSet:=CharSet.Ansi, SetLastError:=True)>
@@ -203,7 +204,7 @@ Friend Module modGdiPlus
     ''' GdipDeleteFontFamily.
     ''' </summary>
     <DllImport("gdiplus.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Public Function GdipCreateFontFamilyFromName(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef name As String, ByVal fontCollection As Integer, ByRef fontFamily As IntPtr) As Integer
+    Public Function GdipCreateFontFamilyFromName(<MarshalAs(UnmanagedType.LPWStr)> ByVal name As String, ByVal fontCollection As Integer, ByRef fontFamily As IntPtr) As Integer
     End Function
 
     <DllImport("gdiplus.dll", CharSet:=CharSet.Ansi, SetLastError:=True)>
@@ -250,7 +251,7 @@ Friend Module modGdiPlus
     End Function
 
     <DllImport("gdiplus.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Public Function GdipCreateMetafileFromFile(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef FilenameW As String, ByRef metafile As IntPtr) As Integer
+    Public Function GdipCreateMetafileFromFile(<MarshalAs(UnmanagedType.LPWStr)> ByVal FilenameW As String, ByRef metafile As IntPtr) As Integer
     End Function
 
     ''' <summary>
@@ -416,7 +417,7 @@ Friend Module modGdiPlus
     ''' string length.
     ''' </summary>
     <DllImport("gdiplus.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Public Function GdipDrawString(ByVal graphics As IntPtr, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef sText As String, ByVal Length As Integer, ByVal thefont As IntPtr, ByRef layoutRect As RECTF, ByVal StringFormat As IntPtr, ByVal Brush As IntPtr) As Integer
+    Public Function GdipDrawString(ByVal graphics As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal sText As String, ByVal Length As Integer, ByVal thefont As IntPtr, ByRef layoutRect As RECTF, ByVal StringFormat As IntPtr, ByVal Brush As IntPtr) As Integer
     End Function
 
     <DllImport("gdiplus.dll", CharSet:=CharSet.Ansi, SetLastError:=True)>
@@ -524,7 +525,7 @@ Friend Module modGdiPlus
     ''' the text fits inside layoutRect, and they will be less than Length when it overflows.
     ''' </summary>
     <DllImport("gdiplus.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Public Function GdipMeasureString(ByVal graphics As IntPtr, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef sText As String, ByVal Length As Integer, ByVal thefont As IntPtr, ByRef layoutRect As RECTF, ByVal StringFormat As IntPtr, ByRef boundingBox As RECTF, ByRef codepointsFitted As Integer, ByRef linesFilled As Integer) As Integer
+    Public Function GdipMeasureString(ByVal graphics As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal sText As String, ByVal Length As Integer, ByVal thefont As IntPtr, ByRef layoutRect As RECTF, ByVal StringFormat As IntPtr, ByRef boundingBox As RECTF, ByRef codepointsFitted As Integer, ByRef linesFilled As Integer) As Integer
     End Function
 
     <DllImport("gdiplus.dll", CharSet:=CharSet.Ansi, SetLastError:=True)>
@@ -552,7 +553,7 @@ Friend Module modGdiPlus
     End Function
 
     <DllImport("gdiplus.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Public Function GdipSetImageAttributesOutputChannelColorProfile(ByVal imageattr As IntPtr, ByVal ClrAdjType As Integer, ByVal enableFlag As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef colorProfileFilename As String) As Integer
+    Public Function GdipSetImageAttributesOutputChannelColorProfile(ByVal imageattr As IntPtr, ByVal ClrAdjType As Integer, ByVal enableFlag As Integer, <MarshalAs(UnmanagedType.LPWStr)> ByVal colorProfileFilename As String) As Integer
     End Function
 
     ''' <summary>

@@ -14,13 +14,18 @@ Partial Module modMain
     ''' This holds one descriptor per image. An image ID is turned into a slot index through
     ''' GetImageIDX.
     ''' </summary>
-    Private m_arTorreZoBitmap() As TorreZoBitmapDescriptor
-    Private m_TorreZoBitmapDescriptorLength As Integer ' nb d'images possibles
+    Private Property m_arTorreZoBitmap() As GdPictureBitmapDescriptor()
+        Get
+            Return m_arGdPictureBitmap
+        End Get
+        Set(value As GdPictureBitmapDescriptor())
+            m_arGdPictureBitmap = value
+        End Set
+    End Property
     ''' <summary>
     ''' This is one past the highest slot counted as used. DisposeImage lowers it when slots at the
     ''' end become empty.
     ''' </summary>
-    Private m_TorreZoBitmapDescriptorUsed As Integer
 
 #End Region
 
@@ -189,7 +194,7 @@ Partial Module modMain
             Dim bFind As Boolean = True
             While bFind
                 bFind = False
-                For i As Integer = 0 To m_TorreZoBitmapDescriptorLength - 1
+                For i As Integer = 0 To m_GdPictureBitmapDescriptorLength - 1
                     If m_arTorreZoBitmap(i).BitmapHandle <> 0 Then
                         bFind = True
                         DisposeImage(m_arTorreZoBitmap(i).BitmapHandle)
@@ -199,8 +204,8 @@ Partial Module modMain
             End While
             ' Once every slot is empty, the capacity and used count are reset and the array is
             ' dropped, so the collection starts over empty.
-            m_TorreZoBitmapDescriptorLength = 0
-            m_TorreZoBitmapDescriptorUsed = 0
+            m_GdPictureBitmapDescriptorLength = 0
+            m_GdPictureBitmapDescriptorUsed = 0
             m_arTorreZoBitmap = Nothing
         End SyncLock
     End Sub
@@ -314,10 +319,10 @@ Partial Module modMain
                     ' empty slots at the end. For example, with a used count of 5 and slots 3 and
                     ' 4 empty after slot 4 is released, the count drops to 3. The loop stops at 1,
                     ' so slot 0 stays counted even when it is empty.
-                    If nImageIDX = m_TorreZoBitmapDescriptorUsed - 1 Then
+                    If nImageIDX = m_GdPictureBitmapDescriptorUsed - 1 Then
                         'optimisation pour ne pas avoir trop largement le tableau 
-                        Do While m_TorreZoBitmapDescriptorUsed - 1 > 0 AndAlso m_arTorreZoBitmap(m_TorreZoBitmapDescriptorUsed - 1).BitmapHandle = 0
-                            m_TorreZoBitmapDescriptorUsed -= 1
+                        Do While m_GdPictureBitmapDescriptorUsed - 1 > 0 AndAlso m_arTorreZoBitmap(m_GdPictureBitmapDescriptorUsed - 1).BitmapHandle = 0
+                            m_GdPictureBitmapDescriptorUsed -= 1
                         Loop
                     End If
 

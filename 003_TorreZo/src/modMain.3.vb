@@ -78,7 +78,7 @@ Partial Module modMain
             For I = 0 To oPalette.Count - 1
                 Marshal.WriteInt32(comObjPaletteEx, (I * 4) + 8, oPalette.Entries(I))
             Next
-            oStatus = CType(GdipSetImagePalette(GetGdipImageFromGdPictureImage(nImage), comObjPaletteEx), GdPictureStatus)
+            oStatus = CType(GdipSetImagePalette(GetGdipImageFromTorreZoImage(nImage), comObjPaletteEx), GdPictureStatus)
             ' The buffer is freed right after the call, whatever status it returned.
             Marshal.FreeHGlobal(comObjPaletteEx)
         Else
@@ -143,11 +143,11 @@ Partial Module modMain
     End Function
 
     Public Function CreateHBITMAPFromBitmap(ByVal nImage As Integer, ByRef nhBmpReturn As IntPtr, ByVal nBackGround As Integer) As GdPictureStatus
-        CreateHBITMAPFromBitmap = CType(GdipCreateHBITMAPFromBitmap(GetGdipImageFromGdPictureImage(nImage), nhBmpReturn, nBackGround), GdPictureStatus)
+        CreateHBITMAPFromBitmap = CType(GdipCreateHBITMAPFromBitmap(GetGdipImageFromTorreZoImage(nImage), nhBmpReturn, nBackGround), GdPictureStatus)
     End Function
 
     Public Function CreateHICONFromBitmap(ByVal nImage As Integer, ByRef nhBmpReturn As IntPtr) As GdPictureStatus
-        CreateHICONFromBitmap = CType(GdipCreateHICONFromBitmap(GetGdipImageFromGdPictureImage(nImage), nhBmpReturn), GdPictureStatus)
+        CreateHICONFromBitmap = CType(GdipCreateHICONFromBitmap(GetGdipImageFromTorreZoImage(nImage), nhBmpReturn), GdPictureStatus)
     End Function
 
     Public Function SetCompositingQuality(ByVal nGraphics As IntPtr, ByVal nCompositingQuality As Integer) As GdPictureStatus
@@ -163,7 +163,7 @@ Partial Module modMain
         Dim idxImage As Integer
         idxImage = GetImageIDX(nImage, False)
         If idxImage <> -1 Then
-            oStatus = CType(GdipBitmapGetPixel(GetGdipImageFromGdPictureImage(nImage), nXcord, nYcord, ColorValue), GdPictureStatus)
+            oStatus = CType(GdipBitmapGetPixel(GetGdipImageFromTorreZoImage(nImage), nXcord, nYcord, ColorValue), GdPictureStatus)
         Else
             oStatus = GdPictureStatus.InvalidParameter
         End If
@@ -178,7 +178,7 @@ Partial Module modMain
         Dim oStatus As GdPictureStatus
         idxImage = GetImageIDX(nImage, False)
         If idxImage <> -1 Then
-            oStatus = CType(GdipBitmapSetPixel(GetGdipImageFromGdPictureImage(nImage), nXcord, nYcord, nPixelColor.ToArgb), GdPictureStatus)
+            oStatus = CType(GdipBitmapSetPixel(GetGdipImageFromTorreZoImage(nImage), nXcord, nYcord, nPixelColor.ToArgb), GdPictureStatus)
             If oStatus = GdPictureStatus.OK Then
                 ' Only a successful write marks the image as edited.
                 MarkAsEdited(nImage)
@@ -192,14 +192,14 @@ Partial Module modMain
     Public Function GetImagePixelFormat(ByVal nImage As Integer, ByRef nPixelFormat As System.Drawing.Imaging.PixelFormat) As GdPictureStatus
         Dim oStatus As GdPictureStatus = GdPictureStatus.OK
         ' With no GDI+ image the status stays OK and nPixelFormat is left as the caller passed it.
-        If GetGdipImageFromGdPictureImage(nImage) <> Nothing Then oStatus = CType(GdipGetImagePixelFormat(GetGdipImageFromGdPictureImage(nImage), nPixelFormat), GdPictureStatus)
+        If GetGdipImageFromTorreZoImage(nImage) <> Nothing Then oStatus = CType(GdipGetImagePixelFormat(GetGdipImageFromTorreZoImage(nImage), nPixelFormat), GdPictureStatus)
         GetImagePixelFormat = oStatus
     End Function
     Public Function GetImageColorSpace(ByVal nImage As Integer, ByRef nColorSpace As ImageColorSpace) As GdPictureStatus
         Dim oStatus As GdPictureStatus
         Dim cFlags As Integer
         Dim nBitDepth As Integer
-        oStatus = CType(GdipGetImageFlags(GetGdipImageFromGdPictureImage(nImage), cFlags), GdPictureStatus)
+        oStatus = CType(GdipGetImageFlags(GetGdipImageFromTorreZoImage(nImage), cFlags), GdPictureStatus)
         nColorSpace = ImageColorSpace.ImageColorSpaceUnknown
         ' The flag tests run in this order, and each later match overwrites the earlier one, so
         ' the last set bit wins. Flags 16 + 64 = 80 give Gray. With Option Strict Off, a nonzero
@@ -299,7 +299,7 @@ Partial Module modMain
         ' Reset first so an unknown image yields 0 along with InvalidParameter.
         nVerticalresolution = 0
         If GetImageIDX(nImage, False) <> -1 Then
-            oStatus = CType(GdipGetImageVerticalResolution(GetGdipImageFromGdPictureImage(nImage), nVerticalresolution), GdPictureStatus)
+            oStatus = CType(GdipGetImageVerticalResolution(GetGdipImageFromTorreZoImage(nImage), nVerticalresolution), GdPictureStatus)
         Else
             oStatus = GdPictureStatus.InvalidParameter
         End If
@@ -479,9 +479,13 @@ Partial Module modMain
 
 
     Private Function GetBitmap(ByVal nGdiplusImage As IntPtr) As Bitmap
-        ' Calls a non-public static member of Bitmap through reflection. If the running
-        ' System.Drawing has no member of that name, InvokeMember throws MissingMethodException.
-        GetBitmap = CType(GetType(Bitmap).InvokeMember("FromGDIplus", System.Reflection.BindingFlags.InvokeMethod Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Static, Nothing, Nothing, New Object() {nGdiplusImage}), Bitmap)
+        ' Wraps the GDI+ image through a non-public member of Bitmap: the static FromGDIplus of
+        ' the .NET Framework, or else Mono's internal Bitmap(IntPtr) constructor.
+        If GetType(Bitmap).GetMethod("FromGDIplus", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Static) IsNot Nothing Then
+            GetBitmap = CType(GetType(Bitmap).InvokeMember("FromGDIplus", System.Reflection.BindingFlags.InvokeMethod Or System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Static, Nothing, Nothing, New Object() {nGdiplusImage}), Bitmap)
+        Else
+            GetBitmap = CType(Activator.CreateInstance(GetType(Bitmap), System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance, Nothing, New Object() {nGdiplusImage}, Nothing), Bitmap)
+        End If
     End Function
 
     Private Function GifGetFrameDelayGdip(ByVal nImage As Integer, ByRef arFrameDelay() As Integer) As Integer
@@ -629,7 +633,7 @@ Partial Module modMain
                     SafeStreamDispose(m_arGdPictureBitmap(nImageIdx).MultiBitmap.BitmapStreams(m_arGdPictureBitmap(nImageIdx).MultiBitmap.IdxSelectedBitmap))
                     ' If this save fails, the handle and the selection are left as they were.
                     oStatus = SaveAsStream(m_arGdPictureBitmap(nImageIdx).MultiBitmap.BitmapHandle(m_arGdPictureBitmap(nImageIdx).MultiBitmap.IdxSelectedBitmap), m_arGdPictureBitmap(nImageIdx).MultiBitmap.BitmapStreams(m_arGdPictureBitmap(nImageIdx).MultiBitmap.IdxSelectedBitmap), DocumentFormat.DocumentFormatPNG, 0, True, True)
-                    If oStatus = Global.GdPicture.GdPictureStatus.OK Then
+                    If oStatus = Global.TorreZo.GdPictureStatus.OK Then
                         ' The index is kept before IdxSelectedBitmap is reset to -1, because the
                         ' reselect below needs it.
                         nImageTMP = m_arGdPictureBitmap(nImageIdx).MultiBitmap.IdxSelectedBitmap

@@ -128,7 +128,7 @@ Partial Module modMain
                 If nScale = 0 Then
                     LoadFromMetaFile = GdipCreateMetafileFromFile(sImagePath, hMF)
                     If (LoadFromMetaFile = TorreZoStatus.OK) Then
-                        CreateTorreZoBitmap(nImage, hMF, DocumentFormat.DocumentFormatUNKNOWN, "", PixelSource.FileSource)
+                        CreateGdPictureBitmap(nImage, hMF, DocumentFormat.DocumentFormatUNKNOWN, "", PixelSource.FileSource)
                     End If
                 Else
                     LoadFromMetaFile = CreateBitmapFromMetaFile(sImagePath, nScale, nImage)
@@ -147,7 +147,7 @@ Partial Module modMain
             ' image was actually created.
             LoadFromGdiPlusImage = GdipImageForceValidation(GdipImage)
             If LoadFromGdiPlusImage = TorreZoStatus.OK Then
-                Call CreateTorreZoBitmap(nImage, GdipImage, DocumentFormat.DocumentFormatUNKNOWN, "", PixelSource.UnknownSource)
+                Call CreateGdPictureBitmap(nImage, GdipImage, DocumentFormat.DocumentFormatUNKNOWN, "", PixelSource.UnknownSource)
                 If (Not nImage = 0) Then
                     If KeepDataOnRelease Then
                         ForceKeepGdipFlateImageSrc(nImage, True)
@@ -584,9 +584,9 @@ Partial Module modMain
                nImageSource = PixelSource.HBitmapSource Or nImageSource = PixelSource.HIconSource Then
                 If Not Rotation = RotateFlipType.RotateNoneFlipNone And Not Rotation = RotateFlipType.RotateNoneFlipX And Not Rotation = RotateFlipType.RotateNoneFlipY Then
                     If PF = PixelFormat.Format1bppIndexed Then
-                        Rotate = CreateClonedTorreZoImageI(nImage, lNewImage, False)
+                        Rotate = CreateClonedGdPictureImageI(nImage, lNewImage, False)
                         If Rotate = TorreZoStatus.OK Then
-                            UpdateTorreZoImage(nImage, lNewImage)
+                            UpdateGdPictureImage(nImage, lNewImage)
                         End If
                     End If
                 End If
@@ -628,8 +628,8 @@ Partial Module modMain
             End If
             ' Non-indexed images are replaced by a clone after every successful rotation.
             If Not IsPixelFormatIndexed(PF) Then
-                If CreateClonedTorreZoImageI(nImage, lNewImage, False) = TorreZoStatus.OK Then
-                    UpdateTorreZoImage(nImage, lNewImage)
+                If CreateClonedGdPictureImageI(nImage, lNewImage, False) = TorreZoStatus.OK Then
+                    UpdateGdPictureImage(nImage, lNewImage)
                 End If
             End If
         End If

@@ -15,10 +15,10 @@ Partial Module modMain
 
 #Region "GDImage - TorreZo/GDI+ ByteArray functions"
 
-    Public Function SaveAsByteArray(ByVal nImage As Integer, ByRef nBytesRead As Integer, ByRef bBmpBits() As Byte, ByVal ImageFormat As Global.TorreZo.DocumentFormat, Optional ByVal nEncoderParameter As Integer = 0) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsByteArray(ByVal nImage As Integer, ByRef nBytesRead As Integer, ByRef bBmpBits() As Byte, ByVal ImageFormat As Global.TorreZo.DocumentFormat, Optional ByVal nEncoderParameter As Integer = 0) As TorreZoStatus
 
         Dim bUseGdiPlus As Boolean = True
-        Dim Status As Global.TorreZo.TorreZoStatus
+        Dim Status As TorreZoStatus
 
         ' An 8 bpp gray-palette image is sent to JPEG through SaveAsJPEG and a temporary file. If
         ' that save fails or the file is empty, bUseGdiPlus stays True and the GDI+ stream path
@@ -97,7 +97,7 @@ Partial Module modMain
 
 #Region "GDImage - GdImgPlug save functions"
 
-    Public Function SaveAsJ2KGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String, ByVal nCompRate As Integer) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsJ2KGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String, ByVal nCompRate As Integer) As TorreZoStatus
 
         If EnableGdImgPlug() Then
             If GetImageIDX(nImage, False) <> -1 Then
@@ -105,11 +105,11 @@ Partial Module modMain
                 ' Only these five GetImagePixelFormat2 values are accepted; any other value
                 ' returns UnsupportedPixelFormat before any DIB is created.
                 If nPixelFormat = 198659 Or nPixelFormat = 137224 Or nPixelFormat = 2498570 Or nPixelFormat = 139273 Or nPixelFormat = 925707 Then    '1, 8 or 24 bpp
-                    Dim Status As Global.TorreZo.TorreZoStatus
+                    Dim Status As TorreZoStatus
                     If Status = TorreZoStatus.OK Then
                         Dim dib As IntPtr
                         WriteImagePropertiesTags(nImage) '6.7
-                        Status = TorreZoImageToGdImgPlugDib(dib, nImage)
+                        Status = GdPictureImageToGdImgPlugDib(dib, nImage)
                         If Status = TorreZoStatus.OK Then
                             Status = CInt(IIf(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_J2K, dib, sFilename, nCompRate), TorreZoStatus.OK, TorreZoStatus.GenericError))
                             ' Each DIB is released only when the conversion reported OK; a failed
@@ -131,15 +131,15 @@ Partial Module modMain
 
     End Function
 
-    Public Function SaveAsEXRGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String, ByVal ComOpt As Global.TorreZo.ExrCompression) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsEXRGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String, ByVal ComOpt As Global.TorreZo.ExrCompression) As TorreZoStatus
 
         If EnableGdImgPlug() Then
             If GetImageIDX(nImage, False) <> -1 Then
-                Dim Status As Global.TorreZo.TorreZoStatus
+                Dim Status As TorreZoStatus
                 If Status = TorreZoStatus.OK Then
                     Dim dib As IntPtr
                     WriteImagePropertiesTags(nImage) '6.7
-                    Status = TorreZoImageToGdImgPlugDib(dib, nImage)
+                    Status = GdPictureImageToGdImgPlugDib(dib, nImage)
                     If Status = TorreZoStatus.OK Then
                         ' EXR is written from the float RGB copy. The source DIB is released
                         ' whether or not the conversion worked, and only the copy is released
@@ -166,16 +166,16 @@ Partial Module modMain
 
     End Function
 
-    Public Function SaveAsICOGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsICOGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String) As TorreZoStatus
 
         If EnableGdImgPlug() Then
             If GetImageIDX(nImage, False) <> -1 Then
                 Dim nPixelFormat As Integer = CInt(GetImagePixelFormat2(nImage))
-                Dim Status As Global.TorreZo.TorreZoStatus
+                Dim Status As TorreZoStatus
                 If Status = TorreZoStatus.OK Then
                     Dim dib As IntPtr
                     WriteImagePropertiesTags(nImage) '6.7
-                    Status = TorreZoImageToGdImgPlugDib(dib, nImage)
+                    Status = GdPictureImageToGdImgPlugDib(dib, nImage)
                     If Status = TorreZoStatus.OK Then
                         ' A successful save is mapped to 0 as the status value.
                         Status = CInt(IIf(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_ICO, dib, sFilename, 0), 0, TorreZoStatus.GenericError))
@@ -193,17 +193,17 @@ Partial Module modMain
 
     End Function
 
-    Public Function SaveAsPBMGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsPBMGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String) As TorreZoStatus
 
         If EnableGdImgPlug() Then
             If GetImageIDX(nImage, False) <> -1 Then
                 Dim pf As System.Drawing.Imaging.PixelFormat = GetImagePixelFormat2(nImage)
                 If pf = System.Drawing.Imaging.PixelFormat.Format8bppIndexed Or pf = System.Drawing.Imaging.PixelFormat.Format24bppRgb Or pf = System.Drawing.Imaging.PixelFormat.Format1bppIndexed Or pf = System.Drawing.Imaging.PixelFormat.Format32bppRgb Then
-                    Dim Status As Global.TorreZo.TorreZoStatus
+                    Dim Status As TorreZoStatus
                     If Status = TorreZoStatus.OK Then
                         Dim dib As IntPtr
                         WriteImagePropertiesTags(nImage) '6.7
-                        Status = TorreZoImageToGdImgPlugDib(dib, nImage)
+                        Status = GdPictureImageToGdImgPlugDib(dib, nImage)
                         If Status = TorreZoStatus.OK Then
                             Status = CInt(IIf(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_PBM, dib, sFilename, 0), 0, TorreZoStatus.GenericError))
                             GDIMGPLUG_Unload(dib)
@@ -223,18 +223,18 @@ Partial Module modMain
 
     End Function
 
-    Public Function SaveAsJBIGGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsJBIGGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String) As TorreZoStatus
 
         If EnableGdImgPlug() Then
             If GetImageIDX(nImage, False) <> -1 Then
                 Dim pf As System.Drawing.Imaging.PixelFormat = GetImagePixelFormat2(nImage)
                 ' JBIG is written only from 1bpp indexed images.
                 If pf = System.Drawing.Imaging.PixelFormat.Format1bppIndexed Then
-                    Dim Status As Global.TorreZo.TorreZoStatus
+                    Dim Status As TorreZoStatus
                     If Status = TorreZoStatus.OK Then
                         Dim dib As IntPtr
                         WriteImagePropertiesTags(nImage) '6.7
-                        Status = TorreZoImageToGdImgPlugDib(dib, nImage)
+                        Status = GdPictureImageToGdImgPlugDib(dib, nImage)
                         If Status = TorreZoStatus.OK Then
                             Status = CInt(IIf(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_JBIG, dib, sFilename, 0), 0, TorreZoStatus.GenericError))
                             GDIMGPLUG_Unload(dib)
@@ -254,18 +254,18 @@ Partial Module modMain
 
     End Function
 
-    Public Function SaveAsJP2GdImgPlug(ByVal nImage As Integer, ByVal sFilename As String, ByVal nCompRate As Integer) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsJP2GdImgPlug(ByVal nImage As Integer, ByVal sFilename As String, ByVal nCompRate As Integer) As TorreZoStatus
 
         If EnableGdImgPlug() Then
             If GetImageIDX(nImage, False) <> -1 Then
                 Dim nPixelFormat As Integer = CInt(GetImagePixelFormat2(nImage))
                 ' Same pixel format list as SaveAsJ2KGdImgPlug.
                 If nPixelFormat = 198659 Or nPixelFormat = 137224 Or nPixelFormat = 2498570 Or nPixelFormat = 139273 Or nPixelFormat = 925707 Then    '1, 8 or 24 bpp
-                    Dim Status As Global.TorreZo.TorreZoStatus
+                    Dim Status As TorreZoStatus
                     If Status = TorreZoStatus.OK Then
                         Dim dib As IntPtr
                         WriteImagePropertiesTags(nImage) '6.7
-                        Status = TorreZoImageToGdImgPlugDib(dib, nImage)
+                        Status = GdPictureImageToGdImgPlugDib(dib, nImage)
                         If Status = TorreZoStatus.OK Then
                             Status = CInt(IIf(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_JP2, dib, sFilename, nCompRate), 0, TorreZoStatus.GenericError))
                             GDIMGPLUG_Unload(dib)
@@ -285,17 +285,17 @@ Partial Module modMain
 
     End Function
 
-    Public Function SaveAsTGAGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsTGAGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String) As TorreZoStatus
 
         If EnableGdImgPlug() Then
             If GetImageIDX(nImage, False) <> -1 Then
                 Dim pf As System.Drawing.Imaging.PixelFormat = GetImagePixelFormat2(nImage)
                 ' Accepts bit depths from 8 to 32 inclusive as reported by GetIntPixelFormat2.
                 If GetIntPixelFormat2(pf) >= 8 And GetIntPixelFormat2(pf) <= 32 Then
-                    Dim Status As Global.TorreZo.TorreZoStatus
+                    Dim Status As TorreZoStatus
                     Dim dib As IntPtr
                     WriteImagePropertiesTags(nImage) '6.7
-                    Status = TorreZoImageToGdImgPlugDib(dib, nImage)
+                    Status = GdPictureImageToGdImgPlugDib(dib, nImage)
                     If Status = TorreZoStatus.OK Then
                         Status = CInt(IIf(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_TARGA, dib, sFilename, 0), 0, TorreZoStatus.GenericError))
                         GDIMGPLUG_Unload(dib)
@@ -311,7 +311,7 @@ Partial Module modMain
 
     End Function
 
-    Public Function SaveAsTiffJpgGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String, Optional ByVal nQuality As Integer = 75) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsTiffJpgGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String, Optional ByVal nQuality As Integer = 75) As TorreZoStatus
 
         If EnableGdImgPlug() Then
             If GetImageIDX(nImage, False) <> -1 Then
@@ -323,10 +323,10 @@ Partial Module modMain
                 GDIMGPLUG_SetTiffJpegCompression(nQuality)
                 Dim pf As System.Drawing.Imaging.PixelFormat = GetImagePixelFormat2(nImage)
                 If GetIntPixelFormat2(pf) = 8 Or GetIntPixelFormat2(pf) = 24 Then
-                    Dim Status As Global.TorreZo.TorreZoStatus
+                    Dim Status As TorreZoStatus
                     Dim dib As IntPtr
                     WriteImagePropertiesTags(nImage) '6.7
-                    Status = TorreZoImageToGdImgPlugDib(dib, nImage)
+                    Status = GdPictureImageToGdImgPlugDib(dib, nImage)
                     If Status = TorreZoStatus.OK Then
                         Status = CInt(IIf(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_TIFF, dib, sFilename, CInt(-32768)), 0, TorreZoStatus.GenericError))
                         GDIMGPLUG_Unload(dib)
@@ -343,17 +343,17 @@ Partial Module modMain
 
     End Function
 
-    Public Function SaveAsWBMPGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsWBMPGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String) As TorreZoStatus
 
         If EnableGdImgPlug() Then
             If GetImageIDX(nImage, False) <> -1 Then
                 Dim pf As System.Drawing.Imaging.PixelFormat = GetImagePixelFormat2(nImage)
                 ' WBMP is written only from 1 bpp images.
                 If GetIntPixelFormat2(pf) = 1 Then
-                    Dim Status As Global.TorreZo.TorreZoStatus
+                    Dim Status As TorreZoStatus
                     Dim dib As IntPtr
                     WriteImagePropertiesTags(nImage) '6.7
-                    Status = TorreZoImageToGdImgPlugDib(dib, nImage)
+                    Status = GdPictureImageToGdImgPlugDib(dib, nImage)
                     If Status = TorreZoStatus.OK Then
                         Status = CInt(IIf(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_WBMP, dib, sFilename, 0), 0, TorreZoStatus.GenericError))
                         GDIMGPLUG_Unload(dib)
@@ -372,16 +372,16 @@ Partial Module modMain
 
     End Function
 
-    Public Function SaveAsXPMGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsXPMGdImgPlug(ByVal nImage As Integer, ByVal sFilename As String) As TorreZoStatus
 
         If EnableGdImgPlug() Then
             If GetImageIDX(nImage, False) <> -1 Then
                 Dim pf As System.Drawing.Imaging.PixelFormat = GetImagePixelFormat2(nImage)
                 If GetIntPixelFormat2(pf) = 8 Or GetIntPixelFormat2(pf) = 24 Then
-                    Dim Status As Global.TorreZo.TorreZoStatus
+                    Dim Status As TorreZoStatus
                     Dim dib As IntPtr
                     WriteImagePropertiesTags(nImage) '6.7
-                    Status = TorreZoImageToGdImgPlugDib(dib, nImage)
+                    Status = GdPictureImageToGdImgPlugDib(dib, nImage)
                     If Status = TorreZoStatus.OK Then
                         Status = CInt(IIf(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_XPM, dib, sFilename, 0), 0, TorreZoStatus.GenericError))
                         GDIMGPLUG_Unload(dib)
@@ -400,9 +400,9 @@ Partial Module modMain
 
     End Function
 
-    Public Function SaveAsJPEG(ByVal nImage As Integer, ByVal sFilename As String, ByVal nQuality As Integer, ByVal bModCall As Boolean, ByVal DisableGdImgPlug As Boolean) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsJPEG(ByVal nImage As Integer, ByVal sFilename As String, ByVal nQuality As Integer, ByVal bModCall As Boolean, ByVal DisableGdImgPlug As Boolean) As TorreZoStatus
         Dim bUseGdiPlus As Boolean = True
-        Dim Status As Global.TorreZo.TorreZoStatus
+        Dim Status As TorreZoStatus
 
         If Not DisableGdImgPlug Then
             ' The plugin is used for JPEG only for 8 bpp gray-palette images when it is enabled
@@ -411,7 +411,7 @@ Partial Module modMain
             If GetIntPixelFormat3(nImage) = 8 AndAlso EnableGdImgPlug() AndAlso HasGrayPalette(nImage) Then
                 WriteImagePropertiesTags(nImage)
                 Dim dib As IntPtr
-                If TorreZoImageToGdImgPlugDib(dib, nImage) = TorreZoStatus.OK Then
+                If GdPictureImageToGdImgPlugDib(dib, nImage) = TorreZoStatus.OK Then
                     If GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_JPEG, dib, sFilename, nQuality) Then
                         Status = TorreZoStatus.OK
                         bUseGdiPlus = False
@@ -446,7 +446,7 @@ Partial Module modMain
 
 #Region "GDImage - multipage GdImgPlug save functions"
 
-    Public Function SaveAsMultiPageTiff(ByVal nImage As Integer, ByVal sFilename As String, ByVal compression As Global.TorreZo.TiffCompression, ByVal JpegQuality As Integer) As Global.TorreZo.TorreZoStatus
+    Public Function SaveAsMultiPageTiff(ByVal nImage As Integer, ByVal sFilename As String, ByVal compression As Global.TorreZo.TiffCompression, ByVal JpegQuality As Integer) As TorreZoStatus
         ' JPEG, old-style JPEG and both Deflate variants go to the native plugin; every other
         ' compression is mapped to its GDI+ value and saved through GDI+.
         If compression = TiffCompression.TiffCompressionJPEG Or compression = TiffCompression.TiffCompressionOJPEG Or compression = TiffCompression.TiffCompressionADOBEDEFLATE Or compression = TiffCompression.TiffCompressionDEFLATE Then
@@ -456,9 +456,9 @@ Partial Module modMain
         End If
     End Function
 
-    Private Function SaveAsMultiPageTiffGdiplus(ByVal nImage As Integer, ByVal sFilename As String, ByVal tnCompress As Global.TorreZo.modGdiPlus.GdipTiffCompression) As Global.TorreZo.TorreZoStatus
+    Private Function SaveAsMultiPageTiffGdiplus(ByVal nImage As Integer, ByVal sFilename As String, ByVal tnCompress As Global.TorreZo.modGdiPlus.GdipTiffCompression) As TorreZoStatus
 
-        Dim Status As Global.TorreZo.TorreZoStatus = TorreZoStatus.OK
+        Dim Status As TorreZoStatus = TorreZoStatus.OK
 
         Dim nIndex As Integer = GetImageIDX(nImage, False)
 
@@ -486,9 +486,9 @@ Partial Module modMain
         Return Status
     End Function
 
-    Private Function SaveAsMultiPageTiffGdimgplug(ByVal nImage As Integer, ByVal sFilename As String, ByVal compression As Global.TorreZo.TiffCompression, ByVal JpegQuality As Integer) As Global.TorreZo.TorreZoStatus
+    Private Function SaveAsMultiPageTiffGdimgplug(ByVal nImage As Integer, ByVal sFilename As String, ByVal compression As Global.TorreZo.TiffCompression, ByVal JpegQuality As Integer) As TorreZoStatus
 
-        Dim Status As Global.TorreZo.TorreZoStatus = TorreZoStatus.OK, nIndex As Integer = GetImageIDX(nImage, False), dib As IntPtr
+        Dim Status As TorreZoStatus = TorreZoStatus.OK, nIndex As Integer = GetImageIDX(nImage, False), dib As IntPtr
         Dim multiDib As IntPtr
 
         If EnableGdImgPlug() Then
@@ -501,7 +501,7 @@ Partial Module modMain
                 ' A null handle from the open call is reported as GenericError, and no page is
                 ' converted.
                 If multiDib <> Nothing Then
-                    Status = TorreZoImageToGdImgPlugDib(dib, nImage)
+                    Status = GdPictureImageToGdImgPlugDib(dib, nImage)
                     If Status = TorreZoStatus.OK Then
                         GDIMGPLUG_AppendPage(multiDib, dib)
                         GDIMGPLUG_Unload(dib)
@@ -534,7 +534,7 @@ Partial Module modMain
     ''' Dispatches on the flag set by SaveAsMultiPageTiffGdimgplug. An unknown nImage gives
     ''' GenericError here, while the inner functions report InvalidParameter.
     ''' </summary>
-    Public Function AddImageToMultiTiff(ByVal nImage As Integer, ByVal nImageAdded As Integer) As Global.TorreZo.TorreZoStatus
+    Public Function AddImageToMultiTiff(ByVal nImage As Integer, ByVal nImageAdded As Integer) As TorreZoStatus
         Dim nIndex As Integer = GetImageIDX(nImage, False)
         If nIndex <> -1 Then
             If m_arTorreZoBitmap(nIndex).MultiTiffGdimgplugOutput Then
@@ -546,9 +546,9 @@ Partial Module modMain
         Return TorreZoStatus.GenericError
     End Function
 
-    Private Function AddImageToMultiTiffgdiplus(ByVal nImage As Integer, ByVal nImageAdded As Integer) As Global.TorreZo.TorreZoStatus
+    Private Function AddImageToMultiTiffgdiplus(ByVal nImage As Integer, ByVal nImageAdded As Integer) As TorreZoStatus
 
-        Dim Status As Global.TorreZo.TorreZoStatus = TorreZoStatus.OK
+        Dim Status As TorreZoStatus = TorreZoStatus.OK
 
         Dim nIndex As Integer = GetImageIDX(nImage, False)
         Dim nIndexAdded As Integer = GetImageIDX(nImageAdded, True)
@@ -575,9 +575,9 @@ Partial Module modMain
         Return Status
     End Function
 
-    Private Function AddFlushToMultiTiffgdiplus(ByVal nImage As Integer) As Global.TorreZo.TorreZoStatus
+    Private Function AddFlushToMultiTiffgdiplus(ByVal nImage As Integer) As TorreZoStatus
 
-        Dim Status As Global.TorreZo.TorreZoStatus = TorreZoStatus.OK
+        Dim Status As TorreZoStatus = TorreZoStatus.OK
 
         Dim nIndex As Integer = GetImageIDX(nImage, False)
 
@@ -596,14 +596,14 @@ Partial Module modMain
         Return Status
     End Function
 
-    Private Function AddImageToMultiTiffgdimgplug(ByVal nImage As Integer, ByVal nImageAdded As Integer) As Global.TorreZo.TorreZoStatus
-        Dim Status As Global.TorreZo.TorreZoStatus = TorreZoStatus.OK
+    Private Function AddImageToMultiTiffgdimgplug(ByVal nImage As Integer, ByVal nImageAdded As Integer) As TorreZoStatus
+        Dim Status As TorreZoStatus = TorreZoStatus.OK
         Dim nIndex As Integer = GetImageIDX(nImage, False)
         Dim nIndexAdded As Integer = GetImageIDX(nImageAdded, True)
         Dim dib As IntPtr
 
         If nIndex <> -1 And nIndexAdded <> -1 Then
-            Status = TorreZoImageToGdImgPlugDib(dib, nImageAdded)
+            Status = GdPictureImageToGdImgPlugDib(dib, nImageAdded)
             If Status = TorreZoStatus.OK Then
                 ' Appends to the multi-bitmap stored when the file was opened. The temporary page
                 ' DIB is released right after.
@@ -620,7 +620,7 @@ Partial Module modMain
     ''' Must follow SaveAsMultiPageTiff on the same nImage; the flag in the descriptor decides which
     ''' back end finishes the file.
     ''' </summary>
-    Public Function CloseMultiTiff(ByVal nImage As Integer) As Global.TorreZo.TorreZoStatus
+    Public Function CloseMultiTiff(ByVal nImage As Integer) As TorreZoStatus
         Dim nIndex As Integer = GetImageIDX(nImage, False)
         If nIndex <> -1 Then
             If m_arTorreZoBitmap(nIndex).MultiTiffGdimgplugOutput Then
@@ -632,9 +632,9 @@ Partial Module modMain
         Return TorreZoStatus.GenericError
     End Function
 
-    Private Function CloseMultiTiffgdiplus(ByVal nImage As Integer) As Global.TorreZo.TorreZoStatus
+    Private Function CloseMultiTiffgdiplus(ByVal nImage As Integer) As TorreZoStatus
 
-        Dim Status As Global.TorreZo.TorreZoStatus = TorreZoStatus.OK
+        Dim Status As TorreZoStatus = TorreZoStatus.OK
         Dim myEncoderParameters As New System.Drawing.Imaging.EncoderParameters(1)
         Dim nIndex As Integer = GetImageIDX(nImage, False)
 
@@ -654,8 +654,8 @@ Partial Module modMain
         Return Status
     End Function
 
-    Private Function CloseMultiTiffgdimgplug(ByVal nImage As Integer) As Global.TorreZo.TorreZoStatus
-        Dim Status As Global.TorreZo.TorreZoStatus = TorreZoStatus.OK
+    Private Function CloseMultiTiffgdimgplug(ByVal nImage As Integer) As TorreZoStatus
+        Dim Status As TorreZoStatus = TorreZoStatus.OK
         Dim nIndex As Integer = GetImageIDX(nImage, False)
         If nIndex <> -1 Then
             ' Applied again just before closing because the TIFF JPEG quality is set through a

@@ -4,7 +4,6 @@ Partial Module modMain
 
 #Region "Declarations"
 
-    Private m_GdPictureBitmapDescriptorUsed As Integer
 
 #End Region
 
@@ -191,7 +190,7 @@ Partial Module modMain
             TagsSetValueB(nImage, Tags.TagYResolution, TagType.TagTypeRational, arBuffer, False)
             ' Both the tags and the GDI+ resolution are set. Only a successful GDI+ call marks the
             ' image edited, and bNoUpdateWrappedImage suppresses even that.
-            nStatus = CType(modGdiPlus.GdipBitmapSetResolution(GetGdipImageFromGdPictureImage(nImage), nHorizontalresolution, nVerticalresolution), GdPictureStatus)
+            nStatus = CType(modGdiPlus.GdipBitmapSetResolution(GetGdipImageFromTorreZoImage(nImage), nHorizontalresolution, nVerticalresolution), GdPictureStatus)
             If nStatus = GdPictureStatus.OK And Not bNoUpdateWrappedImage Then
                 MarkAsEdited(nImage)
             End If
@@ -504,7 +503,7 @@ Partial Module modMain
     End Function
 
     Public Function RemovePropertyItem(ByVal nImage As Integer, ByVal propId As Integer) As GdPictureStatus
-        Return CType(modGdiPlus.GdipRemovePropertyItem(GetGdipImageFromGdPictureImage(nImage), propId), GdPictureStatus)
+        Return CType(modGdiPlus.GdipRemovePropertyItem(GetGdipImageFromTorreZoImage(nImage), propId), GdPictureStatus)
     End Function
 
     ''' <summary>

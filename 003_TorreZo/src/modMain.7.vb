@@ -11,7 +11,6 @@ Partial Module modMain
     ''' <summary>
     ''' Number of allocated slots.
     ''' </summary>
-    Private m_GdPictureBitmapDescriptorLength As Integer
 
 #Region "Meta data subs"
 
@@ -560,11 +559,11 @@ Partial Module modMain
     End Function
 
     Public Function GetGdiplusImage(ByVal nImage As Integer) As IntPtr
-        GetGdiplusImage = GetGdipImageFromGdPictureImage(nImage)
+        GetGdiplusImage = GetGdipImageFromTorreZoImage(nImage)
     End Function
 
     Public Function GetGdiplusBitmap(ByVal nImage As Integer) As Bitmap
-        GetGdiplusBitmap = modMain.GetBitmapFromGdPictureImage(nImage)
+        GetGdiplusBitmap = modMain.GetBitmapFromTorreZoImage(nImage)
 
     End Function
 
@@ -740,7 +739,7 @@ Partial Module modMain
 
 #Region "private functions"
 
-    Private Function ARGB(nAlpha As Byte, nRed As Byte, nGreen As Byte, nBlue As Byte) As Color
+    Friend Function ARGB(nAlpha As Byte, nRed As Byte, nGreen As Byte, nBlue As Byte) As Color
         ARGB = Color.FromArgb(nAlpha, nRed, nGreen, nBlue)
 
     End Function

@@ -18,7 +18,7 @@ Partial Module modMain
             nImage = nGdPictureBitmap
             nIDX = GetImageIDX(nImage)
         Else
-            nIDX = CreateGdPictureBitmap(nImage, Nothing, ImageFormat, sImagePath)
+            nIDX = CreateGdPictureBitmap(nImage, Nothing, ImageFormat, sImagePath, PixelSource.UnknownSource)
         End If
 
         With m_arGdPictureBitmap(nIDX)
@@ -87,9 +87,9 @@ Partial Module modMain
                     If enumResult = GdPictureStatus.OK Then
                         Select Case ImageFormat
                             Case DocumentFormat.DocumentFormatTIFF
-                                enumResult = SaveAsStream(nGdPictureBitmap, .MultiBitmap.BitmapStreams(i), DocumentFormat.DocumentFormatTIFF, 2, True)
+                                enumResult = SaveAsStream(nGdPictureBitmap, .MultiBitmap.BitmapStreams(i), DocumentFormat.DocumentFormatTIFF, 2, True, True)
                             Case DocumentFormat.DocumentFormatGIF
-                                enumResult = SaveAsStream(nGdPictureBitmap, .MultiBitmap.BitmapStreams(i), DocumentFormat.DocumentFormatPNG, 0, True)
+                                enumResult = SaveAsStream(nGdPictureBitmap, .MultiBitmap.BitmapStreams(i), DocumentFormat.DocumentFormatPNG, 0, True, True)
                         End Select
                         If enumResult = GdPictureStatus.OK Then
                             lCounter = lCounter + 1
@@ -139,9 +139,9 @@ Partial Module modMain
         Dim nFif As Int32 = modgdimgplug._GDIMGPLUG_GetFileType(sImagePath)
         ' GIF, BMP and PNG are excluded here, and so is a negative (unrecognised) type. All of
         ' these return UnknownImageFormat.
-        If nFif <> modgdimgplug.GDIMGPLUG_FORMAT_IDENTIFIER.GIMGPLUG_GIF _
-            And nFif <> modgdimgplug.GDIMGPLUG_FORMAT_IDENTIFIER.GIMGPLUG_BMP _
-            And nFif <> modgdimgplug.GDIMGPLUG_FORMAT_IDENTIFIER.GIMGPLUG_PNG _
+        If nFif <> modgdimgplug.GDIMGPLUG_FORMAT.FIF_GIF _
+            And nFif <> modgdimgplug.GDIMGPLUG_FORMAT.FIF_BMP _
+            And nFif <> modgdimgplug.GDIMGPLUG_FORMAT.FIF_PNG _
             And nFif >= 0 Then
 
             ' When success is set, the returned handle is used as a multi-page handle (page count,
@@ -157,10 +157,10 @@ Partial Module modMain
 
                     Select Case nFif
 
-                        Case modgdimgplug.GDIMGPLUG_FORMAT_IDENTIFIER.GIMGPLUG_GIF
+                        Case modgdimgplug.GDIMGPLUG_FORMAT.FIF_GIF
                             bReadOnlyOpen = bOpenMultipageGifAsReadOnly
 
-                        Case modgdimgplug.GDIMGPLUG_FORMAT_IDENTIFIER.GIMGPLUG_TIFF
+                        Case modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF
                             bReadOnlyOpen = bOpenMultipageTiffAsReadOnly
 
                     End Select
@@ -174,9 +174,9 @@ Partial Module modMain
                         .MultiBitmap.IsReadOnly = bReadOnlyOpen
 
                         Select Case nFif
-                            Case modgdimgplug.GDIMGPLUG_FORMAT_IDENTIFIER.GIMGPLUG_GIF
+                            Case modgdimgplug.GDIMGPLUG_FORMAT.FIF_GIF
                                 .IsMultiBitmapGif = True
-                            Case modgdimgplug.GDIMGPLUG_FORMAT_IDENTIFIER.GIMGPLUG_TIFF
+                            Case modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF
                                 .IsMultiBitmapTiff = True
                         End Select
 
@@ -198,9 +198,9 @@ Partial Module modMain
                             .GdImgPlugDibBitmap = ptrCurrentPageDib
 
                             Select Case nFif
-                                Case modgdimgplug.GDIMGPLUG_FORMAT_IDENTIFIER.GIMGPLUG_GIF
+                                Case modgdimgplug.GDIMGPLUG_FORMAT.FIF_GIF
                                     GifSelectFrame(nImage, 0)
-                                Case modgdimgplug.GDIMGPLUG_FORMAT_IDENTIFIER.GIMGPLUG_TIFF
+                                Case modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF
                                     TiffSelectPage(nImage, 0)
                             End Select
 
@@ -226,10 +226,10 @@ Partial Module modMain
                                     If enumResult = GdPictureStatus.OK Then
 
                                         Select Case nFif
-                                            Case modgdimgplug.GDIMGPLUG_FORMAT_IDENTIFIER.GIMGPLUG_GIF
-                                                enumResult = SaveAsStream(nPageImage, .MultiBitmap.BitmapStreams(nPage), DocumentFormat.DocumentFormatPNG, 0, True)
-                                            Case modgdimgplug.GDIMGPLUG_FORMAT_IDENTIFIER.GIMGPLUG_TIFF
-                                                enumResult = SaveAsStream(nPageImage, .MultiBitmap.BitmapStreams(nPage), DocumentFormat.DocumentFormatTIFF, 2, True)
+                                            Case modgdimgplug.GDIMGPLUG_FORMAT.FIF_GIF
+                                                enumResult = SaveAsStream(nPageImage, .MultiBitmap.BitmapStreams(nPage), DocumentFormat.DocumentFormatPNG, 0, True, True)
+                                            Case modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF
+                                                enumResult = SaveAsStream(nPageImage, .MultiBitmap.BitmapStreams(nPage), DocumentFormat.DocumentFormatTIFF, 2, True, True)
                                         End Select
 
                                         DisposeImage(nPageImage)
@@ -286,7 +286,7 @@ Partial Module modMain
                 Else
 
                     ' The single-page path checks orientation only for TIFF.
-                    enumResult = GdImgPlugDibToGdPictureImage(ptrCurrentPageDib, nImage, dontLoadDib, False, Nothing, True, (nFif = modgdimgplug.GDIMGPLUG_FORMAT_IDENTIFIER.GIMGPLUG_TIFF))
+                    enumResult = GdImgPlugDibToGdPictureImage(ptrCurrentPageDib, nImage, dontLoadDib, False, Nothing, True, (nFif = modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF))
 
                     ' dontLoadDib is set when conversion failed and the DIB is not needed.
                     ' Otherwise the entry takes the DIB as its pixel source, so it must not be
@@ -492,7 +492,7 @@ Partial Module modMain
             End Select
 
             enumResult = CreateBitmapFromScan0(modgdimgplug.GDIMGPLUG_GetWidth(dib), modgdimgplug.GDIMGPLUG_GetHeight(dib), modgdimgplug.GDIMGPLUG_GetPitch(dib),
-                                               PixelFormat, modgdimgplug.GDIMGPLUG_GetBits(dib), nImage)
+                                               PixelFormat, modgdimgplug.GDIMGPLUG_GetBits(dib), nImage, False, False)
 
             If enumResult = GdPictureStatus.OK Then
 
@@ -504,7 +504,7 @@ Partial Module modMain
                     If modgdimgplug.GDIMGPLUG_GetAllMetadataTags2(modgdimgplug.GDIMGPLUG_MDMODEL.FIMD_EXIF_MAIN, dib, arFiTag) > 0 Then
                         Dim tag_index As Int32
                         For tag_index = 0 To arFiTag.Length - 1
-                            If arFiTag(tag_index).ID = modgdimgplug.GDIMGPLUG_EXIF_MAIN.TAG_ORIENTATION Then 'orientation
+                            If arFiTag(tag_index).ID = Tags.TagOrientation Then 'orientation
                                 Dim ipOrientation As IntPtr = New IntPtr(arFiTag(tag_index).value)
                                 ' The orientation value is read as a 16-bit integer from the tag's
                                 ' value pointer.

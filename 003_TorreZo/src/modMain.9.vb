@@ -295,7 +295,7 @@ Partial Module modMain
                                     ' flag is read again afterwards to decide how to release the
                                     ' DIB.
                                     bGdImgPlugSrcAlreadyLocked = True
-                                    vbRes = GdImgPlugDibToTorreZoImage(GdiPlusHDlDibSourceLocked, nGenericBitmap, bGdImgPlugIsReadOnlySrc, bGdImgPlugSrcAlreadyLocked, m_arTorreZoBitmap(nIdx).GdImgPlugDibBitmap, True, True)
+                                    vbRes = GdImgPlugDibToGdPictureImage(GdiPlusHDlDibSourceLocked, nGenericBitmap, bGdImgPlugIsReadOnlySrc, bGdImgPlugSrcAlreadyLocked, m_arTorreZoBitmap(nIdx).GdImgPlugDibBitmap, True, True)
                                     ' A read-only result does not keep the DIB, so it is unlocked
                                     ' or unloaded here. Otherwise ownership passes to the new
                                     ' image and is registered against its handle.
@@ -455,7 +455,7 @@ Partial Module modMain
             pxf = GetIntPixelFormat3(nImage)
             ' The pixel format is read from the source before the new descriptor is created. The
             ' source image stays open and remains owned by the caller.
-            nIdx = CreateTorreZoBitmap(nCreatedImage, IntPtr.Zero, ImageFormat, "", PixelSource.UnknownSource)
+            nIdx = CreateGdPictureBitmap(nCreatedImage, IntPtr.Zero, ImageFormat, "", PixelSource.UnknownSource)
             Select Case ImageFormat
                 Case DocumentFormat.DocumentFormatTIFF
                     m_arTorreZoBitmap(nIdx).IsMultiBitmapTiff = True

@@ -74,7 +74,7 @@ Partial Module modMain
         Dim nImageIDX As Integer
         nImageIDX = GetImageIDX(nImage, False)
         If nImageIDX <> -1 Then
-            Return modGdiPlus.GdipImageForceValidation(GetGdipImageFromGdPictureImage(nImage))
+            Return modGdiPlus.GdipImageForceValidation(GetGdipImageFromTorreZoImage(nImage))
         End If
         Return GdPictureStatus.InvalidParameter
     End Function
@@ -84,7 +84,7 @@ Partial Module modMain
     ''' </summary>
     Public Function CloneBitmapAreaI(nXsrc As Integer, nYsrc As Integer, nWidth As Integer, nHeight As Integer, nPixelFormat As Integer, nImage As Integer, ByRef nImageClone As Integer) As GdPictureStatus
         Dim nImageClonePtr As IntPtr
-        CloneBitmapAreaI = modGdiPlus.GdipCloneBitmapAreaI(nXsrc, nYsrc, nWidth, nHeight, nPixelFormat, GetGdipImageFromGdPictureImage(nImage), nImageClonePtr)
+        CloneBitmapAreaI = modGdiPlus.GdipCloneBitmapAreaI(nXsrc, nYsrc, nWidth, nHeight, nPixelFormat, GetGdipImageFromTorreZoImage(nImage), nImageClonePtr)
         If nImageClonePtr <> Nothing Then
             Dim nNewID As Integer
             CreateGdPictureBitmap(nNewID, nImageClonePtr, DocumentFormat.DocumentFormatUNKNOWN, "", modMain.PixelSource.UnknownSource)
@@ -97,7 +97,7 @@ Partial Module modMain
     ''' </summary>
     Public Function CloneImage(ByRef nImageClone As Integer, nImage As Integer) As GdPictureStatus
         Dim nImageClonePtr As IntPtr
-        CloneImage = modGdiPlus.GdipCloneImage(GetGdipImageFromGdPictureImage(nImage), nImageClonePtr)
+        CloneImage = modGdiPlus.GdipCloneImage(GetGdipImageFromTorreZoImage(nImage), nImageClonePtr)
         If nImageClonePtr <> Nothing Then
             Dim nNewID As Integer
             CreateGdPictureBitmap(nNewID, nImageClonePtr, DocumentFormat.DocumentFormatUNKNOWN, "", modMain.PixelSource.UnknownSource)
@@ -218,7 +218,7 @@ Partial Module modMain
     End Function
     Public Function GetImageThumbnail(nImage As Integer, nWidth As Integer, nHeight As Integer, ByRef nThumbImage As Integer) As GdPictureStatus
         Dim nImagePtr As IntPtr
-        GetImageThumbnail = modGdiPlus.GdipGetImageThumbnail(GetGdipImageFromGdPictureImage(nImage), nWidth, nHeight, nImagePtr, 0, 0)
+        GetImageThumbnail = modGdiPlus.GdipGetImageThumbnail(GetGdipImageFromTorreZoImage(nImage), nWidth, nHeight, nImagePtr, 0, 0)
         If nImagePtr <> Nothing Then
             Dim nNewID As Integer
             ' The thumbnail is tagged as MemorySource, unlike clones, which use UnknownSource.
@@ -514,7 +514,7 @@ Partial Module modMain
                 modGdiPlus.GdipSetInterpolationMode(nThumbHDC, nInterpolationMode)
                 modGdiPlus.GdipSetCompositingQuality(nThumbHDC, 3)
                 modGdiPlus.GdipSetPixelOffsetMode(nThumbHDC, 4)
-                DrawGdPictureImageOnHDC = modGdiPlus.GdipDrawImageRect(nThumbHDC, GetGdipImageFromGdPictureImage(nImage), nXsrc, nYsrc, nWidth, nHeight)
+                DrawGdPictureImageOnHDC = modGdiPlus.GdipDrawImageRect(nThumbHDC, GetGdipImageFromTorreZoImage(nImage), nXsrc, nYsrc, nWidth, nHeight)
                 ' The retry reuses the same graphics object and only lowers compositing quality
                 ' and pixel offset, with smoothing 3 and interpolation 5 forced.
                 If DrawGdPictureImageOnHDC <> GdPictureStatus.OK Then 'failed due to GDI version compatibility, retry with advanced low settings
@@ -522,7 +522,7 @@ Partial Module modMain
                     modGdiPlus.GdipSetInterpolationMode(nThumbHDC, 5)
                     modGdiPlus.GdipSetCompositingQuality(nThumbHDC, 1)
                     modGdiPlus.GdipSetPixelOffsetMode(nThumbHDC, 3)
-                    DrawGdPictureImageOnHDC = modGdiPlus.GdipDrawImageRect(nThumbHDC, GetGdipImageFromGdPictureImage(nImage), nXsrc, nYsrc, nWidth, nHeight)
+                    DrawGdPictureImageOnHDC = modGdiPlus.GdipDrawImageRect(nThumbHDC, GetGdipImageFromTorreZoImage(nImage), nXsrc, nYsrc, nWidth, nHeight)
                 End If
                 ' The GDI+ graphics wrapping the caller's device context is always deleted here.
                 ' The device context itself stays owned by the caller.

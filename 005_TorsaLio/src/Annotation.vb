@@ -10,7 +10,7 @@ Partial Public MustInherit Class Annotation
 
 #Region "Internal properties"
 
-  Public Enum TorreZoAnnotationType
+  Public Enum GdPictureAnnotationType
     AnnotationTypeUndefined = -1
     AnnotationTypeRubberStamp = 0
     AnnotationTypeRectangle = 1

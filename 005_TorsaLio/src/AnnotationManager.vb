@@ -135,9 +135,9 @@ Public NotInheritable Class AnnotationManager
             Using annot As New AnnotationManager
                 Select Case Me.m_DocumentType
                     Case DocumentType.DocumentTypePDF
-                        annot.InitFromTorreZoPDF(Me.m_NativePDF)
+                        annot.InitFromGdPicturePDF(Me.m_NativePDF)
                     Case DocumentType.DocumentTypeBitmap, DocumentType.DocumentTypeMetaFile
-                        annot.InitFromTorreZoImage(Me.m_NativeImage)
+                        annot.InitFromGdPictureImage(Me.m_NativeImage)
                 End Select
                 ' In single-page mode, LoadAnnotationsFromXMP sets HasEdited. Without that flag,
                 ' the SaveAnnotationsToPage call on the next line would write nothing.
@@ -175,7 +175,7 @@ Public NotInheritable Class AnnotationManager
                     ' A metafile is always a single page.
                     If Me.m_NativeImage <> 0 Then Return 1
                 Case DocumentType.DocumentTypeBitmap
-                    If Me.m_NativeImage <> 0 Then Return Globals.TorreZoBitmapManager.GetCurrentPageInMultiBitmap(Me.m_NativeImage, 1)
+                    If Me.m_NativeImage <> 0 Then Return Globals.GdPictureBitmapManager.GetCurrentPageInMultiBitmap(Me.m_NativeImage, 1)
             End Select
             Return 0
         End Get
@@ -198,7 +198,7 @@ Public NotInheritable Class AnnotationManager
                 Case DocumentType.DocumentTypeMetaFile
                     If Me.m_NativeImage <> 0 Then Return 1
                 Case DocumentType.DocumentTypeBitmap
-                    If Me.m_NativeImage <> 0 Then Return Globals.TorreZoBitmapManager.GetPageCountInMultiBitmap(Me.m_NativeImage, 1)
+                    If Me.m_NativeImage <> 0 Then Return Globals.GdPictureBitmapManager.GetPageCountInMultiBitmap(Me.m_NativeImage, 1)
             End Select
             Return 0
         End Get
@@ -266,7 +266,7 @@ Public NotInheritable Class AnnotationManager
                     ' the only page that can reach this point.
                     Select Case Me.m_DocumentType
                         Case DocumentType.DocumentTypeBitmap
-                            m_Stat = Globals.TorreZoBitmapManager.SelectPageInMultiBitmap(Me.m_NativeImage, PageNo)
+                            m_Stat = Globals.GdPictureBitmapManager.SelectPageInMultiBitmap(Me.m_NativeImage, PageNo)
                         Case DocumentType.DocumentTypePDF
                             m_Stat = Me.m_NativePDF.SelectPage(PageNo)
                     End Select
@@ -281,7 +281,7 @@ Public NotInheritable Class AnnotationManager
                             Dim MetaContent As String = Me.m_NativePDF.GetPageMetadata
                             If MetaContent <> "" Then ByteArray = System.Text.Encoding.UTF8.GetBytes(MetaContent)
                         Case DocumentType.DocumentTypeBitmap
-                            ByteArray = Globals.TorreZoBitmapManager.TagGetXMP(Me.m_NativeImage)
+                            ByteArray = Globals.GdPictureBitmapManager.TagGetXMP(Me.m_NativeImage)
                     End Select
                     If ByteArray IsNot Nothing Then
                         Using sAnnot As New MemoryStream(ByteArray)
@@ -332,10 +332,10 @@ Public NotInheritable Class AnnotationManager
     ''' <remarks>Adding a PDF document to the annotation manager is an alternative to the PDF viewer. Once PDF is loaded, you have to select a page and render it.</remarks>
     ''' <returns>Returns the status of the operation.</returns>
     ''' <overloads>Function AddPDF(ByVal pdf As TorreZoPDF) As TorreZoStatus</overloads>
-    Public Overloads Function InitFromTorreZoPDF(ByVal PDF As TorreZoPDF) As TorreZoStatus
+    Public Overloads Function InitFromGdPicturePDF(ByVal PDF As TorreZoPDF) As TorreZoStatus
         modUnlock.CheckLicenseAnnot(True)
         Close()
-        Return InitFromTorreZoPDF_Internal(PDF)
+        Return InitFromGdPicturePDF_Internal(PDF)
     End Function
 
     ''' <summary>
@@ -358,9 +358,9 @@ Public NotInheritable Class AnnotationManager
             Me.m_DocumentType = Me.m_AnnotationUnderLayer.GdViewer.GetDocumentType()
             Select Case Me.m_AnnotationUnderLayer.GdViewer.GetDocumentType()
                 Case DocumentType.DocumentTypeBitmap, DocumentType.DocumentTypeMetaFile
-                    InitFromTorreZoImage_Internal(Me.m_AnnotationUnderLayer.GdViewer.GetNativeImage())
+                    InitFromGdPictureImage_Internal(Me.m_AnnotationUnderLayer.GdViewer.GetNativeImage())
                 Case DocumentType.DocumentTypePDF
-                    InitFromTorreZoPDF_Internal(Me.m_AnnotationUnderLayer.GdViewer.GetNativePDF())
+                    InitFromGdPicturePDF_Internal(Me.m_AnnotationUnderLayer.GdViewer.GetNativePDF())
             End Select
         Else
             m_Stat = TorreZoStatus.Aborted
@@ -368,7 +368,7 @@ Public NotInheritable Class AnnotationManager
         Return m_Stat
     End Function
 
-    Private Function InitFromTorreZoPDF_Internal(ByVal PDF As TorreZoPDF) As TorreZoStatus
+    Private Function InitFromGdPicturePDF_Internal(ByVal PDF As TorreZoPDF) As TorreZoStatus
         If PDF IsNot Nothing Then
             m_Stat = TorreZoStatus.OK
             Me.m_DocumentType = DocumentType.DocumentTypePDF
@@ -396,22 +396,22 @@ Public NotInheritable Class AnnotationManager
     ''' <remarks>The GdViewer control will also be linked with the annotation manager, if you prefer to link them manually, you must use the InitFromViewer method of the annotation manager.</remarks>
     ''' <returns>Returns the status of the operation.</returns>
     ''' <overloads>Function AddImage(ByVal ImageID As Integer) As TorreZoStatus</overloads>
-    Public Overloads Function InitFromTorreZoImage(ByVal ImageID As Integer) As TorreZoStatus
+    Public Overloads Function InitFromGdPictureImage(ByVal ImageID As Integer) As TorreZoStatus
         modUnlock.CheckLicenseAnnot(True)
         Close()
-        Return InitFromTorreZoImage_Internal(ImageID)
+        Return InitFromGdPictureImage_Internal(ImageID)
     End Function
 
-    Private Function InitFromTorreZoImage_Internal(ByVal ImageID As Integer) As TorreZoStatus
+    Private Function InitFromGdPictureImage_Internal(ByVal ImageID As Integer) As TorreZoStatus
         ' An invalid handle leaves the manager closed with InvalidParameter, because the public
         ' caller has already run Close.
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             Me.m_DocumentType = DocumentType.DocumentTypeBitmap
             m_Stat = TorreZoStatus.OK
             Me.m_NativeImage = ImageID
             ' The frame already selected in the image becomes the working page, so a
             ' viewer-selected frame is kept.
-            Me.m_CurrentPage = Globals.TorreZoBitmapManager.GetCurrentPageInMultiBitmap(ImageID, 1)
+            Me.m_CurrentPage = Globals.GdPictureBitmapManager.GetCurrentPageInMultiBitmap(ImageID, 1)
             SelectPage_Internal(Me.m_CurrentPage, True, True)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -928,8 +928,8 @@ Public NotInheritable Class AnnotationManager
         Dim T As Integer
         ' The file is loaded into a temporary handle T, and the annotation is built from T's
         ' bitmap by the ImageID overload.
-        m_Stat = Globals.TorreZoBitmapManager.LoadFromFile(T, ImagePath, False, False, True, True, False, DocumentFormat.DocumentFormatUNKNOWN, False, False)
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(T) Then
+        m_Stat = Globals.GdPictureBitmapManager.LoadFromFile(T, ImagePath, False, False, True, True, False, DocumentFormat.DocumentFormatUNKNOWN, False, False)
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(T) Then
             NewAnnot = AddEmbeddedImageAnnot(T, Left, Top, Width, Height)
         Else
             m_Stat = TorreZoStatus.UnknownImageFormat
@@ -937,7 +937,7 @@ Public NotInheritable Class AnnotationManager
         ' T is released in every case where a handle was created, valid or not, after the
         ' annotation has been built. A load that yields no valid image returns Nothing with
         ' UnknownImageFormat.
-        If T <> 0 Then Globals.TorreZoBitmapManager.DisposeImage(T)
+        If T <> 0 Then Globals.GdPictureBitmapManager.DisposeImage(T)
         Return NewAnnot
     End Function
 
@@ -955,7 +955,7 @@ Public NotInheritable Class AnnotationManager
     ''' <overloads>Function InsertEmbeddedImageAddAnnot(ByVal Page As Integer, ByVal ImageID As Integer, ByVal Left As Single, ByVal Top As Single, ByVal Width As Single, ByVal Height As Single) As AnnotationEmbeddedImage</overloads>
     Public Function AddEmbeddedImageAnnot(ByVal ImageID As Integer, ByVal Left As Single, ByVal Top As Single, ByVal Width As Single, ByVal Height As Single) As AnnotationEmbeddedImage
         ' The ImageID handle stays owned by the caller and is not released here.
-        Return Me.AddEmbeddedImageAnnot(Globals.TorreZoBitmapManager.GetGdiplusBitmap(ImageID), Left, Top, Width, Height)
+        Return Me.AddEmbeddedImageAnnot(Globals.GdPictureBitmapManager.GetGdiplusBitmap(ImageID), Left, Top, Width, Height)
     End Function
 #End Region
 #Region "Save Document"
@@ -1026,14 +1026,14 @@ Public NotInheritable Class AnnotationManager
                     If m_Stat = TorreZoStatus.OK Then
                         If GdViewer IsNot Nothing Then GdViewer.ActivateProgressBar(PageCount, True)
                         For I As Integer = 1 To PageCount
-                            m_Stat = Globals.TorreZoBitmapManager.SelectPageInMultiBitmap(Me.m_NativeImage, I)
+                            m_Stat = Globals.GdPictureBitmapManager.SelectPageInMultiBitmap(Me.m_NativeImage, I)
                             ' The first frame that cannot be selected ends the loop, and the PDF
                             ' is then not saved.
                             If Not m_Stat = TorreZoStatus.OK Then Exit For
-                            p.AddImageFromTorreZoImage(Me.m_NativeImage, False, True)
-                            Dim ByteArray() As Byte = Globals.TorreZoBitmapManager.TagGetXMP(Me.m_NativeImage)
+                            p.AddImageFromGdPictureImage(Me.m_NativeImage, False, True)
+                            Dim ByteArray() As Byte = Globals.GdPictureBitmapManager.TagGetXMP(Me.m_NativeImage)
                             If ByteArray IsNot Nothing Then
-                                Dim MetaContent As String = System.Text.Encoding.UTF8.GetString(Globals.TorreZoBitmapManager.TagGetXMP(Me.m_NativeImage))
+                                Dim MetaContent As String = System.Text.Encoding.UTF8.GetString(Globals.GdPictureBitmapManager.TagGetXMP(Me.m_NativeImage))
                                 p.SetPageMetadata(MetaContent)
                             End If
                             If GdViewer IsNot Nothing Then GdViewer.SetProgressBarValue(I, True)
@@ -1053,7 +1053,7 @@ Public NotInheritable Class AnnotationManager
                 ' Multi-frame images are left on their last frame by the loop, so the frame
                 ' recorded in CurID is selected again.
                 If Me.PageCount > 1 Then
-                    Globals.TorreZoBitmapManager.SelectPageInMultiBitmap(Me.m_NativeImage, CurID)
+                    Globals.GdPictureBitmapManager.SelectPageInMultiBitmap(Me.m_NativeImage, CurID)
                 End If
             Case Else
                 m_Stat = TorreZoStatus.Aborted
@@ -1112,7 +1112,7 @@ Public NotInheritable Class AnnotationManager
                             ' pages are appended to that same handle, and doc is released only
                             ' after the file has been closed.
                             If i = 1 Then
-                                Me.m_NativePDF.GDPDFPLUGRenderPageToTorreZoImageEx(doc, False, 1.0, 200.0F, True, True, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, System.Drawing.Imaging.PixelFormat.Format24bppRgb, False)
+                                Me.m_NativePDF.GDPDFPLUGRenderPageToGdPictureImageEx(doc, False, 1.0, 200.0F, True, True, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, System.Drawing.Imaging.PixelFormat.Format24bppRgb, False)
                                 If doc <> 0 Then
                                     Dim MetaContent As String = Me.m_NativePDF.GetPageMetadata
                                     If MetaContent <> "" Then
@@ -1120,7 +1120,7 @@ Public NotInheritable Class AnnotationManager
                                         ' The page's XMP metadata is copied into the frame's XMP
                                         ' tag, so the annotations travel with every frame as
                                         ' metadata rather than being drawn into it.
-                                        Globals.TorreZoBitmapManager.TagSetXMP(doc, ByteArray, True)
+                                        Globals.GdPictureBitmapManager.TagSetXMP(doc, ByteArray, True)
                                     End If
                                     m_Stat = g.TiffSaveAsMultiPageFile(doc, FilePath, Compression)
                                 Else
@@ -1131,15 +1131,15 @@ Public NotInheritable Class AnnotationManager
                                 ' loop still runs to the end and keeps reporting progress.
                                 If m_Stat = TorreZoStatus.OK Then
                                     Dim img As Integer
-                                    Me.m_NativePDF.GDPDFPLUGRenderPageToTorreZoImageEx(img, False, 1.0, 200.0F, True, True, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, System.Drawing.Imaging.PixelFormat.Format24bppRgb, False)
-                                    If Globals.TorreZoBitmapManager.IsValidTorreZoImage(img) Then
+                                    Me.m_NativePDF.GDPDFPLUGRenderPageToGdPictureImageEx(img, False, 1.0, 200.0F, True, True, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, System.Drawing.Imaging.PixelFormat.Format24bppRgb, False)
+                                    If Globals.GdPictureBitmapManager.IsValidGdPictureImage(img) Then
                                         Dim MetaContent As String = Me.m_NativePDF.GetPageMetadata
                                         If MetaContent <> "" Then
                                             Dim ByteArray() As Byte = System.Text.Encoding.UTF8.GetBytes(MetaContent)
-                                            Globals.TorreZoBitmapManager.TagSetXMP(img, ByteArray, True)
+                                            Globals.GdPictureBitmapManager.TagSetXMP(img, ByteArray, True)
                                         End If
                                         m_Stat = g.TiffAddToMultiPageFile(doc, img)
-                                        g.ReleaseTorreZoImage(img)
+                                        g.ReleaseGdPictureImage(img)
                                     Else
                                         m_Stat = TorreZoStatus.PdfGenericError
                                     End If
@@ -1150,7 +1150,7 @@ Public NotInheritable Class AnnotationManager
                             If GdViewer IsNot Nothing Then GdViewer.onSavingProgress(i, PageCount)
                         Next
                         g.TiffCloseMultiPageFile(doc)
-                        g.ReleaseTorreZoImage(doc)
+                        g.ReleaseGdPictureImage(doc)
                     End Using
                     ' The native PDF is put back on the page that was current before the export.
                     Me.m_NativePDF.SelectPage(curID)
@@ -1167,11 +1167,11 @@ Public NotInheritable Class AnnotationManager
                     If GdViewer IsNot Nothing Then GdViewer.HideProgressBar(True)
                 Else
                     Dim doc As Integer = 0
-                    Me.m_NativePDF.GDPDFPLUGRenderPageToTorreZoImageEx(doc, False, 1.0, 200.0F, True, True, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, System.Drawing.Imaging.PixelFormat.Format24bppRgb, False)
-                    If Globals.TorreZoBitmapManager.IsValidTorreZoImage(doc) Then
+                    Me.m_NativePDF.GDPDFPLUGRenderPageToGdPictureImageEx(doc, False, 1.0, 200.0F, True, True, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, System.Drawing.Imaging.PixelFormat.Format24bppRgb, False)
+                    If Globals.GdPictureBitmapManager.IsValidGdPictureImage(doc) Then
                         ' A single page is written from the live layer in its AsXML(True) form,
                         ' the same form the JPEG export embeds.
-                        Globals.TorreZoBitmapManager.TagSetXMP(doc, Me.m_AnnotationUnderLayer.AsXML(True), True)
+                        Globals.GdPictureBitmapManager.TagSetXMP(doc, Me.m_AnnotationUnderLayer.AsXML(True), True)
                         Using g As New TorreZoImaging
                             If Stream IsNot Nothing Then
                                 m_Stat = g.SaveAsStream(doc, Stream, DocumentFormat.DocumentFormatTIFF, 65536)
@@ -1179,7 +1179,7 @@ Public NotInheritable Class AnnotationManager
                                 m_Stat = g.SaveAsTIFF(doc, FilePath, Compression, 90)
                             End If
                         End Using
-                        Globals.TorreZoBitmapManager.DisposeImage(doc)
+                        Globals.GdPictureBitmapManager.DisposeImage(doc)
                     Else
                         m_Stat = TorreZoStatus.PdfGenericError
                     End If
@@ -1194,7 +1194,7 @@ Public NotInheritable Class AnnotationManager
                         End If
                         If GdViewer IsNot Nothing Then GdViewer.ActivateProgressBar(PageCount, True)
                         For i As Integer = 1 To PageCount
-                            m_Stat = Globals.TorreZoBitmapManager.SelectPageInMultiBitmap(Me.m_NativeImage, i)
+                            m_Stat = Globals.GdPictureBitmapManager.SelectPageInMultiBitmap(Me.m_NativeImage, i)
                             If m_Stat = TorreZoStatus.OK Then
                                 Dim page As Integer
                                 If i = 1 Then
@@ -1202,19 +1202,19 @@ Public NotInheritable Class AnnotationManager
                                     ' the saved frames are copies and the source image is not
                                     ' altered. The source frame's XMP tag is copied onto each
                                     ' clone.
-                                    doc = g.CreateClonedTorreZoImageI(Me.m_NativeImage)
+                                    doc = g.CreateClonedGdPictureImageI(Me.m_NativeImage)
                                     m_Stat = g.GetStat()
                                     If m_Stat = TorreZoStatus.OK Then
-                                        Globals.TorreZoBitmapManager.TagSetXMP(doc, Globals.TorreZoBitmapManager.TagGetXMP(Me.m_NativeImage), True)
+                                        Globals.GdPictureBitmapManager.TagSetXMP(doc, Globals.GdPictureBitmapManager.TagGetXMP(Me.m_NativeImage), True)
                                         m_Stat = g.TiffSaveAsMultiPageFile(doc, FilePath, Compression)
                                     End If
                                 Else
-                                    page = g.CreateClonedTorreZoImageI(Me.m_NativeImage)
+                                    page = g.CreateClonedGdPictureImageI(Me.m_NativeImage)
                                     m_Stat = g.GetStat()
                                     If m_Stat = TorreZoStatus.OK Then
-                                        Globals.TorreZoBitmapManager.TagSetXMP(page, Globals.TorreZoBitmapManager.TagGetXMP(Me.m_NativeImage), True)
+                                        Globals.GdPictureBitmapManager.TagSetXMP(page, Globals.GdPictureBitmapManager.TagGetXMP(Me.m_NativeImage), True)
                                         m_Stat = g.TiffAddToMultiPageFile(doc, page)
-                                        g.ReleaseTorreZoImage(page)
+                                        g.ReleaseGdPictureImage(page)
                                     End If
                                 End If
                                 If m_Stat = TorreZoStatus.OK Then
@@ -1229,7 +1229,7 @@ Public NotInheritable Class AnnotationManager
                             If m_Stat <> TorreZoStatus.OK Then Exit For
                         Next
                         g.TiffCloseMultiPageFile(doc)
-                        g.ReleaseTorreZoImage(doc)
+                        g.ReleaseGdPictureImage(doc)
                     End Using
                     ' Only a complete multi-page file is copied into Stream. On failure the
                     ' temporary file is left in place.
@@ -1246,7 +1246,7 @@ Public NotInheritable Class AnnotationManager
                     ' After the loop the last frame is selected, so the frame that was current
                     ' before the export is selected again.
                     If Me.PageCount > 1 Then
-                        Globals.TorreZoBitmapManager.SelectPageInMultiBitmap(Me.m_NativeImage, curID)
+                        Globals.GdPictureBitmapManager.SelectPageInMultiBitmap(Me.m_NativeImage, curID)
                     End If
                     If GdViewer IsNot Nothing Then GdViewer.HideProgressBar(True)
                 Else
@@ -1299,9 +1299,9 @@ Public NotInheritable Class AnnotationManager
                 Dim image As Integer = 0
                 ' JPEG holds one image, so only the current page is exported. For PDF it is
                 ' rasterised, and the live layer's XML is embedded as the image's XMP.
-                Me.m_NativePDF.GDPDFPLUGRenderPageToTorreZoImageEx(image, False, 1.0, 200.0F, True, True, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, System.Drawing.Imaging.PixelFormat.Format24bppRgb, False)
-                If Globals.TorreZoBitmapManager.IsValidTorreZoImage(image) Then
-                    Globals.TorreZoBitmapManager.TagSetXMP(image, Me.m_AnnotationUnderLayer.AsXML(True), True)
+                Me.m_NativePDF.GDPDFPLUGRenderPageToGdPictureImageEx(image, False, 1.0, 200.0F, True, True, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, System.Drawing.Imaging.PixelFormat.Format24bppRgb, False)
+                If Globals.GdPictureBitmapManager.IsValidGdPictureImage(image) Then
+                    Globals.GdPictureBitmapManager.TagSetXMP(image, Me.m_AnnotationUnderLayer.AsXML(True), True)
                     Using g As New TorreZoImaging
                         If Stream IsNot Nothing Then
                             m_Stat = g.SaveAsStream(image, Stream, DocumentFormat.DocumentFormatJPEG, 65536)
@@ -1309,7 +1309,7 @@ Public NotInheritable Class AnnotationManager
                             m_Stat = g.SaveAsJPEG(image, FilePath, Quality)
                         End If
                     End Using
-                    Globals.TorreZoBitmapManager.DisposeImage(image)
+                    Globals.GdPictureBitmapManager.DisposeImage(image)
                 Else
                     m_Stat = TorreZoStatus.PdfGenericError
                 End If
@@ -1643,7 +1643,7 @@ Public NotInheritable Class AnnotationManager
                     Case DocumentType.DocumentTypePDF
                         Dim image As Integer
                         Dim isTransparent As Boolean
-                        m_Stat = Me.m_NativePDF.GDPDFPLUGRenderPageToTorreZoImageEx(image, isTransparent, 1.0, 200.0F, True, True, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, System.Drawing.Imaging.PixelFormat.Format24bppRgb, False)
+                        m_Stat = Me.m_NativePDF.GDPDFPLUGRenderPageToGdPictureImageEx(image, isTransparent, 1.0, 200.0F, True, True, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, System.Drawing.Imaging.PixelFormat.Format24bppRgb, False)
                         If m_Stat = TorreZoStatus.OK Then
                             Using img As New TorreZoImaging
                                 ' Rasters of 8 bits or fewer are widened to 24 bpp before drawing.
@@ -1697,7 +1697,7 @@ Public NotInheritable Class AnnotationManager
                                             End If
                                         End If
                                     End If
-                                    Dim Bmp As Bitmap = Globals.TorreZoBitmapManager.GetGdiplusBitmap(image)
+                                    Dim Bmp As Bitmap = Globals.GdPictureBitmapManager.GetGdiplusBitmap(image)
                                     ' The page raster is added at JPEG quality 100 so that burning
                                     ' does not add a visible loss on top of the rasterisation.
                                     Me.m_NativePDF.SetJpegQuality(100)
@@ -1735,7 +1735,7 @@ Public NotInheritable Class AnnotationManager
                             End Using
                             ' The raster handle is released whether or not the page was rewritten.
                             ' Rendering failures skip this because no raster was produced.
-                            Globals.TorreZoBitmapManager.DisposeImage(image)
+                            Globals.GdPictureBitmapManager.DisposeImage(image)
                         End If
                     Case DocumentType.DocumentTypeBitmap, DocumentType.DocumentTypeMetaFile
                         Dim oldRotate As System.Drawing.RotateFlipType = RotateFlipType.RotateNoneFlipNone
@@ -1751,11 +1751,11 @@ Public NotInheritable Class AnnotationManager
                                 Else
                                     Select Case oldRotate
                                         Case RotateFlipType.Rotate90FlipNone
-                                            Globals.TorreZoBitmapManager.Rotate(Me.m_NativeImage, RotateFlipType.Rotate270FlipNone, False)
+                                            Globals.GdPictureBitmapManager.Rotate(Me.m_NativeImage, RotateFlipType.Rotate270FlipNone, False)
                                         Case RotateFlipType.Rotate180FlipNone
-                                            Globals.TorreZoBitmapManager.Rotate(Me.m_NativeImage, RotateFlipType.Rotate180FlipNone, False)
+                                            Globals.GdPictureBitmapManager.Rotate(Me.m_NativeImage, RotateFlipType.Rotate180FlipNone, False)
                                         Case RotateFlipType.Rotate270FlipNone
-                                            Globals.TorreZoBitmapManager.Rotate(Me.m_NativeImage, RotateFlipType.Rotate90FlipNone, False)
+                                            Globals.GdPictureBitmapManager.Rotate(Me.m_NativeImage, RotateFlipType.Rotate90FlipNone, False)
                                     End Select
 
                                 End If
@@ -1767,8 +1767,8 @@ Public NotInheritable Class AnnotationManager
                         m_Stat = TorreZoStatus.OK
                         ' A read-only multi-page bitmap is converted to an editable multi-page
                         ' TIFF first, because the burn draws into the pixels in place.
-                        If Globals.TorreZoBitmapManager.IsReadOnlyMultiBitmap(Me.m_NativeImage) Then
-                            m_Stat = Globals.TorreZoBitmapManager.ToEditableMultiTiffBitmap(Me.m_NativeImage)
+                        If Globals.GdPictureBitmapManager.IsReadOnlyMultiBitmap(Me.m_NativeImage) Then
+                            m_Stat = Globals.GdPictureBitmapManager.ToEditableMultiTiffBitmap(Me.m_NativeImage)
                         End If
                         If m_Stat = TorreZoStatus.OK AndAlso m_Stat = TorreZoStatus.OK Then
                             Using img As New TorreZoImaging
@@ -1829,7 +1829,7 @@ Public NotInheritable Class AnnotationManager
                 Case DocumentType.DocumentTypeBitmap, DocumentType.DocumentTypeMetaFile
                     ' The target page comes from CurrentPage, the native document's selection.
                     ' That is why SelectPage_Internal must call this before it moves the document.
-                    m_Stat = Me.m_AnnotationUnderLayer.WriteToTorreZoImage(m_NativeImage, CurrentPage)
+                    m_Stat = Me.m_AnnotationUnderLayer.WriteToGdPictureImage(m_NativeImage, CurrentPage)
                     Me.m_AnnotationUnderLayer.HasEdited = False
                 Case DocumentType.DocumentTypePDF
                     m_Stat = Me.m_AnnotationUnderLayer.WriteToPDF(Me.m_NativePDF, CurrentPage)

@@ -39,6 +39,6 @@ Friend NotInheritable Class GdPictureBitmapDescriptor
     Friend IPTCcount As Integer
     Friend HasEdited As Boolean
 
-    Friend streamHandler As GdImgPlugImports.modgdimgplug.GdimgplugStreamHandler
+    Friend streamHandler As modgdimgplug.GdimgplugStreamHandler
     Friend backStream As System.IO.Stream
 End Class

@@ -22,25 +22,19 @@ Partial Public NotInheritable Class GdPictureImaging
     Public Const EventsId As String = "29A816BF-CFAF-4D34-87D3-859D46977A11"
 
 #Region "Scanner"
-    Private m_Disposed As Boolean
     Private m_TwainFilePath As String
 #End Region 'Scanner
 
 #Region "WO"
 
     Private m_arTesseractPdfOCRCreator As TesseractPdfOCR()
-    Private m_TesseractPdfOCRCreatorCount As Integer
 
     Private m_OpenTiffMPAsReadOnly As Boolean
-    Private m_OpenGifMPAsReadOnly As Boolean
 
     Private m_LoadingURL As Boolean
 
 #End Region
 
-    Private m_PdfMeasureUnit As PdfMeasurementUnit
-    Private m_HttpBufferSize As Integer
-    Private m_FtpPassiveMode As Boolean
 
     Private m_PreserveTags As Boolean
 
@@ -48,10 +42,6 @@ Partial Public NotInheritable Class GdPictureImaging
 
 
 #Region "Tesseract"
-    Private m_TesseractOCRPassCount As Integer
-    Private m_FontUnit As UnitMode
-    Private m_Printer As cPrinter
-    Private m_ADR As cADR
     Private m_Filters As cFilters   'Filter Library Component
     Private m_FilterTo As FilterDestination
     Private m_RectFilter As RECT
@@ -59,7 +49,6 @@ Partial Public NotInheritable Class GdPictureImaging
     Private m_TesseractCharCount As Integer
     Private m_TesseractCharFilters As TESSERACTOCRPLUG_CHAR_FILTERS
     Private WithEvents m_TesseractOCR As cTesseractOCR
-    Private m_TesseractOCRLoaded As Boolean
     Private m_Barcode1DReader As cBarcode1DReader
     Private m_BarcodeDMReader As cBarcodeDMReader
     Private m_BarcodeQRReader As cBarcodeQRReader
@@ -68,7 +57,6 @@ Partial Public NotInheritable Class GdPictureImaging
 
 #End Region
 
-    Public Event OCRTesseractProgress As OCRTesseractProgressEventHandler
 
 
     '***********************************************************

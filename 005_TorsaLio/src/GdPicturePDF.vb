@@ -15,26 +15,19 @@ Partial Public NotInheritable Class GdPicturePDF
     Public Const InterfaceId As String = "540C0887-C849-4A27-83C8-CD1143D24B27"
     Public Const EventsId As String = "6B3F1A13-9189-4D99-A354-0FF5FE8D5494"
 
-    Private WithEvents m_Printer As cPrinter
     ''' <summary>
     ''' The native document object does the PDF work. Public members check HasNativePDF before
     ''' touching it and report their outcome through m_Stat.
     ''' </summary>
-    Private m_NativePDF As Internal.PDF.CGdPicturePDF
     ''' <summary>
     ''' True for a document created by NewPDF, False for one loaded from a file or stream. It is
     ''' only set after the licence check passes.
     ''' </summary>
-    Private m_ScratchPDF As Boolean
-    Private m_Stat As GdPictureStatus
     ''' <summary>
     ''' Backs the integer IDs returned by CollectObject and resolved by GetObjectFromCollector.
     ''' CloseDocument clears it, so IDs from one document must not be used after another is loaded
     ''' or created.
     ''' </summary>
-    Private m_ObjectCollector As List(Of Object)
-    Private m_FirstObjectID As Integer
-    Private m_Disposed As Boolean
 
     Public Function LoadFromFile(ByVal FilePath As String, ByVal LoadInMemory As Boolean) As GdPictureStatus
 

@@ -3,7 +3,7 @@ Imports System.IO.Path
 Imports System.IO
 Imports System.Drawing.Printing
 Imports System.Windows.Forms.Form
-Imports TorsaLio.TorreZoImaging
+Imports TorsaLio.GdPictureImaging
 Imports TorsaLio.TorreZoPDF
 Imports System.Drawing
 

@@ -879,10 +879,10 @@ Partial Public Class GdViewer
         m_SeekableStreamAdapter = New SeekableStreamAdapter(Stream)
         Stream = m_SeekableStreamAdapter
         ' The format is detected from the content only when the caller gave none.
-        If DocumentFormat = Global.TorsaLio.DocumentFormat.DocumentFormatUNKNOWN Then
+        If DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatUNKNOWN Then
             DocumentFormat = GdPictureBitmapManager.GetDocumentFormatFromStream(Stream)
         End If
-        If DocumentFormat = Global.TorsaLio.DocumentFormat.DocumentFormatPDF Then
+        If DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatPDF Then
             DisplayFromPdfStream(Stream, PassWord, True)
         Else
             m_Stat = GdPictureBitmapManager.LoadFromStream(m_NativeImage, Stream, False, True, True, False, DocumentFormat)

@@ -162,10 +162,9 @@ Partial Public Class GdViewer
         If File.Exists(FilePath) Then
             Dim currentFormat As DocumentFormat
 
-            With Globals.GdPictureBitmapManager
                 ' The plugin is enabled before format detection.
-                GdImgPlugImports.modgdimgplug.EnableGdImgPlug(True)
-                currentFormat = .GetDocumentFormatFromFile(FilePath)
+                modgdimgplug.EnableGdImgPlug(True)
+                currentFormat = GdPictureBitmapManager.GetDocumentFormatFromFile(FilePath)
                 Select Case currentFormat
                     Case DocumentFormat.DocumentFormatEMF, DocumentFormat.DocumentFormatWMF
                         DisplayFromMetaFile(FilePath)
@@ -193,7 +192,6 @@ Partial Public Class GdViewer
                     End If
                     If (m_Stat <> GdPictureStatus.OK) Then m_Stat = statImage
                 End If
-            End With
         Else
             m_Stat = GdPictureStatus.FileNotFound
         End If
@@ -209,9 +207,7 @@ Partial Public Class GdViewer
                 FilePath = m_TmpImageFilePath
             End If
         End If
-        With Globals.GdPictureBitmapManager
-            m_Stat = .LoadFromFile(m_NativeImage, FilePath, bUseICM, False, True, True, False, DocFormat, False, False)
-        End With
+            m_Stat = GdPictureBitmapManager.LoadFromFile(m_NativeImage, FilePath, bUseICM, False, True, True, False, DocFormat, False, False)
         If m_Stat = GdPictureStatus.OK Then
             m_DocumentType = DocumentType.DocumentTypeBitmap
             BeforePageChanged(1)
@@ -230,9 +226,7 @@ Partial Public Class GdViewer
                 FilePath = m_TmpImageFilePath
             End If
         End If
-        With Globals.GdPictureBitmapManager
-            m_Stat = .LoadFromMetaFileGdip(m_NativeImage, FilePath, 0, True)
-        End With
+            m_Stat = GdPictureBitmapManager.LoadFromMetaFileGdip(m_NativeImage, FilePath, 0, True)
         If m_Stat = GdPictureStatus.OK Then
             m_DocumentType = DocumentType.DocumentTypeMetaFile
             BeforePageChanged(1)
@@ -348,8 +342,7 @@ Partial Public Class GdViewer
         ' when a different image replaces it.
         If ImageID <> m_NativeImage Then
             Call ReinitViewer(False, False, False, False, False, False, False)
-            With Globals.GdPictureBitmapManager
-                If .IsValidGdPictureImage(ImageID) Then
+                If GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                     m_DocumentType = DocumentType.DocumentTypeBitmap
                     m_NativeImage = ImageID
                     ' The image belongs to the caller, not to this control.
@@ -362,9 +355,8 @@ Partial Public Class GdViewer
                     LoadImageProperties(0, True)
                     RefreshControl(0)
                     ' The page reported is the bitmap's current frame, not always page 1.
-                    AfterPageChanged(.GetCurrentPageInMultiBitmap(m_NativeImage, 1))
+                    AfterPageChanged(GdPictureBitmapManager.GetCurrentPageInMultiBitmap(m_NativeImage, 1))
                 End If
-            End With
         Else
             Call Redraw_Internal(False)
         End If
@@ -391,10 +383,8 @@ Partial Public Class GdViewer
         If Not CheckLicenseImageViewer() Then m_Stat = GdPictureStatus.Aborted : Return m_Stat
         If m_DocumentType = DocumentType.DocumentTypePDF Then PDFCloseNativePDF()
         Call ReinitViewer(False, False, False, False, False, False, False)
-        With Globals.GdPictureBitmapManager
             Dim hpal As IntPtr
-            m_Stat = .CreateBitmapFromHBITMAP(Hbitmap, hpal, m_NativeImage)
-        End With
+            m_Stat = GdPictureBitmapManager.CreateBitmapFromHBITMAP(Hbitmap, hpal, m_NativeImage)
         If m_Stat = GdPictureStatus.OK Then
             m_DocumentType = DocumentType.DocumentTypeBitmap
             BeforePageChanged(1)
@@ -408,9 +398,7 @@ Partial Public Class GdViewer
         If Not CheckLicenseImageViewer() Then m_Stat = GdPictureStatus.Aborted : Return m_Stat
         If m_DocumentType = DocumentType.DocumentTypePDF Then PDFCloseNativePDF()
         Call ReinitViewer(False, False, False, False, False, False, False)
-        With Globals.GdPictureBitmapManager
-            m_Stat = .LoadFromBitmap(m_NativeImage, bm, False)
-        End With
+            m_Stat = GdPictureBitmapManager.LoadFromBitmap(m_NativeImage, bm, False)
         If m_Stat = GdPictureStatus.OK Then
             m_DocumentType = DocumentType.DocumentTypeBitmap
             BeforePageChanged(1)
@@ -425,9 +413,7 @@ Partial Public Class GdViewer
         If m_DocumentType = DocumentType.DocumentTypePDF Then PDFCloseNativePDF()
         Call ReinitViewer(False, False, False, False, False, False, False)
 
-        With Globals.GdPictureBitmapManager
-            m_Stat = .CreateBitmapFromHICON(HICON, m_NativeImage)
-        End With
+            m_Stat = GdPictureBitmapManager.CreateBitmapFromHICON(HICON, m_NativeImage)
         If m_Stat = GdPictureStatus.OK Then
             m_DocumentType = DocumentType.DocumentTypeBitmap
             BeforePageChanged(1)
@@ -441,9 +427,7 @@ Partial Public Class GdViewer
         If CheckLicenseImageViewer() <> True Then m_Stat = GdPictureStatus.Aborted : Return m_Stat
         If m_DocumentType = DocumentType.DocumentTypePDF Then PDFCloseNativePDF()
         Call ReinitViewer(False, False, False, False, False, False, False)
-        With Globals.GdPictureBitmapManager
-            m_Stat = .LoadFromClipboard(m_NativeImage)
-        End With
+            m_Stat = GdPictureBitmapManager.LoadFromClipboard(m_NativeImage)
         If m_Stat = GdPictureStatus.OK Then
             m_DocumentType = DocumentType.DocumentTypeBitmap
             BeforePageChanged(1)
@@ -457,9 +441,7 @@ Partial Public Class GdViewer
         If Not CheckLicenseImageViewer() Then m_Stat = GdPictureStatus.Aborted : Return m_Stat
         If m_DocumentType = DocumentType.DocumentTypePDF Then PDFCloseNativePDF()
         Call ReinitViewer(False, False, False, False, False, False, False)
-        With Globals.GdPictureBitmapManager
-            m_Stat = .LoadFromGdiDib(m_NativeImage, Dib, False, False)
-        End With
+            m_Stat = GdPictureBitmapManager.LoadFromGdiDib(m_NativeImage, Dib, False, False)
         If m_Stat = GdPictureStatus.OK Then
             m_DocumentType = DocumentType.DocumentTypeBitmap
             BeforePageChanged(1)

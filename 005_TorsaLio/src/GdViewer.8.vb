@@ -251,20 +251,20 @@ Partial Public Class GdViewer
                     ' Editable multi-bitmaps hand out the page directly by 0-based index. The
                     ' returned image is disposed only when it is a clone, so a shared page image
                     ' is never freed here.
-                    If TorsaLio.Globals.TorreZoBitmapManager.IsEditableMultiBitmap(m_NativeImage) Then
-                        m_Stat = TorsaLio.Globals.TorreZoBitmapManager.GetBitmapInMultiBitmapDA(Me.m_NativeImage, Page - 1, intImageID, booClone)
+                    If TorsaLio.Globals.GdPictureBitmapManager.IsEditableMultiBitmap(m_NativeImage) Then
+                        m_Stat = TorsaLio.Globals.GdPictureBitmapManager.GetBitmapInMultiBitmapDA(Me.m_NativeImage, Page - 1, intImageID, booClone)
                         If m_Stat = TorreZoStatus.OK Then
-                            m_Stat = TorsaLio.Globals.TorreZoBitmapManager.CreateThumbnailHQ(intImageID, intRet, Width, Height, BackColor, burnXMPAnnots, AnnotationManager)
-                            If booClone Then TorsaLio.Globals.TorreZoBitmapManager.DisposeImage(intImageID)
+                            m_Stat = TorsaLio.Globals.GdPictureBitmapManager.CreateThumbnailHQ(intImageID, intRet, Width, Height, BackColor, burnXMPAnnots, AnnotationManager)
+                            If booClone Then TorsaLio.Globals.GdPictureBitmapManager.DisposeImage(intImageID)
                         End If
                     Else
                         ' Other multi-bitmaps must have the page selected before the thumbnail.
                         ' The viewer's current page is reselected afterwards so the display is not
                         ' moved.
                         intBmpSelectionIndex = Me.CurrentPage
-                        TorsaLio.Globals.TorreZoBitmapManager.SelectPageInMultiBitmap(m_NativeImage, Page)
-                        m_Stat = TorsaLio.Globals.TorreZoBitmapManager.CreateThumbnailHQ(m_NativeImage, intRet, Width, Height, BackColor, burnXMPAnnots, AnnotationManager)
-                        If intBmpSelectionIndex <> Page Then TorsaLio.Globals.TorreZoBitmapManager.SelectPageInMultiBitmap(m_NativeImage, intBmpSelectionIndex)
+                        TorsaLio.Globals.GdPictureBitmapManager.SelectPageInMultiBitmap(m_NativeImage, Page)
+                        m_Stat = TorsaLio.Globals.GdPictureBitmapManager.CreateThumbnailHQ(m_NativeImage, intRet, Width, Height, BackColor, burnXMPAnnots, AnnotationManager)
+                        If intBmpSelectionIndex <> Page Then TorsaLio.Globals.GdPictureBitmapManager.SelectPageInMultiBitmap(m_NativeImage, intBmpSelectionIndex)
                     End If
 
                 Else
@@ -285,7 +285,7 @@ Partial Public Class GdViewer
 
                     ' Annotations are burned in at render time. The second thumbnail call passes
                     ' False and Nothing so they are not applied twice.
-                    m_Stat = m_NativePdf.GDPDFPLUGRenderPageToTorreZoImage(intTempImageID, CSng(dblZoom), 96, m_SilentMode, renderPDFFormFields, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, Drawing.Imaging.PixelFormat.Format32bppPArgb, burnXMPAnnots, AnnotationManager, False)
+                    m_Stat = m_NativePdf.GDPDFPLUGRenderPageToGdPictureImage(intTempImageID, CSng(dblZoom), 96, m_SilentMode, renderPDFFormFields, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, Drawing.Imaging.PixelFormat.Format32bppPArgb, burnXMPAnnots, AnnotationManager, False)
 
                     ' The page selection is restored before the status is checked, so a failed
                     ' render still leaves the viewer's page in place.
@@ -294,10 +294,10 @@ Partial Public Class GdViewer
                     End If
 
                     If m_Stat = TorreZoStatus.OK Then
-                        m_Stat = TorsaLio.Globals.TorreZoBitmapManager.CreateThumbnailHQ(intTempImageID, intRet, Width, Height, BackColor, False, Nothing)
+                        m_Stat = TorsaLio.Globals.GdPictureBitmapManager.CreateThumbnailHQ(intTempImageID, intRet, Width, Height, BackColor, False, Nothing)
                         ' The temporary render is always disposed. Only the thumbnail ID is
                         ' returned.
-                        TorsaLio.Globals.TorreZoBitmapManager.DisposeImage(intTempImageID)
+                        TorsaLio.Globals.GdPictureBitmapManager.DisposeImage(intTempImageID)
                     End If
 
 
@@ -334,7 +334,7 @@ Partial Public Class GdViewer
 
         If intID <> 0 Then
             ' A failed thumbnail (ID 0) returns Nothing.
-            bmpToReturn = New Bitmap(CType(TorsaLio.Globals.TorreZoBitmapManager.GetGdiplusBitmap(intID), Image))
+            bmpToReturn = New Bitmap(CType(TorsaLio.Globals.GdPictureBitmapManager.GetGdiplusBitmap(intID), Image))
         End If
 
         Return bmpToReturn

@@ -943,7 +943,7 @@ Partial Public Class GdViewer
     Public Delegate Sub AfterDocumentChangeEventHandler()
     Public Delegate Sub AfterPrintPageEventHandler(ByVal Page As Integer, ByVal PageLeft As Integer)
     Public Delegate Sub AfterZoomChangeEventHandler()
-    Friend Delegate Sub AllAnnotationsDeletedEventHandler()
+    Public Delegate Sub AllAnnotationsDeletedEventHandler()
     Public Delegate Sub AnnotationAddedByUserEventHandler(ByVal AnnotationIdx As Integer)
     Public Delegate Sub AnnotationClickedEventHandler(ByVal AnnotationIdx As Integer)
     Public Delegate Sub AnnotationEndEditingTextEventHandler(ByVal AnnotationIdx As Integer)

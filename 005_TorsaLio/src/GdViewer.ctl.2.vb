@@ -62,7 +62,7 @@ Partial Public Class GdViewer
                     RightX = m_PageWidth - 1
                 End If
 
-                Dim hBMP As Bitmap = Globals.TorreZoBitmapManager.GetGdiplusBitmap(m_NativeImage)
+                Dim hBMP As Bitmap = Globals.GdPictureBitmapManager.GetGdiplusBitmap(m_NativeImage)
 
                 If Not hBMP Is Nothing Then
                     ' RightX and BottomY are inclusive pixel indexes, hence the +1 in the source
@@ -109,7 +109,7 @@ Partial Public Class GdViewer
             End If
         End If
 
-        If m_RenderTorreZoAnnots AndAlso Not m_AnnotationManager Is Nothing Then
+        If m_RenderGdPictureAnnots AndAlso Not m_AnnotationManager Is Nothing Then
             m_AnnotationManager.AnnotationUnderLayer.EditorMode = m_AnnotationEditorMode
             m_AnnotationManager.AnnotationUnderLayer.HQRendering = m_HQAnnotationRendering
             If m_AnnotationManager.AnnotationUnderLayer.GetCanvasResX <> 0 AndAlso m_AnnotationManager.AnnotationUnderLayer.GetCanvasResY <> 0 Then

@@ -176,7 +176,6 @@ Partial Public Class GdViewer
     Private m_SeekableStreamAdapter As SeekableStreamAdapter
     Private m_HQAnnotationRendering As Boolean
     Private m_AnnotationEditorMode As Boolean
-    Private m_RenderTorreZoAnnots As Boolean
     Private m_CursorHidden As Boolean
     Private m_Uploading As Boolean
     Private m_LastPath As String

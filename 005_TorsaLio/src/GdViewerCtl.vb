@@ -370,7 +370,7 @@ Partial Public Class GdViewer
                     ' unknown document type, the count is 0.
                     If m_NativeImage <> 0 Then Return 1
                 Case DocumentType.DocumentTypeBitmap
-                    If m_NativeImage <> 0 Then Return Globals.TorreZoBitmapManager.GetPageCountInMultiBitmap(m_NativeImage, 1)
+                    If m_NativeImage <> 0 Then Return Globals.GdPictureBitmapManager.GetPageCountInMultiBitmap(m_NativeImage, 1)
             End Select
             Return 0
         End Get
@@ -387,7 +387,7 @@ Partial Public Class GdViewer
                     ' unknown document type, the result is 0.
                     If m_NativeImage <> 0 Then Return 1
                 Case DocumentType.DocumentTypeBitmap
-                    If m_NativeImage <> 0 Then Return Globals.TorreZoBitmapManager.GetCurrentPageInMultiBitmap(m_NativeImage, 1)
+                    If m_NativeImage <> 0 Then Return Globals.GdPictureBitmapManager.GetCurrentPageInMultiBitmap(m_NativeImage, 1)
             End Select
             Return 0
         End Get

@@ -9,7 +9,7 @@ Public NotInheritable Class LicenseManager
     Public Const EventsId As String = "268461FA-AD21-43F9-8D07-49CCEA457ECC"
 
     Public Function RegisterKEY(ByVal Key As String) As Boolean
-        Return Unlock(Key)
+        Return modUnlock.Unlock(Key)
     End Function
 
     ''' <summary>

@@ -24,7 +24,7 @@ Friend NotInheritable Class ListViewEx
 
     Private m_AllowMoveItems As Boolean, m_AllowDropFiles As Boolean
     Private m_CheckBoxesEx As Boolean
-    Private m_ItemImageSize As Size
+    Private m_ItemImageSize As Drawing.Size
     Private m_DrawFocus As Boolean
     ''' <summary>
     ''' The index of the outlined item, or -1 for none.
@@ -207,13 +207,13 @@ Friend NotInheritable Class ListViewEx
         End Set
     End Property
 
-    Public Property ItemImageSize As Size
+    Public Property ItemImageSize As Drawing.Size
         Get
             Return m_ItemImageSize
         End Get
 
-        Set(value As Size)
-            Dim oldvalue As Size = ItemImageSize
+        Set(value As Drawing.Size)
+            Dim oldvalue As Drawing.Size = ItemImageSize
             ' The ListView uses the ImageSize of LargeImageList to lay out item cells, so this
             ' resizes every item.
             If (oldvalue.Height <> value.Height) Or (Me.ItemImageSize.Width <> value.Width) Then
@@ -617,7 +617,7 @@ Friend NotInheritable Class ListViewEx
     Private Sub ListViewEx_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         Dim item As ListViewItem = Me.GetItemAt(e.X, e.Y)
         If Not item Is Nothing Then
-            RaiseEvent ItemClicked(item.Index, modHelper.ToTorreZoMouseButton(e.Button))
+            RaiseEvent ItemClicked(item.Index, modHelper.ToGdPictureMouseButton(e.Button))
         End If
     End Sub
 

@@ -1,5 +1,5 @@
-Imports TorsaLio.modHelper
-Imports TorsaLio.modUnlock
+Imports TorreZo.modHelper
+Imports TorreZo.modUnlock
 Imports System.ComponentModel
 Imports System.IO
 Imports System.Runtime.InteropServices
@@ -9,7 +9,6 @@ Imports Microsoft.VisualBasic
 ''' Windows Forms thumbnail strip that can also be used from COM. The three IDs below identify its
 ''' class, interface and events to COM clients, so they must stay fixed.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass(ThumbnailEx.ClassId, ThumbnailEx.InterfaceId, ThumbnailEx.EventsId)> _
 <ToolboxBitmap(GetType(ThumbnailEx), "thumbnailex.bmp")> _
 Public Class ThumbnailEx

@@ -6,7 +6,6 @@ Partial Public NotInheritable Class GdPictureImaging
     ''' <summary>
     ''' Only read here. GetLastPath returns Nothing until this field has been assigned.
     ''' </summary>
-    Private m_LastPath As String
 
 
     ' **************************************************
@@ -237,7 +236,7 @@ Partial Public NotInheritable Class GdPictureImaging
     ''' This overload wraps the Integer handle in an IntPtr and defers to the IntPtr version,
     ''' which resets the status again.
     ''' </summary>
-    Public Function TwainShowSetupDialogSource(ByVal HANDLE As [Integer]) As Boolean
+    Public Function TwainShowSetupDialogSource(ByVal HANDLE As Integer) As Boolean
         resetStatus()
         Return TwainShowSetupDialogSource(New IntPtr(HANDLE))
     End Function
@@ -262,7 +261,7 @@ Partial Public NotInheritable Class GdPictureImaging
         End If
     End Function
 
-    Public Function TwainUnloadSourceManager(ByVal HANDLE As [Integer]) As Boolean
+    Public Function TwainUnloadSourceManager(ByVal HANDLE As Integer) As Boolean
         resetStatus()
         Return TwainUnloadSourceManager(New IntPtr(HANDLE))
     End Function
@@ -747,7 +746,6 @@ Partial Public NotInheritable Class GdPictureImaging
     ' **************************************************
 
 
-    Friend m_Stat As GdPictureStatus
 
     ''' <summary>
     ''' Unlike the JPEGLossless methods below, this entry point stops on a failed license check

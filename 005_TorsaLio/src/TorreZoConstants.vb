@@ -18,6 +18,10 @@ Public Enum Barcode1DReaderScanMode As Byte
     BestSpeed = 0
     ''' <summary>Favor quality</summary>
     BestQuality = 1
+    ''' <summary>The mode the reader picks by itself (the default, favouring speed).</summary>
+    Barcode1DReaderScanModeAutoDetect = BestSpeed
+    ''' <summary>Flag added to the mode: barcodes whose checksum fails are reported too.</summary>
+    ReturnCorruptedBarcodes = 2
 End Enum
 
 ''' <summary>
@@ -38,6 +42,8 @@ Public Enum BarcodeDataMatrixReaderScanMode As Byte
     BestSpeed = 0
     ''' <summary>Favor quality</summary>
     BestQuality = 1
+    ''' <summary>The mode the reader picks by itself (the default, favouring speed).</summary>
+    BarcodeDataMatrixReaderScanModeAuto = BestSpeed
 End Enum
 
 ''' <summary>
@@ -202,7 +208,7 @@ End Enum
 ''' <summary>
 ''' Specifies a color key profile.
 ''' </summary>
-Public Enum TorreZoOutputIntent
+Public Enum GdPictureOutputIntent
     ''' <summary>Intent is Unknown (no detection possible).</summary>
     IntentUnknown = -1
     ''' <summary>Black/White</summary>

@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 Imports TorsaLio.TorreZoPDFGlobals
 
-Partial Public NotInheritable Class TorreZoImaging
+Partial Public NotInheritable Class GdPictureImaging
 
 
 #Region "COM IMaging"

@@ -6,17 +6,14 @@ Imports System.Drawing.Drawing2D
 Imports System.Runtime.InteropServices.Marshal
 Imports TorsaLio.Internal
 
-Partial Public NotInheritable Class TorreZoImaging
+Partial Public NotInheritable Class GdPictureImaging
 
 
     ''' <summary>
     ''' This flag is passed to GetBitmapProperties when Crop copies properties onto the cropped
     ''' clone.
     ''' </summary>
-    Private m_PreserveTags As Boolean
 
-    Private m_BarcodeQRReader As Internal.Barcode.cBarcodeQRReader
-    Private m_BarcodePDF417Reader As Internal.Barcode.cBarcodePDF417Reader
 
 #Region "Image Processing - Color"
     ''' <summary>
@@ -35,7 +32,7 @@ Partial Public NotInheritable Class TorreZoImaging
         ' returned.
         If m_Stat = TorreZoStatus.OK Then    'Checking if everything's OK
 
-            If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+            If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
                 Dim iBitsPP As Integer
                 Dim bNeedTempConversion As Boolean
                 Dim iTempID As Integer
@@ -76,7 +73,7 @@ Partial Public NotInheritable Class TorreZoImaging
                             ' depth passed to it has to match the converted image rather than the
                             ' original.
                             iBitsPP = 24
-                            m_Stat = TorsaLio.Globals.TorreZoBitmapManager.ConvertPixelFormat(ImageID, Imaging.PixelFormat.Format24bppRgb, True, iTempID, False, False)
+                            m_Stat = TorsaLio.Globals.GdPictureBitmapManager.ConvertPixelFormat(ImageID, Imaging.PixelFormat.Format24bppRgb, True, iTempID, False, False)
                             ' From here on ImageID is the temp copy, so the caller's image is
                             ' never altered. The DisposeImage call below frees this copy and not
                             ' the caller's image.
@@ -86,7 +83,7 @@ Partial Public NotInheritable Class TorreZoImaging
                         If m_Stat = TorreZoStatus.OK Then    'Checking if everything's OK
 
                             'Calculating pixel intents
-                            m_Stat = CType(TORREZOFILTERS_GetPixelIntents(GetBits(ImageID), GetWidth(ImageID), GetHeight(ImageID), iBitsPP, GetStride(ImageID), 0, 0, GetWidth(ImageID), GetHeight(ImageID), CIELabDiff, CMYDiff, SinStrengthMin, gCMYDiff), TorreZoStatus)
+                            m_Stat = CType(GDPICTUREFILTERS_GetPixelIntents(GetBits(ImageID), GetWidth(ImageID), GetHeight(ImageID), iBitsPP, GetStride(ImageID), 0, 0, GetWidth(ImageID), GetHeight(ImageID), CIELabDiff, CMYDiff, SinStrengthMin, gCMYDiff), TorreZoStatus)
                             If m_Stat = TorreZoStatus.OK Then    'Checking if everything's OK
 
                                 Const iBorder As Integer = 1
@@ -127,7 +124,7 @@ Partial Public NotInheritable Class TorreZoImaging
 
                         ' The temp copy is disposed whether or not the filter succeeded.
                         If bNeedTempConversion = True Then
-                            TorsaLio.Globals.TorreZoBitmapManager.DisposeImage(ImageID)
+                            TorsaLio.Globals.GdPictureBitmapManager.DisposeImage(ImageID)
                         End If
                     End If
                 End If
@@ -149,7 +146,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function CropWhiteBorders(ByVal ImageID As Int32, ByVal Confidence As Single) As TorreZoStatus
         resetStatus()
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
             If GetBitDepth(ImageID) = 1 Then
                 CropBorderColor(ImageID, Confidence, Color.White, 0, 0, False, False, 0, 0, 0, 0)
             Else
@@ -168,7 +165,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function CropWhiteBorders(ByVal ImageID As Int32, ByVal Confidence As Single, ByVal SkipLinesCount As Int32) As TorreZoStatus
         resetStatus()
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
             If GetBitDepth(ImageID) = 1 Then
                 CropBorderColor(ImageID, Confidence, Color.White, SkipLinesCount, 0, False, False, 0, 0, 0, 0)
             Else
@@ -189,7 +186,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function CropBlackBorders(ByVal ImageID As Int32, ByVal Confidence As Single) As TorreZoStatus
         resetStatus()
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
             If GetBitDepth(ImageID) = 1 Then
                 CropBorderColor(ImageID, Confidence, Color.Black, 0, 0, False, False, 0, 0, 0, 0)
             Else
@@ -205,7 +202,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function CropBlackBorders(ByVal ImageID As Int32, ByVal Confidence As Single, ByVal SkipLinesCount As Int32) As TorreZoStatus
         resetStatus()
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
             If GetBitDepth(ImageID) = 1 Then
                 CropBorderColor(ImageID, Confidence, Color.Black, SkipLinesCount, 0, False, False, 0, 0, 0, 0)
             Else
@@ -226,7 +223,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function CropBlackBordersEx(ByVal ImageID As Int32, ByVal Confidence As Single) As TorreZoStatus
         resetStatus()
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             If GetBitDepth(ImageID) = 1 Then
                 ' The sixth argument is True only in the Ex variants. Everything else matches
                 ' CropBlackBorders.
@@ -244,7 +241,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function CropBlackBordersEx(ByVal ImageID As Int32, ByVal Confidence As Single, ByVal SkipLinesCount As Int32) As TorreZoStatus
         resetStatus()
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
             If GetBitDepth(ImageID) = 1 Then
                 CropBorderColor(ImageID, Confidence, Color.Black, SkipLinesCount, 0, True, False, 0, 0, 0, 0)
             Else
@@ -312,7 +309,7 @@ Partial Public NotInheritable Class TorreZoImaging
 
             ' The binarised copy is released only if one was created. A source that is already
             ' 1bpp is never released here.
-            If iImageToCrop <> 0 Then ReleaseTorreZoImage(iImageToCrop)
+            If iImageToCrop <> 0 Then ReleaseGdPictureImage(iImageToCrop)
 
         Else
             CropBordersInternal(ImageID, Confidence, PixelReference, False, 0, 0, 0, 0)
@@ -346,7 +343,7 @@ Partial Public NotInheritable Class TorreZoImaging
         ' round. Confidence 99.9 gives a tolerance of 0 here but 1 through CropWhiteBorders.
         iDeltaEMax = CInt(Int(7.65 * (100 - Confidence)))
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
             ' Images narrower or shorter than 10 pixels are left as they are, and the current
             ' status is returned.
             If iImgW >= 10 And iImgH >= 10 Then 'Large enough to be cropped!
@@ -393,7 +390,7 @@ Partial Public NotInheritable Class TorreZoImaging
         End If
 
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
             Dim ImageDest As Int32
             Dim iCurrentWidth As Int32
             Dim iCurrentHeight As Int32
@@ -424,14 +421,14 @@ Partial Public NotInheritable Class TorreZoImaging
                 p = GetBitmapProperties(ImageID, m_PreserveTags)
                 pxFormat = PixelFormat.Undefined
                 ImageDest = 0
-                m_Stat = TorsaLio.Globals.TorreZoBitmapManager.GetTorreZoImagePixelFormat(ImageID, pxFormat)
+                m_Stat = TorsaLio.Globals.GdPictureBitmapManager.GetGdPictureImagePixelFormat(ImageID, pxFormat)
                 If m_Stat = TorreZoStatus.OK Then
-                    m_Stat = TorsaLio.Globals.TorreZoBitmapManager.CloneBitmapAreaI(Left, Top, Width, Height, pxFormat, ImageID, ImageDest)
+                    m_Stat = TorsaLio.Globals.GdPictureBitmapManager.CloneBitmapAreaI(Left, Top, Width, Height, pxFormat, ImageID, ImageDest)
                     If m_Stat = TorreZoStatus.OK Then
                         Call SetBitmapProperties(ImageDest, p)
                         ' The source handle is updated with the clone's content, so the caller
                         ' keeps using the same ImageID after the crop.
-                        TorsaLio.Globals.TorreZoBitmapManager.UpdateTorreZoImage(ImageID, ImageDest)
+                        TorsaLio.Globals.GdPictureBitmapManager.UpdateGdPictureImage(ImageID, ImageDest)
                     End If
                 End If
             End If
@@ -445,7 +442,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function CropTop(ByVal ImageID As Int32, ByVal Lines As Int32) As TorreZoStatus
         resetStatus()
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
             ' A Lines value of zero or less, or at least the height, makes Crop reject the
             ' rectangle, and its InvalidParameter status is returned here.
             Crop(ImageID, 0, Lines, GetWidth(ImageID), GetHeight(ImageID) - Lines)
@@ -459,7 +456,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function CropBottom(ByVal ImageID As Int32, ByVal Lines As Int32) As TorreZoStatus
         resetStatus()
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
             ' A Lines value of at least the height gives a non-positive height, and a negative
             ' value gives a height larger than the image. Crop rejects both cases.
             Crop(ImageID, 0, 0, GetWidth(ImageID), GetHeight(ImageID) - Lines)
@@ -473,7 +470,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function CropLeft(ByVal ImageID As Int32, ByVal Lines As Int32) As TorreZoStatus
         resetStatus()
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
             ' The same limits as CropTop apply, measured against the width.
             Crop(ImageID, Lines, 0, GetWidth(ImageID) - Lines, GetHeight(ImageID))
         Else
@@ -486,7 +483,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function CropRight(ByVal ImageID As Int32, ByVal Lines As Int32) As TorreZoStatus
         resetStatus()
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
             Crop(ImageID, 0, 0, GetWidth(ImageID) - Lines, GetHeight(ImageID))
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -497,48 +494,48 @@ Partial Public NotInheritable Class TorreZoImaging
 
 #End Region
 #Region "Image Drawing"
-    Public Function DrawTorreZoImageOnHDC(ByVal ImageID As Int32, ByVal hdc As IntPtr, ByVal DstLeft As Int32, ByVal DstTop As Int32, ByVal DstWidth As Int32, ByVal DstHeight As Int32, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImageOnHDC(ByVal ImageID As Int32, ByVal hdc As IntPtr, ByVal DstLeft As Int32, ByVal DstTop As Int32, ByVal DstWidth As Int32, ByVal DstHeight As Int32, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
         resetStatus()
-        m_Stat = TorsaLio.Globals.TorreZoBitmapManager.DrawTorreZoImageOnHDC(ImageID, hdc, DstLeft, DstTop, DstWidth, DstHeight, 3, CType(InterpolationMode, Int32), 2)
+        m_Stat = TorsaLio.Globals.GdPictureBitmapManager.DrawGdPictureImageOnHDC(ImageID, hdc, DstLeft, DstTop, DstWidth, DstHeight, 3, CType(InterpolationMode, Int32), 2)
         Return m_Stat
     End Function
 
-    Public Function DrawTorreZoImageOnGraphics(ByVal ImageID As Int32, ByVal g As Graphics, ByVal DstLeft As Int32, ByVal DstTop As Int32, ByVal DstWidth As Int32, ByVal DstHeight As Int32, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImageOnGraphics(ByVal ImageID As Int32, ByVal g As Graphics, ByVal DstLeft As Int32, ByVal DstTop As Int32, ByVal DstWidth As Int32, ByVal DstHeight As Int32, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
         resetStatus()
         ' While the HDC is held, the Graphics object must not be used. ReleaseHdc has to follow
         ' before g is touched again.
         Dim hdc As System.IntPtr = g.GetHdc()
 
-        m_Stat = TorsaLio.Globals.TorreZoBitmapManager.DrawTorreZoImageOnHDC(ImageID, hdc, DstLeft, DstTop, DstWidth, DstHeight, 3, CType(InterpolationMode, Int32), 2)
+        m_Stat = TorsaLio.Globals.GdPictureBitmapManager.DrawGdPictureImageOnHDC(ImageID, hdc, DstLeft, DstTop, DstWidth, DstHeight, 3, CType(InterpolationMode, Int32), 2)
 
         g.ReleaseHdc(hdc)
         Return m_Stat
     End Function
 
-    Public Function DrawTorreZoImageOnHwnd(ByVal ImageID As Int32, ByVal HANDLE As IntPtr, ByVal DstLeft As Int32, ByVal DstTop As Int32, ByVal DstWidth As Int32, ByVal DstHeight As Int32, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImageOnHwnd(ByVal ImageID As Int32, ByVal HANDLE As IntPtr, ByVal DstLeft As Int32, ByVal DstTop As Int32, ByVal DstWidth As Int32, ByVal DstHeight As Int32, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
         resetStatus()
-        m_Stat = TorsaLio.Globals.TorreZoBitmapManager.DrawTorreZoImageOnHwnd(ImageID, HANDLE, DstLeft, DstTop, DstWidth, DstHeight, 3, CType(InterpolationMode, Int32), 2)
+        m_Stat = TorsaLio.Globals.GdPictureBitmapManager.DrawGdPictureImageOnHwnd(ImageID, HANDLE, DstLeft, DstTop, DstWidth, DstHeight, 3, CType(InterpolationMode, Int32), 2)
         Return m_Stat
     End Function
 
-    Public Function DrawTorreZoImageRectOnHDC(ByVal ImageID As Int32, ByVal hdc As IntPtr, ByVal DstLeft As Int32, ByVal DstTop As Int32, ByVal DstWidth As Int32, ByVal DstHeight As Int32, ByVal SrcLeft As Int32, ByVal SrcTop As Int32, ByVal SrcWidth As Int32, ByVal SrcHeight As Int32, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImageRectOnHDC(ByVal ImageID As Int32, ByVal hdc As IntPtr, ByVal DstLeft As Int32, ByVal DstTop As Int32, ByVal DstWidth As Int32, ByVal DstHeight As Int32, ByVal SrcLeft As Int32, ByVal SrcTop As Int32, ByVal SrcWidth As Int32, ByVal SrcHeight As Int32, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
         resetStatus()
-        m_Stat = TorsaLio.Globals.TorreZoBitmapManager.DrawTorreZoImageRectOnHDC(ImageID, hdc, DstLeft, DstTop, DstWidth, DstHeight, SrcLeft, SrcTop, SrcWidth, SrcHeight, 3, CType(InterpolationMode, Int32), 2)
+        m_Stat = TorsaLio.Globals.GdPictureBitmapManager.DrawGdPictureImageRectOnHDC(ImageID, hdc, DstLeft, DstTop, DstWidth, DstHeight, SrcLeft, SrcTop, SrcWidth, SrcHeight, 3, CType(InterpolationMode, Int32), 2)
         Return m_Stat
     End Function
 
-    Public Function DrawTorreZoImageRectOnGraphics(ByVal ImageID As Int32, ByVal g As Graphics, ByVal DstLeft As Int32, ByVal DstTop As Int32, ByVal DstWidth As Int32, ByVal DstHeight As Int32, ByVal SrcLeft As Int32, ByVal SrcTop As Int32, ByVal SrcWidth As Int32, ByVal SrcHeight As Int32, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImageRectOnGraphics(ByVal ImageID As Int32, ByVal g As Graphics, ByVal DstLeft As Int32, ByVal DstTop As Int32, ByVal DstWidth As Int32, ByVal DstHeight As Int32, ByVal SrcLeft As Int32, ByVal SrcTop As Int32, ByVal SrcWidth As Int32, ByVal SrcHeight As Int32, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
         resetStatus()
         ' GetHdc and ReleaseHdc must stay paired around the native draw.
         Dim hdc As System.IntPtr = g.GetHdc()
-        m_Stat = TorsaLio.Globals.TorreZoBitmapManager.DrawTorreZoImageRectOnHDC(ImageID, hdc, DstLeft, DstTop, DstWidth, DstHeight, SrcLeft, SrcTop, SrcWidth, SrcHeight, 3, CType(InterpolationMode, Int32), 2)
+        m_Stat = TorsaLio.Globals.GdPictureBitmapManager.DrawGdPictureImageRectOnHDC(ImageID, hdc, DstLeft, DstTop, DstWidth, DstHeight, SrcLeft, SrcTop, SrcWidth, SrcHeight, 3, CType(InterpolationMode, Int32), 2)
         g.ReleaseHdc(hdc)
         Return m_Stat
     End Function
 
-    Public Function DrawTorreZoImageRectOnHwnd(ByVal ImageID As Int32, ByVal HANDLE As IntPtr, ByVal DstLeft As Int32, ByVal DstTop As Int32, ByVal DstWidth As Int32, ByVal DstHeight As Int32, ByVal SrcLeft As Int32, ByVal SrcTop As Int32, ByVal SrcWidth As Int32, ByVal SrcHeight As Int32, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImageRectOnHwnd(ByVal ImageID As Int32, ByVal HANDLE As IntPtr, ByVal DstLeft As Int32, ByVal DstTop As Int32, ByVal DstWidth As Int32, ByVal DstHeight As Int32, ByVal SrcLeft As Int32, ByVal SrcTop As Int32, ByVal SrcWidth As Int32, ByVal SrcHeight As Int32, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
         resetStatus()
-        m_Stat = TorsaLio.Globals.TorreZoBitmapManager.DrawTorreZoImageRectOnHwnd(ImageID, HANDLE, DstLeft, DstTop, DstWidth, DstHeight, SrcLeft, SrcTop, SrcWidth, SrcHeight, 3, CType(InterpolationMode, Int32), 2)
+        m_Stat = TorsaLio.Globals.GdPictureBitmapManager.DrawGdPictureImageRectOnHwnd(ImageID, HANDLE, DstLeft, DstTop, DstWidth, DstHeight, SrcLeft, SrcTop, SrcWidth, SrcHeight, 3, CType(InterpolationMode, Int32), 2)
         Return m_Stat
     End Function
 
@@ -565,7 +562,7 @@ Partial Public NotInheritable Class TorreZoImaging
 
         Dim gBmp As Image = Nothing
 
-        If TorsaLio.Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
+        If TorsaLio.Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then  'Checking if the ImageID is a valid TorreZo Image
             Try
                 ' The background is transparent, so only the bars cover the target image.
                 gBmp = TorsaLio.Internal.Barcode.Writer1D.Barcode.BarcodeCreator(BarcodeType, Data, False, FillColor, Color.Transparent, DstWidth, DstHeight, "YOUR_BARCODE_WRITER_KEY", "Arial", 10, CType(Alignment, Int32))
@@ -583,7 +580,7 @@ Partial Public NotInheritable Class TorreZoImaging
                     m_Stat = ConvertTo24BppRGB(ImageID)
                 End If
                 If m_Stat = TorreZoStatus.OK Then  'Checking if everything's OK
-                    Dim g As Graphics = Graphics.FromImage(TorsaLio.Globals.TorreZoBitmapManager.GetGdiplusBitmap(ImageID))
+                    Dim g As Graphics = Graphics.FromImage(TorsaLio.Globals.GdPictureBitmapManager.GetGdiplusBitmap(ImageID))
                     Dim m As New Matrix(1, 0, 0, 1, 0, 0)
                     g.PageUnit = GraphicsUnit.Pixel
                     ' Without rotation, nearest-neighbour drawing with no smoothing keeps the bar

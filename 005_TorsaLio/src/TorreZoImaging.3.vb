@@ -10,15 +10,13 @@ Imports System.Diagnostics.CodeAnalysis
 Imports TorsaLio.Common
 Imports TorsaLio.barcode.writer_1d
 
-Partial Public NotInheritable Class TorreZoImaging
+Partial Public NotInheritable Class GdPictureImaging
     Implements IDisposable
 
 #Region "Members"
 #End Region
 
 #Region "Barcode recognition"
-    Private m_Barcode1DReader As cBarcode1DReader
-    Private m_BarcodeDMReader As cBarcodeDMReader
 #End Region
 
 #Region "Public interface methods"
@@ -255,7 +253,7 @@ Partial Public NotInheritable Class TorreZoImaging
     ''' <param name="ImageID">Identifies an image loaded in the TorreZoManager.</param>
     Public Function Barcode1DReaderDoScan(ByVal ImageID As Integer) As TorreZoStatus
         resetStatus()
-        Return Barcode1DReaderDoScan(ImageID, Barcode_Recognition.Barcode1DReaderScanMode.Barcode1DReaderScanModeAutoDetect)
+        Return Barcode1DReaderDoScan(ImageID, Barcode1DReaderScanMode.Barcode1DReaderScanModeAutoDetect)
     End Function
 
     ''' <summary>
@@ -267,10 +265,10 @@ Partial Public NotInheritable Class TorreZoImaging
         resetStatus()
         ' The default is barcode type None, corrupted results not returned, and one expected
         ' barcode.
-        Return Barcode1DReaderDoScan(ImageID, ScanMode, Barcode_Recognition.Barcode1DReaderType.Barcode1DReaderNone, False, 1)
+        Return Barcode1DReaderDoScan(ImageID, ScanMode, Barcode1DReaderType.Barcode1DReaderNone, False, 1)
     End Function
 
-    Public Function Barcode1DReaderDoScan(ByVal ImageID As Integer, ByVal ScanMode As Barcode1DReaderScanMode, ByVal BarcodeType As Barcode_Recognition.Barcode1DReaderType, ByVal ReturnCorrupted As Boolean, ExpectedCount As Integer) As TorreZoStatus
+    Public Function Barcode1DReaderDoScan(ByVal ImageID As Integer, ByVal ScanMode As Barcode1DReaderScanMode, ByVal BarcodeType As Barcode1DReaderType, ByVal ReturnCorrupted As Boolean, ExpectedCount As Integer) As TorreZoStatus
         resetStatus()
         ' The filter is set for this image before the read, as with the DataMatrix reader.
         SetRectFilter(ImageID)
@@ -292,7 +290,7 @@ Partial Public NotInheritable Class TorreZoImaging
     ''' Returns the barcode type.
     ''' </summary>
     ''' <param name="BarcodeNo">The number of the barcode detected.</param>
-    Public Function Barcode1DReaderGetBarcodeType(ByVal BarcodeNo As Integer) As Barcode_Recognition.Barcode1DReaderType
+    Public Function Barcode1DReaderGetBarcodeType(ByVal BarcodeNo As Integer) As Barcode1DReaderType
         resetStatus()
         Return m_Barcode1DReader.GetBarcodeType(BarcodeNo)
     End Function
@@ -413,7 +411,7 @@ Partial Public NotInheritable Class TorreZoImaging
         m_Barcode1DReader.ClearScanner()
     End Sub
 
-    Public Function DrawTorreZoImageTransparency(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal Transparency As Integer, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal InterpolationMode As Drawing2D.InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImageTransparency(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal Transparency As Integer, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal InterpolationMode As Drawing2D.InterpolationMode) As TorreZoStatus
         resetStatus()
 
         Dim cloneImage As Integer
@@ -422,14 +420,14 @@ Partial Public NotInheritable Class TorreZoImaging
 
         ' And does not short-circuit, so both images are always checked. Either being invalid
         ' returns InvalidParameter.
-        If TorreZoBitmapManager.IsValidTorreZoImage(SrcImage) And TorreZoBitmapManager.IsValidTorreZoImage(DstImage) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(SrcImage) And TorreZoBitmapManager.IsValidGdPictureImage(DstImage) Then
             m_Stat = TorreZoBitmapManager.GetHeight(SrcImage, iHeight)
             If m_Stat = TorreZoStatus.OK Then
                 m_Stat = TorreZoBitmapManager.GetWidth(SrcImage, iWidth)
                 If m_Stat = TorreZoStatus.OK Then
                     ' Transparency is applied to a 32-bit premultiplied clone, so the caller's
                     ' source image is never altered.
-                    cloneImage = CreateClonedTorreZoImage32BppPARGB(SrcImage)
+                    cloneImage = CreateClonedGdPictureImage32BppPARGB(SrcImage)
                     If m_Stat = TorreZoStatus.OK Then
                         ' The value is passed negated.
                         m_Stat = SetTransparency(cloneImage, -Transparency)
@@ -440,7 +438,7 @@ Partial Public NotInheritable Class TorreZoImaging
                         End If
                         ' The clone is released on this path whether or not the transparency step
                         ' or the draw succeeded.
-                        ReleaseTorreZoImage(cloneImage)
+                        ReleaseGdPictureImage(cloneImage)
                     End If
                 End If
             End If
@@ -451,26 +449,26 @@ Partial Public NotInheritable Class TorreZoImaging
         Return m_Stat
     End Function
 
-    Public Function DrawTorreZoImageTransparencyColor(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal TransparentColor As Color, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal InterpolationMode As Drawing2D.InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImageTransparencyColor(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal TransparentColor As Color, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal InterpolationMode As Drawing2D.InterpolationMode) As TorreZoStatus
         resetStatus()
 
         ' This overload passes a threshold of 100 to the full overload.
-        Return DrawTorreZoImageTransparencyColor(SrcImage, DstImage, TransparentColor, 100.0F, DstLeft, DstTop, DstWidth, DstHeight, InterpolationMode)
+        Return DrawGdPictureImageTransparencyColor(SrcImage, DstImage, TransparentColor, 100.0F, DstLeft, DstTop, DstWidth, DstHeight, InterpolationMode)
     End Function
 
-    Public Function DrawTorreZoImageTransparencyColor(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal TransparentColor As Color, ByVal Threshold As Single, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal InterpolationMode As Drawing2D.InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImageTransparencyColor(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal TransparentColor As Color, ByVal Threshold As Single, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal InterpolationMode As Drawing2D.InterpolationMode) As TorreZoStatus
         resetStatus()
 
         Dim cloneImage As Integer
         Dim iHeight As Integer
         Dim iWidth As Integer
 
-        If TorreZoBitmapManager.IsValidTorreZoImage(SrcImage) And TorreZoBitmapManager.IsValidTorreZoImage(DstImage) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(SrcImage) And TorreZoBitmapManager.IsValidGdPictureImage(DstImage) Then
             m_Stat = TorreZoBitmapManager.GetHeight(SrcImage, iHeight)
             If m_Stat = TorreZoStatus.OK Then
                 m_Stat = TorreZoBitmapManager.GetWidth(SrcImage, iWidth)
                 If m_Stat = TorreZoStatus.OK Then
-                    cloneImage = CreateClonedTorreZoImage32BppPARGB(SrcImage)
+                    cloneImage = CreateClonedGdPictureImage32BppPARGB(SrcImage)
                     If m_Stat = TorreZoStatus.OK Then
                         ' The colour key is applied to the clone, so the caller's source image is
                         ' never altered.
@@ -480,7 +478,7 @@ Partial Public NotInheritable Class TorreZoImaging
                         End If
                         ' The clone is released whether or not the colour key or the draw
                         ' succeeded.
-                        ReleaseTorreZoImage(cloneImage)
+                        ReleaseGdPictureImage(cloneImage)
                     End If
                 End If
             End If
@@ -491,7 +489,7 @@ Partial Public NotInheritable Class TorreZoImaging
         Return m_Stat
     End Function
 
-    Public Function DrawTorreZoImageClipped(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal arPoints() As Point) As TorreZoStatus
+    Public Function DrawGdPictureImageClipped(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal arPoints() As Point) As TorreZoStatus
         resetStatus()
 
         Dim count As Integer
@@ -501,7 +499,7 @@ Partial Public NotInheritable Class TorreZoImaging
         Dim regionDst As IntPtr
         Dim arPts() As Point
 
-        If TorreZoBitmapManager.IsValidTorreZoImage(SrcImage) And TorreZoBitmapManager.IsValidTorreZoImage(DstImage) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(SrcImage) And TorreZoBitmapManager.IsValidGdPictureImage(DstImage) Then
 
             ' k is the number of points, whatever the array's bounds. Three points are the minimum
             ' for a polygon, so fewer returns InvalidParameter.
@@ -533,7 +531,7 @@ Partial Public NotInheritable Class TorreZoImaging
                                     ' The polygon is intersected with any existing clip on the
                                     ' destination context. Drawing outside that intersection is
                                     ' suppressed.
-                                    m_Stat = TorreZoBitmapManager.SetClipRegion(graphicsDst, regionDst, CombineMode.CombineModeIntersect)
+                                    m_Stat = TorreZoBitmapManager.SetClipRegion(graphicsDst, regionDst, CombineMode.Intersect)
                                     If m_Stat = TorreZoStatus.OK Then
                                         ' These two statuses are not checked. m_Stat takes the
                                         ' draw result, which is the status returned.
@@ -565,20 +563,20 @@ Partial Public NotInheritable Class TorreZoImaging
         Return m_Stat
     End Function
 
-    Public Function DrawTorreZoImage(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal InterpolationMode As Drawing2D.InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImage(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal InterpolationMode As Drawing2D.InterpolationMode) As TorreZoStatus
         resetStatus()
 
         Dim iHeight As Integer
         Dim iWidth As Integer
 
-        If TorreZoBitmapManager.IsValidTorreZoImage(SrcImage) And TorreZoBitmapManager.IsValidTorreZoImage(DstImage) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(SrcImage) And TorreZoBitmapManager.IsValidGdPictureImage(DstImage) Then
             m_Stat = TorreZoBitmapManager.GetHeight(SrcImage, iHeight)
             If m_Stat = TorreZoStatus.OK Then
                 m_Stat = TorreZoBitmapManager.GetWidth(SrcImage, iWidth)
                 If m_Stat = TorreZoStatus.OK Then
                     ' The whole source rectangle, from 0,0 at its full size, is scaled into the
                     ' destination rectangle.
-                    m_Stat = DrawTorreZoImageRect(SrcImage, DstImage, DstLeft, DstTop, DstWidth, DstHeight, 0, 0, iWidth, iHeight, InterpolationMode)
+                    m_Stat = DrawGdPictureImageRect(SrcImage, DstImage, DstLeft, DstTop, DstWidth, DstHeight, 0, 0, iWidth, iHeight, InterpolationMode)
                 End If
             End If
         Else
@@ -591,7 +589,7 @@ Partial Public NotInheritable Class TorreZoImaging
     ''' <summary>
     ''' The images are not validated here. Arguments pass straight through, destination image first.
     ''' </summary>
-    Public Function DrawTorreZoImageRect(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal SrcLeft As Integer, ByVal SrcTop As Integer, ByVal SrcWidth As Integer, ByVal SrcHeight As Integer, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImageRect(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal SrcLeft As Integer, ByVal SrcTop As Integer, ByVal SrcWidth As Integer, ByVal SrcHeight As Integer, ByVal InterpolationMode As InterpolationMode) As TorreZoStatus
         resetStatus()
 
         m_Stat = TorreZoBitmapManager.DrawImageRect(DstImage, SrcImage, DstLeft, DstTop, DstWidth, DstHeight, SrcLeft, SrcTop, SrcWidth, SrcHeight, InterpolationMode)
@@ -599,20 +597,20 @@ Partial Public NotInheritable Class TorreZoImaging
         Return m_Stat
     End Function
 
-    Public Function DrawTorreZoImageOP(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal Op As Operators, ByVal InterpolationMode As Drawing2D.InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImageOP(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal Op As Operators, ByVal InterpolationMode As Drawing2D.InterpolationMode) As TorreZoStatus
         resetStatus()
 
         Dim iHeight As Integer
         Dim iWidth As Integer
 
-        If TorreZoBitmapManager.IsValidTorreZoImage(SrcImage) And TorreZoBitmapManager.IsValidTorreZoImage(DstImage) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(SrcImage) And TorreZoBitmapManager.IsValidGdPictureImage(DstImage) Then
             m_Stat = TorreZoBitmapManager.GetHeight(SrcImage, iHeight)
             If m_Stat = TorreZoStatus.OK Then
                 m_Stat = TorreZoBitmapManager.GetWidth(SrcImage, iWidth)
                 If m_Stat = TorreZoStatus.OK Then
                     ' The whole source rectangle is combined, as DrawTorreZoImageOPRect does for
                     ' a source rectangle.
-                    m_Stat = DrawTorreZoImageOPRect(SrcImage, DstImage, DstLeft, DstTop, DstWidth, DstHeight, 0, 0, iWidth, iHeight, Op, InterpolationMode)
+                    m_Stat = DrawGdPictureImageOPRect(SrcImage, DstImage, DstLeft, DstTop, DstWidth, DstHeight, 0, 0, iWidth, iHeight, Op, InterpolationMode)
                 End If
             End If
         Else
@@ -622,7 +620,7 @@ Partial Public NotInheritable Class TorreZoImaging
         Return m_Stat
     End Function
 
-    Public Function DrawTorreZoImageOPRect(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal SrcLeft As Integer, ByVal SrcTop As Integer, ByVal SrcWidth As Integer, ByVal SrcHeight As Integer, ByVal Op As Operators, ByVal InterpolationMode As Drawing2D.InterpolationMode) As TorreZoStatus
+    Public Function DrawGdPictureImageOPRect(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal DstWidth As Integer, ByVal DstHeight As Integer, ByVal SrcLeft As Integer, ByVal SrcTop As Integer, ByVal SrcWidth As Integer, ByVal SrcHeight As Integer, ByVal Op As Operators, ByVal InterpolationMode As Drawing2D.InterpolationMode) As TorreZoStatus
         resetStatus()
 
         Dim Index As Integer
@@ -634,7 +632,7 @@ Partial Public NotInheritable Class TorreZoImaging
         Dim ResAdd As Integer, ResSub As Integer
         Dim Empty As IntPtr
 
-        If TorreZoBitmapManager.IsValidTorreZoImage(SrcImage) And TorreZoBitmapManager.IsValidTorreZoImage(DstImage) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(SrcImage) And TorreZoBitmapManager.IsValidGdPictureImage(DstImage) Then
             TorreZoBitmapManager.GetHeight(SrcImage, iSrcHeight)
             TorreZoBitmapManager.GetWidth(SrcImage, iSrcWidth)
             TorreZoBitmapManager.GetHeight(DstImage, iDstHeight)
@@ -808,13 +806,13 @@ Partial Public NotInheritable Class TorreZoImaging
         Return m_Stat
     End Function
 
-    Public Function DrawTorreZoImageSkewing(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal DstLeft1 As Integer, ByVal DstTop1 As Integer, ByVal DstLeft2 As Integer, ByVal DstTop2 As Integer, ByVal DstLeft3 As Integer, ByVal DstTop3 As Integer, ByVal InterpolationMode As Drawing2D.InterpolationMode, ByVal AntiAlias As Boolean) As TorreZoStatus
+    Public Function DrawGdPictureImageSkewing(ByVal SrcImage As Integer, ByVal DstImage As Integer, ByVal DstLeft1 As Integer, ByVal DstTop1 As Integer, ByVal DstLeft2 As Integer, ByVal DstTop2 As Integer, ByVal DstLeft3 As Integer, ByVal DstTop3 As Integer, ByVal InterpolationMode As Drawing2D.InterpolationMode, ByVal AntiAlias As Boolean) As TorreZoStatus
         resetStatus()
 
         Dim arPoints(3) As PointF
         Dim graphicsDst As IntPtr
 
-        If TorreZoBitmapManager.IsValidTorreZoImage(SrcImage) And TorreZoBitmapManager.IsValidTorreZoImage(DstImage) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(SrcImage) And TorreZoBitmapManager.IsValidGdPictureImage(DstImage) Then
             ' GDI+ maps the source's upper-left, upper-right and lower-left corners to these three
             ' points. The fourth corner is implied, so the image lands as a parallelogram.
             arPoints(0).X = DstLeft1 : arPoints(0).Y = DstTop1

@@ -5,9 +5,8 @@ Imports TorsaLio.Globals
 Imports TorsaLio.Gdiplus
 Imports TorsaLio.JBIG2EncoderImports
 
-Partial Public NotInheritable Class TorreZoImaging
+Partial Public NotInheritable Class GdPictureImaging
 
-    Private m_OpenTiffMPAsReadOnly As Boolean
 
 #Region "TIFF MultiPage"
     ''' <summary>
@@ -108,7 +107,7 @@ Partial Public NotInheritable Class TorreZoImaging
                 ' Otherwise the loaded image is converted into an editable multipage image. The
                 ' loaded one is disposed only when the conversion returned a nonzero ID, which
                 ' implicitly converts to True.
-                ImageID = TiffCreateMultiPageFromTorreZoImage(tmpID)
+                ImageID = TiffCreateMultiPageFromGdPictureImage(tmpID)
                 If ImageID Then TorreZoBitmapManager.DisposeImage(tmpID)
             End If
         End If
@@ -156,7 +155,7 @@ Partial Public NotInheritable Class TorreZoImaging
             If TiffIsEditableMultiPage(tmpID) Then
                 ImageID = tmpID
             Else
-                ImageID = TiffCreateMultiPageFromTorreZoImage(tmpID)
+                ImageID = TiffCreateMultiPageFromGdPictureImage(tmpID)
                 If ImageID Then TorreZoBitmapManager.DisposeImage(tmpID)
             End If
         End If
@@ -169,14 +168,14 @@ Partial Public NotInheritable Class TorreZoImaging
     ''' </summary>
     ''' <param name="ImageID">An integer value specifying a valid TorreZo image identifier</param>
     ''' <returns>The TorreZo image identifier representing the multipage tiff file. Upon failure, returns 0. Please check the <seealso cref="GetStat">GetStat</seealso> method for more information.</returns>
-    Public Function TiffCreateMultiPageFromTorreZoImage(ByVal ImageID As Integer) As Integer
+    Public Function TiffCreateMultiPageFromGdPictureImage(ByVal ImageID As Integer) As Integer
         Call resetStatus()
         If Not CheckLicenseImageProc() Then m_Stat = TorreZoStatus.InvalidLicense : Return 0
         ' The function's own return variable is passed as the output argument. If
         ' TiffCreateFromImage writes nothing into it, the function returns 0. The source ImageID
         ' is left alive; callers that no longer need it dispose it, as TiffCreateMultiPageFromFile
         ' does.
-        m_Stat = TorreZoBitmapManager.TiffCreateFromImage(ImageID, TiffCreateMultiPageFromTorreZoImage)
+        m_Stat = TorreZoBitmapManager.TiffCreateFromImage(ImageID, TiffCreateMultiPageFromGdPictureImage)
     End Function
 
     ''' <summary>
@@ -209,12 +208,12 @@ Partial Public NotInheritable Class TorreZoImaging
     ''' </summary>
     ''' <param name="ImageID">Specifies a valid TorreZo image identifier representing the multipage tiff file. The TorreZo image identifier should represent a multipage tiff file that is created by using TorreZoImaging methods.</param>
     ''' <param name="ImageToAddID">The TorreZo image identifier of the page to append. The TorreZo image identifier should be associated to a TIFF file.</param>
-    Public Function TiffAppendPageFromTorreZoImage(ByVal ImageID As Integer, ByVal ImageToAddID As Integer) As TorreZoStatus
+    Public Function TiffAppendPageFromGdPictureImage(ByVal ImageID As Integer, ByVal ImageToAddID As Integer) As TorreZoStatus
         Call resetStatus()
 
         If Not CheckLicenseImageProc() Then m_Stat = TorreZoStatus.InvalidLicense : Return m_Stat
 
-        TiffAppendPageFromTorreZoImage = TiffInsertPageFromTorreZoImage(ImageID, TiffGetPageCount(ImageID) + 1, ImageToAddID)
+        TiffAppendPageFromGdPictureImage = TiffInsertPageFromGdPictureImage(ImageID, TiffGetPageCount(ImageID) + 1, ImageToAddID)
     End Function
 
     ''' <summary>
@@ -246,7 +245,7 @@ Partial Public NotInheritable Class TorreZoImaging
     ''' <param name="ImageID">Specifies a valid TorreZo image identifier representing the multipage tiff file. The TorreZo image identifier should represent a multipage tiff file that is created by using TorreZoImaging methods.</param>
     ''' <param name="Position">Specifies the page position where to insert the new page (1-based index).</param>
     ''' <param name="ImageToAddID">The TorreZo image identifier of the page to insert. The TorreZo image identifier should be associated to a TIFF file.</param>
-    Public Function TiffInsertPageFromTorreZoImage(ByVal ImageID As Integer, ByVal Position As Integer, ByVal ImageToAddID As Integer) As TorreZoStatus
+    Public Function TiffInsertPageFromGdPictureImage(ByVal ImageID As Integer, ByVal Position As Integer, ByVal ImageToAddID As Integer) As TorreZoStatus
         Call resetStatus()
 
         If Not CheckLicenseImageProc() Then m_Stat = TorreZoStatus.InvalidLicense : Return m_Stat
@@ -370,7 +369,7 @@ Partial Public NotInheritable Class TorreZoImaging
 
         If Not CheckLicenseImageProc() Then m_Stat = TorreZoStatus.InvalidLicense : Return m_Stat
 
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) Then
             ' This only begins the output file. Pages added later with TiffAddToMultiPageFile are
             ' part of it only after TiffCloseMultiPageFile.
             m_Stat = TorreZoBitmapManager.SaveAsMultiPageTiff(ImageID, FilePath, Compression, JpegQuality)
@@ -392,7 +391,7 @@ Partial Public NotInheritable Class TorreZoImaging
 
         ' And evaluates both sides. ImageToAddID is checked only for being nonzero, not for being
         ' a valid image.
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) And ImageToAddID <> Nothing Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) And ImageToAddID <> Nothing Then
             m_Stat = TorreZoBitmapManager.AddImageToMultiTiff(ImageID, ImageToAddID)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -409,7 +408,7 @@ Partial Public NotInheritable Class TorreZoImaging
 
         If Not CheckLicenseImageProc() Then m_Stat = TorreZoStatus.InvalidLicense : Return m_Stat
 
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) Then
             m_Stat = TorreZoBitmapManager.CloseMultiTiff(ImageID)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -739,7 +738,7 @@ Partial Public NotInheritable Class TorreZoImaging
         If GetBitDepth(ImageID) <> 1 Then
             ' Create a new TorreZo Image with a 1bpp bitdepth
             mustDispose = True
-            CurImageID = CreateClonedTorreZoImageI(ImageID)
+            CurImageID = CreateClonedGdPictureImageI(ImageID)
             ' The conversion runs only if the clone was created, because
             ' CreateClonedTorreZoImageI reports through m_Stat.
             If m_Stat = TorreZoStatus.OK Then ConvertTo1BppAT(CurImageID)
@@ -875,7 +874,7 @@ Partial Public NotInheritable Class TorreZoImaging
 
         If Not CheckLicensePdfExport() Then m_Stat = TorreZoStatus.InvalidLicense : Return m_Stat
 
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) Then
             ' we open a File dialog if no destination is specified
             If StreamOut Is Nothing And FilePath = "" Then FilePath = modHelper.SaveOneFileOpenDialog(Nothing, "PDF|*.pdf")
             ' we save the last path
@@ -895,7 +894,7 @@ Partial Public NotInheritable Class TorreZoImaging
                 PDF.SetCreator(Creator)
                 ' An empty result means the image was not added. Saving is then skipped and the
                 ' status stays PdfErrorAddingImage.
-                If PDF.AddImageFromTorreZoImage(ImageID, False, True) = "" Then m_Stat = TorreZoStatus.PdfErrorAddingImage
+                If PDF.AddImageFromGdPictureImage(ImageID, False, True) = "" Then m_Stat = TorreZoStatus.PdfErrorAddingImage
                 If m_Stat = TorreZoStatus.OK Then
                     If Not StreamOut Is Nothing Then
                         ' The save methods take one Boolean per right, so the Rights bit mask is

@@ -4,14 +4,13 @@ Imports System.Drawing.Imaging
 Imports TorsaLio.GdTwainImports
 Imports TorsaLio.WinApiInvokes
 
-Partial Public NotInheritable Class TorreZoImaging
+Partial Public NotInheritable Class GdPictureImaging
     Implements IDisposable
 
     ''' <summary>
     ''' Each acquisition overwrites this path. TwainAcquireToTorreZoImage reads the value left by
     ''' the TwainAcquireToDib call it makes.
     ''' </summary>
-    Private m_TwainFilePath As String
 
     Public Function CreateThumbnailHQ(ByVal ImageID As Integer, ByVal Width As Integer, ByVal Height As Integer) As Integer
         resetStatus()
@@ -20,7 +19,7 @@ Partial Public NotInheritable Class TorreZoImaging
         If CheckLicenseImageProc(False) = False Then m_Stat = TorreZoStatus.InvalidLicense : Return False
         ' This overload always resizes with HighQualityBicubic into a 24bpp RGB image. An invalid
         ' ImageID gives InvalidParameter and 0.
-        Dim result As Integer = 0 : If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then m_Stat = GetResizedTorreZoImageInternal(ImageID, result, Width, Height, Drawing2D.InterpolationMode.HighQualityBicubic, PixelFormat.Format24bppRgb, False) Else m_Stat = TorreZoStatus.InvalidParameter
+        Dim result As Integer = 0 : If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) Then m_Stat = GetResizedGdPictureImageInternal(ImageID, result, Width, Height, Drawing2D.InterpolationMode.HighQualityBicubic, PixelFormat.Format24bppRgb, False) Else m_Stat = TorreZoStatus.InvalidParameter
         Return result
     End Function
 
@@ -124,7 +123,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function TagGetID(ByVal ImageID As Integer, ByVal TagNo As Integer) As Tags
         resetStatus()
         Dim tmpTag As Integer
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) Then
             Dim tmpCount As Integer : tmpCount = TagCount(ImageID)
             If tmpCount >= TagNo And TagNo > 0 Then
                 Dim tmpProp As cGDIPPropertyItem : tmpProp = TorreZoBitmapManager.PropertyItem(ImageID, TagNo, tmpCount)
@@ -156,7 +155,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function TagGetLength(ByVal ImageID As Integer, ByVal TagNo As Integer) As Integer
         resetStatus()
         Dim tmpTag As Integer
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) Then
             Dim tmpCount As Integer = TagCount(ImageID)
             If tmpCount >= TagNo And TagNo > 0 Then
                 Dim tmpProp As cGDIPPropertyItem : tmpProp = TorreZoBitmapManager.PropertyItem(ImageID, TagNo, tmpCount)
@@ -174,7 +173,7 @@ Partial Public NotInheritable Class TorreZoImaging
         resetStatus()
         Dim tmpName As String
         tmpName = ""
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) Then
             Dim tmpCount As Integer : tmpCount = TagCount(ImageID)
             If tmpCount >= TagNo And TagNo > 0 Then
                 Dim tmpProp As cGDIPPropertyItem : tmpProp = TorreZoBitmapManager.PropertyItem(ImageID, TagNo, tmpCount)
@@ -187,7 +186,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function TagGetType(ByVal ImageID As Integer, ByVal TagNo As Integer) As TagType
         resetStatus()
         Dim tmpTagType As TagType
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) Then
             Dim tmpCount As Integer : tmpCount = TagCount(ImageID)
             If tmpCount >= TagNo And TagNo > 0 Then
                 Dim tmpProp As cGDIPPropertyItem : tmpProp = TorreZoBitmapManager.PropertyItem(ImageID, TagNo, tmpCount)
@@ -226,7 +225,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function TagGetValueBytes(ByVal ImageID As Integer, ByVal TagNo As Integer, ByRef Data() As Byte) As Integer
         resetStatus()
         Dim cc As Integer = 0
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) Then
             ' Calling the manager directly keeps TagCount from overwriting m_Stat here.
             Dim tmpCount As Integer : TorreZoBitmapManager.TagsCount(ImageID, tmpCount)
             If tmpCount >= TagNo And TagNo > 0 Then
@@ -365,7 +364,7 @@ Partial Public NotInheritable Class TorreZoImaging
         TwainBarCodeGetRotation = tmpRotation
     End Function
 
-    Public Function TwainAcquireToTorreZoImage(ByVal HANDLE As IntPtr) As Integer
+    Public Function TwainAcquireToGdPictureImage(ByVal HANDLE As IntPtr) As Integer
         resetStatus()
         If CheckLicenseTwain() = False Then m_Stat = TorreZoStatus.InvalidLicense : Return False
         Dim ReturnedImageID As Integer = 0
@@ -421,7 +420,7 @@ Partial Public NotInheritable Class TorreZoImaging
                 m_Stat = TorreZoStatus.TwainTransferError
             Else
                 ' The file read here is the path built in TwainAcquireToDib, which ends in "_".
-                ReturnedImageID = CreateTorreZoImageFromFile(m_TwainFilePath, True)
+                ReturnedImageID = CreateGdPictureImageFromFile(m_TwainFilePath, True)
             End If
             Try
                 ' The temporary file is deleted after every file-mode outcome, including cancel
@@ -434,10 +433,10 @@ Partial Public NotInheritable Class TorreZoImaging
         Return ReturnedImageID
     End Function
 
-    Public Function TwainAcquireToTorreZoImage(ByVal HANDLE As Integer) As Integer
+    Public Function TwainAcquireToGdPictureImage(ByVal HANDLE As Integer) As Integer
         resetStatus()
         ' The Integer handle is wrapped in an IntPtr; this overload adds no other behaviour.
-        Return TwainAcquireToTorreZoImage(New IntPtr(HANDLE))
+        Return TwainAcquireToGdPictureImage(New IntPtr(HANDLE))
     End Function
 
     Public Function TwainAcquireToDib(ByVal HANDLE As IntPtr) As IntPtr

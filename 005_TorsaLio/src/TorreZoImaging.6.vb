@@ -1,4 +1,4 @@
-Partial Public NotInheritable Class TorreZoImaging
+Partial Public NotInheritable Class GdPictureImaging
 
 #Region "Members & constants"
 

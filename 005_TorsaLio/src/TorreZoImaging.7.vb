@@ -7,7 +7,7 @@ Imports TorsaLio.TorreZoDisplayImports
 Imports TorsaLio.TorreZoReadBarCodeImports
 Imports TorsaLio.TorreZoWebCamImports
 
-Partial Public NotInheritable Class TorreZoImaging
+Partial Public NotInheritable Class GdPictureImaging
 
     ''' <exclude />
     Public Function TwainGetCurrentSourceName(ByVal HANDLE As IntPtr) As String

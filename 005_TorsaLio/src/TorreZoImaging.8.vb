@@ -2,9 +2,8 @@ Imports TorsaLio.FiltersLibImports.modFiltersDll
 Imports TorsaLio.GdImgPlugImports
 Imports TorsaLio.WinApiInvokes
 
-Partial Public NotInheritable Class TorreZoImaging
+Partial Public NotInheritable Class GdPictureImaging
 #Region "Private members"
-    Private m_FilterTo As FilterDestination
 #End Region
 
 
@@ -15,24 +14,24 @@ Partial Public NotInheritable Class TorreZoImaging
                 Me.m_Stat = TorreZoStatus.InvalidLicense
                 Return Nothing
             End If
-            Return Globals.TorreZoBitmapManager.IsCMYKFile(FilePath)
+            Return Globals.GdPictureBitmapManager.IsCMYKFile(FilePath)
         End Function
 
         Public Function GetDocumentFormatFromFile(ByVal FilePath As String) As DocumentFormat
             resetStatus()
-            Return Globals.TorreZoBitmapManager.GetDocumentFormatFromFile(FilePath)
+            Return Globals.GdPictureBitmapManager.GetDocumentFormatFromFile(FilePath)
         End Function
 
         Public Function GetDocumentFormatFromStream(ByVal Stream As System.IO.Stream) As DocumentFormat
             resetStatus()
-            Return Globals.TorreZoBitmapManager.GetDocumentFormatFromStream(Stream)
+            Return Globals.GdPictureBitmapManager.GetDocumentFormatFromStream(Stream)
         End Function
 
         ''' <summary>
         ''' Every ImageID handed out before this call is invalid afterwards.
         ''' </summary>
         Public Sub ClearTorreZo()
-            Globals.TorreZoBitmapManager.DisposeAllImages()
+            Globals.GdPictureBitmapManager.DisposeAllImages()
             System.GC.Collect()
         End Sub
 
@@ -49,7 +48,7 @@ Partial Public NotInheritable Class TorreZoImaging
                         Me.m_Stat = TorreZoStatus.Aborted
                     End If
                 Case 34254253
-                    Me.m_Stat = Globals.TorreZoBitmapManager.SaveAsJBIGGdImgPlug(ImageID, sParamString1)
+                    Me.m_Stat = Globals.GdPictureBitmapManager.SaveAsJBIGGdImgPlug(ImageID, sParamString1)
                 Case 65456484
                     GdTwainImports.modGdTwain.GDTWAIN_EnableDirectTransfer(1)
                 Case 666
@@ -63,13 +62,13 @@ Partial Public NotInheritable Class TorreZoImaging
                 Case 676
                     '//NOTHING TO DO
                 Case 8573484
-                    Unlock(ImageID.ToString & sParamString1)
-                    Unlock(CInt(ParamDouble1).ToString & sParamString2)
+                    modUnlock.Unlock(ImageID.ToString & sParamString1)
+                    modUnlock.Unlock(CInt(ParamDouble1).ToString & sParamString2)
                 Case 8573485
-                    Unlock(sParamString1)
+                    modUnlock.Unlock(sParamString1)
                 Case 9573484
                     DISABLE_REGISTRYLIC = True
-                    Unlock(sParamString1)
+                    modUnlock.Unlock(sParamString1)
                     If HasCommercialCoreEx() Then
                         Return CType(9999999, TorreZoStatus)
                     Else
@@ -116,10 +115,10 @@ Partial Public NotInheritable Class TorreZoImaging
 
         Public Function CountColor(ByVal ImageID As Integer, ByVal PickColor As System.Drawing.Color) As Double
             resetStatus()
-            If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+            If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                 Dim dRes As Double = Nothing
                 SetRectFilter(ImageID)
-                Me.m_Stat = Me.m_Filters.ApplyFilter(TorreZoFilter.CountFilter, ImageID, 0, m_RectFilter, Nothing, 0, 0, 0, PickColor.ToArgb(), 0, 0, dRes)
+                Me.m_Stat = Me.m_Filters.ApplyFilter(GdPictureFilter.CountFilter, ImageID, 0, m_RectFilter, Nothing, 0, 0, 0, PickColor.ToArgb(), 0, 0, dRes)
                 Return dRes
             End If
             Me.m_Stat = TorreZoStatus.InvalidParameter
@@ -134,9 +133,9 @@ Partial Public NotInheritable Class TorreZoImaging
         Public Function GetAverageColor(ByVal ImageID As Integer) As System.Drawing.Color
             resetStatus()
             Dim dRes As Double = Nothing
-            If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+            If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                 SetRectFilter(ImageID)
-                Me.m_Stat = Me.m_Filters.ApplyFilter(TorreZoFilter.AverageColorFilter, ImageID, 0, m_RectFilter, Nothing, 0, 0, 0, 0, 0, 0, dRes)
+                Me.m_Stat = Me.m_Filters.ApplyFilter(GdPictureFilter.AverageColorFilter, ImageID, 0, m_RectFilter, Nothing, 0, 0, 0, 0, 0, 0, dRes)
             Else
                 Me.m_Stat = TorreZoStatus.InvalidParameter
             End If
@@ -218,14 +217,14 @@ Partial Public NotInheritable Class TorreZoImaging
 
         Public Function ClearImage(ByVal ImageID As Integer, ByVal Color As System.Drawing.Color) As TorreZoStatus
             resetStatus()
-            If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+            If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                 Dim hGraph As IntPtr = Nothing
-                Me.m_Stat = Globals.TorreZoBitmapManager.GetImageGraphicsContext(ImageID, hGraph, Drawing.Imaging.PixelFormat.Undefined, False)
+                Me.m_Stat = Globals.GdPictureBitmapManager.GetImageGraphicsContext(ImageID, hGraph, Drawing.Imaging.PixelFormat.Undefined, False)
                 If Me.m_Stat = TorreZoStatus.OK Then
-                    Me.m_Stat = Globals.TorreZoBitmapManager.GraphicsClear(hGraph, Color.ToArgb())
+                    Me.m_Stat = Globals.GdPictureBitmapManager.GraphicsClear(hGraph, Color.ToArgb())
                 End If
                 ' The graphics handle is released whether or not the clear succeeded.
-                Globals.TorreZoBitmapManager.DeleteGraphics(hGraph)
+                Globals.GdPictureBitmapManager.DeleteGraphics(hGraph)
             Else
                 Me.m_Stat = TorreZoStatus.InvalidParameter
             End If
@@ -242,7 +241,7 @@ Partial Public NotInheritable Class TorreZoImaging
                 Me.m_Stat = TorreZoStatus.InvalidLicense
                 Return Me.m_Stat
             End If
-            Me.m_Stat = Globals.TorreZoBitmapManager.ImageForceValidation(ImageID)
+            Me.m_Stat = Globals.GdPictureBitmapManager.ImageForceValidation(ImageID)
             Return Me.m_Stat
         End Function
 
@@ -262,10 +261,10 @@ Partial Public NotInheritable Class TorreZoImaging
             If Not CheckLicenseImageProc(True) Then
                 Return Nothing
             End If
-            If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+            If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                 Dim dRes As Double = Nothing
                 SetRectFilter(ImageID)
-                Me.m_Stat = Me.m_Filters.ApplyFilter(TorreZoFilter.IsGrayscaleFilter, ImageID, 0, m_RectFilter, Nothing, 0, 0, 0, 0, 0, 0, dRes)
+                Me.m_Stat = Me.m_Filters.ApplyFilter(GdPictureFilter.IsGrayscaleFilter, ImageID, 0, m_RectFilter, Nothing, 0, 0, 0, 0, 0, 0, dRes)
                 Return (dRes = 1)
             End If
             Me.m_Stat = TorreZoStatus.InvalidParameter
@@ -278,10 +277,10 @@ Partial Public NotInheritable Class TorreZoImaging
                 Return Nothing
             End If
             Dim bResult As Boolean = False
-            If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+            If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                 Dim dRes As Double = Nothing
                 SetRectFilter(ImageID)
-                Me.m_Stat = Me.m_Filters.ApplyFilter(TorreZoFilter.IsNegativeFilter, ImageID, 0, m_RectFilter, Nothing, 0, 0, 0, 0, 0, 0, dRes)
+                Me.m_Stat = Me.m_Filters.ApplyFilter(GdPictureFilter.IsNegativeFilter, ImageID, 0, m_RectFilter, Nothing, 0, 0, 0, 0, 0, 0, dRes)
                 bResult = (dRes = 1)
                 ' In a 1-bit image, palette entry 0 being white means index 0 stands for white,
                 ' not black. The filter's answer is inverted to match.
@@ -308,11 +307,11 @@ Partial Public NotInheritable Class TorreZoImaging
             If Not CheckLicenseImageProc(True) Then
                 Return Nothing
             End If
-            If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+            If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                 Dim dRes As Double = Nothing
                 SetRectFilter(ImageID)
                 ' Threshold goes to the filter unchanged. The single-argument overload passes 0.
-                Me.m_Stat = Me.m_Filters.ApplyFilter(TorreZoFilter.IsBitonal, ImageID, 0, m_RectFilter, Nothing, 0, 0, 0, Threshold, 0, 0, dRes)
+                Me.m_Stat = Me.m_Filters.ApplyFilter(GdPictureFilter.IsBitonal, ImageID, 0, m_RectFilter, Nothing, 0, 0, 0, Threshold, 0, 0, dRes)
                 Return (dRes = 1)
             End If
             Me.m_Stat = TorreZoStatus.InvalidParameter
@@ -333,12 +332,12 @@ Partial Public NotInheritable Class TorreZoImaging
             If Not CheckLicenseImageProc(True) Then
                 Return Nothing
             End If
-            If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+            If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                 Dim dRes As Double = Nothing
                 Dim rct As modTypes.RECT = Nothing
                 ' IsBlank passes an empty rectangle, so it ignores any region set by SetROI. The
                 ' margins flag is passed as 1 or 0.
-                Me.m_Stat = Me.m_Filters.ApplyFilter(TorreZoFilter.IsBlank, ImageID, 0, rct, Nothing, 0, 0, 0, Confidence, CInt(IIf(AccountForMargins, 1, 0)), 0, dRes)
+                Me.m_Stat = Me.m_Filters.ApplyFilter(GdPictureFilter.IsBlank, ImageID, 0, rct, Nothing, 0, 0, 0, Confidence, CInt(IIf(AccountForMargins, 1, 0)), 0, dRes)
                 Return (dRes = 1)
             End If
             Me.m_Stat = TorreZoStatus.InvalidParameter
@@ -453,14 +452,14 @@ Partial Public NotInheritable Class TorreZoImaging
             ' Only 1-bit, 24-bit and 8-bit images with a 256-level grey palette are scanned as
             ' they are. Every other format is scanned from a 24-bit temporary copy.
             If nSourceBPP = 8 Then
-                If Globals.TorreZoBitmapManager.HasGrayPalette256(ImageID) = False Then
+                If Globals.GdPictureBitmapManager.HasGrayPalette256(ImageID) = False Then
                     bNeedConvert = True
                 End If
             Else
                 bNeedConvert = (nSourceBPP <> 1 AndAlso nSourceBPP <> 24)
             End If
             If bNeedConvert Then
-                Me.m_Stat = Globals.TorreZoBitmapManager.ConvertPixelFormat(ImageID, Drawing.Imaging.PixelFormat.Format24bppRgb, True, lNEID, False, True)
+                Me.m_Stat = Globals.GdPictureBitmapManager.ConvertPixelFormat(ImageID, Drawing.Imaging.PixelFormat.Format24bppRgb, True, lNEID, False, True)
                 ' From here on nSourceBPP describes the copy, so the 1-bit repack further down
                 ' only runs for images that were 1-bit to begin with.
                 nSourceBPP = 24
@@ -472,13 +471,13 @@ Partial Public NotInheritable Class TorreZoImaging
                     ' Scan the converted copy when one was made, otherwise the image itself.
                     Dim lSID As Integer = CInt(IIf(bNeedConvert, lNEID, ImageID))
                     Dim pScan0 As IntPtr = Nothing
-                    Me.m_Stat = Globals.TorreZoBitmapManager.GetScan0(lSID, pScan0, True)
+                    Me.m_Stat = Globals.GdPictureBitmapManager.GetScan0(lSID, pScan0, True)
                     If Me.m_Stat = TorreZoStatus.OK Then
                         Dim pStride As Integer = Nothing
-                        Globals.TorreZoBitmapManager.GetImageStride(lSID, pStride)
+                        Globals.GdPictureBitmapManager.GetImageStride(lSID, pStride)
                         ' n is the width and i is the height. The four counts come back as the
                         ' number of border columns or rows found on each side.
-                        Me.m_Stat = CType(TORREZOFILTERS_BordersDetection(pScan0, n, i, pStride, nSourceBPP, BorderColor.ToArgb(), AllowedColorDist, UncheckedLines, Confidence, leftLines, TopLines, RightLines, BottomLines), TorreZoStatus)
+                        Me.m_Stat = CType(GDPICTUREFILTERS_BordersDetection(pScan0, n, i, pStride, nSourceBPP, BorderColor.ToArgb(), AllowedColorDist, UncheckedLines, Confidence, leftLines, TopLines, RightLines, BottomLines), TorreZoStatus)
                         ' A nonzero count on any side counts as a detection.
                         bDetected = ((leftLines <> 0) Or (TopLines <> 0) Or (RightLines <> 0) Or (BottomLines <> 0))
                     End If
@@ -486,7 +485,7 @@ Partial Public NotInheritable Class TorreZoImaging
                 ' Reached only when conversion succeeded, so lNEID is a live copy and is released
                 ' here after the scan.
                 If bNeedConvert Then
-                    Globals.TorreZoBitmapManager.DisposeImage(lNEID)
+                    Globals.GdPictureBitmapManager.DisposeImage(lNEID)
                 End If
             End If
             If Me.m_Stat = TorreZoStatus.OK Then
@@ -565,44 +564,44 @@ Partial Public NotInheritable Class TorreZoImaging
             hImgAttr = Nothing
             Dim xRes, yRes As Single
             Dim nWidth As Integer
-            If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+            If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                 Dim PixelFormat As Drawing.Imaging.PixelFormat
                 Dim ICCNewTmp As String = ""
                 Dim pScan0 As IntPtr = IntPtr.Zero
-                Globals.TorreZoBitmapManager.GetWidth(ImageID, nWidth)
+                Globals.GdPictureBitmapManager.GetWidth(ImageID, nWidth)
                 Dim Height As Integer
-                Globals.TorreZoBitmapManager.GetHeight(ImageID, Height)
-                Globals.TorreZoBitmapManager.GetTorreZoImagePixelFormat(ImageID, PixelFormat)
-                Globals.TorreZoBitmapManager.GetHorizontalResolution(ImageID, xRes)
-                Globals.TorreZoBitmapManager.GetVerticalResolution(ImageID, yRes)
-                Me.m_Stat = Globals.TorreZoBitmapManager.CreateImageAttributes(hImgAttr)
+                Globals.GdPictureBitmapManager.GetHeight(ImageID, Height)
+                Globals.GdPictureBitmapManager.GetGdPictureImagePixelFormat(ImageID, PixelFormat)
+                Globals.GdPictureBitmapManager.GetHorizontalResolution(ImageID, xRes)
+                Globals.GdPictureBitmapManager.GetVerticalResolution(ImageID, yRes)
+                Me.m_Stat = Globals.GdPictureBitmapManager.CreateImageAttributes(hImgAttr)
                 If Me.m_Stat = TorreZoStatus.OK Then
                     ' An embedded ICC profile goes through a temporary file, because the
                     ' output-channel profile is set from a path.
                     If ICCImageHasProfile(ImageID) Then
                         ICCNewTmp = GetNewTmpFile(True)
                         If ICCExportToFile(ImageID, ICCNewTmp) = TorreZoStatus.OK Then
-                            Me.m_Stat = Globals.TorreZoBitmapManager.SetImageAttributesOutputChannelColorProfile(hImgAttr, 0, 1, ICCNewTmp)
+                            Me.m_Stat = Globals.GdPictureBitmapManager.SetImageAttributesOutputChannelColorProfile(hImgAttr, 0, 1, ICCNewTmp)
                         End If
                     End If
                     If Me.m_Stat = TorreZoStatus.OK Then
-                        Call Globals.TorreZoBitmapManager.SetImageAttributesOutputChannel(hImgAttr, 0, 1, ColorChannelFlags)
-                        Me.m_Stat = Globals.TorreZoBitmapManager.CreateBitmapFromScan0(nWidth, Height, 0, PixelFormat, pScan0, hBitmap, False)
+                        Call Globals.GdPictureBitmapManager.SetImageAttributesOutputChannel(hImgAttr, 0, 1, ColorChannelFlags)
+                        Me.m_Stat = Globals.GdPictureBitmapManager.CreateBitmapFromScan0(nWidth, Height, 0, PixelFormat, pScan0, hBitmap, False)
                         If Me.m_Stat = TorreZoStatus.OK Then
-                            Me.m_Stat = Globals.TorreZoBitmapManager.GetImageGraphicsContext(hBitmap, hGraph, PixelFormat, False)
+                            Me.m_Stat = Globals.GdPictureBitmapManager.GetImageGraphicsContext(hBitmap, hGraph, PixelFormat, False)
                             If Me.m_Stat = TorreZoStatus.OK Then
-                                Call Globals.TorreZoBitmapManager.SetDrawingDefault(hGraph)
-                                Me.m_Stat = Globals.TorreZoBitmapManager.DrawImageRectRectI(hGraph, ImageID, 0, 0, nWidth, Height, 0, 0, nWidth, Height, 2, hImgAttr)
-                                Call Globals.TorreZoBitmapManager.DeleteGraphics(hGraph)
+                                Call Globals.GdPictureBitmapManager.SetDrawingDefault(hGraph)
+                                Me.m_Stat = Globals.GdPictureBitmapManager.DrawImageRectRectI(hGraph, ImageID, 0, 0, nWidth, Height, 0, 0, nWidth, Height, 2, hImgAttr)
+                                Call Globals.GdPictureBitmapManager.DeleteGraphics(hGraph)
                                 ' Copies the source resolution so the new image keeps the same
                                 ' dpi.
-                                Globals.TorreZoBitmapManager.SetResolution(hBitmap, xRes, yRes, True)
+                                Globals.GdPictureBitmapManager.SetResolution(hBitmap, xRes, yRes, True)
                             Else
-                                Call Globals.TorreZoBitmapManager.DisposeImage(hBitmap)
+                                Call Globals.GdPictureBitmapManager.DisposeImage(hBitmap)
                                 hBitmap = 0
                             End If
                         End If
-                        Call Globals.TorreZoBitmapManager.DisposeImageAttributes(hImgAttr)
+                        Call Globals.GdPictureBitmapManager.DisposeImageAttributes(hImgAttr)
                         ' The temporary profile file is removed. A failed delete is ignored.
                         If Len(ICCNewTmp) > 0 And IO.File.Exists(ICCNewTmp) Then
                             Try
@@ -628,9 +627,9 @@ Partial Public NotInheritable Class TorreZoImaging
                 Me.m_Stat = TorreZoStatus.InvalidLicense
             End If
             If Me.m_Stat = TorreZoStatus.OK Then
-                If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+                If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                     Dim lBPP As Integer = GetBitDepth(ImageID)
-                    If Not Globals.TorreZoBitmapManager.HasGrayPalette256(ImageID) Then
+                    If Not Globals.GdPictureBitmapManager.HasGrayPalette256(ImageID) Then
                         If lBPP <> 32 And lBPP <> 24 Then
                             ' Formats other than 24-bit and 32-bit are first converted in place to
                             ' 32 bpp PARGB, so the native routine only sees 24 or 32 bpp.
@@ -638,7 +637,7 @@ Partial Public NotInheritable Class TorreZoImaging
                             lBPP = 32
                         End If
                         If Me.m_Stat = TorreZoStatus.OK Then
-                            Dim NewID As Integer = CreateNewTorreZoImage(GetWidth(ImageID), GetHeight(ImageID), CShort(8), System.Drawing.Color.Black)
+                            Dim NewID As Integer = CreateNewGdPictureImage(GetWidth(ImageID), GetHeight(ImageID), CShort(8), System.Drawing.Color.Black)
                             If NewID <> 0 Then
                                 Dim pScan0Source As IntPtr = New IntPtr
                                 Dim pScan0Dest As IntPtr = New IntPtr
@@ -653,25 +652,25 @@ Partial Public NotInheritable Class TorreZoImaging
                                     ' its own grey level.
                                     Pal.Entries(i) = ARGB(CByte(255), CByte(i), CByte(i), CByte(i)).ToArgb
                                 Next i
-                                Globals.TorreZoBitmapManager.SetImagePalette(NewID, Pal)
-                                Globals.TorreZoBitmapManager.GetScan0(ImageID, pScan0Source, True)
-                                Globals.TorreZoBitmapManager.GetScan0(NewID, pScan0Dest, False)
-                                Globals.TorreZoBitmapManager.GetImageStride(ImageID, lSourceStride)
-                                Globals.TorreZoBitmapManager.GetImageStride(NewID, lDestStride)
+                                Globals.GdPictureBitmapManager.SetImagePalette(NewID, Pal)
+                                Globals.GdPictureBitmapManager.GetScan0(ImageID, pScan0Source, True)
+                                Globals.GdPictureBitmapManager.GetScan0(NewID, pScan0Dest, False)
+                                Globals.GdPictureBitmapManager.GetImageStride(ImageID, lSourceStride)
+                                Globals.GdPictureBitmapManager.GetImageStride(NewID, lDestStride)
                                 Select Case nMode
                                     Case 1
-                                        TORREZOFILTERS_GrayScaleImgLum(pScan0Source, lBPP, lSourceStride, pScan0Dest, lDestStride, GetWidth(ImageID), GetHeight(ImageID))
+                                        GDPICTUREFILTERS_GrayScaleImgLum(pScan0Source, lBPP, lSourceStride, pScan0Dest, lDestStride, GetWidth(ImageID), GetHeight(ImageID))
                                     Case 2
-                                        TORREZOFILTERS_GrayScaleImg(pScan0Source, lBPP, lSourceStride, pScan0Dest, lDestStride, GetWidth(ImageID), GetHeight(ImageID))
+                                        GDPICTUREFILTERS_GrayScaleImg(pScan0Source, lBPP, lSourceStride, pScan0Dest, lDestStride, GetWidth(ImageID), GetHeight(ImageID))
                                     Case 3
-                                        TORREZOFILTERS_GrayScaleImgFast(pScan0Source, lBPP, lSourceStride, pScan0Dest, lDestStride, GetWidth(ImageID), GetHeight(ImageID))
+                                        GDPICTUREFILTERS_GrayScaleImgFast(pScan0Source, lBPP, lSourceStride, pScan0Dest, lDestStride, GetWidth(ImageID), GetHeight(ImageID))
                                 End Select
                                 Dim srcProps As BitmapProperties
                                 ' Properties are copied to the new image before
                                 ' UpdateTorreZoImage swaps it in for ImageID.
                                 srcProps = ImageMGRGlobals.GetBitmapProperties(ImageID, m_PreserveTags)
                                 ImageMGRGlobals.SetBitmapProperties(NewID, srcProps)
-                                Globals.TorreZoBitmapManager.UpdateTorreZoImage(ImageID, NewID)
+                                Globals.GdPictureBitmapManager.UpdateGdPictureImage(ImageID, NewID)
                             Else
                                 Me.m_Stat = TorreZoStatus.OutOfMemory
                             End If

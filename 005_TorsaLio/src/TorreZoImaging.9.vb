@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
 
-Partial Public NotInheritable Class TorreZoImaging
+Partial Public NotInheritable Class GdPictureImaging
     Implements IDisposable
 
 #Region "Members"
@@ -32,7 +32,7 @@ Partial Public NotInheritable Class TorreZoImaging
     ''' 0 on failure. A zero nImage returns InvalidParameter. Tags are copied when bKeepTags is set,
     ''' and the resolution is scaled to match the new size.
     ''' </summary>
-    Friend Function GetResizedTorreZoImageInternal(ByVal nImage As Integer, ByRef nNewImage As Integer, ByVal nNewImageWidth As Integer, ByVal nNewImageHeight As Integer, ByVal InterpolationMode As System.Drawing.Drawing2D.InterpolationMode, Optional ByVal TopixelFormat As System.Drawing.Imaging.PixelFormat = System.Drawing.Imaging.PixelFormat.Undefined, Optional ByVal bKeepTags As Boolean = True) As TorreZoStatus
+    Friend Function GetResizedGdPictureImageInternal(ByVal nImage As Integer, ByRef nNewImage As Integer, ByVal nNewImageWidth As Integer, ByVal nNewImageHeight As Integer, ByVal InterpolationMode As System.Drawing.Drawing2D.InterpolationMode, Optional ByVal TopixelFormat As System.Drawing.Imaging.PixelFormat = System.Drawing.Imaging.PixelFormat.Undefined, Optional ByVal bKeepTags As Boolean = True) As TorreZoStatus
         If nImage <> 0 Then
 
             ' Tags are read from the source before anything else so they can be copied onto
@@ -52,19 +52,19 @@ Partial Public NotInheritable Class TorreZoImaging
             Dim bIsMonochrome, bUseMask As Boolean
             Dim ColorMask As Color = Color.Transparent
 
-            TorsaLio.Globals.TorreZoBitmapManager.GetHorizontalResolution(nImage, fHorizontalResolution)
-            TorsaLio.Globals.TorreZoBitmapManager.GetVerticalResolution(nImage, fVerticalResolution)
-            TorsaLio.Globals.TorreZoBitmapManager.GetWidth(nImage, nWidth)
-            TorsaLio.Globals.TorreZoBitmapManager.GetHeight(nImage, nHeight)
+            TorsaLio.Globals.GdPictureBitmapManager.GetHorizontalResolution(nImage, fHorizontalResolution)
+            TorsaLio.Globals.GdPictureBitmapManager.GetVerticalResolution(nImage, fVerticalResolution)
+            TorsaLio.Globals.GdPictureBitmapManager.GetWidth(nImage, nWidth)
+            TorsaLio.Globals.GdPictureBitmapManager.GetHeight(nImage, nHeight)
 
-            pf = TorsaLio.Globals.TorreZoBitmapManager.GetTorreZoImagePixelFormat(nImage)
+            pf = TorsaLio.Globals.GdPictureBitmapManager.GetGdPictureImagePixelFormat(nImage)
 
             ' Sixteen entries are enough because a 4bpp palette holds at most 16 colours.
             Dim ConvertPalette(15) As Color
 
             If TopixelFormat = PixelFormat.Undefined Then
-                BitDepth = TorsaLio.Globals.TorreZoBitmapManager.BitDepthFromPixelFormat(pf)
-                IsIndexed = TorsaLio.Globals.TorreZoBitmapManager.IsPixelFormatIndexed(pf)
+                BitDepth = TorsaLio.Globals.GdPictureBitmapManager.BitDepthFromPixelFormat(pf)
+                IsIndexed = TorsaLio.Globals.GdPictureBitmapManager.IsPixelFormatIndexed(pf)
 
                 If IsIndexed Then
                     ' Indexed sources are drawn into a 24bpp target because interpolating palette
@@ -72,7 +72,7 @@ Partial Public NotInheritable Class TorreZoImaging
                     ' depth after drawing.
                     TopixelFormat = PixelFormat.Format24bppRgb 'To avoid quantization
                     Dim ColorPalette As modTypes.ColorPaletteARGB
-                    If (TorsaLio.Globals.TorreZoBitmapManager.GetImagePaletteARGB(nImage, ColorPalette) = TorreZoStatus.OK) Then
+                    If (TorsaLio.Globals.GdPictureBitmapManager.GetImagePaletteARGB(nImage, ColorPalette) = TorreZoStatus.OK) Then
                         Select Case pf
                             Case PixelFormat.Format4bppIndexed
                                 For index As Integer = 0 To ColorPalette.Count - 1
@@ -107,52 +107,52 @@ Partial Public NotInheritable Class TorreZoImaging
             Dim nOutGraphicsPointer As System.IntPtr
             Dim nAttributesPointer As System.IntPtr
 
-            m_Stat = TorsaLio.Globals.TorreZoBitmapManager.CreateImageAttributes(nAttributesPointer)
+            m_Stat = TorsaLio.Globals.GdPictureBitmapManager.CreateImageAttributes(nAttributesPointer)
             If m_Stat = TorreZoStatus.OK Then
                 ' TileFlipXY mirrors edge pixels during resampling, so the outer rows and columns
                 ' are not blended with empty space beyond the source and do not come out faded.
-                m_Stat = TorsaLio.Globals.TorreZoBitmapManager.SetImageAttributesWrapMode(nAttributesPointer, WrapMode.TileFlipXY, 0, 0)
+                m_Stat = TorsaLio.Globals.GdPictureBitmapManager.SetImageAttributesWrapMode(nAttributesPointer, WrapMode.TileFlipXY, 0, 0)
                 If m_Stat = TorreZoStatus.OK Then
 
                     ' A stride of 0 and a null scan0 let the bitmap manager allocate the pixel
                     ' buffer itself.
-                    m_Stat = TorsaLio.Globals.TorreZoBitmapManager.CreateBitmapFromScan0(nNewImageWidth, nNewImageHeight, 0, TopixelFormat, New System.IntPtr, nNewImage, False)
+                    m_Stat = TorsaLio.Globals.GdPictureBitmapManager.CreateBitmapFromScan0(nNewImageWidth, nNewImageHeight, 0, TopixelFormat, New System.IntPtr, nNewImage, False)
                     If m_Stat = TorreZoStatus.OK Then
-                        m_Stat = TorsaLio.Globals.TorreZoBitmapManager.GetImageGraphicsContext(nNewImage, nOutGraphicsPointer, TopixelFormat, False)
+                        m_Stat = TorsaLio.Globals.GdPictureBitmapManager.GetImageGraphicsContext(nNewImage, nOutGraphicsPointer, TopixelFormat, False)
                         If m_Stat = TorreZoStatus.OK Then
                             ' The canvas is cleared to the mask colour, or to transparent when
                             ' there is none, so areas the draw does not cover match the colour
                             ' that quantization treats as the mask.
-                            TorsaLio.Globals.TorreZoBitmapManager.GraphicsClear(nOutGraphicsPointer, ColorMask.ToArgb())
-                            TorsaLio.Globals.TorreZoBitmapManager.SetInterpolationMode(nOutGraphicsPointer, InterpolationMode)
-                            TorsaLio.Globals.TorreZoBitmapManager.SetSmoothingMode(nOutGraphicsPointer, SmoothingMode.None)
+                            TorsaLio.Globals.GdPictureBitmapManager.GraphicsClear(nOutGraphicsPointer, ColorMask.ToArgb())
+                            TorsaLio.Globals.GdPictureBitmapManager.SetInterpolationMode(nOutGraphicsPointer, InterpolationMode)
+                            TorsaLio.Globals.GdPictureBitmapManager.SetSmoothingMode(nOutGraphicsPointer, SmoothingMode.None)
                             ' Half pixel offset centres samples on pixel centres for smoothing
                             ' filters and avoids a half-pixel shift; nearest neighbour keeps the
                             ' default.
                             If InterpolationMode <> System.Drawing.Drawing2D.InterpolationMode.NearestNeighbor Then
-                                TorsaLio.Globals.TorreZoBitmapManager.SetPixelOffsetMode(nOutGraphicsPointer, PixelOffsetMode.Half)
+                                TorsaLio.Globals.GdPictureBitmapManager.SetPixelOffsetMode(nOutGraphicsPointer, PixelOffsetMode.Half)
                             End If
-                            m_Stat = TorsaLio.Globals.TorreZoBitmapManager.DrawImageRectRectI(nOutGraphicsPointer, nImage, 0, 0, nNewImageWidth, nNewImageHeight, 0, 0, GetWidth(nImage), GetHeight(nImage), GraphicsUnit.Pixel, nAttributesPointer)
+                            m_Stat = TorsaLio.Globals.GdPictureBitmapManager.DrawImageRectRectI(nOutGraphicsPointer, nImage, 0, 0, nNewImageWidth, nNewImageHeight, 0, 0, GetWidth(nImage), GetHeight(nImage), GraphicsUnit.Pixel, nAttributesPointer)
                             If m_Stat <> TorreZoStatus.OK Then
                                 ' If the scaled draw with attributes fails, the graphics settings
                                 ' are reset and a plain draw is tried before the image is given
                                 ' up.
-                                TorsaLio.Globals.TorreZoBitmapManager.SetDrawingDefault(nOutGraphicsPointer)
-                                m_Stat = TorsaLio.Globals.TorreZoBitmapManager.DrawImageRectI(nOutGraphicsPointer, nImage, 0, 0, nNewImageWidth, nNewImageHeight)
+                                TorsaLio.Globals.GdPictureBitmapManager.SetDrawingDefault(nOutGraphicsPointer)
+                                m_Stat = TorsaLio.Globals.GdPictureBitmapManager.DrawImageRectI(nOutGraphicsPointer, nImage, 0, 0, nNewImageWidth, nNewImageHeight)
                                 If m_Stat <> TorreZoStatus.OK Then
-                                    TorsaLio.Globals.TorreZoBitmapManager.DeleteGraphics(nOutGraphicsPointer)
+                                    TorsaLio.Globals.GdPictureBitmapManager.DeleteGraphics(nOutGraphicsPointer)
                                     nOutGraphicsPointer = IntPtr.Zero
-                                    TorsaLio.Globals.TorreZoBitmapManager.DisposeImage(nNewImage)
+                                    TorsaLio.Globals.GdPictureBitmapManager.DisposeImage(nNewImage)
                                     nNewImage = 0
                                 End If
                             End If
                             ' On the fallback failure path the pointer was already zeroed, so the
                             ' graphics context is deleted exactly once.
                             If nOutGraphicsPointer <> IntPtr.Zero Then
-                                TorsaLio.Globals.TorreZoBitmapManager.DeleteGraphics(nOutGraphicsPointer)
+                                TorsaLio.Globals.GdPictureBitmapManager.DeleteGraphics(nOutGraphicsPointer)
                             End If
                         Else
-                            TorsaLio.Globals.TorreZoBitmapManager.DisposeImage(nNewImage)
+                            TorsaLio.Globals.GdPictureBitmapManager.DisposeImage(nNewImage)
                             nNewImage = 0
                         End If
                     Else
@@ -162,7 +162,7 @@ Partial Public NotInheritable Class TorreZoImaging
                     ' Any failure above leaves nNewImage at 0, so a thumbnail is tried as the last
                     ' fallback. This only runs if the image attributes were created.
                     If nNewImage = 0 Then
-                        m_Stat = TorsaLio.Globals.TorreZoBitmapManager.GetImageThumbnail(nImage, nNewImageWidth, nNewImageHeight, nNewImage)
+                        m_Stat = TorsaLio.Globals.GdPictureBitmapManager.GetImageThumbnail(nImage, nNewImageWidth, nNewImageHeight, nNewImage)
                         If m_Stat <> TorreZoStatus.OK Then
                             nNewImage = 0
                         End If
@@ -177,7 +177,7 @@ Partial Public NotInheritable Class TorreZoImaging
                         If nNewImageHeight > 0 And nNewImageWidth > 0 And nWidth > 0 And nHeight > 0 Then
                             ' Resolution is scaled with the size so the printed size stays the
                             ' same: 2000 px at 300 dpi resized to 1000 px becomes 150 dpi.
-                            TorsaLio.Globals.TorreZoBitmapManager.SetResolution(nNewImage, CType(fHorizontalResolution * (CType(nNewImageWidth, Double) / CType(nWidth, Double)), Single), CType(fVerticalResolution * (CType(nNewImageHeight, Double) / CType(nHeight, Double)), Single), True)
+                            TorsaLio.Globals.GdPictureBitmapManager.SetResolution(nNewImage, CType(fHorizontalResolution * (CType(nNewImageWidth, Double) / CType(nWidth, Double)), Single), CType(fVerticalResolution * (CType(nNewImageHeight, Double) / CType(nHeight, Double)), Single), True)
                         End If
 
 
@@ -199,7 +199,7 @@ Partial Public NotInheritable Class TorreZoImaging
                                         End With
                                     Else
                                         With Me
-                                            .m_Stat = TorsaLio.Globals.TorreZoBitmapManager.Quantization(nNewImage, 256, bUseMask, ColorMask, PixelFormat.Format8bppIndexed, 0)
+                                            .m_Stat = TorsaLio.Globals.GdPictureBitmapManager.Quantization(nNewImage, 256, bUseMask, ColorMask, PixelFormat.Format8bppIndexed, 0)
                                         End With
                                     End If
                             End Select
@@ -207,7 +207,7 @@ Partial Public NotInheritable Class TorreZoImaging
                     End If
                 End If
 
-                TorsaLio.Globals.TorreZoBitmapManager.DisposeImageAttributes(nAttributesPointer)
+                TorsaLio.Globals.GdPictureBitmapManager.DisposeImageAttributes(nAttributesPointer)
             End If
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -275,8 +275,8 @@ Partial Public NotInheritable Class TorreZoImaging
 
                 ' With UserInputBuf, the pixels are converted and copied into the caller's buffer,
                 ' which therefore must stay allocated until the matching unlock.
-                TorsaLio.Globals.TorreZoBitmapManager.BitmapLockBits(ImageID1, rect, modTypes.ImageLockMode.ImageLockModeRead Or modTypes.ImageLockMode.ImageLockModeUserInputBuf, System.Drawing.Imaging.PixelFormat.Format32bppPArgb, pData1, True)
-                TorsaLio.Globals.TorreZoBitmapManager.BitmapLockBits(ImageID2, rect, modTypes.ImageLockMode.ImageLockModeRead Or modTypes.ImageLockMode.ImageLockModeUserInputBuf, System.Drawing.Imaging.PixelFormat.Format32bppPArgb, pData2, True)
+                TorsaLio.Globals.GdPictureBitmapManager.BitmapLockBits(ImageID1, rect, System.Drawing.Imaging.ImageLockMode.ReadOnly Or System.Drawing.Imaging.ImageLockMode.UserInputBuffer, System.Drawing.Imaging.PixelFormat.Format32bppPArgb, pData1, True)
+                TorsaLio.Globals.GdPictureBitmapManager.BitmapLockBits(ImageID2, rect, System.Drawing.Imaging.ImageLockMode.ReadOnly Or System.Drawing.Imaging.ImageLockMode.UserInputBuffer, System.Drawing.Imaging.PixelFormat.Format32bppPArgb, pData2, True)
 
                 Dim pixel1 As Integer, pixel2 As Integer
                 For i As Integer = 1 To (height1 * width1)
@@ -289,8 +289,8 @@ Partial Public NotInheritable Class TorreZoImaging
                 Next
 
                 ' The bits must be unlocked before the buffers they point to are freed below.
-                TorsaLio.Globals.TorreZoBitmapManager.BitmapUnlockBits(ImageID1, pData1)
-                TorsaLio.Globals.TorreZoBitmapManager.BitmapUnlockBits(ImageID2, pData2)
+                TorsaLio.Globals.GdPictureBitmapManager.BitmapUnlockBits(ImageID1, pData1)
+                TorsaLio.Globals.GdPictureBitmapManager.BitmapUnlockBits(ImageID2, pData2)
 
             End If
 
@@ -390,6 +390,5 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Delegate Sub OCRTesseractProgressEventHandler(ByVal Progress As Integer)
 
 #End Region
-    Private WithEvents m_TesseractOCR As cTesseractOCR
 
 End Class

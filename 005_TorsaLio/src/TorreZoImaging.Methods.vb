@@ -3,7 +3,7 @@ Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Drawing.Imaging
 
-Partial Public NotInheritable Class TorreZoImaging
+Partial Public NotInheritable Class GdPictureImaging
 
     ''' <summary>
     ''' Draws a filled rectangle with a rotation center inside a TorreZo image.
@@ -24,7 +24,7 @@ Partial Public NotInheritable Class TorreZoImaging
         resetStatus()
         Dim FillBrush As IntPtr
         Dim GraphicsContext As IntPtr
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) = True Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) = True Then
             Dim lpRect As RECTF
             Dim lpDstPointf As PointF
 
@@ -116,7 +116,7 @@ Partial Public NotInheritable Class TorreZoImaging
         resetStatus()
         Dim lpPen As IntPtr
         Dim GraphicsContext As IntPtr
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) = True Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) = True Then
             Dim lpDstPointf As PointF
             m_Stat = TorreZoBitmapManager.GetImageGraphicsContext(ImageID, GraphicsContext, PixelFormat.Undefined, False)
             If m_Stat = TorreZoStatus.OK Then
@@ -178,7 +178,7 @@ Partial Public NotInheritable Class TorreZoImaging
         m_Stat = TorreZoBitmapManager.LoadFromFile(ImageTexture, TextureFilePath, False, False, True, True, False, DocumentFormat.DocumentFormatUNKNOWN, False, False)
         If m_Stat = TorreZoStatus.OK Then
             'Draw a line using the brush texture
-            m_Stat = DrawLineTextureFromTorreZoImage(ImageID, ImageTexture, SrcLeft, SrcTop, DstLeft, DstTop, PenWidth, AntiAlias)
+            m_Stat = DrawLineTextureFromGdPictureImage(ImageID, ImageTexture, SrcLeft, SrcTop, DstLeft, DstTop, PenWidth, AntiAlias)
             ' Disposed only after drawing has finished with it, and only when loading
             ' succeeded. Disposal does not overwrite the drawing status.
             TorreZoBitmapManager.DisposeImage(ImageTexture)
@@ -197,7 +197,7 @@ Partial Public NotInheritable Class TorreZoImaging
     ''' <param name="PenWidth">Width of the line to be drawn.</param>
     ''' <param name="AntiAlias">Boolean value that indicates whether to draw with antialiasing or not.</param>
     ''' <returns>If the method succeeds, the return code is TorreZoStatus.OK.</returns>
-    Public Function DrawLineTextureFromTorreZoImage(ByVal ImageID As Integer, ByVal ImageTexture As Integer, ByVal SrcLeft As Integer, ByVal SrcTop As Integer, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal PenWidth As Integer, ByVal AntiAlias As Boolean) As TorreZoStatus
+    Public Function DrawLineTextureFromGdPictureImage(ByVal ImageID As Integer, ByVal ImageTexture As Integer, ByVal SrcLeft As Integer, ByVal SrcTop As Integer, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal PenWidth As Integer, ByVal AntiAlias As Boolean) As TorreZoStatus
         ' No IsValidTorreZoImage check is made here. An invalid ImageID is reported through
         ' the status of GetImageGraphicsContext. The ImageTexture image stays owned by the
         ' caller; only the brush built from it is deleted.
@@ -247,7 +247,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Overloads Function DrawRotatedText(ByVal ImageID As Integer, ByVal Angle As Single, ByVal Text As String, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal FontSize As Single, ByVal FontStyle As FontStyle, ByVal TextColor As Color, ByVal FontName As String, ByVal AntiAlias As Boolean) As TorreZoStatus
         resetStatus()
         Dim FillBrush, GraphicsContext, Font, hFontFamily, hFormat As IntPtr
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) = True Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) = True Then
             ' Len returns 0 for a Nothing string, so a Nothing Text does not throw here.
             Dim TextLength As Integer = Len(Text)
             m_Stat = TorreZoBitmapManager.CreateFontFamilyFromName(FontName, 0, hFontFamily)
@@ -334,7 +334,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function DrawRotatedTextBackColor(ByVal ImageID As Integer, ByVal Angle As Single, ByVal Text As String, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal FontSize As Single, ByVal FontStyle As FontStyle, ByVal TextColor As Color, ByVal BackColor As Color, ByVal FontName As String, ByVal AntiAlias As Boolean) As TorreZoStatus
         resetStatus()
         Dim FillBrush, BackFillBrush, GraphicsContext, Font, hFontFamily, hFormat As IntPtr
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) = True Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) = True Then
             Dim TextLength As Integer = Len(Text)
             m_Stat = TorreZoBitmapManager.CreateFontFamilyFromName(FontName, 0, hFontFamily)
 
@@ -435,7 +435,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function DrawText(ByVal ImageID As Integer, ByVal Text As String, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal FontSize As Single, ByVal FontStyle As FontStyle, ByVal TextColor As Color, ByVal FontName As String, ByVal AntiAlias As Boolean) As TorreZoStatus
         resetStatus()
         Dim FillBrush, GraphicsContext, Font, hFontFamily, hFormat As IntPtr
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) = True Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) = True Then
             Dim TextLength As Integer = Len(Text)
             m_Stat = TorreZoBitmapManager.CreateFontFamilyFromName(FontName, 0, hFontFamily)
             If m_Stat = TorreZoStatus.OK Then
@@ -493,7 +493,7 @@ Partial Public NotInheritable Class TorreZoImaging
         ' Rect is measured from origin 0,0 with zero size, so the text is not wrapped and the
         ' bounds start at the origin.
         Dim Rect, BoundRect As RECTF
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) = True Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) = True Then
             Dim TextLength As Integer = Len(Text)
             m_Stat = TorreZoBitmapManager.CreateFontFamilyFromName(FontName, 0, hFontFamily)
             If m_Stat = TorreZoStatus.OK Then
@@ -539,7 +539,7 @@ Partial Public NotInheritable Class TorreZoImaging
         resetStatus()
         Dim Font, GraphicsContext, hFontFamily, hFormat As IntPtr
         Dim Rect, BoundRect As RECTF
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) = True Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) = True Then
             Dim TextLength As Integer = Len(Text)
             m_Stat = TorreZoBitmapManager.CreateFontFamilyFromName(FontName, 0, hFontFamily)
             If m_Stat = TorreZoStatus.OK Then
@@ -606,7 +606,7 @@ Partial Public NotInheritable Class TorreZoImaging
     Public Function DrawTextBackColor(ByVal ImageID As Integer, ByVal Text As String, ByVal DstLeft As Integer, ByVal DstTop As Integer, ByVal FontSize As Single, ByVal FontStyle As FontStyle, ByVal TextColor As Color, ByVal BackColor As Color, ByVal FontName As String, ByVal AntiAlias As Boolean) As TorreZoStatus
         resetStatus()
         Dim FillBrush, BackFillBrush, GraphicsContext, Font, hFontFamily, hFormat As IntPtr
-        If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) = True Then
+        If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) = True Then
             Dim TextLength As Integer = Len(Text)
             m_Stat = TorreZoBitmapManager.CreateFontFamilyFromName(FontName, 0, hFontFamily)
             If m_Stat = TorreZoStatus.OK Then

@@ -1,9 +1,7 @@
 Imports System.Drawing.Imaging
 
-Partial Public NotInheritable Class TorreZoImaging
+Partial Public NotInheritable Class GdPictureImaging
     Friend m_Stat As TorreZoStatus
-    Private m_Filters As cFilters
-    Private m_RectFilter As RECT
 
 #Region "RGB Components (requires license for Image Processing ImageProcEx)"
 
@@ -15,13 +13,13 @@ Partial Public NotInheritable Class TorreZoImaging
     Function KeepBlueComponent(ByVal ImageID As Integer) As TorreZoStatus
         resetStatus()
         Dim filterEffect As Matrix3x3xFilter
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             ' SetRectFilter runs before ApplyFilter, which receives the shared m_RectFilter field
             ' as its region.
             SetRectFilter(ImageID)
             ' filterEffect is declared but never assigned, so ApplyFilter receives a default
             ' Matrix3x3xFilter.
-            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.TorreZoFilter.FilterKeepBlue, _
+            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.FilterKeepBlue, _
                                 ImageID, 0, m_RectFilter, filterEffect, 0, 0.5, 1, 0, 0, 0, 0)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -37,9 +35,9 @@ Partial Public NotInheritable Class TorreZoImaging
     Function RemoveRedComponent(ByVal ImageID As Integer) As TorreZoStatus
         resetStatus()
         Dim filterEffect As Matrix3x3xFilter
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             SetRectFilter(ImageID)
-            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.TorreZoFilter.FilterRemoveRed, _
+            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.FilterRemoveRed, _
                                 ImageID, 0, m_RectFilter, filterEffect, 0, 0.5, 1, 0, 0, 0, 0)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -55,9 +53,9 @@ Partial Public NotInheritable Class TorreZoImaging
     Function RemoveGreenComponent(ByVal ImageID As Integer) As TorreZoStatus
         resetStatus()
         Dim filterEffect As Matrix3x3xFilter
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             SetRectFilter(ImageID)
-            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.TorreZoFilter.FilterRemoveGreen, _
+            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.FilterRemoveGreen, _
                                 ImageID, 0, m_RectFilter, filterEffect, 0, 0.5, 1, 0, 0, 0, 0)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -73,9 +71,9 @@ Partial Public NotInheritable Class TorreZoImaging
     Function RemoveBlueComponent(ByVal ImageID As Integer) As TorreZoStatus
         resetStatus()
         Dim filterEffect As Matrix3x3xFilter
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             SetRectFilter(ImageID)
-            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.TorreZoFilter.FilterRemoveBlue, _
+            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.FilterRemoveBlue, _
                                 ImageID, 0, m_RectFilter, filterEffect, 0, 0.5, 1, 0, 0, 0, 0)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -92,11 +90,11 @@ Partial Public NotInheritable Class TorreZoImaging
     Function ScaleBlueComponent(ByVal ImageID As Integer, ByVal Factor As Single) As TorreZoStatus
         resetStatus()
         Dim filterEffect As Matrix3x3xFilter
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             SetRectFilter(ImageID)
             ' Factor is passed in the slot that the keep, remove and swap filters fill with 0 or a
             ' selector number.
-            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.TorreZoFilter.FilterScaleBlue, _
+            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.FilterScaleBlue, _
                                 ImageID, Factor, m_RectFilter, filterEffect, 0, 0.5, 1, 0, 0, 0, 0)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -113,9 +111,9 @@ Partial Public NotInheritable Class TorreZoImaging
     Function ScaleGreenComponent(ByVal ImageID As Integer, ByVal Factor As Single) As TorreZoStatus
         resetStatus()
         Dim filterEffect As Matrix3x3xFilter
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             SetRectFilter(ImageID)
-            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.TorreZoFilter.FilterScaleGreen, _
+            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.FilterScaleGreen, _
                                 ImageID, Factor, m_RectFilter, filterEffect, 0, 0.5, 1, 0, 0, 0, 0)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -132,9 +130,9 @@ Partial Public NotInheritable Class TorreZoImaging
     Function ScaleRedComponent(ByVal ImageID As Integer, ByVal Factor As Single) As TorreZoStatus
         resetStatus()
         Dim filterEffect As Matrix3x3xFilter
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             SetRectFilter(ImageID)
-            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.TorreZoFilter.FilterScaleRed, _
+            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.FilterScaleRed, _
                                 ImageID, Factor, m_RectFilter, filterEffect, 0, 0.5, 1, 0, 0, 0, 0)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -150,11 +148,11 @@ Partial Public NotInheritable Class TorreZoImaging
     Function SwapColorsRGBtoBRG(ByVal ImageID As Integer) As TorreZoStatus
         resetStatus()
         Dim filterEffect As Matrix3x3xFilter
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             SetRectFilter(ImageID)
             ' All five swap methods share FilterSwapColorRgb and differ only in this selector: 1
             ' gives BRG, 2 GBR, 3 RBG, 4 BGR and 5 GRB.
-            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.TorreZoFilter.FilterSwapColorRgb, _
+            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.FilterSwapColorRgb, _
                                 ImageID, 1, m_RectFilter, filterEffect, 0, 0.5, 1, 0, 0, 0, 0)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -170,10 +168,10 @@ Partial Public NotInheritable Class TorreZoImaging
     Function SwapColorsRGBtoGBR(ByVal ImageID As Integer) As TorreZoStatus
         resetStatus()
         Dim filterEffect As Matrix3x3xFilter
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             SetRectFilter(ImageID)
             ' Selector 2 gives GBR; see SwapColorsRGBtoBRG for the full mapping.
-            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.TorreZoFilter.FilterSwapColorRgb, _
+            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.FilterSwapColorRgb, _
                                 ImageID, 2, m_RectFilter, filterEffect, 0, 0.5, 1, 0, 0, 0, 0)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -189,10 +187,10 @@ Partial Public NotInheritable Class TorreZoImaging
     Function SwapColorsRGBtoRBG(ByVal ImageID As Integer) As TorreZoStatus
         resetStatus()
         Dim filterEffect As Matrix3x3xFilter
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             SetRectFilter(ImageID)
             ' Selector 3 gives RBG; see SwapColorsRGBtoBRG for the full mapping.
-            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.TorreZoFilter.FilterSwapColorRgb, _
+            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.FilterSwapColorRgb, _
                                 ImageID, 3, m_RectFilter, filterEffect, 0, 0.5, 1, 0, 0, 0, 0)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -208,10 +206,10 @@ Partial Public NotInheritable Class TorreZoImaging
     Function SwapColorsRGBtoBGR(ByVal ImageID As Integer) As TorreZoStatus
         resetStatus()
         Dim filterEffect As Matrix3x3xFilter
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             SetRectFilter(ImageID)
             ' Selector 4 gives BGR; see SwapColorsRGBtoBRG for the full mapping.
-            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.TorreZoFilter.FilterSwapColorRgb, _
+            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.FilterSwapColorRgb, _
                                 ImageID, 4, m_RectFilter, filterEffect, 0, 0.5, 1, 0, 0, 0, 0)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -227,10 +225,10 @@ Partial Public NotInheritable Class TorreZoImaging
     Function SwapColorsRGBtoGRB(ByVal ImageID As Integer) As TorreZoStatus
         resetStatus()
         Dim filterEffect As Matrix3x3xFilter
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             SetRectFilter(ImageID)
             ' Selector 5 gives GRB; see SwapColorsRGBtoBRG for the full mapping.
-            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.TorreZoFilter.FilterSwapColorRgb, _
+            m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.FilterSwapColorRgb, _
                                 ImageID, 5, m_RectFilter, filterEffect, 0, 0.5, 1, 0, 0, 0, 0)
         Else
             m_Stat = TorreZoStatus.InvalidParameter
@@ -258,30 +256,30 @@ Partial Public NotInheritable Class TorreZoImaging
         Dim imagePixelFormat As PixelFormat
         ' The pixel format and dimensions are read before the image ID is validated. The validity
         ' test below decides the returned status.
-        Globals.TorreZoBitmapManager.GetTorreZoImagePixelFormat(ImageID, imagePixelFormat)
+        Globals.GdPictureBitmapManager.GetGdPictureImagePixelFormat(ImageID, imagePixelFormat)
         With lockRect
             .LeftRect = 0
             .Top = 0
             .RightRect = GetWidth(ImageID)
             .Bottom = GetHeight(ImageID)
         End With
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             If IsPixelFormatIndexed(ImageID) Then
                 ' Each following step runs only if the previous one returned OK. m_Stat therefore
                 ' reports the first step that failed, and later steps are skipped.
-                m_Stat = Globals.TorreZoBitmapManager.GetImagePalette(ImageID, basePalette)
+                m_Stat = Globals.GdPictureBitmapManager.GetImagePalette(ImageID, basePalette)
                 If m_Stat = TorreZoStatus.OK Then
                     ' Or adds the Halftone flag while keeping any flags the palette already had,
                     ' such as HasAlpha.
                     basePalette.flags = basePalette.flags Or PaletteFlags.Halftone
-                    m_Stat = Globals.TorreZoBitmapManager.BitmapLockBits(ImageID, lockRect, 1, imagePixelFormat, lockedBits, True)
+                    m_Stat = Globals.GdPictureBitmapManager.BitmapLockBits(ImageID, lockRect, 1, imagePixelFormat, lockedBits, True)
                     If m_Stat = TorreZoStatus.OK Then
-                        m_Stat = Globals.TorreZoBitmapManager.BitmapUnlockBits(ImageID, lockedBits)
+                        m_Stat = Globals.GdPictureBitmapManager.BitmapUnlockBits(ImageID, lockedBits)
                         If m_Stat = TorreZoStatus.OK Then
-                            m_Stat = Globals.TorreZoBitmapManager.SetImagePalette(ImageID, basePalette)
+                            m_Stat = Globals.GdPictureBitmapManager.SetImagePalette(ImageID, basePalette)
                             If m_Stat = TorreZoStatus.OK Then
-                                m_Stat = Globals.TorreZoBitmapManager.BitmapLockBits(ImageID, lockRect, 3, imagePixelFormat, lockedBits, True)
-                                If m_Stat = TorreZoStatus.OK Then m_Stat = Globals.TorreZoBitmapManager.BitmapUnlockBits(ImageID, lockedBits)
+                                m_Stat = Globals.GdPictureBitmapManager.BitmapLockBits(ImageID, lockRect, 3, imagePixelFormat, lockedBits, True)
+                                If m_Stat = TorreZoStatus.OK Then m_Stat = Globals.GdPictureBitmapManager.BitmapUnlockBits(ImageID, lockedBits)
                             End If
                         End If
                     End If
@@ -412,7 +410,7 @@ Partial Public NotInheritable Class TorreZoImaging
         resetStatus()
         Dim i As Integer
         Dim basePalette As ColorPalette
-        m_Stat = Globals.TorreZoBitmapManager.GetImagePalette(ImageID, basePalette)
+        m_Stat = Globals.GdPictureBitmapManager.GetImagePalette(ImageID, basePalette)
         If m_Stat = TorreZoStatus.OK Then
             ' EntriesCount is written only on success; on failure it keeps the caller's value.
             EntriesCount = basePalette.Count
@@ -441,7 +439,7 @@ Partial Public NotInheritable Class TorreZoImaging
         ' PaletteTypeUndefined is returned when the palette cannot be read. On success the palette
         ' flags are returned cast to PaletteType.
         PaletteGetType = PaletteType.PaletteTypeUndefined
-        m_Stat = Globals.TorreZoBitmapManager.GetImagePalette(ImageID, basePalette)
+        m_Stat = Globals.GdPictureBitmapManager.GetImagePalette(ImageID, basePalette)
         If m_Stat = TorreZoStatus.OK Then _
             PaletteGetType = basePalette.flags
     End Function
@@ -457,7 +455,7 @@ Partial Public NotInheritable Class TorreZoImaging
         resetStatus()
         Dim basePalette As ColorPalette
         PaletteGetColorsCount = 0
-        m_Stat = Globals.TorreZoBitmapManager.GetImagePalette(ImageID, basePalette)
+        m_Stat = Globals.GdPictureBitmapManager.GetImagePalette(ImageID, basePalette)
         ' 0 is returned both for an empty palette and for a failed palette read; check m_Stat to
         ' tell them apart.
         If m_Stat = TorreZoStatus.OK Then PaletteGetColorsCount = basePalette.Count
@@ -476,7 +474,7 @@ Partial Public NotInheritable Class TorreZoImaging
         Dim entriesCount As Integer
         Dim basePalette As ColorPalette
         PaletteGetEntry = Nothing
-        m_Stat = Globals.TorreZoBitmapManager.GetImagePalette(ImageID, basePalette)
+        m_Stat = Globals.GdPictureBitmapManager.GetImagePalette(ImageID, basePalette)
         If m_Stat = TorreZoStatus.OK Then
             entriesCount = basePalette.Count
             ' An Entry at or beyond the palette count returns Nothing, the default Color. The
@@ -505,7 +503,7 @@ Partial Public NotInheritable Class TorreZoImaging
         Dim colorsCount As Integer
         Dim i As Integer
         Dim basePalette As New ColorPalette
-        m_Stat = Globals.TorreZoBitmapManager.GetImagePalette(ImageID, basePalette)
+        m_Stat = Globals.GdPictureBitmapManager.GetImagePalette(ImageID, basePalette)
         If m_Stat = TorreZoStatus.OK Then
             colorsCount = basePalette.Count
             ' Both indices must lie below the palette count, otherwise InvalidParameter is
@@ -552,7 +550,7 @@ Partial Public NotInheritable Class TorreZoImaging
             Dim newEntriesCount As Integer = ColorEntries.Length
             ' An empty array or an invalid image skips the write entirely and returns the status
             ' left by resetStatus.
-            If (Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) And newEntriesCount > 0) Then
+            If (Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) And newEntriesCount > 0) Then
                 basePalette.Initialize()
                 basePalette.Count = newEntriesCount
                 isPalleteSemiTransparent = False
@@ -571,7 +569,7 @@ Partial Public NotInheritable Class TorreZoImaging
                 Else
                     basePalette.flags = basePalette.flags Or PaletteFlags.Halftone
                 End If
-                m_Stat = Globals.TorreZoBitmapManager.SetImagePaletteEx(ImageID, basePalette)
+                m_Stat = Globals.GdPictureBitmapManager.SetImagePaletteEx(ImageID, basePalette)
             End If
         Else
             m_Stat = TorreZoStatus.NotIndexedPixelFormat
@@ -834,7 +832,7 @@ Partial Public NotInheritable Class TorreZoImaging
         resetStatus()
         If Not CheckLicenseImageProc(True) Then Return TorreZoStatus.OK
         Dim isImagePaletteGrayscale As Boolean
-        If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
             ' GetSkewAngle resets and sets m_Stat itself, so a detection failure is what this
             ' method reports. In that case the angle is 0 and no rotation happens.
             Dim angle As Single = GetSkewAngle(ImageID, MaxAngleOfResearch, AngleStep, Optimistic)
@@ -850,7 +848,7 @@ Partial Public NotInheritable Class TorreZoImaging
                 ' reconversion below then only has to map the original colours. Grayscale palettes
                 ' keep bicubic and anti-aliasing because blended grays are still gray.
                 If bitDepth = 8 Then
-                    isImagePaletteGrayscale = Globals.TorreZoBitmapManager.HasGrayPalette(ImageID, False)
+                    isImagePaletteGrayscale = Globals.GdPictureBitmapManager.HasGrayPalette(ImageID, False)
                     If Not isImagePaletteGrayscale Then
                         mode = Drawing2D.InterpolationMode.NearestNeighbor
                         smooth = Drawing2D.SmoothingMode.None
@@ -907,7 +905,7 @@ Partial Public NotInheritable Class TorreZoImaging
         ' everything.
         If Not CheckLicenseImageProc(False) Then m_Stat = TorreZoStatus.InvalidLicense
         If m_Stat = TorreZoStatus.OK Then
-            If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+            If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                 Dim pNewImageID As Integer = 0
                 ' Detection works on 1-bit data. Any other depth is first copied to a temporary
                 ' 1-bit image, and a 1-bit source is used directly with pNewImageID left at 0.
@@ -920,14 +918,14 @@ Partial Public NotInheritable Class TorreZoImaging
                 End If
 
                 If m_Stat = TorreZoStatus.OK Then
-                    m_Stat = FiltersLibImports.modFiltersDll.TORREZOFILTERS_GetSkewAngle(GetBits(ImageID), GetWidth(ImageID), _
+                    m_Stat = FiltersLibImports.modFiltersDll.GDPICTUREFILTERS_GetSkewAngle(GetBits(ImageID), GetWidth(ImageID), _
                                                                    GetHeight(ImageID), GetStride(ImageID), _
                                                                    angle, MaxAngleOfResearch, _
                                                                    AngleStep, IIf(Optimistic, 1, 0))
                 End If
                 ' The temporary copy is disposed whether or not detection succeeded. The non-zero
                 ' test keeps a 1-bit source, which was never copied, from being disposed.
-                If Not pNewImageID = 0 Then Globals.TorreZoBitmapManager.DisposeImage(pNewImageID)
+                If Not pNewImageID = 0 Then Globals.GdPictureBitmapManager.DisposeImage(pNewImageID)
             Else
                 m_Stat = TorreZoStatus.InvalidParameter
             End If

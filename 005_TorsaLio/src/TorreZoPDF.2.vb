@@ -3,7 +3,7 @@ Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Runtime.InteropServices
 
-Partial Public NotInheritable Class TorreZoPDF
+Partial Public NotInheritable Class GdPicturePDF
     Implements IDisposable
 
 #Region "Page handling"
@@ -376,11 +376,11 @@ Partial Public NotInheritable Class TorreZoPDF
     ''' <returns>The TorreZo image identifier or 0 on error.</returns>
     ''' <example>This sample shows how to render the current PDF page to a TorreZo image.
     ''' <code>
-    ''' Dim imageID as Integer = NativePDF.RenderPageToTorreZoImage(96, True)
+    ''' Dim imageID as Integer = NativePDF.RenderPageToGdPictureImage(96, True)
     ''' If Not imageID = 0 Then 'No error</code></example>
-    Public Function RenderPageToTorreZoImage(ByVal DPI As Single, ByVal RenderFormFields As Boolean) As Integer
+    Public Function RenderPageToGdPictureImage(ByVal DPI As Single, ByVal RenderFormFields As Boolean) As Integer
         ' This delegates to the PixelFormat overload, so the licence check happens there.
-        Return RenderPageToTorreZoImage(DPI, RenderFormFields, Imaging.PixelFormat.Format32bppPArgb)
+        Return RenderPageToGdPictureImage(DPI, RenderFormFields, Imaging.PixelFormat.Format32bppPArgb)
     End Function
 
     ''' <summary>Renders the current page to a TorreZo image.</summary>
@@ -390,14 +390,14 @@ Partial Public NotInheritable Class TorreZoPDF
     ''' <returns>The TorreZo image identifier or 0 on error.</returns>
     ''' <example>This sample shows how to render the current PDF page to a TorreZo image.
     ''' <code>
-    ''' Dim imageID as Integer = NativePDF.RenderPageToTorreZoImage(96, True, System.Drawing.Imaging.PixelFormat.Format32bppPArgb)
+    ''' Dim imageID as Integer = NativePDF.RenderPageToGdPictureImage(96, True, System.Drawing.Imaging.PixelFormat.Format32bppPArgb)
     ''' If Not imageID = 0 Then 'No error</code></example>
-    Public Function RenderPageToTorreZoImage(ByVal DPI As Single, ByVal RenderFormFields As Boolean, ByVal PixelFormat As Imaging.PixelFormat) As Integer
+    Public Function RenderPageToGdPictureImage(ByVal DPI As Single, ByVal RenderFormFields As Boolean, ByVal PixelFormat As Imaging.PixelFormat) As Integer
         If Not CheckLicensePDF(True, True) Then
             m_Stat = TorreZoStatus.InvalidLicense
             Return 0
         End If
-        Return RenderPageToTorreZoImage_Internal(DPI, RenderFormFields, PixelFormat, False)
+        Return RenderPageToGdPictureImage_Internal(DPI, RenderFormFields, PixelFormat, False)
     End Function
 
     ''' <summary>Renders the current page to a TorreZo image.</summary>
@@ -407,9 +407,9 @@ Partial Public NotInheritable Class TorreZoPDF
     ''' <returns>The TorreZo image identifier or 0 on error.</returns>
     ''' <example>This sample shows how to render the current PDF page to a TorreZo image.
     ''' <code>
-    ''' Dim imageID as Integer = NativePDF.RenderPageToTorreZoImage(96, True, True)
+    ''' Dim imageID as Integer = NativePDF.RenderPageToGdPictureImage(96, True, True)
     ''' If Not imageID = 0 Then 'No error</code></example>
-    Public Function RenderPageToTorreZoImage(ByVal DPI As Single, ByVal RenderFormFields As Boolean, ByVal KeepTransparency As Boolean) As Integer
+    Public Function RenderPageToGdPictureImage(ByVal DPI As Single, ByVal RenderFormFields As Boolean, ByVal KeepTransparency As Boolean) As Integer
         ' The second licence flag is the negation of KeepTransparency. Asking for transparency
         ' gives CheckLicensePDF(True, False), the same check the editing members use. Without
         ' transparency it gives (True, True), like the PixelFormat overload.
@@ -417,7 +417,7 @@ Partial Public NotInheritable Class TorreZoPDF
             m_Stat = TorreZoStatus.InvalidLicense
             Return 0
         End If
-        Return RenderPageToTorreZoImage_Internal(DPI, RenderFormFields, Imaging.PixelFormat.Format32bppPArgb, KeepTransparency)
+        Return RenderPageToGdPictureImage_Internal(DPI, RenderFormFields, Imaging.PixelFormat.Format32bppPArgb, KeepTransparency)
     End Function
 
     ''' <summary>
@@ -425,13 +425,13 @@ Partial Public NotInheritable Class TorreZoPDF
     ''' call CheckLicensePDF itself first. ImageID stays 0 when the document is missing or
     ''' encrypted, which matches the error value the public overloads document.
     ''' </summary>
-    Friend Function RenderPageToTorreZoImage_Internal(ByVal DPI As Single, ByVal RenderFormFields As Boolean, ByVal PF As Imaging.PixelFormat, ByVal KeepTransparency As Boolean) As Integer
+    Friend Function RenderPageToGdPictureImage_Internal(ByVal DPI As Single, ByVal RenderFormFields As Boolean, ByVal PF As Imaging.PixelFormat, ByVal KeepTransparency As Boolean) As Integer
         Dim ImageID As Integer = 0
         If HasNativePDF() Then
             If CheckEncryption() Then
                 ' ImageID is returned as this call leaves it. The call's own return value is not
                 ' kept.
-                GDPDFPLUGRenderPageToTorreZoImage(ImageID, 1, DPI, True, RenderFormFields, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, PF, False, Nothing, KeepTransparency)
+                GDPDFPLUGRenderPageToGdPictureImage(ImageID, 1, DPI, True, RenderFormFields, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, PF, False, Nothing, KeepTransparency)
             Else
                 m_Stat = TorreZoStatus.PdfDocumentMustBeUnencrypted
             End If
@@ -447,11 +447,11 @@ Partial Public NotInheritable Class TorreZoPDF
     ''' <returns>The TorreZo image identifier or 0 on error.</returns>
     ''' <example>This sample shows how to render the current PDF page to a TorreZo image.
     ''' <code>
-    ''' Dim imageID as Integer = NativePDF.RenderPageToTorreZoImageEx(96, True)
+    ''' Dim imageID as Integer = NativePDF.RenderPageToGdPictureImageEx(96, True)
     ''' If Not imageID = 0 Then 'No error</code></example>
-    Public Function RenderPageToTorreZoImageEx(ByVal DPI As Single, ByVal RenderFormFields As Boolean) As Int32
+    Public Function RenderPageToGdPictureImageEx(ByVal DPI As Single, ByVal RenderFormFields As Boolean) As Int32
         ' This delegates to the PixelFormat overload, which performs the licence check.
-        Return RenderPageToTorreZoImageEx(DPI, RenderFormFields, Imaging.PixelFormat.Format32bppPArgb)
+        Return RenderPageToGdPictureImageEx(DPI, RenderFormFields, Imaging.PixelFormat.Format32bppPArgb)
     End Function
 
     ''' <summary>Renders the current page to a TorreZo image using the maximum size authorized by the dimensions in parameters.</summary>
@@ -461,9 +461,9 @@ Partial Public NotInheritable Class TorreZoPDF
     ''' <returns>The TorreZo image identifier or 0 on error.</returns>
     ''' <example>This sample shows how to render the current PDF page to a TorreZo image.
     ''' <code>
-    ''' Dim imageID as Integer = NativePDF.RenderPageToTorreZoImageEx(96, True, System.Drawing.Imaging.PixelFormat.Format32bppPArgb)
+    ''' Dim imageID as Integer = NativePDF.RenderPageToGdPictureImageEx(96, True, System.Drawing.Imaging.PixelFormat.Format32bppPArgb)
     ''' If Not imageID = 0 Then 'No error</code></example>
-    Public Function RenderPageToTorreZoImageEx(ByVal DPI As Single, ByVal RenderFormFields As Boolean, ByVal PixelFormat As PixelFormat) As Int32
+    Public Function RenderPageToGdPictureImageEx(ByVal DPI As Single, ByVal RenderFormFields As Boolean, ByVal PixelFormat As PixelFormat) As Int32
         If Not CheckLicensePDF(True, False) Then
             m_Stat = TorreZoStatus.InvalidLicense
             Return 0
@@ -473,7 +473,7 @@ Partial Public NotInheritable Class TorreZoPDF
             If CheckEncryption() Then
                 ' Unlike the non-Ex path, this overload keeps the render call's return value as
                 ' the status.
-                m_Stat = GDPDFPLUGRenderPageToTorreZoImageEx(ImageID, False, 1, DPI, True, RenderFormFields, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, PixelFormat, False)
+                m_Stat = GDPDFPLUGRenderPageToGdPictureImageEx(ImageID, False, 1, DPI, True, RenderFormFields, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, PixelFormat, False)
             Else
                 m_Stat = TorreZoStatus.PdfDocumentMustBeUnencrypted
             End If
@@ -511,15 +511,15 @@ Partial Public NotInheritable Class TorreZoPDF
 
                     Dim ImgID As Int32
 
-                    GDPDFPLUGRenderPageToTorreZoImage(ImgID, CSng(ZoomF), 96, True, True, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, Imaging.PixelFormat.Format32bppPArgb, False, Nothing, True)
+                    GDPDFPLUGRenderPageToGdPictureImage(ImgID, CSng(ZoomF), 96, True, True, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, Imaging.PixelFormat.Format32bppPArgb, False, Nothing, True)
                     ' The success of the render is judged from m_Stat, not from a return value.
                     ' GetCurrentPage has just set m_Stat to OK.
                     If m_Stat = TorreZoStatus.OK Then
-                        m_Stat = Globals.TorreZoBitmapManager.CreateThumbnailHQ(ImgID, thumb, Width, Height, BackColor, False, Nothing)
+                        m_Stat = Globals.GdPictureBitmapManager.CreateThumbnailHQ(ImgID, thumb, Width, Height, BackColor, False, Nothing)
                         ' The full render is only an intermediate and is released once the
                         ' thumbnail exists. The thumbnail itself is not disposed here; its
                         ' identifier passes to the caller.
-                        Globals.TorreZoBitmapManager.DisposeImage(ImgID)
+                        Globals.GdPictureBitmapManager.DisposeImage(ImgID)
                     End If
                 End If
             Else
@@ -963,10 +963,10 @@ Partial Public NotInheritable Class TorreZoPDF
     ''' the color of the black pixels (ARGB : 0,0,0,0).</param>
     ''' <param name="DrawImage">Whether the image should be drawed on a new PDF page.</param>
     ''' <returns>The resource name of the image.</returns>
-    Public Function AddImageFromTorreZoImage(ByVal ImageID As Int32, ByVal ImageMask As Boolean, ByVal DrawImage As Boolean) As String
+    Public Function AddImageFromGdPictureImage(ByVal ImageID As Int32, ByVal ImageMask As Boolean, ByVal DrawImage As Boolean) As String
         ' An ImageID that the bitmap manager cannot resolve gives Nothing here, which
         ' AddImageFromBitmap reports as InvalidParameter.
-        Return AddImageFromBitmap(Globals.TorreZoBitmapManager.GetGdiplusBitmap(ImageID), ImageMask, DrawImage)
+        Return AddImageFromBitmap(Globals.GdPictureBitmapManager.GetGdiplusBitmap(ImageID), ImageMask, DrawImage)
     End Function
 
     ''' <summary>Adds a System.Drawing.Bitmap image on the current page.</summary>
@@ -1010,13 +1010,13 @@ Partial Public NotInheritable Class TorreZoPDF
                         End If
 
                         ' The caller's unit mode and origin are saved here and restored below, so
-                        ' the temporary switch to points and a top-left origin does not carry over
+                        ' the temporary switch to inches (x and y are inches) and a top-left origin does not carry over
                         ' into later drawing calls. The restore runs whether DrawImage succeeds or
                         ' not. An exception between the two would skip it.
                         Dim Unit As Internal.PDF.PdfUnitMode = m_NativePDF.GetUnits()
                         Dim Origin As Internal.PDF.PdfOrigin = m_NativePDF.GetOrigin()
 
-                        m_NativePDF.SetUnitMode(Internal.PDF.PdfUnitMode.PdfUnitPoint)
+                        m_NativePDF.SetUnitMode(Internal.PDF.PdfUnitMode.PdfUnitInch)
                         m_NativePDF.Origin(Internal.PDF.PdfOrigin.PdfOriginTopLeft)
                         m_NativePDF.NewPage(x, y)
 
@@ -1090,7 +1090,7 @@ Partial Public NotInheritable Class TorreZoPDF
         Dim ImageName As String = ""
         ' The licence is checked before the bitmap lookup. An ImageID the bitmap manager cannot
         ' resolve gives Nothing, which is reported as InvalidParameter.
-        Dim bitmap As Bitmap = Globals.TorreZoBitmapManager.GetGdiplusBitmap(ImageID)
+        Dim bitmap As Bitmap = Globals.GdPictureBitmapManager.GetGdiplusBitmap(ImageID)
         If Not bitmap Is Nothing Then
             If HasNativePDF() Then
                 If CheckEncryption() Then

@@ -4,7 +4,7 @@ Option Explicit On
 Imports System.Drawing.Imaging
 Imports System.Drawing
 Imports System.Runtime.InteropServices
-Partial Public NotInheritable Class TorreZoPDF
+Partial Public NotInheritable Class GdPicturePDF
     Implements IDisposable
     ''' <summary>
     ''' ImageIdx is passed to the native object unchanged and is 0-based, unlike ExtractPageImage,
@@ -80,7 +80,7 @@ Partial Public NotInheritable Class TorreZoPDF
                     ' native object uses. An ImageNo outside 1 to the image count returns 0.
                     m_Stat = m_NativePDF.GetImage(ImageNo - 1, dataPFNative, bits, width, height, bitsStride, ncolors, pal)
                     If m_Stat = TorreZoStatus.OK Then
-                        m_Stat = Globals.TorreZoBitmapManager.CreateBitmapFromScan0(width, height, 0, dataPFNative, IntPtr.Zero, ExtractPageImage, True)
+                        m_Stat = Globals.GdPictureBitmapManager.CreateBitmapFromScan0(width, height, 0, dataPFNative, IntPtr.Zero, ExtractPageImage, True)
 
                         If m_Stat = TorreZoStatus.OK Then
                             ' The array is pinned so its address stays fixed while raw memory
@@ -90,8 +90,8 @@ Partial Public NotInheritable Class TorreZoPDF
                             Dim dataPointer As IntPtr = dataHandle.AddrOfPinnedObject
                             Dim scan0Pointer As IntPtr
                             Dim spFixedStride As Integer
-                            Globals.TorreZoBitmapManager.GetImageStride(ExtractPageImage, spFixedStride)
-                            Globals.TorreZoBitmapManager.GetScan0(ExtractPageImage, scan0Pointer, False)
+                            Globals.GdPictureBitmapManager.GetImageStride(ExtractPageImage, spFixedStride)
+                            Globals.GdPictureBitmapManager.GetScan0(ExtractPageImage, scan0Pointer, False)
                             'copy line by line
                             Dim yc As Integer
                             For yc = 0 To height - 1
@@ -124,15 +124,15 @@ Partial Public NotInheritable Class TorreZoPDF
                                     palColor.Entries(ci).Green = pal(ci * 4 + 2)
                                     palColor.Entries(ci).Blue = pal(ci * 4 + 3)
                                 Next ci
-                                Globals.TorreZoBitmapManager.SetImagePaletteARGB(ExtractPageImage, palColor)
+                                Globals.GdPictureBitmapManager.SetImagePaletteARGB(ExtractPageImage, palColor)
                             End If
 
-                            m_Stat = Globals.TorreZoBitmapManager.ForcePhotometricZero(ExtractPageImage)
+                            m_Stat = Globals.GdPictureBitmapManager.ForcePhotometricZero(ExtractPageImage)
                             Dim resX As Single
                             Dim resY As Single
                             ' The resolution is read with the same 0-based index as the image.
                             m_NativePDF.GetImageResolution(ImageNo - 1, resX, resY)
-                            Globals.TorreZoBitmapManager.SetResolution(ExtractPageImage, resX, resY, False)
+                            Globals.GdPictureBitmapManager.SetResolution(ExtractPageImage, resX, resY, False)
                         End If
                     End If
                 End If
@@ -295,7 +295,7 @@ Partial Public NotInheritable Class TorreZoPDF
                         If c = 1 And m_Stat = TorreZoStatus.OK Then
                             If GetPageImageMaskMode(0) = PdfImageMaskType.MaskTypeNone Then
                                 ImageID = ExtractPageImage(1)
-                                If m_Stat = TorreZoStatus.OK AndAlso Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+                                If m_Stat = TorreZoStatus.OK AndAlso Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
 
                                     ' The unit mode is switched to 0 only while the page size and
                                     ' image corners are read, so both are in the same units. It is
@@ -355,7 +355,7 @@ Partial Public NotInheritable Class TorreZoPDF
 
                                                         If AutoRotate Then
                                                             'the page is in landscape mode but the image has been turned when digitized. Rotate it to get it portrait.
-                                                            m_Stat = Globals.TorreZoBitmapManager.Rotate(ImageID, RotateFlipType.Rotate270FlipNone, False)
+                                                            m_Stat = Globals.GdPictureBitmapManager.Rotate(ImageID, RotateFlipType.Rotate270FlipNone, False)
                                                             ' When rotation fails the result stays False, so the
                                                             ' image is disposed below.
                                                             If m_Stat = TorreZoStatus.OK Then
@@ -390,7 +390,7 @@ Partial Public NotInheritable Class TorreZoPDF
         ' is not OK, whatever put the handle there, so the caller receives a live image only
         ' together with a True result.
         If Not (m_Stat = TorreZoStatus.OK Or ImageID = 0) Or (ImageID <> 0 And Not IsPageImage_Internal) Then
-            Globals.TorreZoBitmapManager.DisposeImage(ImageID)
+            Globals.GdPictureBitmapManager.DisposeImage(ImageID)
             ImageID = 0
         End If
     End Function

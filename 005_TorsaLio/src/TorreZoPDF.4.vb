@@ -2,7 +2,7 @@ Imports System.Drawing.Drawing2D
 Imports System.IO
 Imports System.Runtime.InteropServices
 
-Partial Public NotInheritable Class TorreZoPDF
+Partial Public NotInheritable Class GdPicturePDF
     Implements IDisposable
 
     ''' <summary>

@@ -6,7 +6,7 @@ Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.Runtime.InteropServices
 Imports System.Security.Cryptography.X509Certificates
-Partial Public NotInheritable Class TorreZoPDF
+Partial Public NotInheritable Class GdPicturePDF
     Implements IDisposable
     ''' <summary>
     ''' Declared WithEvents so that handlers elsewhere in this partial class can receive events from
@@ -338,7 +338,7 @@ Partial Public NotInheritable Class TorreZoPDF
     Public Sub PrintSetOrientation(ByVal Orientation As PrinterOrientation)
         ' Values outside Portrait..Landscape are ignored silently, and the previous orientation
         ' stays in effect.
-        If Orientation >= Global.TorsaLio.PrinterOrientation.Portrait And Orientation <= Global.TorsaLio.PrinterOrientation.Landscape Then
+        If Orientation >= Global.TorsaLio.PrinterOrientation.PrinterOrientationPortrait And Orientation <= Global.TorsaLio.PrinterOrientation.PrinterOrientationLandscape Then
             m_Printer.SetOrientation(Orientation)
         End If
     End Sub
@@ -505,8 +505,8 @@ Partial Public NotInheritable Class TorreZoPDF
     ''' </summary>
     ''' <param name="ImageAlignment">A PrintAlignment Enumeration Value</param>
     Public Sub PrintSetAlignment(ByVal ImageAlignment As PrintAlignment)
-        ' Values outside NearTopLeft..FarBottomRight are ignored, and the current alignment stays.
-        If ImageAlignment >= Global.TorsaLio.PrintAlignment.NearTopLeft And ImageAlignment <= Global.TorsaLio.PrintAlignment.FarBottomRight Then
+        ' Values outside MiddleLeft..BottomCenter (the first and last values) are ignored, and the current alignment stays.
+        If ImageAlignment >= Global.TorsaLio.PrintAlignment.PrintAlignmentMiddleLeft And ImageAlignment <= Global.TorsaLio.PrintAlignment.PrintAlignmentBottomCenter Then
             m_Printer.ImageAlignment = ImageAlignment
         End If
     End Sub
@@ -795,7 +795,7 @@ Partial Public NotInheritable Class TorreZoPDF
     ''' after creation, the image is disposed and ImageID is set to 0, so the caller never gets a
     ''' partial image.
     ''' </summary>
-    Friend Function GDPDFPLUGRenderPageToTorreZoImage(ByRef ImageID As Integer, ByVal ZOOM As Double, _
+    Friend Function GDPDFPLUGRenderPageToGdPictureImage(ByRef ImageID As Integer, ByVal ZOOM As Double, _
                                                ByVal Res As Single, ByVal SilentMode As Boolean, _
                                                ByVal RenderFormFields As Boolean, ByVal Rotation As System.Drawing.RotateFlipType, _
                                                ByVal DestDev As TorreZoPDFGlobals.PdfRasterDestinationDev, ByVal OffsetX As Integer, _
@@ -830,9 +830,9 @@ Partial Public NotInheritable Class TorreZoPDF
             ' Rendering always targets a 32-bit alpha bitmap. Any other requested format is
             ' rendered as premultiplied ARGB first and converted afterwards.
             If PF <> Imaging.PixelFormat.Format32bppPArgb And PF <> Imaging.PixelFormat.Format32bppArgb Then
-                m_Stat = Globals.TorreZoBitmapManager.CreateBitmapFromScan0(CInt(lWidth), CInt(lHeight), 0, Imaging.PixelFormat.Format32bppPArgb, lpBits, ImageID, False)
+                m_Stat = Globals.GdPictureBitmapManager.CreateBitmapFromScan0(CInt(lWidth), CInt(lHeight), 0, Imaging.PixelFormat.Format32bppPArgb, lpBits, ImageID, False)
             Else
-                m_Stat = Globals.TorreZoBitmapManager.CreateBitmapFromScan0(CInt(lWidth), CInt(lHeight), 0, PF, lpBits, ImageID, False)
+                m_Stat = Globals.GdPictureBitmapManager.CreateBitmapFromScan0(CInt(lWidth), CInt(lHeight), 0, PF, lpBits, ImageID, False)
             End If
 
             If m_Stat = TorreZoStatus.OK Then
@@ -841,7 +841,7 @@ Partial Public NotInheritable Class TorreZoPDF
                 m_NativePDF.SetOffsetX(OffsetX)
                 m_NativePDF.SetOffsetY(OffsetY)
                 m_NativePDF.SetRenderingMode(DestDev)
-                oBitmap = Globals.TorreZoBitmapManager.GetGdiplusBitmap(ImageID)
+                oBitmap = Globals.GdPictureBitmapManager.GetGdiplusBitmap(ImageID)
                 ' The same rotation conversion is used here as for sizing, so the rotated output
                 ' matches the width and height the bitmap was allocated with.
                 m_Stat = m_NativePDF.RasterizeToBitmap(Res, oBitmap, CInt(lWidth), CInt(lHeight), TorreZoPDFGlobals.GDPDFPLUGToPDFRotation(Rotation), RenderFormFields, keepTransparency)
@@ -859,7 +859,7 @@ Partial Public NotInheritable Class TorreZoPDF
                         ' caller's manager is left alive.
                         If Annots Is Nothing Then
                             Annots = New AnnotationManager
-                            Annots.InitFromTorreZoPDF(Me)
+                            Annots.InitFromGdPicturePDF(Me)
                             oWasCreated = True
                         End If
                         ' The canvas state is saved and restored around rendering, so a
@@ -907,9 +907,9 @@ Partial Public NotInheritable Class TorreZoPDF
             If m_Stat = TorreZoStatus.OK Then
                 ' Stores the effective resolution, including zoom, so the image's DPI matches how
                 ' it was rendered.
-                Globals.TorreZoBitmapManager.SetResolution(ImageID, Res, Res, False)
+                Globals.GdPictureBitmapManager.SetResolution(ImageID, Res, Res, False)
             ElseIf ImageID <> 0 Then
-                Globals.TorreZoBitmapManager.DisposeImage(ImageID)
+                Globals.GdPictureBitmapManager.DisposeImage(ImageID)
                 ImageID = 0
             End If
         Else
@@ -917,7 +917,7 @@ Partial Public NotInheritable Class TorreZoPDF
         End If
         Return m_Stat
     End Function
-    Friend Function GDPDFPLUGRenderPageToTorreZoImageEx(ByRef ImageID As Integer, ByRef RasterOP As Boolean, ByVal ZOOM As Double, _
+    Friend Function GDPDFPLUGRenderPageToGdPictureImageEx(ByRef ImageID As Integer, ByRef RasterOP As Boolean, ByVal ZOOM As Double, _
                                                    ByVal Res As Single, ByVal SilentMode As Boolean, ByVal RenderFormFields As Boolean, _
                                                    ByVal Rotation As System.Drawing.RotateFlipType, ByVal DestDev As TorreZoPDFGlobals.PdfRasterDestinationDev, _
                                                    ByVal OffsetX As Integer, ByVal OffsetY As Integer, ByVal PF As System.Drawing.Imaging.PixelFormat, ByVal keepTransparency As Boolean) As TorreZoStatus
@@ -930,7 +930,7 @@ Partial Public NotInheritable Class TorreZoPDF
         isImage = IsPageImage_Internal(ImageID, True)
         If isImage = False Then
             ' This path never burns annotations: it passes False and no manager.
-            GDPDFPLUGRenderPageToTorreZoImage(ImageID, ZOOM, Res, SilentMode, RenderFormFields, Rotation, DestDev, OffsetX, OffsetY, PF, False, Nothing, keepTransparency)
+            GDPDFPLUGRenderPageToGdPictureImage(ImageID, ZOOM, Res, SilentMode, RenderFormFields, Rotation, DestDev, OffsetX, OffsetY, PF, False, Nothing, keepTransparency)
         End If
         Return iStat
     End Function

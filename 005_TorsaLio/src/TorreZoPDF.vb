@@ -14,7 +14,7 @@ Imports TorsaLio.Internal.Stream
 
 #End Region
 
-Partial Public NotInheritable Class TorreZoPDF
+Partial Public NotInheritable Class GdPicturePDF
     Implements IDisposable
 
     ''' <summary>

@@ -147,16 +147,16 @@ Friend NotInheritable Class cBarcodeDMReader
             'check scanner unlocking
             If CheckLicenseDataMatrixBarcodeReader() Then
                 'check that the image handle is valid
-                If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+                If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                     Dim bitdepth As Integer
-                    Globals.TorreZoBitmapManager.GetBitDepth(ImageID, bitdepth)
+                    Globals.GdPictureBitmapManager.GetBitDepth(ImageID, bitdepth)
                     Dim resolution As Single
-                    Globals.TorreZoBitmapManager.GetHorizontalResolution(ImageID, resolution)
+                    Globals.GdPictureBitmapManager.GetHorizontalResolution(ImageID, resolution)
 
                     Dim Height As Integer
                     Dim Width As Integer
-                    Globals.TorreZoBitmapManager.GetHeight(ImageID, Height)
-                    Globals.TorreZoBitmapManager.GetWidth(ImageID, Width)
+                    Globals.GdPictureBitmapManager.GetHeight(ImageID, Height)
+                    Globals.GdPictureBitmapManager.GetWidth(ImageID, Width)
 
                     ' The image is enlarged by 3 below 75 dpi horizontal resolution, otherwise by
                     ' 2. For example, a 1000 by 800 region at 72 dpi becomes 3000 by 2400.
@@ -180,14 +180,14 @@ Friend NotInheritable Class cBarcodeDMReader
                         End If
                         ' The depth is re-read because the resized image is 24-bit, so the 1-bit
                         ' conversion always runs after scaling.
-                        Globals.TorreZoBitmapManager.GetBitDepth(ImageID, bitdepth)
+                        Globals.GdPictureBitmapManager.GetBitDepth(ImageID, bitdepth)
                     Else
                         If Not (ROI.Top = 0 And ROI.LeftRect = 0 And ROI.RightRect = Width And ROI.Bottom = Height) Then
                             'crop
                             Dim ny As Integer
                             Dim pfYS As Drawing.Imaging.PixelFormat
-                            Globals.TorreZoBitmapManager.GetTorreZoImagePixelFormat(ImageID, pfYS)
-                            st = Globals.TorreZoBitmapManager.CloneBitmapAreaI(ROI.LeftRect, ROI.Top, ROI.RightRect, ROI.Bottom, pfYS, ImageID, ny)
+                            Globals.GdPictureBitmapManager.GetGdPictureImagePixelFormat(ImageID, pfYS)
+                            st = Globals.GdPictureBitmapManager.CloneBitmapAreaI(ROI.LeftRect, ROI.Top, ROI.RightRect, ROI.Bottom, pfYS, ImageID, ny)
                             bConvert = True
                             ImageID = ny
                         End If
@@ -201,19 +201,19 @@ Friend NotInheritable Class cBarcodeDMReader
                             ' The image is first normalised to 24-bit in a new image. Above 8 bits
                             ' per pixel it then goes through ConvertTo1BppAT, otherwise through
                             ' ConvertTo1Bpp with 128.
-                            st = Globals.TorreZoBitmapManager.ConvertPixelFormat(ImageID, Drawing.Imaging.PixelFormat.Format24bppRgb, True, nReserved, True, False)
+                            st = Globals.GdPictureBitmapManager.ConvertPixelFormat(ImageID, Drawing.Imaging.PixelFormat.Format24bppRgb, True, nReserved, True, False)
                             If st = TorreZoStatus.OK Then
                                 If bitdepth > 8 Then st = xFx.ConvertTo1BppAT(nReserved) Else st = xFx.ConvertTo1Bpp(nReserved, 128)
                                 ' nReserved is taken over even when the 1-bit step failed, so
                                 ' _Return still frees it.
-                                If bConvert Then Globals.TorreZoBitmapManager.DisposeImage(ImageID)
+                                If bConvert Then Globals.GdPictureBitmapManager.DisposeImage(ImageID)
                                 ImageID = nReserved
                                 bConvert = True
                             End If
                         End If
                         If st = TorreZoStatus.OK Then
                             Dim PtrDibObject As IntPtr = New IntPtr(0)
-                            st = Globals.TorreZoBitmapManager.DibFromTorreZoImage(ImageID, PtrDibObject)
+                            st = Globals.GdPictureBitmapManager.DibFromGdPictureImage(ImageID, PtrDibObject)
                             If st = TorreZoStatus.OK Then
                                 'init scanner
                                 BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_SetDibSource(m_Scanner, PtrDibObject)
@@ -223,7 +223,7 @@ Friend NotInheritable Class cBarcodeDMReader
                                     ' InitScanner.
                                     BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_ScanBar(m_Scanner)
                                 Catch ex As Exception
-                                    st = modHelper.ToTorreZoStatus(ex)
+                                    st = modHelper.ToGdPictureStatus(ex)
                                 End Try
                                 If st = TorreZoStatus.OK Then m_BarcodeCount = BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcodeCount(m_Scanner)
                                 ' The DIB is freed whether or not the scan succeeded.
@@ -251,7 +251,7 @@ Friend NotInheritable Class cBarcodeDMReader
                                             ' median-filtered copy of the processed image is
                                             ' scanned instead.
                                             Dim xFx As New TorreZoImaging
-                                            Dim nClone As Integer = xFx.CreateClonedTorreZoImageI(ImageID)
+                                            Dim nClone As Integer = xFx.CreateClonedGdPictureImageI(ImageID)
                                             If nClone Then
                                                 If xFx.FxMedian(nClone, 1) = TorreZoStatus.OK Then
                                                     st = ReadBarcodes(nClone, ROI, BarcodeDataMatrixReaderScanMode.BestQuality, False, True, ExpectedCount)
@@ -259,7 +259,7 @@ Friend NotInheritable Class cBarcodeDMReader
                                                 ' The nested call disposes only images it creates,
                                                 ' so the clone is released here whatever the pass
                                                 ' returned.
-                                                xFx.ReleaseTorreZoImage(nClone)
+                                                xFx.ReleaseGdPictureImage(nClone)
                                             End If
                                         End If
                                     End If
@@ -279,7 +279,7 @@ Friend NotInheritable Class cBarcodeDMReader
 
 _Return:
         ' Every path, including the early GoTo, ends here, so the working image is freed once.
-        If bConvert Then Globals.TorreZoBitmapManager.DisposeImage(ImageID)
+        If bConvert Then Globals.GdPictureBitmapManager.DisposeImage(ImageID)
 
         Return st
     End Function
@@ -293,20 +293,20 @@ _Return:
         Dim gx As IntPtr
         Dim rect As IntPtr
 
-        st = Globals.TorreZoBitmapManager.CreateBitmapFromScan0(Area.RightRect * m_ScaleFactor, Area.Bottom * m_ScaleFactor, 0, Drawing.Imaging.PixelFormat.Format24bppRgb, rect, nNewImage, False)
+        st = Globals.GdPictureBitmapManager.CreateBitmapFromScan0(Area.RightRect * m_ScaleFactor, Area.Bottom * m_ScaleFactor, 0, Drawing.Imaging.PixelFormat.Format24bppRgb, rect, nNewImage, False)
         If st = TorreZoStatus.OK Then
-            st = Globals.TorreZoBitmapManager.GetImageGraphicsContext(nNewImage, gx, Drawing.Imaging.PixelFormat.Format24bppRgb, False)
+            st = Globals.GdPictureBitmapManager.GetImageGraphicsContext(nNewImage, gx, Drawing.Imaging.PixelFormat.Format24bppRgb, False)
             If st = TorreZoStatus.OK Then
-                Globals.TorreZoBitmapManager.SetInterpolationMode(gx, GdInterpolationMode.InterpolationModeHighQualityBicubic)
-                Globals.TorreZoBitmapManager.SetSmoothingMode(gx, GdSmoothingMode.SmoothingModeNone)
-                Globals.TorreZoBitmapManager.SetCompositingQuality(gx, GdCompositingQuality.CompositingQualityHighSpeed)
+                Globals.GdPictureBitmapManager.SetInterpolationMode(gx, GdInterpolationMode.InterpolationModeHighQualityBicubic)
+                Globals.GdPictureBitmapManager.SetSmoothingMode(gx, GdSmoothingMode.SmoothingModeNone)
+                Globals.GdPictureBitmapManager.SetCompositingQuality(gx, GdCompositingQuality.CompositingQualityHighSpeed)
                 ' Half offset treats pixels as centred squares, so the enlarged image is not
                 ' shifted by half a pixel.
-                Globals.TorreZoBitmapManager.SetPixelOffsetMode(gx, GdPixelOffsetMode.PixelOffsetModeHalf)
-                st = Globals.TorreZoBitmapManager.DrawImageRectRectI(gx, nImage, 0, 0, Area.RightRect * m_ScaleFactor, Area.Bottom * m_ScaleFactor, Area.LeftRect, Area.Top, Area.RightRect, Area.Bottom, TransparencyTransformFlag.Copy, rect)
-                Globals.TorreZoBitmapManager.DeleteGraphics(gx)
+                Globals.GdPictureBitmapManager.SetPixelOffsetMode(gx, GdPixelOffsetMode.PixelOffsetModeHalf)
+                st = Globals.GdPictureBitmapManager.DrawImageRectRectI(gx, nImage, 0, 0, Area.RightRect * m_ScaleFactor, Area.Bottom * m_ScaleFactor, Area.LeftRect, Area.Top, Area.RightRect, Area.Bottom, TransparencyTransformFlag.Copy, rect)
+                Globals.GdPictureBitmapManager.DeleteGraphics(gx)
             Else
-                Globals.TorreZoBitmapManager.DisposeImage(nNewImage)
+                Globals.GdPictureBitmapManager.DisposeImage(nNewImage)
                 nNewImage = 0
             End If
         Else
@@ -315,7 +315,7 @@ _Return:
         ' This catches a failed draw, by which point the graphics context has already been
         ' deleted.
         If nNewImage <> 0 And st <> TorreZoStatus.OK Then
-            Globals.TorreZoBitmapManager.DisposeImage(nNewImage)
+            Globals.GdPictureBitmapManager.DisposeImage(nNewImage)
             nNewImage = 0
         End If
         AreaFastResize = st

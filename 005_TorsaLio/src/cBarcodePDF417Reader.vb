@@ -155,16 +155,16 @@ Friend NotInheritable Class cBarcodePDF417Reader
             'check scanner unlocking
             If CheckLicensePDF417BarcodeReader() Then
                 'check that the image handle is valid
-                If Globals.TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+                If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                     Dim bitdepth As Integer
-                    Globals.TorreZoBitmapManager.GetBitDepth(ImageID, bitdepth)
+                    Globals.GdPictureBitmapManager.GetBitDepth(ImageID, bitdepth)
                     Dim resolution As Single
-                    Globals.TorreZoBitmapManager.GetHorizontalResolution(ImageID, resolution)
+                    Globals.GdPictureBitmapManager.GetHorizontalResolution(ImageID, resolution)
 
                     Dim Height As Integer
                     Dim Width As Integer
-                    Globals.TorreZoBitmapManager.GetHeight(ImageID, Height)
-                    Globals.TorreZoBitmapManager.GetWidth(ImageID, Width)
+                    Globals.GdPictureBitmapManager.GetHeight(ImageID, Height)
+                    Globals.GdPictureBitmapManager.GetWidth(ImageID, Width)
 
                     ' The factor is 3 below 75 dpi and 2 otherwise. For example, a 600 by 400
                     ' region at 300 dpi becomes 1200 by 800.
@@ -186,14 +186,14 @@ Friend NotInheritable Class cBarcodePDF417Reader
                         End If
                         ' The enlarged image is 24-bit, so it always goes through the 1-bit
                         ' conversion.
-                        Globals.TorreZoBitmapManager.GetBitDepth(ImageID, bitdepth)
+                        Globals.GdPictureBitmapManager.GetBitDepth(ImageID, bitdepth)
                     Else
                         If Not (ROI.Top = 0 And ROI.LeftRect = 0 And ROI.RightRect = Width And ROI.Bottom = Height) Then
                             'crop
                             Dim ny As Integer
                             Dim pfYS As Drawing.Imaging.PixelFormat
-                            Globals.TorreZoBitmapManager.GetTorreZoImagePixelFormat(ImageID, pfYS)
-                            st = Globals.TorreZoBitmapManager.CloneBitmapAreaI(ROI.LeftRect, ROI.Top, ROI.RightRect, ROI.Bottom, pfYS, ImageID, ny)
+                            Globals.GdPictureBitmapManager.GetGdPictureImagePixelFormat(ImageID, pfYS)
+                            st = Globals.GdPictureBitmapManager.CloneBitmapAreaI(ROI.LeftRect, ROI.Top, ROI.RightRect, ROI.Bottom, pfYS, ImageID, ny)
                             bConvert = True
                             ImageID = ny
                         End If
@@ -206,19 +206,19 @@ Friend NotInheritable Class cBarcodePDF417Reader
                             Dim nReserved As Integer
                             ' A 24-bit copy is made first. Deeper images then use ConvertTo1BppAT,
                             ' and 8-bit or less use ConvertTo1Bpp with 128.
-                            st = Globals.TorreZoBitmapManager.ConvertPixelFormat(ImageID, Drawing.Imaging.PixelFormat.Format24bppRgb, True, nReserved, True, False)
+                            st = Globals.GdPictureBitmapManager.ConvertPixelFormat(ImageID, Drawing.Imaging.PixelFormat.Format24bppRgb, True, nReserved, True, False)
                             If st = TorreZoStatus.OK Then
                                 If bitdepth > 8 Then st = xFx.ConvertTo1BppAT(nReserved) Else st = xFx.ConvertTo1Bpp(nReserved, 128)
                                 ' The replaced intermediate is disposed. nReserved is adopted even
                                 ' if the 1-bit step failed, so _Return frees it.
-                                If bConvert Then Globals.TorreZoBitmapManager.DisposeImage(ImageID)
+                                If bConvert Then Globals.GdPictureBitmapManager.DisposeImage(ImageID)
                                 ImageID = nReserved
                                 bConvert = True
                             End If
                         End If
                         If st = TorreZoStatus.OK Then
                             Dim PtrDibObject As IntPtr = New IntPtr(0)
-                            st = Globals.TorreZoBitmapManager.DibFromTorreZoImage(ImageID, PtrDibObject)
+                            st = Globals.GdPictureBitmapManager.DibFromGdPictureImage(ImageID, PtrDibObject)
                             If st = TorreZoStatus.OK Then
                                 'init scanner
                                 BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_SetDibSource(m_Scanner, PtrDibObject)
@@ -228,7 +228,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
                                     ' 0 from InitScanner.
                                     BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_ScanBar(m_Scanner)
                                 Catch ex As Exception
-                                    st = modHelper.ToTorreZoStatus(ex)
+                                    st = modHelper.ToGdPictureStatus(ex)
                                 End Try
                                 If st = TorreZoStatus.OK Then m_BarcodeCount = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeCount(m_Scanner)
                                 ' The DIB is released on both success and failure.
@@ -255,14 +255,14 @@ Friend NotInheritable Class cBarcodePDF417Reader
                                             ' median-filtered clone of the processed image is
                                             ' scanned instead.
                                             Dim xFx As New TorreZoImaging
-                                            Dim nClone As Integer = xFx.CreateClonedTorreZoImageI(ImageID)
+                                            Dim nClone As Integer = xFx.CreateClonedGdPictureImageI(ImageID)
                                             If nClone Then
                                                 If xFx.FxMedian(nClone, 1) = TorreZoStatus.OK Then
                                                     st = ReadBarcodes(nClone, ROI, BarcodePDF417ReaderScanMode.BestQuality, False, True, ExpectedCount)
                                                 End If
                                                 ' The clone is released here because the nested call
                                                 ' frees only images it makes.
-                                                xFx.ReleaseTorreZoImage(nClone)
+                                                xFx.ReleaseGdPictureImage(nClone)
                                             End If
                                         End If
                                     End If
@@ -282,7 +282,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
 
 _Return:
         ' All paths, including the GoTo, reach this single disposal.
-        If bConvert Then Globals.TorreZoBitmapManager.DisposeImage(ImageID)
+        If bConvert Then Globals.GdPictureBitmapManager.DisposeImage(ImageID)
 
         Return st
     End Function
@@ -296,19 +296,19 @@ _Return:
         Dim gx As IntPtr
         Dim rect As IntPtr
 
-        st = Globals.TorreZoBitmapManager.CreateBitmapFromScan0(Area.RightRect * m_ScaleFactor, Area.Bottom * m_ScaleFactor, 0, Drawing.Imaging.PixelFormat.Format24bppRgb, rect, nNewImage, False)
+        st = Globals.GdPictureBitmapManager.CreateBitmapFromScan0(Area.RightRect * m_ScaleFactor, Area.Bottom * m_ScaleFactor, 0, Drawing.Imaging.PixelFormat.Format24bppRgb, rect, nNewImage, False)
         If st = TorreZoStatus.OK Then
-            st = Globals.TorreZoBitmapManager.GetImageGraphicsContext(nNewImage, gx, Drawing.Imaging.PixelFormat.Format24bppRgb, False)
+            st = Globals.GdPictureBitmapManager.GetImageGraphicsContext(nNewImage, gx, Drawing.Imaging.PixelFormat.Format24bppRgb, False)
             If st = TorreZoStatus.OK Then
-                Globals.TorreZoBitmapManager.SetInterpolationMode(gx, GdInterpolationMode.InterpolationModeHighQualityBicubic)
-                Globals.TorreZoBitmapManager.SetSmoothingMode(gx, GdSmoothingMode.SmoothingModeNone)
-                Globals.TorreZoBitmapManager.SetCompositingQuality(gx, GdCompositingQuality.CompositingQualityHighSpeed)
+                Globals.GdPictureBitmapManager.SetInterpolationMode(gx, GdInterpolationMode.InterpolationModeHighQualityBicubic)
+                Globals.GdPictureBitmapManager.SetSmoothingMode(gx, GdSmoothingMode.SmoothingModeNone)
+                Globals.GdPictureBitmapManager.SetCompositingQuality(gx, GdCompositingQuality.CompositingQualityHighSpeed)
                 ' Half offset keeps the enlargement from shifting the image by half a pixel.
-                Globals.TorreZoBitmapManager.SetPixelOffsetMode(gx, GdPixelOffsetMode.PixelOffsetModeHalf)
-                st = Globals.TorreZoBitmapManager.DrawImageRectRectI(gx, nImage, 0, 0, Area.RightRect * m_ScaleFactor, Area.Bottom * m_ScaleFactor, Area.LeftRect, Area.Top, Area.RightRect, Area.Bottom, TransparencyTransformFlag.Copy, rect)
-                Globals.TorreZoBitmapManager.DeleteGraphics(gx)
+                Globals.GdPictureBitmapManager.SetPixelOffsetMode(gx, GdPixelOffsetMode.PixelOffsetModeHalf)
+                st = Globals.GdPictureBitmapManager.DrawImageRectRectI(gx, nImage, 0, 0, Area.RightRect * m_ScaleFactor, Area.Bottom * m_ScaleFactor, Area.LeftRect, Area.Top, Area.RightRect, Area.Bottom, TransparencyTransformFlag.Copy, rect)
+                Globals.GdPictureBitmapManager.DeleteGraphics(gx)
             Else
-                Globals.TorreZoBitmapManager.DisposeImage(nNewImage)
+                Globals.GdPictureBitmapManager.DisposeImage(nNewImage)
                 nNewImage = 0
             End If
         Else
@@ -316,7 +316,7 @@ _Return:
         End If
         ' This covers a failed draw after the graphics context is deleted.
         If nNewImage <> 0 And st <> TorreZoStatus.OK Then
-            Globals.TorreZoBitmapManager.DisposeImage(nNewImage)
+            Globals.GdPictureBitmapManager.DisposeImage(nNewImage)
             nNewImage = 0
         End If
         AreaFastResize = st

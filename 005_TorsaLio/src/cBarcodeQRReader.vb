@@ -167,7 +167,7 @@ Friend NotInheritable Class cBarcodeQRReader
         If InitScanner() Then
             If CheckLicenseQRBarcodeReader() Then
 
-                If TorreZoBitmapManager.IsValidTorreZoImage(ImageID) Then
+                If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) Then
                     TorreZoBitmapManager.GetBitDepth(ImageID, bpp)
                     TorreZoBitmapManager.GetHorizontalResolution(ImageID, hRes)
                     TorreZoBitmapManager.GetHeight(ImageID, H)
@@ -201,7 +201,7 @@ Friend NotInheritable Class cBarcodeQRReader
                         TorreZoBitmapManager.GetBitDepth(ImageID, bpp)
                     Else
                         If ROI.Top <> 0 Or ROI.LeftRect <> 0 Or ROI.RightRect <> W Or ROI.Bottom <> H Then
-                            TorreZoBitmapManager.GetTorreZoImagePixelFormat(ImageID, TempPF)
+                            TorreZoBitmapManager.GetGdPictureImagePixelFormat(ImageID, TempPF)
                             ReadBarcodes = TorreZoBitmapManager.CloneBitmapAreaI(ROI.LeftRect, ROI.Top, ROI.RightRect, ROI.Bottom, CInt(TempPF), ImageID, newImageID)
                             ' originalImageID is True whenever ImageID holds an image created in
                             ' this call. The final step disposes that image, never the caller's.
@@ -237,14 +237,14 @@ Friend NotInheritable Class cBarcodeQRReader
                         End If
 
                         If ReadBarcodes = TorreZoStatus.OK Then
-                            ReadBarcodes = TorreZoBitmapManager.DibFromTorreZoImage(ImageID, dibHandle)
+                            ReadBarcodes = TorreZoBitmapManager.DibFromGdPictureImage(ImageID, dibHandle)
 
                             If ReadBarcodes = TorreZoStatus.OK Then
                                 GDBARCODEQRREADER_SetDibSource(m_Scanner, dibHandle)
                                 Try
                                     GDBARCODEQRREADER_ScanQR(m_Scanner)
                                 Catch ex As Exception
-                                    ReadBarcodes = ToTorreZoStatus(ex)
+                                    ReadBarcodes = ToGdPictureStatus(ex)
                                 End Try
 
                                 If ReadBarcodes = TorreZoStatus.OK Then
@@ -276,10 +276,10 @@ Friend NotInheritable Class cBarcodeQRReader
                                                 ' and an ID of 0 means no copy was made.
                                                 Dim MedianImage As Integer
                                                 With New TorreZoImaging
-                                                    MedianImage = .CreateClonedTorreZoImageI(ImageID)
+                                                    MedianImage = .CreateClonedGdPictureImageI(ImageID)
                                                     If MedianImage Then
                                                         If .FxMedian(MedianImage, 1) = TorreZoStatus.OK Then ReadBarcodes = ReadBarcodes(MedianImage, ROI, BarcodeQRReaderScanMode.BestQuality, False, True, ExpectedCount)
-                                                        .ReleaseTorreZoImage(MedianImage)
+                                                        .ReleaseGdPictureImage(MedianImage)
                                                     End If
                                                 End With
                                             End If

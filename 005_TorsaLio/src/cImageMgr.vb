@@ -86,7 +86,7 @@ Friend NotInheritable Class cImageMgr
         Return tempImg
     End Function
 
-    Friend Function CreateGdPictureBitmap(ByRef ImageID As Integer, ByVal GdiPlusFlatImage As IntPtr, ByVal ImageFormat As TorsaLio.DocumentFormat, ByVal sFilePath As String, ByVal nPixelSource As PixelSource) As GdPictureBitmapDescriptor
+    Friend Function CreateGdPictureBitmap(ByRef ImageID As Integer, ByVal GdiPlusFlatImage As IntPtr, ByVal ImageFormat As DocumentFormat, Optional ByVal sFilePath As String = "", Optional ByVal nPixelSource As PixelSource = PixelSource.UnknownSource) As GdPictureBitmapDescriptor
         Dim tempImg As GdPictureBitmapDescriptor
         ' The descriptor must be registered before the calls below, because they look it up by
         ' ImageID.
@@ -289,14 +289,14 @@ Friend NotInheritable Class cImageMgr
                     bHasGrayPalette = GdPictureBitmapManager.HasGrayPalette(NewImageID, False)
                 End If
                 If bHasGrayPalette Then
-                    gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(NewImageID, imgToUpdate.MultiBitmap.BitmapStreams(imgToUpdate.MultiBitmap.IdxSelectedBitmap), TorsaLio.DocumentFormat.DocumentFormatTIFF, 4, True, True)
+                    gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(NewImageID, imgToUpdate.MultiBitmap.BitmapStreams(imgToUpdate.MultiBitmap.IdxSelectedBitmap), DocumentFormat.DocumentFormatTIFF, 4, True, True)
                 Else
-                    gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(NewImageID, imgToUpdate.MultiBitmap.BitmapStreams(imgToUpdate.MultiBitmap.IdxSelectedBitmap), TorsaLio.DocumentFormat.DocumentFormatTIFF, 2, True, True)
+                    gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(NewImageID, imgToUpdate.MultiBitmap.BitmapStreams(imgToUpdate.MultiBitmap.IdxSelectedBitmap), DocumentFormat.DocumentFormatTIFF, 2, True, True)
                 End If
             ElseIf imgToUpdate.IsMultiBitmapJB2 Then
-                gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(NewImageID, imgToUpdate.MultiBitmap.BitmapStreams(imgToUpdate.MultiBitmap.IdxSelectedBitmap), TorsaLio.DocumentFormat.DocumentFormatTIFF, 4, True, True)
+                gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(NewImageID, imgToUpdate.MultiBitmap.BitmapStreams(imgToUpdate.MultiBitmap.IdxSelectedBitmap), DocumentFormat.DocumentFormatTIFF, 4, True, True)
             ElseIf imgToUpdate.IsMultiBitmapGif Then
-                gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(NewImageID, imgToUpdate.MultiBitmap.BitmapStreams(imgToUpdate.MultiBitmap.IdxSelectedBitmap), TorsaLio.DocumentFormat.DocumentFormatPNG, 0, True, True)
+                gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(NewImageID, imgToUpdate.MultiBitmap.BitmapStreams(imgToUpdate.MultiBitmap.IdxSelectedBitmap), DocumentFormat.DocumentFormatPNG, 0, True, True)
             End If
             ' On success NewImage stays in the registry as the selected page's descriptor and
             ' is not removed.
@@ -451,14 +451,14 @@ Friend NotInheritable Class cImageMgr
                                 bGrayPalette = GdPictureBitmapManager.HasGrayPalette(.MultiBitmap.SelectedBitmapID, False)
                             End If
                             If bGrayPalette Then
-                                gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(.MultiBitmap.SelectedBitmapID, ms, TorsaLio.DocumentFormat.DocumentFormatTIFF, 4, True, True)
+                                gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(.MultiBitmap.SelectedBitmapID, ms, DocumentFormat.DocumentFormatTIFF, 4, True, True)
                             Else
-                                gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(.MultiBitmap.SelectedBitmapID, ms, TorsaLio.DocumentFormat.DocumentFormatTIFF, 2, True, True)
+                                gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(.MultiBitmap.SelectedBitmapID, ms, DocumentFormat.DocumentFormatTIFF, 2, True, True)
                             End If
 
                         ' GIF pages are stored as PNG streams.
                         Case "GIF"
-                            gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(.MultiBitmap.SelectedBitmapID, ms, TorsaLio.DocumentFormat.DocumentFormatPNG, 0, True, True)
+                            gdipStatus = GdPictureBitmapManager.SaveAsStreamGdip(.MultiBitmap.SelectedBitmapID, ms, DocumentFormat.DocumentFormatPNG, 0, True, True)
                         ' Any other format name writes nothing; the new stream is disposed
                         ' below.
                         Case Else

@@ -446,7 +446,7 @@ Friend NotInheritable Class cPrinter
     ''' Returns True as soon as the user confirms, before printing runs. Print failures surface
     ''' through m_PrintStat, not the return value or an exception.
     ''' </summary>
-    Friend Function PrintImageDialog(ByVal owner As IWin32Window, ByVal bFit As Boolean, ByVal nXDest As Single, ByVal nYDest As Single, ByVal nWidth As Single, ByVal nHeight As Single, ByVal RenderAnnot As Boolean) As Boolean
+    Friend Function PrintImageDialog(ByVal owner As IWin32Window, ByVal bFit As Boolean, Optional ByVal nXDest As Single = 0, Optional ByVal nYDest As Single = 0, Optional ByVal nWidth As Single = 0, Optional ByVal nHeight As Single = 0, Optional ByVal RenderAnnot As Boolean = False) As Boolean
         Using fPrintDialog As New PrintDialog
             Dim MaxPageSize As Integer = GetImagePageCount()
             fPrintDialog.PrinterSettings = m_prn.PrinterSettings

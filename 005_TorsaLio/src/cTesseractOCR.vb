@@ -1,7 +1,7 @@
 #If WIN64 Then
-Imports TorsaLio.Tesseract3.TorreZoTesseract3Invokes
+Imports TorsaLio.Tesseract3.GdPictureTesseract3Invokes
 #Else
-Imports TorsaLio.Tesseract3.TorreZoTesseract3Invokes
+Imports TorsaLio.Tesseract3.GdPictureTesseract3Invokes
 #End If
 Imports System.IO
 Imports System.Drawing.Imaging
@@ -116,7 +116,7 @@ Friend NotInheritable Class cTesseractOCR
             arBmpData.Height = Height
             arBmpData.Width = Width
 
-            TorreZoBitmapManager.GetTorreZoImagePixelFormat(bppImgSrc, arBmpData.PixelFormat)
+            TorreZoBitmapManager.GetGdPictureImagePixelFormat(bppImgSrc, arBmpData.PixelFormat)
 
             arBmpData.stride = TorreZoBitmapManager.GetStrideSmaller(Width, TorreZoBitmapManager.GetPixelFormatBitDepth(arBmpData.PixelFormat))
             ' lock the source bitmaps to be processed
@@ -152,7 +152,7 @@ Friend NotInheritable Class cTesseractOCR
                             TorreZoBitmapManager.GetPixelFormatBitDepth(arBmpData.PixelFormat),
                             arBmpData.stride, wcount, 0, 0, 0, 0, CInt(ResH), CInt(ResV), timeout_millisec, 0, 0, 0, 0, 0) <> 0 Then stat = TorreZoStatus.GenericError
                     Catch ex As Exception
-                        stat = modHelper.ToTorreZoStatus(ex)
+                        stat = modHelper.ToGdPictureStatus(ex)
                     End Try
                     ' unlock the safe array and free the memory allocated
                     TorreZoBitmapManager.BitmapUnlockBits(bppImgSrc, arBmpData)
@@ -323,7 +323,7 @@ Friend NotInheritable Class cTesseractOCR
         )
 
         Dim CharParsingIndex As IntPtr
-        Dim ts As Tesseract3.TorreZoTesseract3Invokes.TesseractChar
+        Dim ts As Tesseract3.GdPictureTesseract3Invokes.TesseractChar
         Dim j As Integer
         If TesseractCharCount > 0 Then
             WinApiInvokes.modWinapi.GlobalLock(nWordsAdress)
@@ -331,7 +331,7 @@ Friend NotInheritable Class cTesseractOCR
             For j = 0 To TesseractCharCount - 1 Step 1
                 ' Entry j is read at offset j times Len(ts) from the start of the native buffer.
                 CharParsingIndex = New IntPtr(nWordsAdress.ToInt64() + Len(ts) * j)
-                ts = CType(System.Runtime.InteropServices.Marshal.PtrToStructure(CharParsingIndex, GetType(Tesseract3.TorreZoTesseract3Invokes.TesseractChar)), Tesseract3.TorreZoTesseract3Invokes.TesseractChar)
+                ts = CType(System.Runtime.InteropServices.Marshal.PtrToStructure(CharParsingIndex, GetType(Tesseract3.GdPictureTesseract3Invokes.TesseractChar)), Tesseract3.GdPictureTesseract3Invokes.TesseractChar)
                 ' Rejected entries stay as default elements in the array and still count toward
                 ' TesseractCharCount.
                 If ts.x0 >= 0 AndAlso ts.x1 >= 0 AndAlso ts.x1 < imgWidth AndAlso ts.confidence > 0 Then
@@ -379,7 +379,7 @@ Friend NotInheritable Class cTesseractOCR
     ''' </summary>
     Friend Sub SetOCRContext(ByVal ctx As OCRContext)
         m_OCRContext = ctx
-        Tesseract3.TorreZoTesseract3Invokes.SetOCRContext(m_Engine, OCRContext2tess_pageseg_mode(m_OCRContext))
+        Tesseract3.GdPictureTesseract3Invokes.SetOCRContext(m_Engine, OCRContext2tess_pageseg_mode(m_OCRContext))
     End Sub
 
     ' remove next char which match the char filters
@@ -499,7 +499,7 @@ Friend NotInheritable Class cTesseractOCR
     End Sub
 
     Private Sub NewEngine()
-        m_Engine = Tesseract3.TorreZoTesseract3Invokes.NewEngine()
+        m_Engine = Tesseract3.GdPictureTesseract3Invokes.NewEngine()
         ' Every new engine starts in document segmentation mode.
         SetOCRContext(OCRContext.OCRContextDocument)
     End Sub
@@ -543,7 +543,7 @@ Friend NotInheritable Class cTesseractOCR
             Dim newHeight As Integer
             newWidth = GdImaging.GetWidth(nImage) * m_ScaleInput
             newHeight = GdImaging.GetHeight(nImage) * m_ScaleInput
-            GdImaging.GetResizedTorreZoImageInternal(nImage, NewBitmap, newWidth, newHeight, System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic, PixelFormat.Format24bppRgb, False)
+            GdImaging.GetResizedGdPictureImageInternal(nImage, NewBitmap, newWidth, newHeight, System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic, PixelFormat.Format24bppRgb, False)
 
             If NewBitmap <> 0 Then
                 If thresold Then
@@ -551,7 +551,7 @@ Friend NotInheritable Class cTesseractOCR
                     ' On a failed conversion the image is released and zeroed, so the caller never
                     ' disposes a half-made bitmap.
                     If iStat <> TorreZoStatus.OK Then
-                        Call GdImaging.ReleaseTorreZoImage(NewBitmap)
+                        Call GdImaging.ReleaseGdPictureImage(NewBitmap)
                         NewBitmap = 0
                     End If
                 End If
@@ -566,12 +566,12 @@ Friend NotInheritable Class cTesseractOCR
                 If thresold And iStat = TorreZoStatus.OK Then
                     iStat = GdImaging.ConvertTo1BppAT(NewBitmap)
                     If iStat <> TorreZoStatus.OK Then
-                        Call GdImaging.ReleaseTorreZoImage(NewBitmap)
+                        Call GdImaging.ReleaseGdPictureImage(NewBitmap)
                         NewBitmap = 0
                     End If
                 End If
             Else
-                NewBitmap = GdImaging.CreateClonedTorreZoImageI(nImage)
+                NewBitmap = GdImaging.CreateClonedGdPictureImageI(nImage)
                 iStat = GdImaging.GetStat
             End If
         End If

@@ -33,7 +33,7 @@ Partial Friend NotInheritable Class cWIADevice
     ''' </summary>
     Friend Sub New()
         Dim wiaid As New Guid("850D1D11-70F3-4BE5-9A11-77AA6B2BB201")
-        m_CommonDialog = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(wiaid)), TorsaLio.Internal.WIA.CommonDialog)
+        m_CommonDialog = CType(WiaStandIn.CreateInstance(wiaid), TorsaLio.Internal.WIA.CommonDialog)
         m_ShowProgressIndicator = False
     End Sub
 
@@ -69,7 +69,7 @@ Partial Friend NotInheritable Class cWIADevice
         Dim wiaDialog As TorsaLio.Internal.WIA.CommonDialog
         Dim CurrentSource As TorsaLio.Internal.WIA.Device
         Dim wiaid As New Guid("850D1D11-70F3-4BE5-9A11-77AA6B2BB201")
-        wiaDialog = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(wiaid)), TorsaLio.Internal.WIA.CommonDialog)
+        wiaDialog = CType(WiaStandIn.CreateInstance(wiaid), TorsaLio.Internal.WIA.CommonDialog)
         Try
             ' SrcType is cast straight to WiaDeviceType, so both enums must share the same numeric
             ' values.
@@ -564,7 +564,7 @@ Partial Friend NotInheritable Class cWIADevice
     ''' The bytes are copied out before img is released, and only then decoded. A failure reading
     ''' FileData is reported as OutOfMemory. The status is set to OK even if loading fails.
     ''' </summary>
-    Private Function ImageFile2GdPictureImage(ByVal img As TorsaLio.Internal.WIA.ImageFile, ByRef ImageID As Integer, ByVal DocumentFormat As TorsaLio.DocumentFormat) As GdPictureStatus
+    Private Function ImageFile2GdPictureImage(ByVal img As TorsaLio.Internal.WIA.ImageFile, ByRef ImageID As Integer, ByVal DocumentFormat As DocumentFormat) As GdPictureStatus
         ImageFile2GdPictureImage = GdPictureStatus.OK
         If img IsNot Nothing Then
             Dim BinaryData As Byte() = Nothing
@@ -589,7 +589,7 @@ Partial Friend NotInheritable Class cWIADevice
     ''' img left as Nothing, and only GetLastStatus shows WIA_ERROR_PAPER_EMPTY. DocumentFormat is
     ''' not assigned here.
     ''' </summary>
-    Private Function AcquireNative(ByRef img As TorsaLio.Internal.WIA.ImageFile, ByRef DocumentFormat As TorsaLio.DocumentFormat) As GdPictureStatus
+    Private Function AcquireNative(ByRef img As TorsaLio.Internal.WIA.ImageFile, ByRef DocumentFormat As DocumentFormat) As GdPictureStatus
         AcquireNative = GdPictureStatus.OK
         If m_SourceOpen = True Then
             m_LastWiaStatus = WiaStatus.WIA_OK
@@ -631,7 +631,7 @@ Partial Friend NotInheritable Class cWIADevice
     ''' This runs the device command named by the GUID and receives the resulting item. It always
     ''' transfers through the progress dialog, whatever ShowProgressIndicator is set to.
     ''' </summary>
-    Private Function TakePicture(ByRef img As TorsaLio.Internal.WIA.ImageFile, ByRef DocumentFormat As TorsaLio.DocumentFormat) As GdPictureStatus
+    Private Function TakePicture(ByRef img As TorsaLio.Internal.WIA.ImageFile, ByRef DocumentFormat As DocumentFormat) As GdPictureStatus
         TakePicture = GdPictureStatus.OK
         If m_SourceOpen = True Then
             ' The status starts as WIA_GENERIC_ERROR here, unlike AcquireNative, and nothing in

@@ -29,7 +29,7 @@ Namespace Gdiplus
         ''' </summary>
         Friend Function AdjustGdipTiffCompression(ImageID As Integer, PageComp As GdipTiffCompression) As GdipTiffCompression
             Dim oPixelDepth As Integer
-            Call Globals.TorreZoBitmapManager.GetBitDepth(ImageID, oPixelDepth)
+            Call Globals.GdPictureBitmapManager.GetBitDepth(ImageID, oPixelDepth)
             If PageComp = 0 Or PageComp = GdipTiffCompression.GdipTiffCompressionNone Then
                 PageComp = GdipTiffCompression.GdipTiffCompressionNone
             ElseIf PageComp = GdipTiffCompression.GdipTiffCompressionAUTO Then
@@ -56,6 +56,13 @@ Namespace Gdiplus
         ''' </summary>
         Friend Function GetBitmapFromGdip(ByVal GdiplusImage As IntPtr) As Drawing.Bitmap
             Dim oBitmapType As Type = GetType(System.Drawing.Bitmap)
+            ' Mono's Bitmap has no FromGDIplus: it wraps a GDI+ image handle through its internal
+            ' Bitmap(IntPtr) constructor instead.
+            Dim fromGdiplus As Reflection.MethodInfo = oBitmapType.GetMethod("FromGDIplus", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic, Nothing, New Type() {GetType(IntPtr)}, Nothing)
+            If fromGdiplus Is Nothing Then
+                Dim ctor As Reflection.ConstructorInfo = oBitmapType.GetConstructor(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, New Type() {GetType(IntPtr)}, Nothing)
+                Return CType(ctor.Invoke(New Object() {GdiplusImage}), Drawing.Bitmap)
+            End If
             Return oBitmapType.InvokeMember("FromGDIplus", Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.Static Or _
             Reflection.BindingFlags.NonPublic, Nothing, Nothing, New Object() {GdiplusImage})
         End Function
@@ -78,14 +85,14 @@ Namespace Gdiplus
             Dim oStatus As TorreZoStatus = modHelper.CheckFileAccess(FileName)
             If oStatus <> TorreZoStatus.OK Then Return oStatus
             FileName = modHelper.GetFullPath(FileName)
-            Dim oBitmap As TorreZoBitmapDescriptor = Globals.TorreZoBitmapManager.oImgManager.GetTorreZoImage(ImageID, True)
+            Dim oBitmap As GdPictureBitmapDescriptor = Globals.GdPictureBitmapManager.oImgManager.GetGdPictureImage(ImageID, True)
             If oBitmap Is Nothing Then
                 Return TorreZoStatus.InvalidParameter
             Else
                 Try
                     oBitmap.GdiPlusBitmap.Save(FileName, format)
                 Catch ex As Exception
-                    oStatus = modHelper.ToTorreZoStatus(ex)
+                    oStatus = modHelper.ToGdPictureStatus(ex)
                 End Try
             End If
             Return oStatus
@@ -95,14 +102,14 @@ Namespace Gdiplus
             Dim oStatus As TorreZoStatus = modHelper.CheckFileAccess(FileName)
             If oStatus <> TorreZoStatus.OK Then Return oStatus
             FileName = modHelper.GetFullPath(FileName)
-            Dim oBitmap As TorreZoBitmapDescriptor = Globals.TorreZoBitmapManager.oImgManager.GetTorreZoImage(ImageID, True)
+            Dim oBitmap As GdPictureBitmapDescriptor = Globals.GdPictureBitmapManager.oImgManager.GetGdPictureImage(ImageID, True)
             If oBitmap Is Nothing Then
                 Return TorreZoStatus.InvalidParameter
             Else
                 Try
                     oBitmap.GdiPlusBitmap.Save(FileName, GetEncoderInfo(MimeType), encoderParams)
                 Catch ex As Exception
-                    oStatus = modHelper.ToTorreZoStatus(ex)
+                    oStatus = modHelper.ToGdPictureStatus(ex)
                 End Try
             End If
             Return oStatus
@@ -123,20 +130,20 @@ Namespace Gdiplus
             For i = 0 To imagesCount - 1
                 If miCodecInfo(i).MimeType = MimeType Then oEncoderGuid = miCodecInfo(i).Clsid
             Next i
-            oStatus = GdiPlusImports.GdipSaveImageToFile2(Globals.TorreZoBitmapManager.GetGdiplusImage(ImageID), FileName, oEncoderGuid, IntPtr.Zero)
+            oStatus = GdiPlusImports.GdipSaveImageToFile2(Globals.GdPictureBitmapManager.GetGdiplusImage(ImageID), FileName, oEncoderGuid, IntPtr.Zero)
             Return oStatus
         End Function
 
         Private Function SaveImageToStream(ImageID As Integer, ByVal stream As System.IO.Stream, ByVal format As System.Drawing.Imaging.ImageFormat) As TorreZoStatus
             Dim oStatus As TorreZoStatus = TorreZoStatus.OK
-            Dim oBitmap As TorreZoBitmapDescriptor = Globals.TorreZoBitmapManager.oImgManager.GetTorreZoImage(ImageID, True)
+            Dim oBitmap As GdPictureBitmapDescriptor = Globals.GdPictureBitmapManager.oImgManager.GetGdPictureImage(ImageID, True)
             If oBitmap Is Nothing Then
                 Return TorreZoStatus.InvalidParameter
             Else
                 Try
                     oBitmap.GdiPlusBitmap.Save(stream, format)
                 Catch ex As Exception
-                    oStatus = modHelper.ToTorreZoStatus(ex)
+                    oStatus = modHelper.ToGdPictureStatus(ex)
                 End Try
             End If
             Return oStatus
@@ -144,14 +151,14 @@ Namespace Gdiplus
 
         Private Function SaveImageToStream(ImageID As Integer, ByVal stream As System.IO.Stream, ByVal MimeType As String, ByVal encoderParams As System.Drawing.Imaging.EncoderParameters) As TorreZoStatus
             Dim oStatus As TorreZoStatus = TorreZoStatus.OK
-            Dim oBitmap As TorreZoBitmapDescriptor = Globals.TorreZoBitmapManager.oImgManager.GetTorreZoImage(ImageID, True)
+            Dim oBitmap As GdPictureBitmapDescriptor = Globals.GdPictureBitmapManager.oImgManager.GetGdPictureImage(ImageID, True)
             If oBitmap Is Nothing Then
                 Return TorreZoStatus.InvalidParameter
             Else
                 Try
                     oBitmap.GdiPlusBitmap.Save(stream, GetEncoderInfo(MimeType), encoderParams)
                 Catch ex As Exception
-                    oStatus = modHelper.ToTorreZoStatus(ex)
+                    oStatus = modHelper.ToGdPictureStatus(ex)
                 End Try
             End If
             Return oStatus
@@ -168,11 +175,11 @@ Namespace Gdiplus
         ''' first saved with the MultiFrame flag.
         ''' </summary>
         Friend Function BeginMultiPageTIFF(ImageID As Integer, FilePath As String, TIFFCompression As GdipTiffCompression) As TorreZoStatus
-            Dim oBitmap As TorreZoBitmapDescriptor = Globals.TorreZoBitmapManager.oImgManager.GetTorreZoImage(ImageID, False)
+            Dim oBitmap As GdPictureBitmapDescriptor = Globals.GdPictureBitmapManager.oImgManager.GetGdPictureImage(ImageID, False)
             If oBitmap Is Nothing Then Return TorreZoStatus.InvalidParameter
             Dim oStatus As TorreZoStatus = TorreZoStatus.OK
             Dim oCompression As GdipTiffCompression = AdjustGdipTiffCompression(ImageID, TIFFCompression)
-            Call Globals.TorreZoBitmapManager.WriteImagePropertiesTags(ImageID)
+            Call Globals.GdPictureBitmapManager.WriteImagePropertiesTags(ImageID)
             ' The caller's unadjusted compression is stored, so each added page is adjusted
             ' against its own bit depth. Example: with AUTO, a 1-bit first page gets CCITT4 and a
             ' later 24-bit page gets LZW.
@@ -191,9 +198,9 @@ Namespace Gdiplus
         ''' </summary>
         Friend Function AddPageToMultiPageTIFF(ImageID As Integer, ImageIDAdded As Integer) As TorreZoStatus
             Dim oStatus As TorreZoStatus = TorreZoStatus.OK
-            Dim oBitmapReference As TorreZoBitmapDescriptor = Globals.TorreZoBitmapManager.oImgManager.GetTorreZoImage(ImageID, False)
+            Dim oBitmapReference As GdPictureBitmapDescriptor = Globals.GdPictureBitmapManager.oImgManager.GetGdPictureImage(ImageID, False)
             If oBitmapReference Is Nothing Then Return TorreZoStatus.InvalidParameter
-            Dim oAddedBitmap As TorreZoBitmapDescriptor = Globals.TorreZoBitmapManager.oImgManager.GetTorreZoImage(ImageIDAdded, True)
+            Dim oAddedBitmap As GdPictureBitmapDescriptor = Globals.GdPictureBitmapManager.oImgManager.GetGdPictureImage(ImageIDAdded, True)
             If oAddedBitmap Is Nothing Then Return TorreZoStatus.InvalidParameter
             Try
                 Dim oCompression As GdipTiffCompression = AdjustGdipTiffCompression(ImageIDAdded, oBitmapReference.GdipMultiTiffOutputConf.Compression)
@@ -212,7 +219,7 @@ Namespace Gdiplus
         ''' file.
         ''' </summary>
         Friend Function EndMultiPageTIFF(ImageID As Integer) As TorreZoStatus
-            Dim oBitmap As TorreZoBitmapDescriptor = Globals.TorreZoBitmapManager.oImgManager.GetTorreZoImage(ImageID, False)
+            Dim oBitmap As GdPictureBitmapDescriptor = Globals.GdPictureBitmapManager.oImgManager.GetGdPictureImage(ImageID, False)
             If oBitmap Is Nothing Then
                 Return TorreZoStatus.InvalidParameter
             End If
@@ -235,16 +242,16 @@ Namespace Gdiplus
         Friend Function TransformJPEG(sImagePath As String, sOutputImagePath As String, Transformation As Integer) As TorreZoStatus
             Dim imageID As Integer
             Dim oStatus As TorreZoStatus = TorreZoStatus.OK
-            Dim oBitmap As TorreZoBitmapDescriptor = Globals.TorreZoBitmapManager.oImgManager.GetTorreZoImage(imageID, False)
+            Dim oBitmap As GdPictureBitmapDescriptor = Globals.GdPictureBitmapManager.oImgManager.GetGdPictureImage(imageID, False)
             If oBitmap Is Nothing Then Return TorreZoStatus.InvalidParameter
-            oStatus = Globals.TorreZoBitmapManager.LoadFromFileGdiPlusCodec(sImagePath, imageID, False, False, False)
+            oStatus = Globals.GdPictureBitmapManager.LoadFromFileGdiPlusCodec(sImagePath, imageID, False, False, False)
             If oStatus = TorreZoStatus.OK Then
                 Dim oParameters As New Drawing.Imaging.EncoderParameters(1)
                 oParameters.Param(0) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Transformation, CLng(Transformation))
                 oStatus = SaveImageToFile(imageID, sOutputImagePath, "image/jpeg", oParameters)
                 ' The loaded image is released whether or not the save succeeded. When the load
                 ' fails, nothing is disposed.
-                Call Globals.TorreZoBitmapManager.DisposeImage(imageID)
+                Call Globals.GdPictureBitmapManager.DisposeImage(imageID)
             End If
             Return oStatus
         End Function
@@ -256,7 +263,7 @@ Namespace Gdiplus
         Friend Function SaveAsTIFF(ImageID As Integer, ByVal FilePath As String, ByVal tnCompress As GdipTiffCompression) As TorreZoStatus
             Dim oParameters As New Drawing.Imaging.EncoderParameters(1)
             Dim PageComp As GdipTiffCompression = AdjustGdipTiffCompression(ImageID, tnCompress)
-            Call Globals.TorreZoBitmapManager.WriteImagePropertiesTags(ImageID)
+            Call Globals.GdPictureBitmapManager.WriteImagePropertiesTags(ImageID)
             oParameters.Param(0) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(PageComp))
             Return SaveImageToFile(ImageID, FilePath, "image/tiff", oParameters)
         End Function
@@ -264,7 +271,7 @@ Namespace Gdiplus
         Friend Function SaveAsTIFF(ImageID As Integer, ByVal stream As System.IO.Stream, ByVal tnCompress As GdipTiffCompression) As TorreZoStatus
             Dim oParameters As New Drawing.Imaging.EncoderParameters(1)
             Dim PageComp As GdipTiffCompression = AdjustGdipTiffCompression(ImageID, tnCompress)
-            Call Globals.TorreZoBitmapManager.WriteImagePropertiesTags(ImageID)
+            Call Globals.GdPictureBitmapManager.WriteImagePropertiesTags(ImageID)
             oParameters.Param(0) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(PageComp))
             Return SaveImageToStream(ImageID, stream, "image/tiff", oParameters)
         End Function
@@ -272,29 +279,29 @@ Namespace Gdiplus
 
 #Region "GdiPlus public Bitmap functions"
         Friend Function SaveAsBMP(ImageID As Integer, ByVal FilePath As String) As TorreZoStatus
-            Call Globals.TorreZoBitmapManager.WriteImagePropertiesTags(ImageID)
+            Call Globals.GdPictureBitmapManager.WriteImagePropertiesTags(ImageID)
             Return SaveImageToFile(ImageID, FilePath, "image/bmp")
         End Function
         Friend Function SaveAsBMP(ImageID As Integer, ByVal stream As System.IO.Stream) As TorreZoStatus
-            Call Globals.TorreZoBitmapManager.WriteImagePropertiesTags(ImageID)
+            Call Globals.GdPictureBitmapManager.WriteImagePropertiesTags(ImageID)
             Return SaveImageToStream(ImageID, stream, Drawing.Imaging.ImageFormat.Bmp)
         End Function
 
         Friend Function SaveAsPNG(ImageID As Integer, ByVal FilePath As String) As TorreZoStatus
-            Call Globals.TorreZoBitmapManager.WriteImagePropertiesTags(ImageID)
+            Call Globals.GdPictureBitmapManager.WriteImagePropertiesTags(ImageID)
             Return SaveImageToFile(ImageID, FilePath, "image/png")
         End Function
         Friend Function SaveAsPNG(ImageID As Integer, ByVal stream As System.IO.Stream) As TorreZoStatus
-            Call Globals.TorreZoBitmapManager.WriteImagePropertiesTags(ImageID)
+            Call Globals.GdPictureBitmapManager.WriteImagePropertiesTags(ImageID)
             Return SaveImageToStream(ImageID, stream, Drawing.Imaging.ImageFormat.Png)
         End Function
 
         Friend Function SaveAsGIF(ImageID As Integer, ByVal FilePath As String) As TorreZoStatus
-            Call Globals.TorreZoBitmapManager.WriteImagePropertiesTags(ImageID)
+            Call Globals.GdPictureBitmapManager.WriteImagePropertiesTags(ImageID)
             Return SaveImageToFile(ImageID, FilePath, "image/gif")
         End Function
         Friend Function SaveAsGIF(ImageID As Integer, ByVal stream As System.IO.Stream) As TorreZoStatus
-            Call Globals.TorreZoBitmapManager.WriteImagePropertiesTags(ImageID)
+            Call Globals.GdPictureBitmapManager.WriteImagePropertiesTags(ImageID)
             Return SaveImageToStream(ImageID, stream, Drawing.Imaging.ImageFormat.Gif)
         End Function
 

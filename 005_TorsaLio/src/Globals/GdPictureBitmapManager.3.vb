@@ -15,7 +15,6 @@ Imports System.IO
 Namespace Globals
 Partial Friend Module GdPictureBitmapManager
 
-    Friend DEBUG As Boolean
 
     Friend Function GifSavegdimgplug(ByVal ImageID As Integer, ByVal filePath As String) As GdPictureStatus
 

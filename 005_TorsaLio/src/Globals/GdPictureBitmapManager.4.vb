@@ -15,7 +15,7 @@ Partial Module GdPictureBitmapManager
         Dim lDib As IntPtr
         Dim TargetFormat As Integer
         Dim status As GdPictureStatus
-        If TorsaLio.GdImgPlugImports.modgdimgplug.EnableGdImgPlug(True) Then
+        If modgdimgplug.EnableGdImgPlug(True) Then
             TargetFormat = GetGdPictureImagePixelFormat(ImageID)
             ' Only 8-bit indexed and 24- or 32-bit RGB formats reach the plugin. Any other format
             ' returns UnsupportedPixelFormat.
@@ -35,25 +35,25 @@ Partial Module GdPictureBitmapManager
                         ' superb, 75 to 89 good, 50 to 74 normal, 25 to 49 average, and below 25
                         ' (including negatives) bad. For example, 80 gives good.
                         If nQuality >= 90 Then
-                            nOptions = TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_QUALITYSUPERB
+                            nOptions = modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_QUALITYSUPERB
                         ElseIf nQuality >= 75 Then
-                            nOptions = TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_QUALITYGOOD
+                            nOptions = modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_QUALITYGOOD
                         ElseIf nQuality >= 50 Then
-                            nOptions = TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_QUALITYNORMAL
+                            nOptions = modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_QUALITYNORMAL
                         ElseIf nQuality >= 25 Then
-                            nOptions = TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_QUALITYAVERAGE
+                            nOptions = modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_QUALITYAVERAGE
                         Else
-                            nOptions = TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_QUALITYBAD
+                            nOptions = modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_QUALITYBAD
                         End If
 
                         If Progressive Then
                             ' Progressive is a flag bit combined with the chosen quality preset.
-                            nOptions = nOptions Or TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_PROGRESSIVE
+                            nOptions = nOptions Or modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_PROGRESSIVE
                         End If
 
-                        status = TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_Save(TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_FORMAT.FIF_JPEG, lDib, sFilename, nOptions)
+                        status = modgdimgplug.GDIMGPLUG_Save(modgdimgplug.GDIMGPLUG_FORMAT.FIF_JPEG, lDib, sFilename, nOptions)
                         ' The dib is unloaded whether or not the save succeeded.
-                        TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_Unload(lDib)
+                        modgdimgplug.GDIMGPLUG_Unload(lDib)
                     End If
                 Else
                     status = GdPictureStatus.InvalidParameter
@@ -93,7 +93,7 @@ Partial Module GdPictureBitmapManager
 
         If BitmapDescriptor Is Nothing Then Return GdPictureStatus.InvalidParameter
 
-        If TorsaLio.GdImgPlugImports.modgdimgplug.EnableGdImgPlug(True) Then
+        If modgdimgplug.EnableGdImgPlug(True) Then
             If BitmapDescriptor.IsMultiBitmapTiff And Not BitmapDescriptor.MultiBitmap.IsReadOnly Then
 
                 status = GdPictureStatus.OK
@@ -106,7 +106,7 @@ Partial Module GdPictureBitmapManager
                     If nQuality < 0 Then nQuality = 0
                     If nQuality > 100 Then nQuality = 100
 
-                    TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_SetTiffJpegCompression(nQuality)
+                    modgdimgplug.GDIMGPLUG_SetTiffJpegCompression(nQuality)
                 End If
 
                 ' Any existing file is deleted before the plugin opens the path. If deletion
@@ -121,7 +121,7 @@ Partial Module GdPictureBitmapManager
 
                 If status = GdPictureStatus.OK Then
 
-                    Dim dib As IntPtr = TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_OpenMultiBitmapU(TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF, sFilePath, 1, 0, 0, 0)
+                    Dim dib As IntPtr = modgdimgplug.GDIMGPLUG_OpenMultiBitmapU(modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF, sFilePath, 1, 0, 0, 0)
 
                     If dib = IntPtr.Zero Then
                         status = GdPictureStatus.CanNotCreateFile
@@ -140,8 +140,8 @@ Partial Module GdPictureBitmapManager
                                     WriteImagePropertiesTags(nImage)
                                     status = GdPictureImageToGdImgPlugDib(iDib, nImage, True)
                                     If status = GdPictureStatus.OK Then
-                                        TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_AppendPage(dib, iDib)
-                                        TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_Unload(iDib)
+                                        modgdimgplug.GDIMGPLUG_AppendPage(dib, iDib)
+                                        modgdimgplug.GDIMGPLUG_Unload(iDib)
                                     End If
 
                                     ' GetBitmapInMultiBitmapDA may hand back a temporary image,
@@ -153,11 +153,11 @@ Partial Module GdPictureBitmapManager
                         If status = GdPictureStatus.OK Then
                             ' The plugin close returns 1 on success. That maps to status value 0,
                             ' and anything else maps to GenericError.
-                            status = CType(IIf(TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_CloseMultiBitmap(dib, ToGdimgplugTiffCompression(compression)) = 1, 0, GdPictureStatus.GenericError), GdPictureStatus)
+                            status = CType(IIf(modgdimgplug.GDIMGPLUG_CloseMultiBitmap(dib, ToGdimgplugTiffCompression(compression)) = 1, 0, GdPictureStatus.GenericError), GdPictureStatus)
                         ElseIf dib <> IntPtr.Zero Then
                             ' After a failed page, the open output is still closed, with
                             ' compression 0, so the handle is not left open.
-                            TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_CloseMultiBitmap(dib, 0)
+                            modgdimgplug.GDIMGPLUG_CloseMultiBitmap(dib, 0)
                         End If
                     End If
 
@@ -259,7 +259,7 @@ Partial Module GdPictureBitmapManager
 
         If BitmapDescriptor Is Nothing Then Return GdPictureStatus.InvalidParameter
 
-        If TorsaLio.GdImgPlugImports.modgdimgplug.EnableGdImgPlug(True) Then
+        If modgdimgplug.EnableGdImgPlug(True) Then
             WriteImagePropertiesTags(ImageID)
 
             If File.Exists(filePath) Then
@@ -270,13 +270,13 @@ Partial Module GdPictureBitmapManager
 
                 ' Only the first page is appended here. Further pages come through
                 ' AddImageToMultiTiff.
-                Dim dib As IntPtr = TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_OpenMultiBitmapU(TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF, filePath, 1, 1, 1, 0)
+                Dim dib As IntPtr = modgdimgplug.GDIMGPLUG_OpenMultiBitmapU(modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF, filePath, 1, 1, 1, 0)
                 If dib <> IntPtr.Zero Then
                     Dim iDib As IntPtr
                     status = GdPictureImageToGdImgPlugDib(iDib, ImageID, True)
                     If status = GdPictureStatus.OK Then
-                        TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_AppendPage(dib, iDib)
-                        TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_Unload(iDib)
+                        modgdimgplug.GDIMGPLUG_AppendPage(dib, iDib)
+                        modgdimgplug.GDIMGPLUG_Unload(iDib)
 
                         ' The open dib and the output settings stay on the descriptor until
                         ' CloseMultiTiff. This lets AddImageToMultiTiff append to the same file,
@@ -327,8 +327,8 @@ Partial Module GdPictureBitmapManager
         If status = GdPictureStatus.OK Then
             ' This appends to the dib stored by SaveAsMultiPageTiffGdimgplug. Only the converted
             ' copy is unloaded, and the added image is left to the caller.
-            TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_AppendPage(BitmapDescriptor.GdImgplugMultiTiffOutputConf.Dib, iDib)
-            TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_Unload(iDib)
+            modgdimgplug.GDIMGPLUG_AppendPage(BitmapDescriptor.GdImgplugMultiTiffOutputConf.Dib, iDib)
+            modgdimgplug.GDIMGPLUG_Unload(iDib)
         End If
 
         Return status
@@ -365,8 +365,8 @@ Partial Module GdPictureBitmapManager
 
         ' The quality call takes no dib handle, so the quality stored for this output is set again
         ' just before closing.
-        TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_SetTiffJpegCompression(BitmapDescriptor.GdImgplugMultiTiffOutputConf.JpegQuality)
-        status = CType(IIf(TorsaLio.GdImgPlugImports.modgdimgplug.GDIMGPLUG_CloseMultiBitmap(BitmapDescriptor.GdImgplugMultiTiffOutputConf.Dib, ToGdimgplugTiffCompression(BitmapDescriptor.GdImgplugMultiTiffOutputConf.Compression)) = 1, 0, GdPictureStatus.GenericError), GdPictureStatus)
+        modgdimgplug.GDIMGPLUG_SetTiffJpegCompression(BitmapDescriptor.GdImgplugMultiTiffOutputConf.JpegQuality)
+        status = CType(IIf(modgdimgplug.GDIMGPLUG_CloseMultiBitmap(BitmapDescriptor.GdImgplugMultiTiffOutputConf.Dib, ToGdimgplugTiffCompression(BitmapDescriptor.GdImgplugMultiTiffOutputConf.Compression)) = 1, 0, GdPictureStatus.GenericError), GdPictureStatus)
 
         ' After this, AddImageToMultiTiff no longer routes this image to the plugin writer.
         BitmapDescriptor.MultiTiffGdimgplugOutput = False

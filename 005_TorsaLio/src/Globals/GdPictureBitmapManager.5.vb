@@ -129,7 +129,7 @@ Partial Friend Module GdPictureBitmapManager
             NewTag.ID = nTagID
             NewTag.Length = NewTagValue.Length
             NewTag.value = BytesToPtr(NewTagValue)
-            NewTag.type = TagType.ITypeASCII
+            NewTag.type = TagType.TagTypeASCII
             gdpStatus = SetPropertyItem(ImageID, NewTag, bFromUser)
             ' The value buffer is freed right after the call, so SetPropertyItem must not keep the
             ' pointer.
@@ -178,7 +178,7 @@ Partial Friend Module GdPictureBitmapManager
             ' Each rational is two 32-bit values, numerator then denominator, so 8 bytes per item.
             NewTag.Length = 8 * iItemCount
             NewTag.value = handle.AddrOfPinnedObject()
-            NewTag.type = TagType.ITypeURational
+            NewTag.type = TagType.TagTypeRational
             gdpStatus = SetPropertyItem(ImageID, NewTag, bFromUser)
             handle.Free()
         End If
@@ -217,7 +217,7 @@ Partial Friend Module GdPictureBitmapManager
             NewTag.ID = nTagID
             NewTag.Length = 8 * iItemCount
             NewTag.value = handle.AddrOfPinnedObject()
-            NewTag.type = TagType.ITypeSRational
+            NewTag.type = TagType.TagTypeSRational
             gdpStatus = SetPropertyItem(ImageID, NewTag, bFromUser)
             handle.Free()
         End If
@@ -248,7 +248,7 @@ Partial Friend Module GdPictureBitmapManager
             ' Each LONG item takes 4 bytes.
             NewTag.Length = 4 * iItemCount
             NewTag.value = handle.AddrOfPinnedObject()
-            NewTag.type = TagType.ITypeLong
+            NewTag.type = TagType.TagTypeLong
             gdpStatus = SetPropertyItem(ImageID, NewTag, bFromUser)
             handle.Free()
         End If
@@ -279,7 +279,7 @@ Partial Friend Module GdPictureBitmapManager
             NewTag.ID = nTagID
             NewTag.Length = 4 * iItemCount
             NewTag.value = handle.AddrOfPinnedObject()
-            NewTag.type = TagType.ITypeSLong
+            NewTag.type = TagType.TagTypeSLong
             gdpStatus = SetPropertyItem(ImageID, NewTag, bFromUser)
             handle.Free()
         End If
@@ -322,7 +322,7 @@ Partial Friend Module GdPictureBitmapManager
             NewTag.ID = nTagID
             NewTag.Length = iTagLength
             NewTag.value = hMemory
-            NewTag.type = TagType.ITypeByte
+            NewTag.type = TagType.TagTypeByte
             gdpStatus = SetPropertyItem(ImageID, NewTag, bFromUser)
             Marshal.FreeHGlobal(hMemory)
         End If
@@ -390,7 +390,7 @@ Partial Friend Module GdPictureBitmapManager
             NewTag.ID = 700
             NewTag.Length = TagValue.Length
             NewTag.value = handle
-            NewTag.type = TagType.ITypeASCII
+            NewTag.type = TagType.TagTypeASCII
 
             gdpStatus = SetPropertyItem(ImageID, NewTag, bFromUser)
             Marshal.FreeHGlobal(handle)
@@ -439,7 +439,7 @@ Partial Friend Module GdPictureBitmapManager
             ' The length assumes each ItemShortType takes 2 bytes.
             NewTag.Length = 2 * iItemCount
             NewTag.value = handle.AddrOfPinnedObject()
-            NewTag.type = TagType.ITypeShort
+            NewTag.type = TagType.TagTypeShort
             gdpStatus = SetPropertyItem(ImageID, NewTag, bFromUser)
             handle.Free()
         End If
@@ -499,15 +499,15 @@ Partial Friend Module GdPictureBitmapManager
         Dim sTagVal As String = ""
         Dim sChar As String
         ' These tags are rendered as text whatever item type they were stored with.
-        If nTagID = 700 Then nItemType = TagType.ITypeASCII 'XMP
-        If nTagID = 37510 Then nItemType = TagType.ITypeASCII
-        If nTagID = 50341 Then nItemType = TagType.ITypeASCII
+        If nTagID = 700 Then nItemType = TagType.TagTypeASCII 'XMP
+        If nTagID = 37510 Then nItemType = TagType.TagTypeASCII
+        If nTagID = 50341 Then nItemType = TagType.TagTypeASCII
         ' A tag of 1000 bytes or more is never decoded. A 2048-byte tag, for example, comes back
         ' as "2048 bytes".
         If nTagLength < 1000 Then
             Dim s As GCHandle = GCHandle.Alloc(data, GCHandleType.Pinned)
             Select Case nItemType
-                Case TagType.ITypeASCII
+                Case TagType.TagTypeASCII
                     If data.Length > 0 Then
                         sTagVal = ""
                         For I = 0 To data.Length - 1
@@ -519,7 +519,7 @@ Partial Friend Module GdPictureBitmapManager
                         ' An empty ASCII value is shown as "0".
                         sTagVal = CStr(0)
                     End If
-                Case TagType.ITypeURational
+                Case TagType.TagTypeRational
                     ' The count is capped by the number of whole 8-byte pairs, so a short buffer
                     ' is never read past its end. Str puts a leading space before non-negative
                     ' numbers: pairs 72/1 and 300/2 give " 72,  150".
@@ -535,7 +535,7 @@ Partial Friend Module GdPictureBitmapManager
                             sTagVal = sTagVal & "0"
                         End If
                     Next I
-                Case TagType.ITypeSRational
+                Case TagType.TagTypeSRational
                     For I = 0 To Math.Min(nItemCount, data.Length \ 8) - 1
                         If I > 0 Then sTagVal = sTagVal & ", "
                         Dim nominator As Int32 = BitConverter.ToInt32(data, I * 8)
@@ -546,31 +546,31 @@ Partial Friend Module GdPictureBitmapManager
                             sTagVal = sTagVal & "0"
                         End If
                     Next I
-                Case TagType.ITypeLong
+                Case TagType.TagTypeLong
                     For I = 0 To Math.Min(nItemCount, data.Length \ 4) - 1
                         If I > 0 Then sTagVal = sTagVal & ", "
                         Dim lTemp As UInt32 = BitConverter.ToUInt32(data, I * 4)
                         sTagVal = sTagVal & Str(lTemp)
                     Next I
-                Case TagType.ITypeSLong
+                Case TagType.TagTypeSLong
                     For I = 0 To Math.Min(nItemCount, data.Length \ 4) - 1
                         If I > 0 Then sTagVal = sTagVal & ", "
                         Dim lTemp As Int32 = BitConverter.ToInt32(data, I * 4)
                         sTagVal = sTagVal & Str(lTemp)
                     Next I
-                Case TagType.ITypeShort
+                Case TagType.TagTypeShort
                     For I = 0 To Math.Min(nItemCount, data.Length \ 2) - 1
                         If I > 0 Then sTagVal = sTagVal & ", "
                         Dim iTemp As UInt16 = BitConverter.ToUInt16(data, I * 2)
                         sTagVal = sTagVal & Str(iTemp)
                     Next I
-                Case TagType.ITypeSshort
+                Case TagType.TagTypeSShort
                     For I = 0 To Math.Min(nItemCount, data.Length \ 2) - 1
                         If I > 0 Then sTagVal = sTagVal & ", "
                         Dim iTemp As Int16 = BitConverter.ToInt16(data, I * 2)
                         sTagVal = sTagVal & Str(iTemp)
                     Next I
-                Case TagType.ITypeByte
+                Case TagType.TagTypeByte
                     ' Each byte is shown as two hex digits. Example: 10 and 255 give "0A, FF".
                     For I = 1 To Math.Min(nItemCount, data.Length)
                         If I > 1 Then sTagVal = sTagVal & ", "
@@ -578,7 +578,7 @@ Partial Friend Module GdPictureBitmapManager
                         If sTemp.Length = 1 Then sTemp = "0" & sTemp
                         sTagVal = sTagVal & sTemp
                     Next I
-                Case TagType.ITypeUndefined
+                Case TagType.TagTypeUndefined
                     For I = 1 To Math.Min(nItemCount, data.Length)
                         If I > 1 Then sTagVal = sTagVal & ", "
                         sChar = Conversion.Hex(data(I - 1))

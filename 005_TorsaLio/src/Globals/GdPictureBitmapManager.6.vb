@@ -440,7 +440,7 @@ Partial Module GdPictureBitmapManager
             nTagID = Tag(i).ID
             ' Strip offsets and byte counts are copied only when stored as TIFF_LONG.
             If nTagID = Tags.TagStripOffsets Or nTagID = Tags.TagStripBytesCount Then
-                If Tag(i).type <> TagType.TIFF_LONG Then bCanSetValue = False
+                If Tag(i).type <> TagType.TagTypeLong Then bCanSetValue = False
             End If
             If bCanSetValue Then
                 TagsSetValueRef(ImageID, nTagID, Tag(i).type, Tag(i).Length, Tag(i).value, False)
@@ -448,7 +448,7 @@ Partial Module GdPictureBitmapManager
                 If Tag(i).ID = 283 Or Tag(i).ID = 282 Then
                     ' A single rational is 8 bytes, read as two Int32 values: numerator then
                     ' denominator.
-                    If Tag(i).Length = 8 And Tag(i).type = TagType.TIFF_RATIONAL And Tag(i).Count = 1 Then
+                    If Tag(i).Length = 8 And Tag(i).type = TagType.TagTypeRational And Tag(i).Count = 1 Then
                         Marshal.Copy(Tag(i).value, sTEmp, 0, 2)
                         ' Both parts must be positive, so a zero denominator never divides and the
                         ' resolution keeps its prior value; e.g. 300/1 gives 300.

@@ -245,16 +245,16 @@ Partial Module GdPictureBitmapManager
                         PaletteARGB.Entries(1).Green = 255
                         PaletteARGB.Entries(1).Blue = 255
                     Else
-                        PaletteARGB = GDIMGPLUG_GetPaletteARGB(dib)
+                        PaletteARGB = ToPaletteARGB(GDIMGPLUG_GetPaletteARGB(dib))
                     End If
                     bNeedPaletteAffectation = True
                 Case 4
                     Pixfmt = PixelFormat.Format4bppIndexed
-                    PaletteARGB = GDIMGPLUG_GetPaletteARGB(dib)
+                    PaletteARGB = ToPaletteARGB(GDIMGPLUG_GetPaletteARGB(dib))
                     bNeedPaletteAffectation = True
                 Case 8
                     Pixfmt = PixelFormat.Format8bppIndexed
-                    PaletteARGB = GDIMGPLUG_GetPaletteARGB(dib)
+                    PaletteARGB = ToPaletteARGB(GDIMGPLUG_GetPaletteARGB(dib))
                     bNeedPaletteAffectation = True
                 Case 16
                     Pixfmt = PixelFormat.Format16bppGrayScale
@@ -421,7 +421,7 @@ Partial Module GdPictureBitmapManager
             If dib <> Nothing Then
                 If ImagePixelFormat <= 8 Then
                     If GetImagePaletteARGB(ImageID, PaletteARGB) = GdPictureStatus.OK Then
-                        GDIMGPLUG_SetPalette(dib, PaletteARGB.Entries)
+                        GDIMGPLUG_SetPalette(dib, ToPluginColors(PaletteARGB.Entries))
                         ' Every fully transparent palette entry is passed to the codec as a
                         ' transparent index.
                         For j = 0 To PaletteARGB.Count - 1

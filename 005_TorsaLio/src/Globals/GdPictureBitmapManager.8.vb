@@ -63,7 +63,7 @@ Namespace Globals
                     ' UnlockData is called on both branches, so every LockData is matched.
                     If GDIMGPLUG_SetTagValue(nGdiPlusTag, GdiTag.LockData()) Then
                         Call GdiTag.UnlockData()
-                        Dim nResultL As Integer = (GDIMGPLUG_SetMetadata(CInt(currentTagSet), dib, PtrToStr(GdImgPlugImports.modgdimgplug.GDIMGPLUG_GetTagKey(nGdiPlusTag)), nGdiPlusTag))
+                        Dim nResultL As Integer = (GDIMGPLUG_SetMetadata(CInt(currentTagSet), dib, PtrToStr(modgdimgplug.GDIMGPLUG_GetTagKey(nGdiPlusTag)), nGdiPlusTag))
                         If nResultL = 0 Then
                         End If
                         ' Reset to 0 so the next item creates a new tag. After a failed set, the
@@ -155,17 +155,17 @@ Namespace Globals
             If myGdPictureImage Is Nothing Then Return GdPictureStatus.InvalidParameter
             ' This stays UNKNOWN when the raw format matches none of the GDI+ formats below. At
             ' most one test matches, since the GUIDs all differ.
-            DocumentFormat = TorsaLio.DocumentFormat.DocumentFormatUNKNOWN
-            If ImageFormat.Bmp.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = TorsaLio.DocumentFormat.DocumentFormatBMP
-            If ImageFormat.Emf.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = TorsaLio.DocumentFormat.DocumentFormatEMF
-            If ImageFormat.Exif.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = TorsaLio.DocumentFormat.DocumentFormatEXIF
-            If ImageFormat.Gif.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = TorsaLio.DocumentFormat.DocumentFormatGIF
-            If ImageFormat.Icon.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = TorsaLio.DocumentFormat.DocumentFormatICO
-            If ImageFormat.Jpeg.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = TorsaLio.DocumentFormat.DocumentFormatJPEG
-            If ImageFormat.MemoryBmp.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = TorsaLio.DocumentFormat.DocumentFormatMemoryBMP
-            If ImageFormat.Png.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = TorsaLio.DocumentFormat.DocumentFormatPNG
-            If ImageFormat.Tiff.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = TorsaLio.DocumentFormat.DocumentFormatTIFF
-            If ImageFormat.Wmf.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = TorsaLio.DocumentFormat.DocumentFormatWMF
+            DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatUNKNOWN
+            If ImageFormat.Bmp.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatBMP
+            If ImageFormat.Emf.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatEMF
+            If ImageFormat.Exif.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatEXIF
+            If ImageFormat.Gif.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatGIF
+            If ImageFormat.Icon.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatICO
+            If ImageFormat.Jpeg.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatJPEG
+            If ImageFormat.MemoryBmp.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatMemoryBMP
+            If ImageFormat.Png.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatPNG
+            If ImageFormat.Tiff.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatTIFF
+            If ImageFormat.Wmf.Guid = myGdPictureImage.GdiPlusBitmap.RawFormat.Guid Then DocumentFormat = Global.TorreZo.DocumentFormat.DocumentFormatWMF
             Return GdPictureStatus.OK
         End Function
 
@@ -231,7 +231,7 @@ Namespace Globals
             Dim nMultiBitmap As IntPtr
             Dim nPageID As IntPtr
             Dim bLocked As Boolean
-            Dim ImageFormat As GdImgPlugImports.modgdimgplug.GDIMGPLUG_FORMAT
+            Dim ImageFormat As modgdimgplug.GDIMGPLUG_FORMAT
             Dim sMultiBitmapFilePath As IntPtr
 
             Select Case GdPictureImg.MultiBitmap.CodecProvider
@@ -298,7 +298,7 @@ Namespace Globals
         End Function
 
         Private Function SelectBitmapInMultiBitmap(ByVal ImageID As Integer, ByVal nPage As Integer, ByVal sImageFormat As String) As GdPictureStatus
-            Dim bMultiBitmap As Boolean, ImageFormat As GdImgPlugImports.modgdimgplug.GDIMGPLUG_FORMAT
+            Dim bMultiBitmap As Boolean, ImageFormat As modgdimgplug.GDIMGPLUG_FORMAT
             Dim myGdPictureImage As GdPictureBitmapDescriptor
             Dim lPageID As Integer
             Dim lStatus As GdPictureStatus = GdPictureStatus.GenericError

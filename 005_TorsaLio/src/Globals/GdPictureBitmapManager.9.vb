@@ -237,13 +237,13 @@ Partial Friend Module GdPictureBitmapManager
 
     Private Function GetImageFormatFromDocumentFormat(ByVal DocumentFormat As DocumentFormat) As ImageFormat
         Select Case DocumentFormat
-            Case TorsaLio.DocumentFormat.DocumentFormatJPEG : Return ImageFormat.Jpeg
-            Case TorsaLio.DocumentFormat.DocumentFormatTIFF : Return ImageFormat.Tiff
-            Case TorsaLio.DocumentFormat.DocumentFormatPNG : Return ImageFormat.Png
-            Case TorsaLio.DocumentFormat.DocumentFormatGIF : Return ImageFormat.Gif
-            Case TorsaLio.DocumentFormat.DocumentFormatEXIF : Return ImageFormat.Exif
-            Case TorsaLio.DocumentFormat.DocumentFormatICO : Return ImageFormat.Icon
-            Case TorsaLio.DocumentFormat.DocumentFormatWMF : Return ImageFormat.Wmf
+            Case Global.TorreZo.DocumentFormat.DocumentFormatJPEG : Return ImageFormat.Jpeg
+            Case Global.TorreZo.DocumentFormat.DocumentFormatTIFF : Return ImageFormat.Tiff
+            Case Global.TorreZo.DocumentFormat.DocumentFormatPNG : Return ImageFormat.Png
+            Case Global.TorreZo.DocumentFormat.DocumentFormatGIF : Return ImageFormat.Gif
+            Case Global.TorreZo.DocumentFormat.DocumentFormatEXIF : Return ImageFormat.Exif
+            Case Global.TorreZo.DocumentFormat.DocumentFormatICO : Return ImageFormat.Icon
+            Case Global.TorreZo.DocumentFormat.DocumentFormatWMF : Return ImageFormat.Wmf
             ' Unlisted formats fall back to BMP, and the MIME mapping below uses the same
             ' fallback, so keep the two in step.
             Case Else : Return ImageFormat.Bmp
@@ -252,13 +252,13 @@ Partial Friend Module GdPictureBitmapManager
 
     Private Function GetImageFormatMimeFromDocumentFormat(ByVal DocumentFormat As DocumentFormat) As String
         Select Case DocumentFormat
-            Case TorsaLio.DocumentFormat.DocumentFormatJPEG : Return "image/jpeg"
-            Case TorsaLio.DocumentFormat.DocumentFormatTIFF : Return "image/tiff"
-            Case TorsaLio.DocumentFormat.DocumentFormatPNG : Return "image/png"
-            Case TorsaLio.DocumentFormat.DocumentFormatGIF : Return "image/gif"
-            Case TorsaLio.DocumentFormat.DocumentFormatEXIF : Return "image/exif"
-            Case TorsaLio.DocumentFormat.DocumentFormatICO : Return "image/icon"
-            Case TorsaLio.DocumentFormat.DocumentFormatWMF : Return "image/wmf"
+            Case Global.TorreZo.DocumentFormat.DocumentFormatJPEG : Return "image/jpeg"
+            Case Global.TorreZo.DocumentFormat.DocumentFormatTIFF : Return "image/tiff"
+            Case Global.TorreZo.DocumentFormat.DocumentFormatPNG : Return "image/png"
+            Case Global.TorreZo.DocumentFormat.DocumentFormatGIF : Return "image/gif"
+            Case Global.TorreZo.DocumentFormat.DocumentFormatEXIF : Return "image/exif"
+            Case Global.TorreZo.DocumentFormat.DocumentFormatICO : Return "image/icon"
+            Case Global.TorreZo.DocumentFormat.DocumentFormatWMF : Return "image/wmf"
             Case Else : Return "image/bmp"
         End Select
     End Function

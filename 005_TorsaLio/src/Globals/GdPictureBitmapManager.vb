@@ -7,7 +7,6 @@ Partial Module GdPictureBitmapManager
 	''' Shared image manager that every ImageID-based helper in this module resolves through. It
 	''' must be assigned before any of them is called.
 	''' </summary>
-	Friend oImgManager As cImageMgr
 
 	''' <summary>
 	''' The colors are passed as ARGB integers. The returned brush handle is owned by the caller and

@@ -7,7 +7,7 @@ Imports System.Drawing.Imaging
 Imports TorsaLio.FiltersLibImports
 
 Namespace Globals
-Partial Module TorreZoBitmapManager
+Partial Module GdPictureBitmapManager
 
     ''' <summary>
     ''' Quantizes ImageID in place. The new bitmap gets the original properties and then replaces
@@ -17,12 +17,12 @@ Partial Module TorreZoBitmapManager
         Dim lNewBitmap As Integer
         Dim biProperties As BitmapProperties
         Dim eSt As TorreZoStatus
-        If (IsValidTorreZoImage(ImageID)) Then
+        If (IsValidGdPictureImage(ImageID)) Then
             biProperties = ImageMGRGlobals.GetBitmapProperties(ImageID, True)
             eSt = Quantization(ImageID, lNewBitmap, lNumColors, bForceTransparency, TransparentColor, True, destPixelFormat, Quality)
             If (eSt = TorreZoStatus.OK) Then
                 ImageMGRGlobals.SetBitmapProperties(lNewBitmap, biProperties)
-                UpdateTorreZoImage(ImageID, lNewBitmap)
+                UpdateGdPictureImage(ImageID, lNewBitmap)
             End If
         Else
             eSt = TorreZoStatus.InvalidParameter
@@ -82,9 +82,9 @@ Partial Module TorreZoBitmapManager
                             ' The last argument falls as Quality rises: Quality 0 gives 30, 50
                             ' gives 30 - 15 = 15, and 100 gives 0. CInt rounds halves to even, so
                             ' Quality 25 gives 30 - 8 = 22.
-                            eSt = CType(TORREZOFILTERS_Quantize8(pScan0Source, lWidth, lHeight, lStride, pScan0Dest, lDestStride, lNumColors, 0, IntPtr.Zero, pPalette, 30 - CInt(0.3 * Quality)), TorreZoStatus)
+                            eSt = CType(GDPICTUREFILTERS_Quantize8(pScan0Source, lWidth, lHeight, lStride, pScan0Dest, lDestStride, lNumColors, 0, IntPtr.Zero, pPalette, 30 - CInt(0.3 * Quality)), TorreZoStatus)
                         Case Imaging.PixelFormat.Format4bppIndexed
-                            eSt = CType(TORREZOFILTERS_Quantize4(pScan0Source, lWidth, lHeight, lStride, pScan0Dest, lDestStride, lNumColors, 0, IntPtr.Zero, pPalette, 30 - CInt(0.3 * Quality)), TorreZoStatus)
+                            eSt = CType(GDPICTUREFILTERS_Quantize4(pScan0Source, lWidth, lHeight, lStride, pScan0Dest, lDestStride, lNumColors, 0, IntPtr.Zero, pPalette, 30 - CInt(0.3 * Quality)), TorreZoStatus)
                         Case Else
                             eSt = TorreZoStatus.InvalidParameter
                     End Select
@@ -154,7 +154,7 @@ Partial Module TorreZoBitmapManager
                 If eSt = TorreZoStatus.OK Then
                     eSt = GetImageStride(ImageID, lStride)
                     If eSt = TorreZoStatus.OK Then
-                        eSt = TORREZOFILTERS_FlipY(pScan0, lHeight, lStride)
+                        eSt = GDPICTUREFILTERS_FlipY(pScan0, lHeight, lStride)
                         If eSt = TorreZoStatus.OK Then
                             If bNoUpdateWrappedImage = False Then
                                 MarkAsEdited(ImageID)
@@ -169,15 +169,15 @@ Partial Module TorreZoBitmapManager
         Dim PixSource As PixelSource = GetPixelSource(ImageID)
         Dim lDestID As Integer
         Dim ePixelFormat As Imaging.PixelFormat
-        GetTorreZoImagePixelFormat(ImageID, ePixelFormat)
+        GetGdPictureImagePixelFormat(ImageID, ePixelFormat)
         ' For 1bpp images backed by a DIB, HBITMAP or HICON source, any turn other than a
         ' horizontal flip first replaces the image with a clone. The rotation is then applied to
         ' that clone.
         If (PixSource = PixelSource.DibSource Or PixSource = PixelSource.GdImgPlugDibBitmap Or PixSource = PixelSource.GdImgPlugLockedDibSource Or PixSource = PixelSource.HBitmapSource Or PixSource = PixelSource.HIconSource) Then
             If Rotation <> RotateFlipType.RotateNoneFlipX Then
                 If (ePixelFormat = Imaging.PixelFormat.Format1bppIndexed) Then
-                    eSt = CreateClonedTorreZoImageI(ImageID, lDestID, False)
-                    If (eSt = TorreZoStatus.OK) Then UpdateTorreZoImage(ImageID, lDestID)
+                    eSt = CreateClonedGdPictureImageI(ImageID, lDestID, False)
+                    If (eSt = TorreZoStatus.OK) Then UpdateGdPictureImage(ImageID, lDestID)
                 End If
             End If
         End If
@@ -187,12 +187,12 @@ Partial Module TorreZoBitmapManager
             ' Rotate90FlipNone), so 90 + 90 gives 180. The second turn runs only if the first
             ' succeeded.
             If (ePixelFormat = Imaging.PixelFormat.Format1bppIndexed And Rotation = RotateFlipType.Rotate180FlipNone) Then
-                eSt = GdipImageRotateFlip(oImgManager.GetGdipImageFromTorreZoImage(ImageID), 1)
+                eSt = GdipImageRotateFlip(oImgManager.GetGdipImageFromGdPictureImage(ImageID), 1)
                 If eSt = TorreZoStatus.OK Then
-                    eSt = GdipImageRotateFlip(oImgManager.GetGdipImageFromTorreZoImage(ImageID), 1)
+                    eSt = GdipImageRotateFlip(oImgManager.GetGdipImageFromGdPictureImage(ImageID), 1)
                 End If
             Else
-                eSt = GdipImageRotateFlip(oImgManager.GetGdipImageFromTorreZoImage(ImageID), Rotation)
+                eSt = GdipImageRotateFlip(oImgManager.GetGdipImageFromGdPictureImage(ImageID), Rotation)
             End If
         End If
 
@@ -205,7 +205,7 @@ Partial Module TorreZoBitmapManager
             ' After a successful rotation, non-indexed images are replaced by a clone. If cloning
             ' fails, the rotated image is kept and the status stays OK.
             If IsPixelFormatIndexed(ePixelFormat) = False Then
-                If (CreateClonedTorreZoImageI(ImageID, lDestID, False) = TorreZoStatus.OK) Then UpdateTorreZoImage(ImageID, lDestID)
+                If (CreateClonedGdPictureImageI(ImageID, lDestID, False) = TorreZoStatus.OK) Then UpdateGdPictureImage(ImageID, lDestID)
             End If
         End If
 
@@ -228,7 +228,7 @@ Partial Module TorreZoBitmapManager
         Dim eSt As TorreZoStatus = TorreZoStatus.OK
         ' Zero-length items are rejected before reaching GDI+.
         If Item.Length > 0 Then
-            eSt = GdipSetPropertyItem(oImgManager.GetGdipImageFromTorreZoImage(ImageID), Item)
+            eSt = GdipSetPropertyItem(oImgManager.GetGdipImageFromGdPictureImage(ImageID), Item)
         Else
             eSt = TorreZoStatus.InvalidParameter
         End If
@@ -242,7 +242,7 @@ Partial Module TorreZoBitmapManager
         Dim eSt As TorreZoStatus
         ' 8bpp grey-palette JPEG is written through a temporary file by SaveAsJPEG. If that save
         ' fails or the file is empty, the GDI+ stream path below still runs.
-        If ImageFormat = DocumentFormat.DocumentFormatJPEG AndAlso BitDepthFromTorreZoImage(ImageID) = 8 AndAlso HasGrayPalette(ImageID, True) = True Then
+        If ImageFormat = DocumentFormat.DocumentFormatJPEG AndAlso BitDepthFromGdPictureImage(ImageID) = 8 AndAlso HasGrayPalette(ImageID, True) = True Then
             Dim sFileTMP As String = modHelper.GetNewTmpFile(True)
             If SaveAsJPEG(ImageID, sFileTMP, nEncoderParameter, False, False) = TorreZoStatus.OK Then
                 Dim lSize As Long
@@ -311,7 +311,7 @@ Partial Module TorreZoBitmapManager
         Dim eSt As TorreZoStatus
         Dim lBPP As Integer
         If modgdimgplug.EnableGdImgPlug(True) = True Then
-            lBPP = GetTorreZoImagePixelFormat(ImageID)
+            lBPP = GetGdPictureImagePixelFormat(ImageID)
             ' J2K accepts only 8bpp indexed, 24bpp and the three 32bpp formats. Other formats
             ' return UnsupportedPixelFormat.
             If lBPP = PixelFormat.Format8bppIndexed Or lBPP = PixelFormat.Format24bppRgb Or lBPP = PixelFormat.Format32bppArgb Or lBPP = PixelFormat.Format32bppRgb Or lBPP = PixelFormat.Format32bppPArgb Then
@@ -319,7 +319,7 @@ Partial Module TorreZoBitmapManager
                     ' Property tags are written before conversion so the plugin DIB carries them.
                     WriteImagePropertiesTags(ImageID)
                     Dim nGdImgPlugDIB As IntPtr
-                    eSt = TorreZoImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
+                    eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                     If eSt = TorreZoStatus.OK Then
                         ' nCompRate is passed through as the plugin save flags. The DIB is
                         ' unloaded after every save attempt.
@@ -346,7 +346,7 @@ Partial Module TorreZoBitmapManager
                 ' Tags are written before conversion so they are carried into the plugin DIB.
                 WriteImagePropertiesTags(ImageID)
                 Dim nGdImgPlugDIB As IntPtr
-                eSt = TorreZoImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
+                eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                 If eSt = TorreZoStatus.OK Then
                     ' EXR is written from a float RGB copy. The source DIB is unloaded right after
                     ' conversion whether or not it succeeded. A null copy is reported as
@@ -374,12 +374,12 @@ Partial Module TorreZoBitmapManager
         Dim eSt As TorreZoStatus
         Dim lBPP As Integer
         If modgdimgplug.EnableGdImgPlug(True) = True Then
-            lBPP = GetTorreZoImagePixelFormat(ImageID)
+            lBPP = GetGdPictureImagePixelFormat(ImageID)
             ' ICO adds no pixel-format check here, so the plugin's result decides.
             If eSt = TorreZoStatus.OK Then
                 WriteImagePropertiesTags(ImageID)
                 Dim nGdImgPlugDIB As IntPtr
-                eSt = TorreZoImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
+                eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                 If eSt = TorreZoStatus.OK Then
                     eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_ICO, nGdImgPlugDIB, sFilename, 0)
                     GDIMGPLUG_Unload(nGdImgPlugDIB)
@@ -398,13 +398,13 @@ Partial Module TorreZoBitmapManager
         Dim eSt As TorreZoStatus
         Dim eBmpPF As System.Drawing.Imaging.PixelFormat
         If modgdimgplug.EnableGdImgPlug(True) = True Then
-            eBmpPF = GetTorreZoImagePixelFormat(ImageID)
+            eBmpPF = GetGdPictureImagePixelFormat(ImageID)
             ' PBM accepts 1bpp indexed, 8bpp indexed, 24bpp and 32bpp RGB.
             If eBmpPF = PixelFormat.Format1bppIndexed Or eBmpPF = PixelFormat.Format8bppIndexed Or eBmpPF = PixelFormat.Format24bppRgb Or eBmpPF = PixelFormat.Format32bppRgb Then
                 If eSt = TorreZoStatus.OK Then
                     WriteImagePropertiesTags(ImageID)
                     Dim nGdImgPlugDIB As IntPtr
-                    eSt = TorreZoImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
+                    eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                     If eSt = TorreZoStatus.OK Then
                         eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_PBM, nGdImgPlugDIB, sFilename, 0)
                         GDIMGPLUG_Unload(nGdImgPlugDIB)
@@ -426,13 +426,13 @@ Partial Module TorreZoBitmapManager
         Dim eSt As TorreZoStatus
         Dim eBmpPF As System.Drawing.Imaging.PixelFormat
         If modgdimgplug.EnableGdImgPlug(True) = True Then
-            eBmpPF = GetTorreZoImagePixelFormat(ImageID)
+            eBmpPF = GetGdPictureImagePixelFormat(ImageID)
             ' JBIG accepts 1bpp only.
             If eBmpPF = PixelFormat.Format1bppIndexed Then
                 If eSt = TorreZoStatus.OK Then
                     WriteImagePropertiesTags(ImageID)
                     Dim nGdImgPlugDIB As IntPtr
-                    eSt = TorreZoImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
+                    eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                     If eSt = TorreZoStatus.OK Then
                         eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_JBIG, nGdImgPlugDIB, sFilename, 0)
                         GDIMGPLUG_Unload(nGdImgPlugDIB)
@@ -454,13 +454,13 @@ Partial Module TorreZoBitmapManager
         Dim eSt As TorreZoStatus
         Dim lBPP As Integer
         If modgdimgplug.EnableGdImgPlug(True) = True Then
-            lBPP = GetTorreZoImagePixelFormat(ImageID)
+            lBPP = GetGdPictureImagePixelFormat(ImageID)
             ' Same accepted formats as J2K, with nCompRate passed as the save flags.
             If lBPP = PixelFormat.Format8bppIndexed Or lBPP = PixelFormat.Format24bppRgb Or lBPP = PixelFormat.Format32bppArgb Or lBPP = PixelFormat.Format32bppRgb Or lBPP = PixelFormat.Format32bppPArgb Then
                 If eSt = TorreZoStatus.OK Then
                     WriteImagePropertiesTags(ImageID)
                     Dim nGdImgPlugDIB As IntPtr
-                    eSt = TorreZoImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
+                    eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                     If eSt = TorreZoStatus.OK Then
                         eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_JP2, nGdImgPlugDIB, sFilename, nCompRate)
                         GDIMGPLUG_Unload(nGdImgPlugDIB)
@@ -482,12 +482,12 @@ Partial Module TorreZoBitmapManager
         Dim eSt As TorreZoStatus
         Dim eBmpPF As System.Drawing.Imaging.PixelFormat
         If modgdimgplug.EnableGdImgPlug(True) = True Then
-            eBmpPF = GetTorreZoImagePixelFormat(ImageID)
+            eBmpPF = GetGdPictureImagePixelFormat(ImageID)
             ' Depths from 8 to 32 inclusive are accepted, so 1, 4 and 48/64 bpp are rejected.
             If BitDepthFromPixelFormat(eBmpPF) >= 8 And BitDepthFromPixelFormat(eBmpPF) <= 32 Then
                 WriteImagePropertiesTags(ImageID)
                 Dim nGdImgPlugDIB As IntPtr
-                eSt = TorreZoImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
+                eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                 If eSt = TorreZoStatus.OK Then
                     eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_TARGA, nGdImgPlugDIB, sFilename, 0)
                     GDIMGPLUG_Unload(nGdImgPlugDIB)
@@ -503,7 +503,7 @@ Partial Module TorreZoBitmapManager
 
     Friend Function SaveAsTiff(ByVal ImageID As Integer, ByVal FilePath As String, ByVal compression As TiffCompression, ByVal JpegQuality As Integer, ByVal CMYKMode As Boolean) As TorreZoStatus
         Dim eSt As TorreZoStatus
-        If IsValidTorreZoImage(ImageID) Then
+        If IsValidGdPictureImage(ImageID) Then
             ' GDI+ writes the TIFF only for non-CMYK output with a compression it supports.
             ' Everything else goes to the plugin. An invalid image returns GenericError.
             If CMYKMode = False AndAlso HasGdipTiffCompressionSupport(compression) Then
@@ -519,7 +519,7 @@ Partial Module TorreZoBitmapManager
 
     Friend Function SaveAsTiff(ByVal ImageID As Integer, ByVal Stream As Stream, ByVal compression As TiffCompression, ByVal JpegQuality As Integer, ByVal CMYKMode As Boolean) As TorreZoStatus
         Dim eSt As TorreZoStatus
-        If IsValidTorreZoImage(ImageID) Then
+        If IsValidGdPictureImage(ImageID) Then
             ' Same choice between GDI+ and the plugin as the file overload, writing to Stream
             ' instead.
             If CMYKMode = False AndAlso HasGdipTiffCompressionSupport(compression) Then
@@ -544,10 +544,10 @@ Partial Module TorreZoBitmapManager
                 If nQuality > 100 Then nQuality = 100
                 GDIMGPLUG_SetTiffJpegCompression(nQuality)
             End If
-            Dim eBmpPF As System.Drawing.Imaging.PixelFormat = GetTorreZoImagePixelFormat(ImageID)
+            Dim eBmpPF As System.Drawing.Imaging.PixelFormat = GetGdPictureImagePixelFormat(ImageID)
             WriteImagePropertiesTags(ImageID)
             Dim nGdImgPlugDIB As IntPtr
-            eSt = TorreZoImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
+            eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
             If eSt = TorreZoStatus.OK Then
                 Dim lCMYKFlag As Integer
                 ' The CMYK flag is ORed into the save flags, giving the compression value Or 1.
@@ -587,10 +587,10 @@ Partial Module TorreZoBitmapManager
                 If nQuality > 100 Then nQuality = 100
                 GDIMGPLUG_SetTiffJpegCompression(nQuality)
             End If
-            Dim eBmpPF As System.Drawing.Imaging.PixelFormat = GetTorreZoImagePixelFormat(ImageID)
+            Dim eBmpPF As System.Drawing.Imaging.PixelFormat = GetGdPictureImagePixelFormat(ImageID)
             WriteImagePropertiesTags(ImageID)
             Dim nGdImgPlugDIB As IntPtr
-            eSt = TorreZoImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
+            eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
             If eSt = TorreZoStatus.OK Then
                 Dim lCMYKFlag As Integer
                 ' Same DIB hand-over as the file overload. One unload below frees either the CMYK
@@ -622,13 +622,13 @@ Partial Module TorreZoBitmapManager
     Friend Function SaveAsWBMPGdImgPlug(ByVal ImageID As Integer, ByVal sFilename As String) As TorreZoStatus
         Dim eSt As TorreZoStatus
         If modgdimgplug.EnableGdImgPlug(True) = True Then
-            Dim eBmpPF As System.Drawing.Imaging.PixelFormat = GetTorreZoImagePixelFormat(ImageID)
+            Dim eBmpPF As System.Drawing.Imaging.PixelFormat = GetGdPictureImagePixelFormat(ImageID)
             ' WBMP needs 1bpp. A failed conversion is reported as InvalidParameter rather than the
             ' conversion status.
             If BitDepthFromPixelFormat(eBmpPF) = 1 Then
                 WriteImagePropertiesTags(ImageID)
                 Dim nGdImgPlugDIB As IntPtr
-                eSt = TorreZoImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
+                eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                 If eSt = TorreZoStatus.OK Then
                     eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_WBMP, nGdImgPlugDIB, sFilename, 0)
                     GDIMGPLUG_Unload(nGdImgPlugDIB)
@@ -648,12 +648,12 @@ Partial Module TorreZoBitmapManager
     Friend Function SaveAsXPMGdImgPlug(ByVal ImageID As Integer, ByVal sFilename As String) As TorreZoStatus
         Dim eSt As TorreZoStatus
         If modgdimgplug.EnableGdImgPlug(True) = True Then
-            Dim eBmpPF As System.Drawing.Imaging.PixelFormat = GetTorreZoImagePixelFormat(ImageID)
+            Dim eBmpPF As System.Drawing.Imaging.PixelFormat = GetGdPictureImagePixelFormat(ImageID)
             ' XPM accepts 8 or 24 bpp only.
             If BitDepthFromPixelFormat(eBmpPF) = 8 Or BitDepthFromPixelFormat(eBmpPF) = 24 Then
                 WriteImagePropertiesTags(ImageID)
                 Dim nGdImgPlugDIB As IntPtr
-                eSt = TorreZoImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
+                eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                 If eSt = TorreZoStatus.OK Then
                     eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_XPM, nGdImgPlugDIB, sFilename, 0)
                     GDIMGPLUG_Unload(nGdImgPlugDIB)
@@ -697,10 +697,10 @@ Partial Module TorreZoBitmapManager
         If DisableGdImgPlug = False Then
             ' The plugin is used only for 8bpp grey-palette images, and only when it is not
             ' disabled.
-            If BitDepthFromTorreZoImage(ImageID) = 8 AndAlso modgdimgplug.EnableGdImgPlug(True) = True AndAlso HasGrayPalette(ImageID, True) = True Then
+            If BitDepthFromGdPictureImage(ImageID) = 8 AndAlso modgdimgplug.EnableGdImgPlug(True) = True AndAlso HasGrayPalette(ImageID, True) = True Then
                 WriteImagePropertiesTags(ImageID)
                 Dim nGdImgPlugDIB As IntPtr
-                If TorreZoImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False) = TorreZoStatus.OK Then
+                If GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False) = TorreZoStatus.OK Then
                     eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_JPEG, nGdImgPlugDIB, sFilename, nQuality)
                     If eSt = TorreZoStatus.OK Then bUseGdipToSave = False
                     GDIMGPLUG_Unload(nGdImgPlugDIB)

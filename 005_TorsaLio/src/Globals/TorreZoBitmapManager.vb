@@ -9,7 +9,7 @@ Imports TorsaLio.Gdiplus.GdiPlusImports
 Imports TorsaLio.WinApiInvokes
 
 Namespace Globals
-Partial Friend Module TorreZoBitmapManager
+Partial Friend Module GdPictureBitmapManager
     Public Const THRESHOLD_DEF As Byte = 160
     Friend DEBUG As Boolean = False
 
@@ -190,7 +190,7 @@ Partial Friend Module TorreZoBitmapManager
             If GetDocumentFormatFromStream = DocumentFormat.DocumentFormatUNKNOWN Then
                 ' This is the last resort and runs only after the PDF, TARGA and JBIG2 checks all
                 ' failed.
-                Dim StreamHandler As New GdImgPlugImports.GdimgplugStreamHandler(Stream)
+                Dim StreamHandler As New modgdimgplug.GdimgplugStreamHandler(Stream)
                 GetDocumentFormatFromStream = GDIMGPLUG_ImageFormatToDocumentFormat(GDIMGPLUG_GetFileType(StreamHandler))
                 StreamHandler.Dispose()
             End If
@@ -225,7 +225,7 @@ Partial Friend Module TorreZoBitmapManager
                 g.DrawImage(img, New RectangleF(nXDst, nYDst + (dstSplitHeight * 2), nWidth, dstSplitHeight), New RectangleF(0, (imgSplitHeight * 2), imgWidth, imgSplitHeight), GraphicsUnit.Pixel)
             Catch ex2 As Exception
                 ' Only the fallback's exception is reported; the first exception is discarded.
-                DrawImageEx = ToTorreZoStatus(ex2)
+                DrawImageEx = ToGdPictureStatus(ex2)
             End Try
         End Try
     End Function
@@ -242,12 +242,12 @@ Partial Friend Module TorreZoBitmapManager
             Clipboard.Clear()
             Clipboard.SetData(DataFormats.Bitmap, GetGdiplusBitmap(ImageID))
         Catch ex As Exception
-            CopyToClipboard = ToTorreZoStatus(ex)
+            CopyToClipboard = ToGdPictureStatus(ex)
         End Try
     End Function
 
     Friend Function ImageForceValidation(ByVal ImageID As Integer) As TorreZoStatus
-        ImageForceValidation = GdipImageForceValidation(oImgManager.GetGdipImageFromTorreZoImage(ImageID))
+        ImageForceValidation = GdipImageForceValidation(oImgManager.GetGdipImageFromGdPictureImage(ImageID))
     End Function
 
     ''' <summary>
@@ -257,22 +257,22 @@ Partial Friend Module TorreZoBitmapManager
     ''' </summary>
     Friend Function CloneBitmapAreaI(ByVal nXsrc As Integer, ByVal nYsrc As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal nPixelFormat As Integer, ByVal ImageID As Integer, ByRef nImageClone As Integer) As TorreZoStatus
         Dim ghbmp As IntPtr
-        CloneBitmapAreaI = GdipCloneBitmapAreaI(nXsrc, nYsrc, nWidth, nHeight, nPixelFormat, oImgManager.GetGdipImageFromTorreZoImage(ImageID), ghbmp)
+        CloneBitmapAreaI = GdipCloneBitmapAreaI(nXsrc, nYsrc, nWidth, nHeight, nPixelFormat, oImgManager.GetGdipImageFromGdPictureImage(ImageID), ghbmp)
         Dim newimageID As Integer
         If Not ghbmp = Nothing Then
             ' From here oImgManager owns the native handle and releases it when the image is
             ' disposed.
-            oImgManager.CreateTorreZoBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.UnknownSource)
+            oImgManager.CreateGdPictureBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.UnknownSource)
             nImageClone = newimageID
         End If
     End Function
 
     Friend Function CloneImage(ByRef nImageClone As Integer, ByVal ImageID As Integer) As TorreZoStatus
         Dim ghbmp As IntPtr
-        CloneImage = GdipCloneImage(oImgManager.GetGdipImageFromTorreZoImage(ImageID), ghbmp)
+        CloneImage = GdipCloneImage(oImgManager.GetGdipImageFromGdPictureImage(ImageID), ghbmp)
         Dim newimageID As Integer
         If Not ghbmp = Nothing Then
-            oImgManager.CreateTorreZoBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.UnknownSource)
+            oImgManager.CreateGdPictureBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.UnknownSource)
             nImageClone = newimageID
         End If
     End Function
@@ -286,7 +286,7 @@ Partial Friend Module TorreZoBitmapManager
         CreateBitmapFromFileGdip = GdipCreateBitmapFromFile(sImagePath, ghbmp)
         Dim newimageID As Integer
         If Not ghbmp = Nothing Then
-            oImgManager.CreateTorreZoBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.FileSourceGdip)
+            oImgManager.CreateGdPictureBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.FileSourceGdip)
             ImageID = newimageID
         End If
     End Function
@@ -296,7 +296,7 @@ Partial Friend Module TorreZoBitmapManager
         CreateBitmapFromGraphics = GdipCreateBitmapFromGraphics(nWidth, nHeight, graphics, ghbmp)
         Dim newimageID As Integer
         If Not ghbmp = Nothing Then
-            oImgManager.CreateTorreZoBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.UnknownSource)
+            oImgManager.CreateGdPictureBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.UnknownSource)
             ImageID = newimageID
         End If
     End Function
@@ -336,7 +336,7 @@ Partial Friend Module TorreZoBitmapManager
         CreateBitmapFromFileICMGdip = GdipCreateBitmapFromFileICM(sImagePath, ghbmp)
         Dim newimageID As Integer
         If Not ghbmp = Nothing Then
-            oImgManager.CreateTorreZoBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.FileSourceGdip)
+            oImgManager.CreateGdPictureBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.FileSourceGdip)
             ImageID = newimageID
         End If
     End Function
@@ -346,7 +346,7 @@ Partial Friend Module TorreZoBitmapManager
         CreateBitmapFromHICON = GdipCreateBitmapFromHICON(hicon, ghbmp)
         Dim newimageID As Integer
         If Not ghbmp = Nothing Then
-            oImgManager.CreateTorreZoBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.HIconSource)
+            oImgManager.CreateGdPictureBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.HIconSource)
             ImageID = newimageID
         End If
     End Function
@@ -356,7 +356,7 @@ Partial Friend Module TorreZoBitmapManager
         CreateBitmapFromGdiDib = GdipCreateBitmapFromGdiDib(ogdibitmapinfo, nImageData, ghbmp)
         Dim newimageID As Integer
         If Not ghbmp = Nothing Then
-            oImgManager.CreateTorreZoBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.DibSource)
+            oImgManager.CreateGdPictureBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.DibSource)
             ImageID = newimageID
         End If
     End Function
@@ -366,7 +366,7 @@ Partial Friend Module TorreZoBitmapManager
         CreateMetafileFromWmf = GdipCreateMetafileFromWmf(hWmf, nDeleteWmf, oWmfPlaceableFileHeader, ghbmp)
         Dim newimageID As Integer
         If Not ghbmp = Nothing Then
-            oImgManager.CreateTorreZoBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.UnknownSource)
+            oImgManager.CreateGdPictureBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.UnknownSource)
             ImageID = newimageID
         End If
     End Function
@@ -376,7 +376,7 @@ Partial Friend Module TorreZoBitmapManager
         CreateMetafileFromEmf = GdipCreateMetafileFromEmf(hEmf, nDeleteEmf, ghbmp)
         Dim newimageID As Integer
         If Not ghbmp = Nothing Then
-            oImgManager.CreateTorreZoBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.UnknownSource)
+            oImgManager.CreateGdPictureBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.UnknownSource)
             ImageID = newimageID
         End If
     End Function
@@ -386,17 +386,17 @@ Partial Friend Module TorreZoBitmapManager
         CreateBitmapFromHBITMAP = GdipCreateBitmapFromHBITMAP(lhMemBmp, hpal, ghbmp)
         Dim newimageID As Integer
         If Not ghbmp = Nothing Then
-            oImgManager.CreateTorreZoBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.HBitmapSource)
+            oImgManager.CreateGdPictureBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.HBitmapSource)
             ImageID = newimageID
         End If
     End Function
 
     Friend Function GetImageThumbnail(ByVal ImageID As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByRef nThumbImage As Integer) As TorreZoStatus
         Dim gphbmp As IntPtr
-        GetImageThumbnail = GdipGetImageThumbnail(oImgManager.GetGdipImageFromTorreZoImage(ImageID), nWidth, nHeight, gphbmp, 0, 0)
+        GetImageThumbnail = GdipGetImageThumbnail(oImgManager.GetGdipImageFromGdPictureImage(ImageID), nWidth, nHeight, gphbmp, 0, 0)
         Dim newimageID As Integer
         If Not gphbmp = Nothing Then
-            oImgManager.CreateTorreZoBitmap(newimageID, gphbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.MemorySource)
+            oImgManager.CreateGdPictureBitmap(newimageID, gphbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.MemorySource)
             nThumbImage = newimageID
         End If
     End Function
@@ -424,7 +424,7 @@ Partial Friend Module TorreZoBitmapManager
         ' The ID is reset first so the failure cleanup at the end can only dispose a thumbnail
         ' created by this call, never the value the caller passed in.
         nThumbImage = Nothing
-        If IsValidTorreZoImage(ImageID) = True Then
+        If IsValidGdPictureImage(ImageID) = True Then
             CreateThumbnailHQ = GetHeight(ImageID, bmpheight)
             If CreateThumbnailHQ = TorreZoStatus.OK Then
                 CreateThumbnailHQ = GetWidth(ImageID, bmpwidth)
@@ -478,7 +478,7 @@ Partial Friend Module TorreZoBitmapManager
                                         ' the function.
                                         If Annots Is Nothing Then
                                             Annots = New AnnotationManager
-                                            Annots.InitFromTorreZoImage(ImageID)
+                                            Annots.InitFromGdPictureImage(ImageID)
                                             bDeleteAnnots = True
                                         End If
                                         ' The manager's canvas state is saved and restored around
@@ -520,7 +520,7 @@ Partial Friend Module TorreZoBitmapManager
     ''' </summary>
     Friend Function CreateBitmapFromScan0(ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal nStride As Integer, ByVal nPixelFormat As PixelFormat, ByVal scan0 As IntPtr, ByRef ImageID As Integer, Optional ByVal bRemoveDataOnRelease As Boolean = False) As TorreZoStatus
         Dim ghbmp As IntPtr
-        Dim gpicBitmapDescriptor As TorreZoBitmapDescriptor
+        Dim gpicBitmapDescriptor As GdPictureBitmapDescriptor
         Dim newimageID As Integer
         Dim ivptr As IntPtr
         If nWidth > 0 And nHeight > 0 Then
@@ -529,7 +529,7 @@ Partial Friend Module TorreZoBitmapManager
             CreateBitmapFromScan0 = GdipCreateBitmapFromScan0(nWidth, nHeight, nStride, nPixelFormat, ivptr, ghbmp)
             If Not scan0 = Nothing Then GlobalUnlock(scan0)
             If CreateBitmapFromScan0 = TorreZoStatus.OK Then
-                gpicBitmapDescriptor = oImgManager.CreateTorreZoBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.MemorySource)
+                gpicBitmapDescriptor = oImgManager.CreateGdPictureBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.MemorySource)
                 gpicBitmapDescriptor.MemoryHandle = scan0
                 ImageID = newimageID
                 ' The handle is marked for release together with the image only when the caller

@@ -1,4 +1,4 @@
-using GdPicture14;
+using TorreZo;
 using System.Reflection;
 using System;
 using System.Collections.Generic;
@@ -24,7 +24,7 @@ namespace DocuViewareTWAINServiceHTTPS
         [DataMember()]
         private string fileContentEncoding;
         [DataMember()]
-        private GdPicture14.GdPictureStatus status;
+        private GdPictureStatus status;
         [DataMember()]
         private string message;
         [DataMember()]
@@ -37,7 +37,7 @@ namespace DocuViewareTWAINServiceHTTPS
         [DataMember()]
         private string responseType = "DocuVieware";
 
-        public AcquiredDocument(GdPicture14.GdPictureStatus status, string fileName = null, int fileSize = 0, byte[] fileData = null, string fileContentEncoding = null, string message = null, bool throwError = false, bool maxSizeReached = false)
+        public AcquiredDocument(GdPictureStatus status, string fileName = null, int fileSize = 0, byte[] fileData = null, string fileContentEncoding = null, string message = null, bool throwError = false, bool maxSizeReached = false)
         {
             this.status = status;
             this.fileName = fileName;

@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
-using GdPicture14;
+using TorsaLio;
+using TwainLanguage = TorreZo.TwainLanguage;
+using TwainCountry = TorreZo.TwainCountry;
 using DocuViewareTWAINServiceHTTPS;
 using Newtonsoft.Json;
 using System.Text;
@@ -24,9 +26,7 @@ namespace ListTWAINDS64
                 {
                     try
                     {
-                        // File.OpenWrite does not truncate, so a shorter JSON than the file's old
-                        // content leaves trailing bytes.
-                        using (Stream fileStream = File.OpenWrite(filePath))
+                        using (Stream fileStream = File.Create(filePath))
                         using (StreamWriter sw = new StreamWriter(fileStream, Encoding.UTF8, 1024, true))
                         {
                             IntPtr hWnd = IntPtr.Zero;

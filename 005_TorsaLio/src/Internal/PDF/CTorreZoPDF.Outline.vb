@@ -1,0 +1,541 @@
+Option Strict Off
+Option Explicit On
+
+Imports PdfSharp.Drawing
+Imports PdfSharp.Pdf
+
+Namespace Internal.PDF
+
+    ''' <summary>
+    ''' Bookmarks (the outline), actions and links. A bookmark ID is its path of 0-based indexes
+    ''' from the outline root ("" the root, "0" the first top-level item, "0/2" its third child).
+    ''' Actions met while reading get integer IDs (from 1) that stay valid until the document closes.
+    ''' </summary>
+    Partial Friend Class CTorreZoPDF
+
+        Private Class ActionInfo
+            Friend Type As ActionType = ActionType.ActionTypeUnknown
+            Friend URI As String = ""
+            Friend Page As Integer
+            Friend Dest As DestinationType = DestinationType.Undefined
+            Friend Left As Single
+            Friend Bottom As Single
+            Friend Right As Single
+            Friend Top As Single
+            Friend Zoom As Single
+            Friend PageHeight As Single
+        End Class
+
+        Private m_Actions As New List(Of ActionInfo)
+
+#Region "Bookmark lookup"
+
+        Private Function ChildList(ByVal ID As String) As PdfOutlineCollection
+            If m_Doc Is Nothing Then Return Nothing
+            If String.IsNullOrEmpty(ID) Then Return m_Doc.Outlines
+            Dim o = Outline(ID)
+            If o Is Nothing Then Return Nothing
+            Return o.Outlines
+        End Function
+
+        Private Function Outline(ByVal ID As String) As PdfOutline
+            If m_Doc Is Nothing OrElse String.IsNullOrEmpty(ID) Then Return Nothing
+            Dim list As PdfOutlineCollection = m_Doc.Outlines
+            Dim current As PdfOutline = Nothing
+            For Each part In ID.Split("/"c)
+                Dim i As Integer
+                If list Is Nothing OrElse Not Integer.TryParse(part, i) OrElse i < 0 OrElse i >= list.Count Then Return Nothing
+                current = list(i)
+                list = current.Outlines
+            Next
+            Return current
+        End Function
+
+        Private Shared Function ParentID(ByVal ID As String) As String
+            Dim k As Integer = ID.LastIndexOf("/"c)
+            Return If(k < 0, "", ID.Substring(0, k))
+        End Function
+
+        Private Shared Function LastIndex(ByVal ID As String) As Integer
+            Return CInt(ID.Substring(ID.LastIndexOf("/"c) + 1))
+        End Function
+
+        Private Shared Function ChildID(ByVal parent As String, ByVal index As Integer) As String
+            Return If(String.IsNullOrEmpty(parent), "", parent & "/") & index.ToString()
+        End Function
+
+        Private Sub AllBookmarks(ByVal parent As String, ByVal into As List(Of String))
+            Dim list = ChildList(parent)
+            If list Is Nothing Then Exit Sub
+            For i As Integer = 0 To list.Count - 1
+                Dim id As String = ChildID(parent, i)
+                into.Add(id)
+                AllBookmarks(id, into)
+            Next
+        End Sub
+
+#End Region
+
+#Region "Bookmarks"
+
+        Friend Function GetBookMarkCount() As Integer
+            Dim all As New List(Of String)
+            AllBookmarks("", all)
+            Return all.Count
+        End Function
+
+        ''' <summary>The first top-level bookmark.</summary>
+        Friend Function GetBookMarkRoot(ByRef ID As String) As GdPictureStatus
+            ID = ""
+            If m_Doc Is Nothing Then Return GdPictureStatus.GenericError
+            If m_Doc.Outlines.Count = 0 Then Return GdPictureStatus.PropertyNotFound
+            ID = "0"
+            Return GdPictureStatus.OK
+        End Function
+
+        ''' <summary>The Index-th bookmark (0-based) in document order.</summary>
+        Friend Function GetBookMark(ByVal Index As Integer, ByRef ID As String) As GdPictureStatus
+            Dim all As New List(Of String)
+            AllBookmarks("", all)
+            If Index < 0 OrElse Index >= all.Count Then Return GdPictureStatus.InvalidParameter
+            ID = all(Index)
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function GetBookMarkChildCount(ByVal ID As String, ByRef Count As Integer) As GdPictureStatus
+            Dim list = ChildList(ID)
+            If list Is Nothing Then Return GdPictureStatus.InvalidParameter
+            Count = list.Count
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function GetBookMarkFirst(ByVal ID As String, ByRef ChildID As String) As GdPictureStatus
+            Dim list = ChildList(ID)
+            If list Is Nothing Then Return GdPictureStatus.InvalidParameter
+            If list.Count = 0 Then Return GdPictureStatus.PropertyNotFound
+            ChildID = CTorreZoPDF.ChildID(ID, 0)
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function GetBookMarkNext(ByVal ID As String, ByRef NextID As String) As GdPictureStatus
+            If Outline(ID) Is Nothing Then Return GdPictureStatus.InvalidParameter
+            Dim p As String = ParentID(ID), i As Integer = LastIndex(ID)
+            If i + 1 >= ChildList(p).Count Then Return GdPictureStatus.PropertyNotFound
+            NextID = ChildID(p, i + 1)
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function GetBookMarkPrev(ByVal ID As String, ByRef PrevID As String) As GdPictureStatus
+            If Outline(ID) Is Nothing Then Return GdPictureStatus.InvalidParameter
+            Dim i As Integer = LastIndex(ID)
+            If i = 0 Then Return GdPictureStatus.PropertyNotFound
+            PrevID = ChildID(ParentID(ID), i - 1)
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function GetBookMarkParent(ByVal ID As String, ByRef ParentBookmark As String) As GdPictureStatus
+            If Outline(ID) Is Nothing Then Return GdPictureStatus.InvalidParameter
+            Dim p As String = ParentID(ID)
+            If p = "" Then Return GdPictureStatus.PropertyNotFound
+            ParentBookmark = p
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function GetBookMarkTitle(ByVal ID As String, ByRef Title As String) As GdPictureStatus
+            Dim o = Outline(ID)
+            If o Is Nothing Then Return GdPictureStatus.InvalidParameter
+            Title = o.Title
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function SetBookMarkTitle(ByVal ID As String, ByVal Title As String) As GdPictureStatus
+            Dim o = Outline(ID)
+            If o Is Nothing Then Return GdPictureStatus.InvalidParameter
+            o.Title = If(Title, "")
+            Touch()
+            Return GdPictureStatus.OK
+        End Function
+
+        ''' <summary>1 italic, 2 bold, 3 both (the outline item's /F flags).</summary>
+        Friend Function GetBookMarkTextAttribute(ByVal ID As String, ByRef Attribute As Integer) As GdPictureStatus
+            Dim o = Outline(ID)
+            If o Is Nothing Then Return GdPictureStatus.InvalidParameter
+            Attribute = CInt(o.Style) And 3
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function SetBookMarkTextAttribute(ByVal ID As String, ByVal Attribute As Integer) As GdPictureStatus
+            Dim o = Outline(ID)
+            If o Is Nothing Then Return GdPictureStatus.InvalidParameter
+            If Attribute < 0 OrElse Attribute > 3 Then Return GdPictureStatus.InvalidParameter
+            o.Style = CType(Attribute, PdfOutlineStyle)
+            Touch()
+            Return GdPictureStatus.OK
+        End Function
+
+        ''' <summary>The text colour as an ARGB integer (opaque).</summary>
+        Friend Function GetBookMarkColor(ByVal ID As String, ByRef Color As Integer) As GdPictureStatus
+            Dim o = Outline(ID)
+            If o Is Nothing Then Return GdPictureStatus.InvalidParameter
+            Dim c As XColor = o.TextColor
+            If c.IsEmpty Then
+                Color = Drawing.Color.Black.ToArgb()
+            Else
+                Color = Drawing.Color.FromArgb(255, c.R, c.G, c.B).ToArgb()
+            End If
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function SetBookMarkColor(ByVal ID As String, ByVal Red As Single, ByVal Green As Single, ByVal Blue As Single) As GdPictureStatus
+            Dim o = Outline(ID)
+            If o Is Nothing Then Return GdPictureStatus.InvalidParameter
+            o.TextColor = XColor.FromArgb(CInt(Clamp01(Red) * 255), CInt(Clamp01(Green) * 255), CInt(Clamp01(Blue) * 255))
+            Touch()
+            Return GdPictureStatus.OK
+        End Function
+
+        ''' <summary>Adds a bookmark as the last child of ParentID ("" for the top level).</summary>
+        Friend Function NewBookMark(ByVal ParentID As String, ByVal Title As String, ByRef NewID As String) As GdPictureStatus
+            If m_Doc Is Nothing Then Return GdPictureStatus.GenericError
+            Dim list = ChildList(ParentID)
+            If list Is Nothing Then Return GdPictureStatus.InvalidParameter
+            Dim o As New PdfOutline()
+            o.Title = If(Title, "")
+            list.Add(o)
+            NewID = ChildID(ParentID, list.Count - 1)
+            Touch()
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function RemoveBookMark(ByVal ID As String) As GdPictureStatus
+            Dim o = Outline(ID)
+            If o Is Nothing Then Return GdPictureStatus.InvalidParameter
+            ChildList(ParentID(ID)).RemoveAt(LastIndex(ID))
+            Touch()
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function RemoveBookMarks() As GdPictureStatus
+            If m_Doc Is Nothing Then Return GdPictureStatus.GenericError
+            m_Doc.Outlines.Clear()
+            Touch()
+            Return GdPictureStatus.OK
+        End Function
+
+        Private Function MoveSibling(ByVal ID As String, ByVal delta As Integer) As GdPictureStatus
+            Dim o = Outline(ID)
+            If o Is Nothing Then Return GdPictureStatus.InvalidParameter
+            Dim list = ChildList(ParentID(ID))
+            Dim i As Integer = LastIndex(ID), j As Integer = LastIndex(ID) + delta
+            If j < 0 OrElse j >= list.Count Then Return GdPictureStatus.InvalidParameter
+            list.RemoveAt(i)
+            list.Insert(j, o)
+            Touch()
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function MoveBookMarkUp(ByVal ID As String) As GdPictureStatus
+            Return MoveSibling(ID, -1)
+        End Function
+
+        Friend Function MoveBookMarkDown(ByVal ID As String) As GdPictureStatus
+            Return MoveSibling(ID, 1)
+        End Function
+
+        ''' <summary>Moves bookmark ID to come right after (or, SetBookMarkPrev, right before) DestID.</summary>
+        Private Function MoveNextTo(ByVal ID As String, ByVal DestID As String, ByVal after As Boolean) As GdPictureStatus
+            Dim o = Outline(ID), d = Outline(DestID)
+            If o Is Nothing OrElse d Is Nothing OrElse ID = DestID Then Return GdPictureStatus.InvalidParameter
+            If DestID.StartsWith(ID & "/") Then Return GdPictureStatus.InvalidParameter
+            ChildList(ParentID(ID)).RemoveAt(LastIndex(ID))
+            ' The destination may have moved up by one when it followed ID among the same siblings.
+            Dim destList As PdfOutlineCollection = Nothing
+            Dim destIndex As Integer = -1
+            FindOutline(m_Doc.Outlines, d, destList, destIndex)
+            destList.Insert(If(after, destIndex + 1, destIndex), o)
+            Touch()
+            Return GdPictureStatus.OK
+        End Function
+
+        Private Shared Function FindOutline(ByVal list As PdfOutlineCollection, ByVal target As PdfOutline, ByRef foundList As PdfOutlineCollection, ByRef foundIndex As Integer) As Boolean
+            For i As Integer = 0 To list.Count - 1
+                If list(i) Is target Then
+                    foundList = list
+                    foundIndex = i
+                    Return True
+                End If
+                If FindOutline(list(i).Outlines, target, foundList, foundIndex) Then Return True
+            Next
+            Return False
+        End Function
+
+        Friend Function SetBookMarkNext(ByVal ID As String, ByVal DestID As String) As GdPictureStatus
+            Return MoveNextTo(ID, DestID, False)
+        End Function
+
+        Friend Function SetBookMarkPrev(ByVal ID As String, ByVal DestID As String) As GdPictureStatus
+            Return MoveNextTo(ID, DestID, True)
+        End Function
+
+        ''' <summary>Makes the bookmark go to a page; coordinates in the current unit and origin.</summary>
+        Friend Function SetBookMarkPageLink(ByVal ID As String, ByVal DestType As DestinationType, ByVal Page As Integer, ByVal Left As Single, ByVal Bottom As Single, ByVal Right As Single, ByVal Top As Single, ByVal Zoom As Single) As GdPictureStatus
+            Dim o = Outline(ID)
+            If o Is Nothing Then Return GdPictureStatus.InvalidParameter
+            If Not ValidPage(Page) OrElse DestType < DestinationType.Zero OrElse DestType > DestinationType.Seven Then Return GdPictureStatus.InvalidParameter
+            Dim pg = m_Doc.Pages(Page - 1)
+            o.Elements.Remove("/A")
+            o.DestinationPage = pg
+            o.PageDestinationType = CType(CInt(DestType), PdfPageDestinationType)
+            o.Left = FromUserX(Left, pg)
+            o.Right = FromUserX(Right, pg)
+            o.Top = FromUserY(Top, pg)
+            o.Bottom = FromUserY(Bottom, pg)
+            o.Zoom = If(Zoom > 0, CType(Zoom, Double?), Nothing)
+            Touch()
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function SetBookMarkURI(ByVal ID As String, ByVal URI As String) As GdPictureStatus
+            Dim o = Outline(ID)
+            If o Is Nothing OrElse String.IsNullOrEmpty(URI) Then Return GdPictureStatus.InvalidParameter
+            o.DestinationPage = Nothing
+            o.Elements.Remove("/Dest")
+            o.Elements.SetValue("/A", UriAction(URI))
+            Touch()
+            Return GdPictureStatus.OK
+        End Function
+
+        Private Function UriAction(ByVal uri As String) As PdfDictionary
+            Dim a As New PdfDictionary(m_Doc)
+            a.Elements.SetName("/S", "/URI")
+            a.Elements.SetString("/URI", uri)
+            Return a
+        End Function
+
+        Friend Function GetBookMarkActionID(ByVal ID As String, ByRef ActionID As Integer) As GdPictureStatus
+            Dim o = Outline(ID)
+            If o Is Nothing Then Return GdPictureStatus.InvalidParameter
+            Dim info As ActionInfo
+            If o.DestinationPage IsNot Nothing Then
+                info = New ActionInfo With {.Type = ActionType.ActionTypeGoTo}
+                Dim pg = o.DestinationPage
+                info.Page = PageIndexOf(pg)
+                info.Dest = CType(CInt(o.PageDestinationType), DestinationType)
+                info.Left = CSng(o.Left) : info.Top = CSng(o.Top)
+                info.Right = CSng(o.Right) : info.Bottom = CSng(o.Bottom)
+                info.Zoom = CSng(If(o.Zoom, 0.0))
+                info.PageHeight = CSng(pg.MediaBox.Height)
+            Else
+                info = ParseAction(o.Elements("/A"), o.Elements("/Dest"))
+            End If
+            ActionID = RegisterAction(info)
+            Return GdPictureStatus.OK
+        End Function
+
+#End Region
+
+#Region "Actions"
+
+        Private Function RegisterAction(ByVal info As ActionInfo) As Integer
+            m_Actions.Add(info)
+            Return m_Actions.Count
+        End Function
+
+        Private Function ActionByID(ByVal ActionID As Integer) As ActionInfo
+            If ActionID < 1 OrElse ActionID > m_Actions.Count Then Return Nothing
+            Return m_Actions(ActionID - 1)
+        End Function
+
+        Private Function PageIndexOf(ByVal item As PdfItem) As Integer
+            Dim d = TryCast(Deref(item), PdfDictionary)
+            If d Is Nothing OrElse m_Doc Is Nothing Then Return 0
+            For i As Integer = 0 To m_Doc.PageCount - 1
+                If m_Doc.Pages(i) Is d OrElse (d.Reference IsNot Nothing AndAlso m_Doc.Pages(i).Reference IsNot Nothing AndAlso d.Reference.ObjectID.Equals(m_Doc.Pages(i).Reference.ObjectID)) Then Return i + 1
+            Next
+            Return 0
+        End Function
+
+        Private Shared ReadOnly DestNames As String() = {"/XYZ", "/Fit", "/FitH", "/FitV", "/FitR", "/FitB", "/FitBH", "/FitBV"}
+
+        ''' <summary>Reads an action dictionary, or an explicit or named destination.</summary>
+        Private Function ParseAction(ByVal action As PdfItem, ByVal dest As PdfItem) As ActionInfo
+            Dim info As New ActionInfo
+            Dim a = TryCast(Deref(action), PdfDictionary)
+            If a IsNot Nothing Then
+                Dim s As String = a.Elements.GetName("/S")
+                Select Case s
+                    Case "/URI" : info.Type = ActionType.ActionTypeURI : info.URI = a.Elements.GetString("/URI")
+                    Case "/GoTo" : info.Type = ActionType.ActionTypeGoTo : dest = a.Elements("/D")
+                    Case "/GoToR" : info.Type = ActionType.ActionTypeGoToR
+                    Case "/GoToE" : info.Type = ActionType.ActionTypeGoToE
+                    Case "/Launch" : info.Type = ActionType.ActionTypeLaunch
+                    Case "/Thread" : info.Type = ActionType.ActionTypeThread
+                    Case "/Sound" : info.Type = ActionType.ActionTypeSound
+                    Case "/Movie" : info.Type = ActionType.ActionTypeMovie
+                    Case "/Hide" : info.Type = ActionType.ActionTypeHide
+                    Case "/Named" : info.Type = ActionType.ActionTypeNamed
+                    Case "/SubmitForm" : info.Type = ActionType.ActionTypeSubmitForm
+                    Case "/ResetForm" : info.Type = ActionType.ActionTypeResetForm
+                    Case "/ImportData" : info.Type = ActionType.ActionTypeImportData
+                    Case "/JavaScript" : info.Type = ActionType.ActionTypeJavaScript
+                    Case "/SetOCGState" : info.Type = ActionType.ActionTypeSetOCGState
+                    Case "/Rendition" : info.Type = ActionType.ActionTypeRendition
+                    Case "/Trans" : info.Type = ActionType.ActionTypeTrans
+                    Case "/GoTo3DView" : info.Type = ActionType.ActionTypeGoTo3DView
+                End Select
+                If info.Type <> ActionType.ActionTypeGoTo Then Return info
+            End If
+            Dim arr = TryCast(Deref(ResolveNamedDest(dest)), PdfArray)
+            If arr Is Nothing Then
+                Dim dd = TryCast(Deref(ResolveNamedDest(dest)), PdfDictionary)
+                If dd IsNot Nothing Then arr = TryCast(Deref(dd.Elements("/D")), PdfArray)
+            End If
+            If arr Is Nothing OrElse arr.Elements.Count < 2 Then Return info
+            info.Type = ActionType.ActionTypeGoTo
+            info.Page = PageIndexOf(arr.Elements(0))
+            If info.Page > 0 Then info.PageHeight = CSng(m_Doc.Pages(info.Page - 1).MediaBox.Height)
+            Dim kind As String = Deref(arr.Elements(1)).ToString()
+            info.Dest = CType(Array.IndexOf(DestNames, kind), DestinationType)
+            Dim num = Function(i As Integer) As Single
+                          If i >= arr.Elements.Count Then Return 0
+                          Dim it = Deref(arr.Elements(i))
+                          If TypeOf it Is PdfInteger Then Return CType(it, PdfInteger).Value
+                          If TypeOf it Is PdfReal Then Return CSng(CType(it, PdfReal).Value)
+                          Return 0
+                      End Function
+            Select Case info.Dest
+                Case DestinationType.Zero : info.Left = num(2) : info.Top = num(3) : info.Zoom = num(4)
+                Case DestinationType.Two, DestinationType.Six : info.Top = num(2)
+                Case DestinationType.Three, DestinationType.Seven : info.Left = num(2)
+                Case DestinationType.Four : info.Left = num(2) : info.Bottom = num(3) : info.Right = num(4) : info.Top = num(5)
+            End Select
+            Return info
+        End Function
+
+        ''' <summary>A name or string destination looked up in the catalog's /Dests or the /Names tree.</summary>
+        Private Function ResolveNamedDest(ByVal dest As PdfItem) As PdfItem
+            Dim d = Deref(dest)
+            Dim key As String = Nothing
+            If TypeOf d Is PdfName Then key = CType(d, PdfName).Value.TrimStart("/"c)
+            If TypeOf d Is PdfString Then key = CType(d, PdfString).Value
+            If key Is Nothing Then Return d
+            Dim dests = Catalog().Elements.GetDictionary("/Dests")
+            If dests IsNot Nothing AndAlso dests.Elements.ContainsKey("/" & key) Then Return dests.Elements("/" & key)
+            Dim names = Catalog().Elements.GetDictionary("/Names")
+            If names Is Nothing Then Return Nothing
+            Return NameTreeLookup(names.Elements.GetDictionary("/Dests"), key)
+        End Function
+
+        Private Shared Function NameTreeLookup(ByVal node As PdfDictionary, ByVal key As String) As PdfItem
+            If node Is Nothing Then Return Nothing
+            Dim arr = node.Elements.GetArray("/Names")
+            If arr IsNot Nothing Then
+                For i As Integer = 0 To arr.Elements.Count - 2 Step 2
+                    Dim k = TryCast(Deref(arr.Elements(i)), PdfString)
+                    If k IsNot Nothing AndAlso k.Value = key Then Return arr.Elements(i + 1)
+                Next
+            End If
+            Dim kids = node.Elements.GetArray("/Kids")
+            If kids IsNot Nothing Then
+                For Each kid In kids.Elements
+                    Dim found = NameTreeLookup(TryCast(Deref(kid), PdfDictionary), key)
+                    If found IsNot Nothing Then Return found
+                Next
+            End If
+            Return Nothing
+        End Function
+
+        Friend Function GetActionType(ByVal ActionID As Integer, ByRef Type As ActionType) As GdPictureStatus
+            Dim a = ActionByID(ActionID)
+            If a Is Nothing Then
+                Type = ActionType.ActionTypeUnknown
+                Return GdPictureStatus.InvalidParameter
+            End If
+            Type = a.Type
+            Return GdPictureStatus.OK
+        End Function
+
+        Friend Function GetActionURI(ByVal ActionID As Integer, ByRef URI As String) As GdPictureStatus
+            Dim a = ActionByID(ActionID)
+            If a Is Nothing Then Return GdPictureStatus.InvalidParameter
+            URI = a.URI
+            Return GdPictureStatus.OK
+        End Function
+
+        ''' <summary>
+        ''' The destination of a GoTo action. RawPoints gives PDF points (y up) as stored; otherwise
+        ''' the values are in the current unit and origin.
+        ''' </summary>
+        Friend Function GetActionPageDestination(ByVal ActionID As Integer, ByRef DestType As DestinationType, ByRef Page As Integer, ByRef Left As Single, ByRef Bottom As Single, ByRef Right As Single, ByRef Top As Single, ByRef Zoom As Single, ByVal RawPoints As Boolean) As GdPictureStatus
+            Dim a = ActionByID(ActionID)
+            If a Is Nothing OrElse a.Type <> ActionType.ActionTypeGoTo Then Return GdPictureStatus.InvalidParameter
+            DestType = a.Dest
+            Page = a.Page
+            Zoom = a.Zoom
+            If RawPoints OrElse a.Page < 1 OrElse a.Page > PageCount() Then
+                Left = a.Left : Bottom = a.Bottom : Right = a.Right : Top = a.Top
+            Else
+                Dim pg = m_Doc.Pages(a.Page - 1)
+                Left = ToUserX(a.Left, pg) : Right = ToUserX(a.Right, pg)
+                Top = ToUserY(a.Top, pg) : Bottom = ToUserY(a.Bottom, pg)
+            End If
+            Return GdPictureStatus.OK
+        End Function
+
+#End Region
+
+#Region "Links"
+
+        Private Function PageLinks() As List(Of PdfDictionary)
+            Dim links As New List(Of PdfDictionary)
+            For Each a In PageAnnots(CurrentPage())
+                If a.Elements.GetName("/Subtype") = "/Link" Then links.Add(a)
+            Next
+            Return links
+        End Function
+
+        Private Function LinkRect(ByVal Index As Integer) As Double()
+            Dim links = PageLinks()
+            If Index < 1 OrElse Index > links.Count Then Return Nothing
+            Dim r = links(Index - 1).Elements.GetRectangle("/Rect")
+            Dim mb = CurrentPage().MediaBox
+            Return New Double() {r.X1 - mb.X1, mb.Y2 - r.Y2, r.X2 - mb.X1, mb.Y2 - r.Y1}
+        End Function
+
+        Friend Function GetLinkCount() As Integer
+            Return PageLinks().Count
+        End Function
+
+        ''' <summary>Left of link Index (1-based), in points from the page's left edge.</summary>
+        Friend Function GetLinkX0(ByVal Index As Integer) As Single
+            Dim r = LinkRect(Index)
+            Return If(r Is Nothing, 0, CSng(r(0)))
+        End Function
+
+        ''' <summary>Top of link Index (1-based), in points from the page's top edge.</summary>
+        Friend Function GetLinkY0(ByVal Index As Integer) As Single
+            Dim r = LinkRect(Index)
+            Return If(r Is Nothing, 0, CSng(r(1)))
+        End Function
+
+        Friend Function GetLinkX1(ByVal Index As Integer) As Single
+            Dim r = LinkRect(Index)
+            Return If(r Is Nothing, 0, CSng(r(2)))
+        End Function
+
+        Friend Function GetLinkY1(ByVal Index As Integer) As Single
+            Dim r = LinkRect(Index)
+            Return If(r Is Nothing, 0, CSng(r(3)))
+        End Function
+
+        Friend Function GetLinkActionID(ByVal Index As Integer) As Integer
+            Dim links = PageLinks()
+            If Index < 1 OrElse Index > links.Count Then Return 0
+            Return RegisterAction(ParseAction(links(Index - 1).Elements("/A"), links(Index - 1).Elements("/Dest")))
+        End Function
+
+#End Region
+
+    End Class
+
+End Namespace

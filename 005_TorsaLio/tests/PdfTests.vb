@@ -1,0 +1,477 @@
+Option Strict Off
+Option Explicit On
+
+Imports System.Diagnostics
+Imports System.Drawing
+Imports System.IO
+Imports System.Linq
+Imports TorsaLio
+Imports Xunit
+Imports GdPictureStatus = TorreZo.GdPictureStatus
+Imports Eng = TorsaLio.Internal.PDF
+
+''' <summary>
+''' The PDF jobs of GdPicturePDF and its engine, on PDFs the tests make. Licence-checked public
+''' calls are reached behind the checks (the Friend *_Internal members, or the engine through
+''' GetNativePDF), since with no key the checks show a message box.
+''' </summary>
+Public Class PdfTests
+    Implements IDisposable
+
+    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "pdftests_" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(m_Dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(m_Dir, True)
+        Catch
+        End Try
+    End Sub
+
+    Private Function TempFile(ByVal name As String) As String
+        Return Path.Combine(m_Dir, name)
+    End Function
+
+    Private Shared Function NewDoc() As GdPicturePDF
+        Dim pdf As New GdPicturePDF()
+        Assert.Equal(GdPictureStatus.OK, pdf.NewPDF_Internal(False, False))
+        Return pdf
+    End Function
+
+    ''' <summary>A document of Count pages of 300 x 400 points, "Page n" written on each.</summary>
+    Private Function MakeTextPdf(ByVal count As Integer) As String
+        Dim file As String = TempFile("text" & count & ".pdf")
+        Using pdf = NewDoc()
+            Dim font As String = pdf.AddStandardFont(Eng.PdfStandardFont.PdfStandardFontHelvetica)
+            For i As Integer = 1 To count
+                pdf.NewPage(300, 400)
+                pdf.SetTextSize(18)
+                Assert.Equal(GdPictureStatus.OK, pdf.DrawText(font, 30, 300, "Page " & i & " hello"))
+            Next
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(file, False, False))
+        End Using
+        Return file
+    End Function
+
+    Private Shared Function Load(ByVal file As String) As GdPicturePDF
+        Dim pdf As New GdPicturePDF()
+        Assert.Equal(GdPictureStatus.OK, pdf.LoadFromFile_internal(file, False))
+        Return pdf
+    End Function
+
+    <Fact>
+    Public Sub NewPdfWithTextAndImageIsSavedAndReadBack()
+        Dim file As String = TempFile("new.pdf")
+        Using pdf = NewDoc()
+            Assert.Equal(GdPictureStatus.OK, pdf.NewPage(300, 400))
+            Dim font As String = pdf.AddStandardFont(Eng.PdfStandardFont.PdfStandardFontTimesRoman)
+            pdf.SetTextSize(20)
+            Assert.Equal(GdPictureStatus.OK, pdf.DrawText(font, 20, 350, "Quarterly report"))
+            Using bmp As New Bitmap(40, 20)
+                Using g = Graphics.FromImage(bmp)
+                    g.Clear(Color.Blue)
+                End Using
+                Dim img As String = pdf.AddImageFromBitmap(bmp, False, False)
+                Assert.NotEqual("", img)
+                Assert.Equal(GdPictureStatus.OK, pdf.DrawImage(img, 100, 100, 80, 40))
+            End Using
+            pdf.SetTitle("Report")
+            pdf.SetAuthor("Tester")
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(file, False, False))
+        End Using
+        Using pdf = Load(file)
+            Assert.Equal(1, pdf.GetPageCount())
+            Assert.Equal(300.0F, pdf.GetPageWidth())
+            Assert.Equal(400.0F, pdf.GetPageHeight())
+            Assert.Contains("Quarterly report", pdf.GetPageText())
+            Assert.Equal(1, pdf.GetPageImageCount())
+            Assert.Equal("Report", pdf.GetTitle())
+            Assert.Equal("Tester", pdf.GetAuthor())
+            Assert.False(pdf.IsEncrypted())
+            Assert.Equal(0, pdf.GetPageRotation())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImageAddedAsPageGetsThePageSizeOfTheImage()
+        Using pdf = NewDoc()
+            ' 144 x 72 pixels at 72 dpi: a page of 2 x 1 inches.
+            Using bmp As New Bitmap(144, 72)
+                bmp.SetResolution(72, 72)
+                Using g = Graphics.FromImage(bmp)
+                    g.Clear(Color.Red)
+                End Using
+                Assert.NotEqual("", pdf.AddImageFromBitmap(bmp, False, True))
+            End Using
+            Assert.Equal(1, pdf.GetPageCount())
+            Assert.Equal(144.0F, pdf.GetPageWidth(), 1)
+            Assert.Equal(72.0F, pdf.GetPageHeight(), 1)
+            Dim id As Integer = pdf.RenderPageToGdPictureImage_Internal(72, False, Imaging.PixelFormat.Format32bppArgb, False)
+            Assert.NotEqual(0, id)
+            Dim rendered As Bitmap = Globals.GdPictureBitmapManager.GetGdiplusBitmap(id)
+            Assert.Equal(144, rendered.Width)
+            Dim px = rendered.GetPixel(70, 36)
+            Assert.True(px.R > 200 AndAlso px.G < 60 AndAlso px.B < 60)
+            Globals.GdPictureBitmapManager.DisposeImage(id)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PageIsRenderedAtTheAskedResolution()
+        Dim file As String = TempFile("shape.pdf")
+        Using pdf = NewDoc()
+            pdf.NewPage(200, 100)
+            pdf.SetFillColor(0, 128, 0)
+            pdf.DrawRectangle(0, 0, 100, 100, True, False)
+            pdf.SaveToFile_Internal(file, False, False)
+        End Using
+        Using pdf = Load(file)
+            Dim id As Integer = pdf.RenderPageToGdPictureImage_Internal(144, False, Imaging.PixelFormat.Format24bppRgb, False)
+            Assert.NotEqual(0, id)
+            Dim bmp As Bitmap = Globals.GdPictureBitmapManager.GetGdiplusBitmap(id)
+            ' 200 x 100 points at 144 dpi is 400 x 200 pixels: left half green, right half white.
+            Assert.Equal(400, bmp.Width)
+            Assert.Equal(200, bmp.Height)
+            Assert.Equal(Color.FromArgb(255, 0, 128, 0).ToArgb(), bmp.GetPixel(50, 100).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(350, 100).ToArgb())
+            Globals.GdPictureBitmapManager.DisposeImage(id)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EncryptedSaveNeedsThePasswordAndKeepsTheRights()
+        Dim src As String = MakeTextPdf(1)
+        Dim file As String = TempFile("enc.pdf")
+        Using pdf = Load(src)
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(file, TorsaLio.PdfEncryption.PdfEncryption128BitAES, "user", "owner", True, False, False, False, False, False, False, False, False, False))
+        End Using
+        Using pdf = Load(file)
+            Assert.True(pdf.IsEncrypted())
+            ' While locked the page count reads as none and the status says why.
+            Assert.Equal(0, pdf.GetPageCount())
+            Assert.Equal(GdPictureStatus.PdfDocumentMustBeUnencrypted, pdf.GetStat())
+            Assert.False(pdf.SetPassword("wrong"))
+            Assert.True(pdf.SetPassword("user"))
+            Assert.Equal(TorsaLio.PdfEncryption.PdfEncryption128BitAES, pdf.GetEncryptionScheme())
+            Assert.True(pdf.GetRight(TorsaLio.PdfRight.PdfRightCanPrint))
+            Assert.False(pdf.GetRight(TorsaLio.PdfRight.PdfRightCanCopy))
+            Assert.Contains("Page 1", pdf.GetPageText())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IncrementalSaveKeepsTheChanges()
+        Dim file As String = MakeTextPdf(1)
+        Dim outFile As String = TempFile("inc.pdf")
+        Using pdf = Load(file)
+            pdf.SetSubject("Changed")
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFileInc_Internal(outFile))
+        End Using
+        Using pdf = Load(outFile)
+            Assert.Equal("Changed", pdf.GetSubject())
+            Assert.Contains("Page 1", pdf.GetPageText())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PageBoxesRotationAndMetadataAreRead()
+        Using pdf = Load(MakeTextPdf(1))
+            Assert.Equal(GdPictureStatus.OK, pdf.SetPageBox(TorsaLio.PdfPageBox.PdfPageBoxCropBox, 10, 390, 290, 10))
+            Dim l, t, r, b As Single
+            Assert.Equal(GdPictureStatus.OK, pdf.GetPageBox(TorsaLio.PdfPageBox.PdfPageBoxCropBox, l, t, r, b))
+            Assert.Equal(New Single() {10, 390, 290, 10}, New Single() {l, t, r, b})
+            Assert.Equal(GdPictureStatus.OK, pdf.RotatePage(90))
+            Assert.Equal(90, pdf.GetPageRotation())
+            Assert.Equal(GdPictureStatus.OK, pdf.SetPagePrivateTag("/Stamp", "approved"))
+            Assert.Equal("approved", pdf.GetPagePrivateTag("/Stamp"))
+            Assert.Equal(GdPictureStatus.OK, pdf.SetMetadata("<x:xmpmeta xmlns:x=""adobe:ns:meta/""/>"))
+            Assert.Contains("xmpmeta", pdf.GetMetadata())
+            Assert.StartsWith("1.", pdf.GetVersion())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TextIsExtractedAndSearched()
+        Using pdf = Load(MakeTextPdf(2))
+            Assert.Equal(GdPictureStatus.OK, pdf.SelectPage(2))
+            Assert.Contains("Page 2 hello", pdf.GetPageText())
+            Dim l, t, w, h As Single, index As Integer
+            Assert.True(pdf.FindTextW("hello", True, False, l, t, w, h, 1, index))
+            ' Found on the baseline at y = 300 from the bottom, i.e. about 100 points from the top.
+            Assert.InRange(t, 80.0F, 100.0F)
+            Assert.InRange(l, 30.0F, 120.0F)
+            Assert.False(pdf.FindTextW("HELLO", True, False, l, t, w, h, 1, index))
+            Assert.True(pdf.FindTextW("HELLO", False, False, l, t, w, h, 1, index))
+            ' An area around the text, in inches from the top-left corner.
+            Assert.Contains("hello", pdf.GetPageTextArea(0, 1, 4.1F, 0.5F))
+            Assert.Equal("", pdf.GetPageTextArea(0, 4, 4, 1).Trim())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BookmarksAreBuiltAndRead()
+        Dim file As String = TempFile("bm.pdf")
+        Using pdf = Load(MakeTextPdf(2))
+            Dim native = pdf.GetNativePDF()
+            Dim top As String = "", child As String = ""
+            Assert.Equal(GdPictureStatus.OK, native.NewBookMark("", "Chapter", top))
+            Assert.Equal(GdPictureStatus.OK, native.NewBookMark(top, "Section", child))
+            Assert.Equal(GdPictureStatus.OK, native.SetBookMarkPageLink(child, Eng.DestinationType.Zero, 2, 0, 0, 0, 300, 0))
+            Assert.Equal(GdPictureStatus.OK, native.SetBookMarkURI(top, "http://127.0.0.1/doc"))
+            pdf.SaveToFile_Internal(file, False, False)
+        End Using
+        Using pdf = Load(file)
+            Assert.Equal(2, pdf.GetBookMarkCount())
+            Dim root As Integer = pdf.GetBookMarkRootID_Internal()
+            Assert.Equal("Chapter", pdf.GetBookMarkTitle(root))
+            Assert.Equal(TorsaLio.PdfActionType.ActionTypeURI, pdf.GetActionType(pdf.GetBookMarkActionID(root)))
+            Assert.Equal("http://127.0.0.1/doc", pdf.GetActionURI(pdf.GetBookMarkActionID(root)))
+            Dim kid As Integer = pdf.GetBookMarkFirstChildID(root)
+            Assert.Equal("Section", pdf.GetBookMarkTitle(kid))
+            Assert.Equal(0, pdf.GetBookMarkNextID(kid))
+            Dim dest As TorsaLio.PdfDestinationType, page As Integer, l, b, r, t, z As Single
+            Assert.Equal(GdPictureStatus.OK, pdf.GetActionPageDestination(pdf.GetBookMarkActionID(kid), dest, page, l, b, r, t, z))
+            Assert.Equal(TorsaLio.PdfDestinationType.DestinationTypeXYZ, dest)
+            Assert.Equal(2, page)
+            Assert.Equal(300.0F, t)
+        End Using
+    End Sub
+
+    ''' <summary>A page with a text field "name" = "John" and an unchecked check box "agree".</summary>
+    Private Function MakeFormPdf() As String
+        Dim file As String = TempFile("form.pdf")
+        Dim doc As New PdfSharp.Pdf.PdfDocument()
+        Dim page = doc.AddPage()
+        page.MediaBox = New PdfSharp.Pdf.PdfRectangle(New PdfSharp.Drawing.XPoint(0, 0), New PdfSharp.Drawing.XPoint(300, 400))
+        Dim fields As New PdfSharp.Pdf.PdfArray(doc)
+        Dim annots As New PdfSharp.Pdf.PdfArray(doc)
+        Dim text As New PdfSharp.Pdf.PdfDictionary(doc)
+        text.Elements.SetName("/Type", "/Annot")
+        text.Elements.SetName("/Subtype", "/Widget")
+        text.Elements.SetName("/FT", "/Tx")
+        text.Elements.SetString("/T", "name")
+        text.Elements.SetString("/V", "John")
+        text.Elements.SetString("/DA", "/Helv 11 Tf 0 g")
+        text.Elements.SetValue("/Rect", New PdfSharp.Pdf.PdfRectangle(New PdfSharp.Drawing.XPoint(20, 300), New PdfSharp.Drawing.XPoint(200, 320)))
+        doc.Internals.AddObject(text)
+        Dim box As New PdfSharp.Pdf.PdfDictionary(doc)
+        box.Elements.SetName("/Type", "/Annot")
+        box.Elements.SetName("/Subtype", "/Widget")
+        box.Elements.SetName("/FT", "/Btn")
+        box.Elements.SetString("/T", "agree")
+        box.Elements.SetName("/V", "/Off")
+        box.Elements.SetName("/AS", "/Off")
+        box.Elements.SetValue("/Rect", New PdfSharp.Pdf.PdfRectangle(New PdfSharp.Drawing.XPoint(20, 250), New PdfSharp.Drawing.XPoint(35, 265)))
+        Dim onAp As New PdfSharp.Pdf.PdfDictionary(doc)
+        onAp.CreateStream(System.Text.Encoding.ASCII.GetBytes("0 0 15 15 re f"))
+        doc.Internals.AddObject(onAp)
+        Dim offAp As New PdfSharp.Pdf.PdfDictionary(doc)
+        offAp.CreateStream(New Byte() {})
+        doc.Internals.AddObject(offAp)
+        Dim n As New PdfSharp.Pdf.PdfDictionary(doc)
+        n.Elements.SetReference("/Yes", onAp)
+        n.Elements.SetReference("/Off", offAp)
+        Dim ap As New PdfSharp.Pdf.PdfDictionary(doc)
+        ap.Elements.SetValue("/N", n)
+        box.Elements.SetValue("/AP", ap)
+        doc.Internals.AddObject(box)
+        For Each f In {text, box}
+            f.Elements.SetReference("/P", page)
+            fields.Elements.Add(f.Reference)
+            annots.Elements.Add(f.Reference)
+        Next
+        page.Elements.SetValue("/Annots", annots)
+        Dim form As New PdfSharp.Pdf.PdfDictionary(doc)
+        form.Elements.SetValue("/Fields", fields)
+        doc.Internals.Catalog.Elements.SetValue("/AcroForm", form)
+        doc.Save(file)
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub FormFieldsAreReadAndFilled()
+        Dim saved As String = TempFile("filled.pdf")
+        Using pdf = Load(MakeFormPdf())
+            Dim native = pdf.GetNativePDF()
+            Dim count As Integer
+            Assert.Equal(GdPictureStatus.OK, native.GetFormFieldCount(count))
+            Assert.Equal(2, count)
+            Dim nameId As Object = Nothing, boxId As Object = Nothing
+            native.GetFormFieldIdByIndex(0, nameId)
+            native.GetFormFieldIdByIndex(1, boxId)
+            Dim value As String = "", fontName As String = "", type As Eng.FormFieldType, size As Single, checkedNow As Boolean
+            native.GetFormFieldValue(nameId, value)
+            native.GetFormFieldFontName(nameId, fontName)
+            native.GetFormFieldFontSize(nameId, size)
+            native.GetFormFieldType(boxId, type)
+            Assert.Equal("John", value)
+            Assert.Equal("Helv", fontName)
+            Assert.Equal(11.0F, size)
+            Assert.Equal(Eng.FormFieldType.FormFieldTypeCheckBoxButton, type)
+            Assert.Equal(GdPictureStatus.OK, native.SetFormFieldValue(nameId, "Jane"))
+            Assert.Equal(GdPictureStatus.OK, native.SetFormFieldChecked(boxId, True))
+            pdf.SaveToFile_Internal(saved, False, False)
+        End Using
+        Using pdf = Load(saved)
+            Dim native = pdf.GetNativePDF()
+            Dim value As String = "", checkedNow As Boolean, page As Integer
+            native.GetFormFieldValue("name", value)
+            native.GetFormFieldChecked("agree", checkedNow)
+            native.GetFormFieldPage("agree", page)
+            Assert.Equal("Jane", value)
+            Assert.True(checkedNow)
+            Assert.Equal(1, page)
+            Assert.Equal(GdPictureStatus.InvalidParameter, native.GetFormFieldValue("missing", value))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnnotationsAreAddedAndChanged()
+        Dim file As String = TempFile("annots.pdf")
+        Using pdf = Load(MakeTextPdf(1))
+            Dim native = pdf.GetNativePDF()
+            Assert.Equal(0, native.AddSquareAnnotation(20, 200, 120, 150, "Reviewer", "Look here", 2, 0, 0, 0, 1, 1, 0, 0))
+            Assert.Equal(1, pdf.GetAnnotationCount_Internal())
+            Assert.Equal(GdPictureStatus.OK, pdf.SetAnnotationTitle(0, "Boss"))
+            Assert.Equal(GdPictureStatus.OK, pdf.SetAnnotationColor(0, Color.Blue))
+            pdf.SaveToFile_Internal(file, False, False)
+        End Using
+        Using pdf = Load(file)
+            Assert.Equal(1, pdf.GetAnnotationCount_Internal())
+            Assert.Equal("Boss", pdf.GetAnnotationTitle(0))
+            Dim native = pdf.GetNativePDF()
+            Dim kind As String = "", contents As String = "", c As Color
+            native.GetAnnotationSubType(0, kind)
+            native.GetAnnotationContents(0, contents)
+            native.GetAnnotationColor(0, c)
+            Assert.Equal("Square", kind)
+            Assert.Equal("Look here", contents)
+            Assert.Equal(Color.Blue.ToArgb(), c.ToArgb())
+            Assert.Equal(GdPictureStatus.OK, pdf.RemoveAnnotation_Internal(0))
+            Assert.Equal(0, pdf.GetAnnotationCount_Internal())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EmbeddedFilesAreAttachedAndExtracted()
+        Dim attachment As String = TempFile("notes.txt")
+        IO.File.WriteAllText(attachment, "attached notes")
+        Dim file As String = TempFile("attach.pdf")
+        Using pdf = Load(MakeTextPdf(1))
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().EmbedFile(attachment, "Notes", "meeting notes"))
+            pdf.SaveToFile_Internal(file, False, False)
+        End Using
+        Using pdf = Load(file)
+            Assert.Equal(1, pdf.GetEmbeddedFileCount())
+            Assert.Equal("notes.txt", pdf.GetEmbeddedFileName(0))
+            Assert.Equal("Notes", pdf.GetEmbeddedFileTitle(0))
+            Assert.Equal("meeting notes", pdf.GetEmbeddedFileDescription(0))
+            Assert.Equal(14, pdf.GetEmbeddedFileSize(0))
+            Dim data As Byte() = Nothing
+            Assert.Equal(GdPictureStatus.OK, pdf.ExtractEmbeddedFile(0, data))
+            Assert.Equal("attached notes", System.Text.Encoding.ASCII.GetString(data))
+            Assert.Equal(GdPictureStatus.OK, pdf.DeleteEmbeddedFile(0, data))
+            Assert.Equal(0, pdf.GetEmbeddedFileCount())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PagesAreMergedClonedSwappedDeletedRotatedAndResized()
+        Dim a As String = MakeTextPdf(2)
+        Using pdf = Load(a)
+            Using other = Load(MakeTextPdf(1))
+                Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().ClonePage(other.GetNativePDF(), 1))
+            End Using
+            Assert.Equal(3, pdf.GetPageCount())
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().SwapPages(1, 2))
+            pdf.SelectPage(1)
+            Assert.Contains("Page 2", pdf.GetPageText())
+            Assert.Equal(GdPictureStatus.OK, pdf.DeletePage(1))
+            Assert.Equal(2, pdf.GetPageCount())
+            pdf.SelectPage(1)
+            Assert.Contains("Page 1", pdf.GetPageText())
+            Assert.Equal(GdPictureStatus.OK, pdf.RotatePages(180))
+            Assert.Equal(180, pdf.GetPageRotation())
+            Assert.Equal(GdPictureStatus.OK, pdf.ResizePage(500, 600))
+            Assert.Equal(500.0F, pdf.GetPageWidth())
+            Assert.Equal(GdPictureStatus.OK, pdf.ScalePage(0.5F, 0.5F))
+            Assert.Equal(250.0F, pdf.GetPageWidth())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DocumentIsSignedWithACertificateTheTestMakes()
+        Dim key As String = TempFile("k.pem"), cert As String = TempFile("c.pem"), pfx As String = TempFile("t.pfx")
+        RunOpenSsl("req -x509 -newkey rsa:2048 -keyout """ & key & """ -out """ & cert & """ -days 30 -nodes -subj /CN=PdfTestSigner")
+        RunOpenSsl("pkcs12 -export -inkey """ & key & """ -in """ & cert & """ -out """ & pfx & """ -passout pass:secret -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
+        Dim signed As String = TempFile("signed.pdf")
+        Using pdf = Load(MakeTextPdf(1))
+            Assert.Equal(GdPictureStatus.CertificateWrongPassword, pdf.GetNativePDF().SignAndCLoseToFile(signed, pfx, "bad", "", "", "", "", 0, 0, 0, 0, "", "", False, False))
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().SignAndCLoseToFile(signed, pfx, "secret", "Tester", "Approved", "Lab", "t@127.0.0.1", 20, 20, 120, 40, "", "", True, True))
+        End Using
+        Using pdf = Load(signed)
+            Dim count As Integer
+            pdf.GetNativePDF().GetSignatureCount(count)
+            Assert.Equal(1, count)
+            Dim name = "", reason = "", loc = "", contact = "", sdate = "", friendly = "", issuer = "", subject = ""
+            Dim l, t, w, h As Single, page, version As Integer, docValid, certValid As Boolean, nb, na, st As Date
+            Dim kind As Eng.SignatureType
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().GetSignatureInfos(0, name, reason, loc, contact, sdate, l, t, w, h, page, kind, docValid, certValid, friendly, issuer, nb, na, subject, version, st))
+            Assert.Equal("Approved", reason)
+            Assert.Equal("Lab", loc)
+            Assert.True(docValid)
+            Assert.Contains("PdfTestSigner", subject)
+        End Using
+    End Sub
+
+    Private Shared Sub RunOpenSsl(ByVal args As String)
+        Dim psi As New ProcessStartInfo("openssl", args) With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True}
+        Using p = Process.Start(psi)
+            p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+    End Sub
+
+    ''' <summary>Printed on the printer stand-in (a CUPS queue recording each job as a PDF file).</summary>
+    <Fact>
+    Public Sub DocumentIsPrinted()
+        Dim outDir As String = If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_OUT"), "/tmp/torsalio-printer")
+        Dim jobName As String = "pdfprint" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Using pdf = Load(MakeTextPdf(2))
+            Assert.True(pdf.PrintSetActivePrinter(If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_QUEUE"), "TorsaLioPDF")))
+            pdf.PrintSetShowPrintingProgress(False)
+            pdf.PrintSetDocumentName(jobName)
+            pdf.Print()
+            Assert.Equal(GdPictureStatus.OK, pdf.PrintGetStat())
+        End Using
+        ' The queue writes the job asynchronously.
+        Dim printed As String = Nothing
+        For i As Integer = 1 To 100
+            If Directory.Exists(outDir) Then printed = Directory.GetFiles(outDir, "*" & jobName & "*").FirstOrDefault()
+            If printed IsNot Nothing AndAlso New FileInfo(printed).Length > 0 Then Exit For
+            Threading.Thread.Sleep(200)
+        Next
+        Assert.NotNull(printed)
+        Using copy = Load(printed)
+            Assert.Equal(2, copy.GetPageCount())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ErrorPathsGiveTheirStatus()
+        Using pdf As New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.PdfCanNotOpenFile, pdf.LoadFromFile_internal(TempFile("missing.pdf"), False))
+            Assert.Equal(GdPictureStatus.FileNotFound, pdf.GetNativePDF().LoadFromFile(TempFile("missing.pdf"), False))
+        End Using
+        Using pdf = Load(MakeTextPdf(2))
+            Assert.Equal(GdPictureStatus.InvalidParameter, pdf.SelectPage(3))
+            Assert.Equal(GdPictureStatus.InvalidParameter, pdf.DeletePage(0))
+            Assert.Equal(1, pdf.GetCurrentPage())
+        End Using
+    End Sub
+
+End Class
