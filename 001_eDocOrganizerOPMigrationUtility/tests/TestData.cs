@@ -6,6 +6,8 @@ using System.Drawing.Imaging;
 using System.IO;
 using System.Text;
 using System.Threading;
+using System.Linq;
+using System.Windows.Forms;
 using EDoc.Organizer;
 using eDoc.Organizer.OP.Common;
 using eDoc.Organizer.OP.Migration.Utility.ViewModel;
@@ -20,6 +22,11 @@ namespace eDoc.Organizer.OP.Migration.Utility.Tests
     internal static class TestData
     {
         private static bool wpfReady;
+
+        static TestData()
+        {
+            LicenceMessage.AnswerWhenShown();
+        }
 
         /// <summary>As the WPF program does at start: pack:// URIs and the program's own resources.</summary>
         public static void UseProgramResources()
@@ -167,6 +174,41 @@ namespace eDoc.Organizer.OP.Migration.Utility.Tests
                 }
                 return true;
             }
+        }
+    }
+
+    /// <summary>
+    /// With no licence key the imaging library's core checks show their message and go on. Under
+    /// Mono (Xvfb) the message is a WinForms form; nobody sits at this screen, so a watcher answers
+    /// it as a user would (OK). The checks themselves run unchanged.
+    /// </summary>
+    internal static class LicenceMessage
+    {
+        private static Thread watcher;
+
+        public static void AnswerWhenShown()
+        {
+            if (watcher != null) return;
+            watcher = new Thread(() =>
+            {
+                while (true)
+                {
+                    try
+                    {
+                        foreach (Form form in System.Windows.Forms.Application.OpenForms.Cast<Form>().ToList())
+                        {
+                            if (form.GetType().FullName.StartsWith("System.Windows.Forms.MessageBox") && form.IsHandleCreated)
+                                form.BeginInvoke(new Action(form.Close));
+                        }
+                    }
+                    catch (Exception)
+                    {
+                        // The form went away meanwhile; look again.
+                    }
+                    Thread.Sleep(50);
+                }
+            }) { IsBackground = true, Name = "licence message watcher" };
+            watcher.Start();
         }
     }
 

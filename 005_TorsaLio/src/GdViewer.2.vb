@@ -10,11 +10,11 @@ Imports TorsaLio.GdPicturePDF
 Partial Public Class GdViewer
 	Inherits System.Windows.Forms.UserControl
 
-	Private WithEvents m_VScroll As VScrollBarEx
-	Private WithEvents m_HScroll As HScrollBarEx
+	Private WithEvents m_VScroll As New VScrollBarEx
+	Private WithEvents m_HScroll As New HScrollBarEx
 
-	Private WithEvents m_WebTransfer As cWebTransfer
-	Private WithEvents m_Printer As cPrinter
+	Private WithEvents m_WebTransfer As New cWebTransfer
+	Private WithEvents m_Printer As New cPrinter
 
 	Friend Property HasCustomCursor() As Boolean
 		Get

@@ -12,7 +12,7 @@ Partial Public Class GdViewer
 #End Region
 
 #Region "PDF Specific"
-    Private m_RenderGdPictureAnnots As Boolean
+    Private m_RenderGdPictureAnnots As Boolean = True
 #End Region
 
 #Region "Web Upload Download"

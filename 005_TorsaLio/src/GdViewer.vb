@@ -35,17 +35,17 @@ Partial Public Class GdViewer
     Private m_EnabledProgressBar As Boolean
     Private m_ForceHQ As Boolean
     Private m_AnimateGIF As Boolean
-    Private m_ZoomMode As ViewerZoomMode
-    Private m_ScrollBars As Boolean
-    Private m_Zoom As Double
+    Private m_ZoomMode As ViewerZoomMode = ViewerZoomMode.ZoomMode100
+    Private m_ScrollBars As Boolean = True
+    Private m_Zoom As Double = 1
     Private m_ZoomCenterAtMousePosition As Boolean
     Private m_ZoomMax As Double
     Private m_ZoomMaxUser As Double
     Private m_ZoomMin As Double
-    Private m_EnableMenu As Boolean
-    Private m_ScrollLargeChange As Short
-    Private m_ScrollSmallChange As Short
-    Private m_ZoomStep As Integer
+    Private m_EnableMenu As Boolean = True
+    Private m_ScrollLargeChange As Short = 50
+    Private m_ScrollSmallChange As Short = 1
+    Private m_ZoomStep As Integer = 25
     Private m_MouseMode As ViewerMouseMode
     Private m_PageWidth As Integer
     Private m_PageHeight As Integer
@@ -57,35 +57,35 @@ Partial Public Class GdViewer
     Private m_ForceTemporaryModeForPDF As Boolean
     Private m_ForceTemporaryModeForImage As Boolean
     Private m_IgnoreDocumentResolution As Boolean
-    Private m_EnableMouseWheel As Boolean
+    Private m_EnableMouseWheel As Boolean = True
     Private m_DocumentAlignment As ViewerDocumentAlignment
     Private m_DocumentPosition As ViewerDocumentPosition
     Private m_DisplayQuality As DisplayQuality
     Private m_DisplayQualityAuto As Boolean
     Private m_KeepDocumentPosition As Boolean
     Private m_MouseWheelMode As ViewerMouseWheelMode
-    Private m_PdfDisplayFormField As Boolean
+    Private m_PdfDisplayFormField As Boolean = True
     Private m_ForceScrollBars As Boolean
-    Private m_Gamma As Single
-    Private m_RectIsEditable As Boolean
+    Private m_Gamma As Single = 1
+    Private m_RectIsEditable As Boolean = True
     Private m_RegionsAreEditable As Boolean
     Private m_ContinuousViewMode As Boolean
-    Private m_MouseButtonForMouseMode As MouseButton
+    Private m_MouseButtonForMouseMode As MouseButton = MouseButton.MouseButtonLeft
     Private m_PDFShowDialogForPassword As Boolean
     Private m_RegRectUpdate As Rectangle
-    Private m_PdfEnableLinks As Boolean
-    Private m_MagnifierWidth As Integer
-    Private m_MagnifierHeight As Integer
-    Private m_MagnifierZoomX As Single
-    Private m_MagnifierZoomY As Single
+    Private m_PdfEnableLinks As Boolean = True
+    Private m_MagnifierWidth As Integer = 200
+    Private m_MagnifierHeight As Integer = 150
+    Private m_MagnifierZoomX As Single = 2
+    Private m_MagnifierZoomY As Single = 2
     Private m_AllowDropFile As Boolean
 #End Region
 
     Private m_disposed As Boolean
-    Private m_PanCursor As Cursor
-    Private m_PanCursor2 As Cursor
+    Private m_PanCursor As New Cursor(New IO.MemoryStream(My.Resources.hand15_19))
+    Private m_PanCursor2 As New Cursor(New IO.MemoryStream(My.Resources.Grabbed15_19))
     Private m_OnZoomChange As Boolean
-    Private m_ProgressBar As ProgressBarEx
+    Private m_ProgressBar As New ProgressBarEx
     Private m_MouseWasDown As Boolean
     Private m_LockRect As Boolean
     Private m_KeepDocumentPositionH As Boolean
@@ -100,9 +100,9 @@ Partial Public Class GdViewer
     Private m_ExternalPDF As Boolean
     Private m_LastPdfZoom As Double
     Private m_GifNextFrame As Integer
-    Private m_Rectangle As GdViewerRectangle
-    Private m_Magnifier As GdViewerRectangle
-    Private m_RectangleLink As GdViewerRectangle
+    Private m_Rectangle As New GdViewerRectangle
+    Private m_Magnifier As New GdViewerRectangle
+    Private m_RectangleLink As New GdViewerRectangle
     Private m_bgBitmap As Bitmap
     Private m_bgGraphics As Graphics
     Private m_PdfImageCount As Integer
@@ -116,7 +116,7 @@ Partial Public Class GdViewer
     Private m_OutsideRectY As Boolean
     Private m_PaningImage As Boolean
     Private m_EditingRect As Boolean
-    Private m_EditingRegion As Integer 'Now editing region = m_ArrayRegion (n = m_EditingRegion)
+    Private m_EditingRegion As Integer = -1 'Now editing region = m_ArrayRegion (n = m_EditingRegion)
     Private m_DrawingRect As Boolean
     Private m_RectEditMode As Integer 'Rect top-left or bottom-right NW=0 SW=1 NE=2 SE=3
     Private m_RegionEditMode As Integer 'Region top-left or bottom-right NW=0 SW=1 NE=2 SE=3
@@ -161,7 +161,7 @@ Partial Public Class GdViewer
     Private m_TmpPDfFilePath As String
     Private m_IsTmpImageFilePath As Boolean
     Private m_IsTmpPDfFilePath As Boolean
-    Private m_ResRatio As Double
+    Private m_ResRatio As Double = 1
     Private m_PreviousPage As Integer
     Private m_arRegion() As HRegion
     Private m_RegionCount As Integer

@@ -35,7 +35,7 @@ Public Class ImagingTests
     ''' </summary>
     Private Function MakeImageFile(ByVal name As String, ByVal format As ImageFormat) As String
         Dim p As String = Path.Combine(m_Dir, name)
-        Using bmp As New Bitmap(8, 6, PixelFormat.Format24bppRgb)
+        Using bmp As New Bitmap(8, 6, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
             Using g As Graphics = Graphics.FromImage(bmp)
                 g.Clear(Color.Red)
                 g.FillRectangle(Brushes.Blue, 4, 0, 4, 6)

@@ -11,7 +11,7 @@ namespace DocuViewareTWAINServiceHTTPS.Tests
     // stand-in (stubs/twain), whose sources TWAIN_STANDIN_SOURCES picks.
     public class ListTWAINDS64Tests : IDisposable
     {
-        static readonly string Exe = Path.Combine(Path.GetDirectoryName(typeof(ListTWAINDS64Tests).Assembly.Location),
+        static readonly string Exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory,
             "..", "..", "..", "src", "ListTWAINDS64", "bin", "Debug", "ListTWAINDS64.exe");
 
         readonly string dir = Path.Combine(Path.GetTempPath(), "listtwain-" + Guid.NewGuid().ToString("N"));
