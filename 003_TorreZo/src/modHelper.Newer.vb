@@ -171,4 +171,17 @@ Partial Friend Module modHelper
         Return ptr
     End Function
 
+    ''' <summary>
+    ''' A new temporary file name, as GetNewTmpFile(); with CreateFile the file is made at once
+    ''' (empty), so that a second call in the same millisecond gets another name.
+    ''' </summary>
+    Public Function GetNewTmpFile(ByVal CreateFile As Boolean) As String
+        Dim sTmp As String = GetNewTmpFile()
+        If CreateFile Then
+            Using fs As New FileStream(sTmp, FileMode.CreateNew, FileAccess.Write)
+            End Using
+        End If
+        Return sTmp
+    End Function
+
 End Module

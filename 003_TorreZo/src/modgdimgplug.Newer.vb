@@ -111,8 +111,8 @@ Partial Friend Module modgdimgplug
     Public Declare Function GDIMGPLUG_TmoReinhard05 Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_TmoReinhard05Ex@36" (ByVal src As IntPtr, ByVal intensity As Double, ByVal contrast As Double, ByVal adaptation As Double, ByVal color_correction As Double) As IntPtr
     Public Declare Function GDIMGPLUG_ConvertToCMYK Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_ConvertToCMYK@4" (ByVal dib As IntPtr) As IntPtr
     Public Declare Function GDIMGPLUG_GetTiffCompression Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetTiffCompression@4" (ByVal dib As IntPtr) As Integer
-    Public Declare Unicode Function GDIMGPLUG_JB2_IsJB2File Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JB2_IsJB2File@4" (ByVal FileName As String) As Integer
-    Public Declare Unicode Function GDIMGPLUG_JB2_LoadFromFile Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JB2_LoadFromFile@4" (ByVal FileName As String) As IntPtr
+    Public Declare Unicode Function GDIMGPLUG_JB2_IsJB2File Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JB2_IsJB2File@4" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FileName As String) As Integer
+    Public Declare Unicode Function GDIMGPLUG_JB2_LoadFromFile Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JB2_LoadFromFile@4" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FileName As String) As IntPtr
     Public Declare Function GDIMGPLUG_JB2_GetPageCount Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JB2_GetPageCount@4" (ByVal img As IntPtr) As Integer
     Public Declare Function GDIMGPLUG_JB2_SelectPage Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JB2_SelectPage@8" (ByVal img As IntPtr, ByVal PageNo As Integer) As Integer
     Public Declare Function GDIMGPLUG_JB2PDF_GetImageWidth Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JB2PDF_GetImageWidth@4" (ByVal img As IntPtr) As Integer

@@ -402,7 +402,7 @@ Public NotInheritable Class AnnotationManager
         Return InitFromGdPictureImage_Internal(ImageID)
     End Function
 
-    Private Function InitFromGdPictureImage_Internal(ByVal ImageID As Integer) As TorreZoStatus
+    Friend Function InitFromGdPictureImage_Internal(ByVal ImageID As Integer) As TorreZoStatus
         ' An invalid handle leaves the manager closed with InvalidParameter, because the public
         ' caller has already run Close.
         If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
@@ -430,7 +430,7 @@ Public NotInheritable Class AnnotationManager
         modUnlock.CheckLicenseAnnot(True)
         Return GetAnnotationCount_Internal()
     End Function
-    Private Function GetAnnotationCount_Internal() As Integer
+    Friend Function GetAnnotationCount_Internal() As Integer
         If Me.m_AnnotationUnderLayer IsNot Nothing Then
             Return Me.m_AnnotationUnderLayer.Count()
         End If
@@ -967,6 +967,7 @@ Public NotInheritable Class AnnotationManager
     ''' <returns>The status of the method.</returns>
     ''' <overloads>Function SaveDocumentToPDF(ByVal FilePath As String) As TorreZoStatus</overloads>
     Public Function SaveDocumentToPDF(ByVal FilePath As String) As TorreZoStatus
+        modUnlock.CheckLicenseAnnot(True)
         Return Me.SaveDocumentToPDF_Internal(FilePath, Nothing, False, Nothing)
     End Function
 
@@ -978,11 +979,11 @@ Public NotInheritable Class AnnotationManager
     ''' <returns>The status of the method.</returns>
     ''' <overloads>Function SaveDocumentToPDF(ByVal Stream As Stream) As TorreZoStatus</overloads>
     Public Function SaveDocumentToPDF(ByVal Stream As Stream) As TorreZoStatus
+        modUnlock.CheckLicenseAnnot(True)
         Return Me.SaveDocumentToPDF_Internal("", Stream, False, Nothing)
     End Function
 
     Friend Function SaveDocumentToPDF_Internal(ByRef FilePath As String, ByVal Stream As Stream, ByVal Linearize As Boolean, ByVal GdViewer As GdViewer) As TorreZoStatus
-        modUnlock.CheckLicenseAnnot(True)
         ' Pending edits on the current page are written to the document first, so that the saved
         ' file includes them.
         SaveAnnotationsToPage_Internal()
@@ -1070,6 +1071,7 @@ Public NotInheritable Class AnnotationManager
     ''' <returns>The status of the method.</returns>
     ''' <overloads>Function SaveDocumentToTIFF(ByVal FilePath As String, ByVal Compression As TiffCompression) As TorreZoStatus</overloads>
     Public Function SaveDocumentToTIFF(ByVal FilePath As String, ByVal Compression As TiffCompression) As TorreZoStatus
+        modUnlock.CheckLicenseAnnot(True)
         Return Me.SaveDocumentToTIFF_Internal(FilePath, Nothing, Compression, Nothing)
     End Function
 
@@ -1082,11 +1084,11 @@ Public NotInheritable Class AnnotationManager
     ''' <returns>The status of the method.</returns>
     ''' <overloads>Function SaveDocumentToTIFF(ByVal Stream As Stream, ByVal Compression As TiffCompression) As TorreZoStatus</overloads>
     Public Function SaveDocumentToTIFF(ByVal Stream As Stream, ByVal Compression As TiffCompression) As TorreZoStatus
+        modUnlock.CheckLicenseAnnot(True)
         Return Me.SaveDocumentToTIFF_Internal("", Stream, Compression, Nothing)
     End Function
 
     Friend Function SaveDocumentToTIFF_Internal(ByRef FilePath As String, ByVal Stream As Stream, ByVal Compression As TiffCompression, ByVal GdViewer As GdViewer) As TorreZoStatus
-        modUnlock.CheckLicenseAnnot(True)
         SaveAnnotationsToPage_Internal()
         If Stream Is Nothing AndAlso FilePath = "" AndAlso Me.m_DocumentType <> DocumentType.DocumentTypeUnknown Then FilePath = SaveOneFileOpenDialog(GdViewer, "TIF|*.tif")
         Dim isMultiPage As Boolean = Me.PageCount > 1
@@ -1625,11 +1627,11 @@ Public NotInheritable Class AnnotationManager
     ''' <returns>The status of the method.</returns>
     ''' <overloads>Function BurnAnnotationsToPage(ByVal RemoveInitialAnnots as Boolean, Byval Intent as TorreZoOutputIntent) As TorreZoStatus</overloads>
     Public Function BurnAnnotationsToPage(ByVal RemoveInitialAnnots As Boolean, ByVal Intent As TorreZoOutputIntent) As TorreZoStatus
+        modUnlock.CheckLicenseAnnot(True)
         Return BurnAnnotationsToPage_Internal(RemoveInitialAnnots, Intent, Nothing)
     End Function
 
     Friend Function BurnAnnotationsToPage_Internal(ByVal RemoveInitialAnnots As Boolean, ByVal Intent As TorreZoOutputIntent, ByVal GdViewer As GdViewer) As TorreZoStatus
-        modUnlock.CheckLicenseAnnot(True)
         If Me.m_AnnotationUnderLayer IsNot Nothing Then
             ' With no annotations there is nothing to burn, and the page is left untouched with
             ' status OK.
@@ -1820,7 +1822,7 @@ Public NotInheritable Class AnnotationManager
         Return SaveAnnotationsToPage_Internal()
     End Function
 
-    Private Function SaveAnnotationsToPage_Internal() As TorreZoStatus
+    Friend Function SaveAnnotationsToPage_Internal() As TorreZoStatus
         m_Stat = TorreZoStatus.OK
         ' Nothing is written unless the layer reports edits, so an unchanged page returns OK
         ' without touching the document. The flag is cleared after each write.

@@ -90,14 +90,16 @@ Public Class BookmarksTree
         ' Viewer events can still arrive after disposal, so handlers return early.
         If m_Disposed Then Return
         ' If the license check fails, the tree is left unchanged.
-        If modUnlock.CheckLicenseBookmarksTree() Then
+        If modUnlock.CheckLicenseBookmarksTree() Then LoadFromGdViewer_Internal(m_GdViewer)
+    End Sub
+    Friend Sub LoadFromGdViewer_Internal(ByVal GdViewer As GdViewer)
+        m_GdViewer = GdViewer
             If m_GdViewer IsNot Nothing Then
                 m_PDF = m_GdViewer.GetNativePDF
             Else
                 m_PDF = Nothing
             End If
             ReloadBookmarks()
-        End If
     End Sub
     Private Sub GdViewer_DocumentClosed() Handles m_GdViewer.DocumentClosed
         If m_Disposed Then Return

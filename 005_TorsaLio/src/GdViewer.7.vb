@@ -150,6 +150,9 @@ Partial Public Class GdViewer
     Private Function DisplayFromFile(ByVal FilePath As String, ByVal PassWord As String, ByVal bUseICM As Boolean) As GdPictureStatus
         resetStatus()
         If Not CheckLicenseImageViewer() Then m_Stat = GdPictureStatus.Aborted : Return m_Stat
+        Return DisplayFromFile_Internal(FilePath, PassWord, bUseICM)
+    End Function
+    Friend Function DisplayFromFile_Internal(ByVal FilePath As String, ByVal PassWord As String, ByVal bUseICM As Boolean) As GdPictureStatus
         ' Any open PDF is closed before the viewer state is reset.
         If m_DocumentType = DocumentType.DocumentTypePDF Then PDFCloseNativePDF()
         Call ReinitViewer(False, False, False, False, False, False, False)
@@ -335,6 +338,9 @@ Partial Public Class GdViewer
     Public Function DisplayFromGdPictureImage(ByVal ImageID As Integer) As GdPictureStatus
         resetStatus()
         If Not CheckLicenseImageViewer() Then m_Stat = GdPictureStatus.InvalidLicense : Return m_Stat
+        Return DisplayFromGdPictureImage_Internal(ImageID)
+    End Function
+    Friend Function DisplayFromGdPictureImage_Internal(ByVal ImageID As Integer) As GdPictureStatus
         If m_DocumentType = DocumentType.DocumentTypePDF Then
             If ImageID <> m_NativeImage Then PDFCloseNativePDF()
         End If

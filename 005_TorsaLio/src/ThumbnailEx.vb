@@ -638,7 +638,10 @@ Public Class ThumbnailEx
     ''' DstIdx. Example: moving 2 to 5 among 8 items leaves the item at index 5.
     ''' </summary>
     Public Sub MoveItem_Internal(ByVal ItemIdx As Integer, ByVal DstIdx As Integer, ByVal FromUser As Boolean)
-        If modUnlock.CheckLicenseThumbnailEx AndAlso ItemIdx >= 0 AndAlso ItemIdx < m_ItemCount AndAlso DstIdx >= 0 AndAlso DstIdx < m_ItemCount AndAlso ItemIdx <> DstIdx Then
+        If modUnlock.CheckLicenseThumbnailEx Then MoveListItem(ItemIdx, DstIdx, FromUser)
+    End Sub
+    Friend Sub MoveListItem(ByVal ItemIdx As Integer, ByVal DstIdx As Integer, ByVal FromUser As Boolean)
+        If ItemIdx >= 0 AndAlso ItemIdx < m_ItemCount AndAlso DstIdx >= 0 AndAlso DstIdx < m_ItemCount AndAlso ItemIdx <> DstIdx Then
             If FromUser Then
                 m_ListViewEx.BeginUpdate()
             End If
@@ -956,12 +959,16 @@ Public Class ThumbnailEx
             LoadFromGdViewer = GdPictureStatus.InvalidLicense
             Exit Function
         End If
+        Return LoadFromGdViewer_Internal(GdViewer)
+    End Function
+    Friend Function LoadFromGdViewer_Internal(ByVal GdViewer As Object) As GdPictureStatus
+        LoadFromGdViewer_Internal = GdPictureStatus.OK
         Dim g As GdViewer = CType(GdViewer, GdViewer)
         ClearAllItems()
         m_ItemCount = g.PageCount
 
         If m_ItemCount <= 0 Then
-            LoadFromGdViewer = GdPictureStatus.Aborted
+            LoadFromGdViewer_Internal = GdPictureStatus.Aborted
             Exit Function
         End If
 
@@ -1027,18 +1034,22 @@ Public Class ThumbnailEx
             LoadFromDirectory = GdPictureStatus.InvalidLicense
             Exit Function
         End If
+        Return LoadFromDirectory_Internal(Path, IncludeSubFolders, SearchPatterns)
+    End Function
+    Friend Function LoadFromDirectory_Internal(ByVal Path As String, ByVal IncludeSubFolders As Boolean, ByVal SearchPatterns() As String) As GdPictureStatus
+        LoadFromDirectory_Internal = GdPictureStatus.OK
         ClearAllItems()
         Dim di As New DirectoryInfo(Path)
         If Not di.Exists Then
-            LoadFromDirectory = GdPictureStatus.InvalidParameter
+            LoadFromDirectory_Internal = GdPictureStatus.InvalidParameter
             Exit Function
         End If
-        LoadFromDirectory = CollectFiles(Path, IncludeSubFolders, SearchPatterns)
-        If LoadFromDirectory = GDPictureStatus.OK Then
+        LoadFromDirectory_Internal = CollectFiles(Path, IncludeSubFolders, SearchPatterns)
+        If LoadFromDirectory_Internal = GDPictureStatus.OK Then
 
             m_ItemCount = m_ExtraItemsProperties.Count
             If m_ItemCount <= 0 Then
-                LoadFromDirectory = GdPictureStatus.Aborted
+                LoadFromDirectory_Internal = GdPictureStatus.Aborted
             Else
                 m_ThumbnailSource = ThumbsSource.ThumbsSourceFiles
                 m_UseBackgroundWorker = True
@@ -1059,6 +1070,10 @@ Public Class ThumbnailEx
             LoadFromFiles = GdPictureStatus.InvalidParameter
             Exit Function
         End If
+        Return LoadFromFiles_Internal(Files)
+    End Function
+    Friend Function LoadFromFiles_Internal(ByVal Files() As String) As GdPictureStatus
+        LoadFromFiles_Internal = GdPictureStatus.OK
 
         ClearAllItems()
         Dim I As Int32
@@ -1069,7 +1084,7 @@ Public Class ThumbnailEx
         m_ItemCount = m_ExtraItemsProperties.Count
 
         If m_ItemCount <= 0 Then
-            LoadFromFiles = GdPictureStatus.Aborted
+            LoadFromFiles_Internal = GdPictureStatus.Aborted
         Else
             m_ThumbnailSource = ThumbsSource.ThumbsSourceFiles
             m_UseBackgroundWorker = True

@@ -12,10 +12,11 @@
  *   GetBarcode(scanner, 0-based index) give the results, read with the per-barcode getters.
  * - Corners: 1 = top left, 2 = top right, 3 = bottom right, 4 = bottom left of the symbol, in
  *   pixels of the picture handed in.
- * - 1D type codes (SetBarcodeTypes mask, GetBarcodeType) are the served library's own format
- *   flags: Codabar 2, Code39 4, Code93 8, Code128 16, DataBar 32, DataBarExpanded 64, EAN8 256,
- *   EAN13 512, ITF 1024, UPCA 16384, UPCE 32768; 0 (None) in the mask means every 1D type, and a
- *   corrupted (undecodable) candidate has type 0.
+ * - 1D type codes (SetBarcodeTypes mask, GetBarcodeType) are the flags of the callers'
+ *   Barcode1DReaderType: Interleaved2of5 4, Code39 32, Codabar 64, Code128 512, Code93 1024,
+ *   EAN13 2048, UPCA 4096, EAN8 8192, UPCE 16384 (the other 2 of 5 variants and BcdMatrix are not
+ *   read by the served library); 0 (None) in the mask means every 1D type, and a corrupted
+ *   (undecodable) candidate has type 0.
  * - SetPerformance mode: bit 0 = best quality (try harder, rotations); any higher bit = also return
  *   corrupted candidates.
  * - GetSkewAngle: counter-clockwise angle in degrees, 0..360.
@@ -268,6 +269,28 @@ void GrowLinear(const Scanner *s, Code &c)
     c.y[2] = c.y[3] = y1;
 }
 
+// Barcode1DReaderType flags <-> served formats.
+const struct { int flag; BarcodeFormat format; } kTypes[] = {
+    {4, BarcodeFormat::ITF}, {32, BarcodeFormat::Code39}, {64, BarcodeFormat::Codabar},
+    {512, BarcodeFormat::Code128}, {1024, BarcodeFormat::Code93}, {2048, BarcodeFormat::EAN13},
+    {4096, BarcodeFormat::UPCA}, {8192, BarcodeFormat::EAN8}, {16384, BarcodeFormat::UPCE},
+};
+
+BarcodeFormats FormatsOf(int mask)
+{
+    BarcodeFormats f;
+    for (auto &t : kTypes)
+        if (!mask || (mask & t.flag)) f |= t.format;
+    return f;
+}
+
+int FlagOf(BarcodeFormat f)
+{
+    for (auto &t : kTypes)
+        if (t.format == f) return t.flag;
+    return 0;
+}
+
 bool HasMandatoryCheck(BarcodeFormat f)
 {
     switch (f) {
@@ -288,7 +311,7 @@ int Scan(Scanner *s)
     DecodeHints hints;
     BarcodeFormats formats;
     switch (s->family) {
-    case F1D: formats = s->types & (int)BarcodeFormat::LinearCodes ? BarcodeFormats((BarcodeFormat)(s->types & (int)BarcodeFormat::LinearCodes)) : BarcodeFormats(BarcodeFormat::LinearCodes); break;
+    case F1D: formats = FormatsOf(s->types); if (formats.empty()) return 1; break;
     case FDM: formats = BarcodeFormat::DataMatrix; break;
     case FQR: formats = BarcodeFormats(BarcodeFormat::QRCode) | BarcodeFormat::MicroQRCode; break;
     case F417: formats = BarcodeFormat::PDF417; break;
@@ -309,7 +332,7 @@ int Scan(Scanner *s)
             if (!keepCorrupted) continue;
         }
         Code c;
-        c.type = ok && s->family == F1D ? (int)r.format() : (ok ? 1 : 0);
+        c.type = ok && s->family == F1D ? FlagOf(r.format()) : (ok ? 1 : 0);
         if (ok) c.value = r.text();
         auto &p = r.position();
         for (int i = 0; i < 4; i++) {

@@ -921,7 +921,9 @@ API int GDPICTUREFILTERS_Quantize4(uint8_t *data, int w, int h, int stride, uint
 /* ------------------------------------------------------------------ bitmap handles (libgdiplus) */
 
 typedef struct { int X, Y, Width, Height; } GpRect;
-typedef struct { unsigned int Width, Height; int Stride; int PixelFormat; void *Scan0; uintptr_t Reserved; } GpBitmapData;
+/* libgdiplus' BitmapData starts with these fields and carries more of its own after them
+ * (palette, properties, lock area...): room is left for them. */
+typedef struct { unsigned int Width, Height; int Stride; int PixelFormat; void *Scan0; uintptr_t Reserved; uint8_t more[192]; } GpBitmapData;
 extern int GdipGetImagePixelFormat(void *image, int *format);
 extern int GdipGetImageWidth(void *image, unsigned int *width);
 extern int GdipGetImageHeight(void *image, unsigned int *height);
@@ -935,6 +937,7 @@ static int hlock(void *h, img_t *m, GpBitmapData *bd)
     int fmt = 0;
     if (!h || GdipGetImageWidth(h, &w) || GdipGetImageHeight(h, &hh) || GdipGetImagePixelFormat(h, &fmt)) return INVALIDPARAM;
     GpRect r = {0, 0, (int)w, (int)hh};
+    memset(bd, 0, sizeof *bd);
     if (GdipBitmapLockBits(h, &r, LOCK_RW, fmt, bd)) return INVALIDPARAM;
     int e = mkimg(m, bd->Scan0, w, hh, depth_of(fmt), bd->Stride, 0, 0, 0, 0);
     if (e) GdipBitmapUnlockBits(h, bd);

@@ -866,8 +866,8 @@ API int _GDIMGPLUG_JB2PDF_GetImageHeight$4(jb2doc *d) { return d ? (int)CURPAGE(
 API int _GDIMGPLUG_JB2PDF_GetImageStride$4(jb2doc *d) { return d ? (int)CURPAGE(d)->stride : 0; }
 /* Rows top first, 1 bit per pixel, 1 = black. */
 API void *_GDIMGPLUG_JB2PDF_GetImageData$4(jb2doc *d) { return d ? CURPAGE(d)->data : NULL; }
-API double _GDIMGPLUG_JB2PDF_GetImageHorizontalResolution$4(jb2doc *d) { return d ? d->resx : 0; }
-API double _GDIMGPLUG_JB2PDF_GetImageVerticalResolution$4(jb2doc *d) { return d ? d->resy : 0; }
+API float _GDIMGPLUG_JB2PDF_GetImageHorizontalResolution$4(jb2doc *d) { return d ? (float)d->resx : 0; }
+API float _GDIMGPLUG_JB2PDF_GetImageVerticalResolution$4(jb2doc *d) { return d ? (float)d->resy : 0; }
 API void _GDIMGPLUG_JB2PDF_ReleaseImage$4(jb2doc *d)
 {
     if (!d) return;

@@ -62,7 +62,9 @@ API int GDPICTUROMR_GetItemConfidence(conf_t *c, int i) { return c && i >= 0 && 
 
 /* ------------------------------------------------------------------ page access (libgdiplus) */
 typedef struct { int X, Y, Width, Height; } GpRect;
-typedef struct { unsigned int Width, Height; int Stride; int PixelFormat; void *Scan0; uintptr_t Reserved; } GpBitmapData;
+/* libgdiplus' BitmapData starts with these fields and carries more of its own after them
+ * (palette, properties, lock area...): room is left for them. */
+typedef struct { unsigned int Width, Height; int Stride; int PixelFormat; void *Scan0; uintptr_t Reserved; uint8_t more[192]; } GpBitmapData;
 extern int GdipGetImagePixelFormat(void *image, int *format);
 extern int GdipGetImageWidth(void *image, unsigned int *width);
 extern int GdipGetImageHeight(void *image, unsigned int *height);
@@ -115,6 +117,7 @@ static int detect(marks_t *mk, void *hbmp, double sens, conf_t *cf, int haschar,
     if (bpp != 1 && bpp != 8 && bpp != 24 && bpp != 32) return UNSUPPORTED;
     GpRect r = {0, 0, (int)w, (int)h};
     GpBitmapData bd;
+    memset(&bd, 0, sizeof bd);
     if (GdipBitmapLockBits(hbmp, &r, LOCK_READ, fmt, &bd)) return INVALIDPARAM;
     img_t m = {bd.Scan0, (int)w, (int)h, bpp, bd.Stride};
     double thr = sens == 2 ? (haschar ? 0.45 : 0.25) : 0.5 - 0.4 * sens;

@@ -753,7 +753,7 @@ EXPORT void GDTWAIN_SetMultiTransfer(int v) { g_multi = v != 0; }
 EXPORT void GDTWAIN_AutoSourceClose(int v) { g_autoclose = v != 0; }
 EXPORT void GDTWAIN_EnableDirectTransfer(int v) { (void)v; }
 EXPORT void GDTWAIN_SetDSMPath(const char *p) { (void)p; }
-EXPORT void GDTWAIN_SetInternalBehaviour(int option, int enable) { logf_("internal behaviour %d = %d", option, enable); }
+EXPORT int GDTWAIN_SetInternalBehaviour(int option, int enable) { logf_("internal behaviour %d = %d", option, enable); return ok(); }
 EXPORT void GDTWAIN_FreeNative(void *h) { free(h); }
 EXPORT void GDTWAIN_Free(void *p) { free(p); }
 EXPORT int GDTWAIN_GetLastConditionCode(void) { return g_cc; }
@@ -996,17 +996,18 @@ EXPORT double GDTWAIN_GetCapDefaultNumeric(int id)
     return c->def;
 }
 
-/* Returned strings are malloc'd: the caller's marshaller frees them. */
-static char *dup_cap_string(int id, int current)
+/* The string stays owned by the library (valid until the capability changes). */
+static const char *cap_string(int id, int current)
 {
     cap_t *c = get_cap(id);
     if (c && !cap_is_string(c)) { fail(TWCC_BADVALUE); c = NULL; }
-    if (c) ok();
-    return strdup(c ? (current ? c->scur : c->sdef) : "");
+    if (!c) return g_empty;
+    ok();
+    return current ? c->scur : c->sdef;
 }
 
-EXPORT char *GDTWAIN_GetCapCurrentString(int id) { return dup_cap_string(id, 1); }
-EXPORT char *GDTWAIN_GetCapDefaultString(int id) { return dup_cap_string(id, 0); }
+EXPORT const char *GDTWAIN_GetCapCurrentS(int id) { return cap_string(id, 1); }
+EXPORT const char *GDTWAIN_GetCapDefaultS(int id) { return cap_string(id, 0); }
 
 EXPORT int GDTWAIN_GetCapItemType(int id)
 {

@@ -40,12 +40,12 @@ Friend Module GdiPlusImports
     ''' GDI+ keeps the file open until the image is disposed, so the same path cannot be overwritten
     ''' or deleted meanwhile.
     ''' </summary>
-    Friend Declare Unicode Function GdipCreateBitmapFromFile Lib "gdiplus.dll" (ByVal FilenameW As String, ByRef Bitmap As IntPtr) As Integer
+    Friend Declare Unicode Function GdipCreateBitmapFromFile Lib "gdiplus.dll" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FilenameW As String, ByRef Bitmap As IntPtr) As Integer
 
     ''' <summary>
     ''' The ICM variant applies any color profile embedded in the file.
     ''' </summary>
-    Friend Declare Unicode Function GdipCreateBitmapFromFileICM Lib "gdiplus.dll" (ByVal FilenameW As String, ByRef Bitmap As IntPtr) As Integer
+    Friend Declare Unicode Function GdipCreateBitmapFromFileICM Lib "gdiplus.dll" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FilenameW As String, ByRef Bitmap As IntPtr) As Integer
 
 
     Friend Declare Function GdipCreateBitmapFromGdiDib Lib "gdiplus.dll" (ByVal gdiBitmapInfo As IntPtr, ByVal gdiBitmapData As IntPtr, ByRef Bitmap As IntPtr) As Integer
@@ -79,7 +79,7 @@ Friend Module GdiPlusImports
     ''' Passing 0 as fontCollection selects the installed system fonts. The family handle is freed
     ''' with GdipDeleteFontFamily.
     ''' </summary>
-    Friend Declare Unicode Function GdipCreateFontFamilyFromName Lib "gdiplus.dll" (ByVal name As String, ByVal fontCollection As Integer, ByRef fontFamily As IntPtr) As Integer
+    Friend Declare Unicode Function GdipCreateFontFamilyFromName Lib "gdiplus.dll" (<MarshalAs(UnmanagedType.LPWStr)> ByVal name As String, ByVal fontCollection As Integer, ByRef fontFamily As IntPtr) As Integer
 
     ''' <summary>
     ''' Delete the resulting graphics before the HDC is released.
@@ -108,7 +108,7 @@ Friend Module GdiPlusImports
     ''' </summary>
     Friend Declare Function GdipCreateMetafileFromEmf Lib "gdiplus.dll" (ByVal hEmf As Integer, ByVal bDeleteEmf As Integer, ByRef metafile As IntPtr) As Integer
 
-    Friend Declare Unicode Function GdipCreateMetafileFromFile Lib "gdiplus.dll" (ByVal FilenameW As String, ByRef metafile As IntPtr) As Integer
+    Friend Declare Unicode Function GdipCreateMetafileFromFile Lib "gdiplus.dll" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FilenameW As String, ByRef metafile As IntPtr) As Integer
 
     Friend Declare Function GdipCreateMetafileFromWmf Lib "gdiplus.dll" (ByVal hWmf As Integer, ByVal bDeleteWmf As Integer, ByRef WmfPlaceableFileHdr As System.Drawing.Imaging.WmfPlaceableFileHeader, ByRef metafile As IntPtr) As Integer
     Friend Declare Function GdipCreatePathGradientFromPath Lib "gdiplus.dll" (ByVal Path As IntPtr, ByRef polyGradient As IntPtr) As Integer
@@ -180,7 +180,7 @@ Friend Module GdiPlusImports
     ''' <summary>
     ''' Length counts UTF-16 characters. A value of -1 means the string is null-terminated.
     ''' </summary>
-    Friend Declare Unicode Function GdipDrawString Lib "gdiplus.dll" (ByVal graphics As IntPtr, ByVal sText As String, ByVal Length As Integer, ByVal thefont As IntPtr, ByRef layoutRect As RECTF, ByVal StringFormat As IntPtr, ByVal Brush As IntPtr) As Integer
+    Friend Declare Unicode Function GdipDrawString Lib "gdiplus.dll" (ByVal graphics As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal sText As String, ByVal Length As Integer, ByVal thefont As IntPtr, ByRef layoutRect As RECTF, ByVal StringFormat As IntPtr, ByVal Brush As IntPtr) As Integer
 
     ''' <summary>
     ''' Tension 0 joins the points with straight lines, and larger values bend the curve more.
@@ -251,7 +251,7 @@ Friend Module GdiPlusImports
     ''' <summary>
     ''' codepointsFitted and linesFilled report how much of the text fit inside layoutRect.
     ''' </summary>
-    Friend Declare Unicode Function GdipMeasureString Lib "gdiplus.dll" (ByVal graphics As IntPtr, ByVal sText As String, ByVal Length As Integer, ByVal thefont As IntPtr, ByRef layoutRect As RECTF, ByVal StringFormat As IntPtr, ByRef boundingBox As RECTF, ByRef codepointsFitted As Integer, ByRef linesFilled As Integer) As Integer
+    Friend Declare Unicode Function GdipMeasureString Lib "gdiplus.dll" (ByVal graphics As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal sText As String, ByVal Length As Integer, ByVal thefont As IntPtr, ByRef layoutRect As RECTF, ByVal StringFormat As IntPtr, ByRef boundingBox As RECTF, ByRef codepointsFitted As Integer, ByRef linesFilled As Integer) As Integer
 
     Friend Declare Function GdipReleaseDC Lib "gdiplus.dll" (ByVal graphics As IntPtr, ByVal HDC As IntPtr) As Integer
     ''' <summary>
@@ -272,7 +272,7 @@ Friend Module GdiPlusImports
 
     Friend Declare Function GdipSetCompositingQuality Lib "gdiplus.dll" (ByVal graphics As IntPtr, ByVal CompositingQlty As Integer) As Integer
 
-    Friend Declare Unicode Function GdipSetImageAttributesOutputChannelColorProfile Lib "gdiplus.dll" (ByVal imageattr As IntPtr, ByVal ClrAdjType As Integer, ByVal enableFlag As Integer, ByVal colorProfileFilename As String) As Integer
+    Friend Declare Unicode Function GdipSetImageAttributesOutputChannelColorProfile Lib "gdiplus.dll" (ByVal imageattr As IntPtr, ByVal ClrAdjType As Integer, ByVal enableFlag As Integer, <MarshalAs(UnmanagedType.LPWStr)> ByVal colorProfileFilename As String) As Integer
     ''' <summary>
     ''' Colors whose channels all fall between colorLow and colorHigh become transparent when drawn.
     ''' </summary>

@@ -1,0 +1,444 @@
+Option Strict Off
+Option Explicit On
+
+Imports System.Runtime.InteropServices
+Imports GdPictureStatus = TorreZo.GdPictureStatus
+Imports DocumentFormat = TorreZo.DocumentFormat
+Imports PixelFormat = System.Drawing.Imaging.PixelFormat
+Imports TiffCompression = TorreZo.TiffCompression
+Imports TorsaLio.FiltersLibImports
+Imports TorsaLio.JBIG2EncoderImports
+Imports TorsaLio.OMRLibImports
+
+''' <summary>
+''' The jobs that go through the native replacements in stubs/ (codec plug-in, filters, JBIG2
+''' encoder, OMR), on images the tests make. The public calls begin with licence checks that show
+''' a message box or refuse without a key, so the tests start behind them: the image store
+''' (GdPictureBitmapManager), cFilters, and the plug-in modules the public calls hand on to.
+''' </summary>
+Public Class NativeImagingTests
+    Implements IDisposable
+
+    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "natimg_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly m_Images As New List(Of Integer)
+
+    Public Sub New()
+        Directory.CreateDirectory(m_Dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each id As Integer In m_Images
+            GdPictureBitmapManager.DisposeImage(id)
+        Next
+        Try
+            Directory.Delete(m_Dir, True)
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A picture with four coloured quarters (red, green / blue, yellow), so that a flip or a
+    ''' mirror shows. With bw it is black on the left half and white on the right, top half only.
+    ''' </summary>
+    Private Function NewImage(ByVal w As Integer, ByVal h As Integer, Optional ByVal fmt As PixelFormat = PixelFormat.Format24bppRgb, Optional ByVal bw As Boolean = False) As Integer
+        Dim id As Integer
+        Using bmp As New Bitmap(w, h, PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                If bw Then
+                    g.Clear(Color.White)
+                    g.FillRectangle(Brushes.Black, 0, 0, w \ 2, h \ 2)
+                Else
+                    g.FillRectangle(Brushes.Red, 0, 0, w \ 2, h \ 2)
+                    g.FillRectangle(Brushes.Lime, w \ 2, 0, w - w \ 2, h \ 2)
+                    g.FillRectangle(Brushes.Blue, 0, h \ 2, w \ 2, h - h \ 2)
+                    g.FillRectangle(Brushes.Yellow, w \ 2, h \ 2, w - w \ 2, h - h \ 2)
+                End If
+            End Using
+            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, bmp, False))
+        End Using
+        m_Images.Add(id)
+        If fmt <> PixelFormat.Format24bppRgb Then
+            Dim conv As Integer
+            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.ConvertPixelFormat(id, fmt, True, conv, False, False))
+            m_Images.Add(conv)
+            id = conv
+        End If
+        Return id
+    End Function
+
+    Private Function Load(ByVal p As String) As Integer
+        Dim id As Integer
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromFile(id, p, False, False, True, True, False, DocumentFormat.DocumentFormatUNKNOWN, False, False))
+        m_Images.Add(id)
+        Return id
+    End Function
+
+    Private Shared Function Pixel(ByVal id As Integer, ByVal x As Integer, ByVal y As Integer) As Color
+        Dim c As Color
+        GdPictureBitmapManager.GetPixelColor(id, x, y, c)
+        Return c
+    End Function
+
+    Private Shared Function SizeOf(ByVal id As Integer) As System.Drawing.Size
+        Dim w, h As Integer
+        GdPictureBitmapManager.GetWidth(id, w)
+        GdPictureBitmapManager.GetHeight(id, h)
+        Return New System.Drawing.Size(w, h)
+    End Function
+
+    Private Shared Sub AssertNear(ByVal expected As Color, ByVal actual As Color, Optional ByVal tolerance As Integer = 40)
+        Assert.True(Math.Abs(CInt(expected.R) - actual.R) <= tolerance AndAlso Math.Abs(CInt(expected.G) - actual.G) <= tolerance AndAlso Math.Abs(CInt(expected.B) - actual.B) <= tolerance,
+                    "expected " & expected.ToString() & " but was " & actual.ToString())
+    End Sub
+
+    ''' <summary>Tag 259 (compression) of the first page of a little-endian TIFF file.</summary>
+    Private Shared Function TiffCompressionTag(ByVal p As String) As Integer
+        Dim b() As Byte = File.ReadAllBytes(p)
+        Dim ifd As Integer = BitConverter.ToInt32(b, 4)
+        Dim n As Integer = BitConverter.ToUInt16(b, ifd)
+        For i As Integer = 0 To n - 1
+            Dim e As Integer = ifd + 2 + i * 12
+            If BitConverter.ToUInt16(b, e) = 259 Then Return BitConverter.ToUInt16(b, e + 8)
+        Next
+        Return 1
+    End Function
+
+    ' ---------------------------------------------------------------- codec plug-in
+
+    <Theory>
+    <InlineData("tga")>
+    <InlineData("j2k")>
+    <InlineData("ico")>
+    Public Sub PluginFormat_ColourImage_SavedAndLoadedBack(ByVal ext As String)
+        Dim id As Integer = NewImage(32, 32)
+        Dim p As String = Path.Combine(m_Dir, "a." & ext)
+        Dim st As GdPictureStatus
+        Select Case ext
+            Case "tga" : st = GdPictureBitmapManager.SaveAsTGAGdImgPlug(id, p)
+            Case "j2k" : st = GdPictureBitmapManager.SaveAsJ2KGdImgPlug(id, p, 1)
+            Case Else : st = GdPictureBitmapManager.SaveAsICOGdImgPlug(id, p)
+        End Select
+        Assert.Equal(GdPictureStatus.OK, st)
+        Dim back As Integer = Load(p)
+        Assert.Equal(New System.Drawing.Size(32, 32), SizeOf(back))
+        AssertNear(Color.Red, Pixel(back, 4, 4))
+        AssertNear(Color.Yellow, Pixel(back, 28, 28))
+    End Sub
+
+    <Theory>
+    <InlineData("pbm")>
+    <InlineData("wbmp")>
+    Public Sub PluginFormat_BitonalImage_SavedAndLoadedBack(ByVal ext As String)
+        Dim id As Integer = NewImage(24, 16, PixelFormat.Format1bppIndexed, True)
+        Dim p As String = Path.Combine(m_Dir, "a." & ext)
+        If ext = "pbm" Then
+            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.SaveAsPBMGdImgPlug(id, p))
+        Else
+            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.SaveAsWBMPGdImgPlug(id, p))
+        End If
+        Dim back As Integer = Load(p)
+        Assert.Equal(New System.Drawing.Size(24, 16), SizeOf(back))
+        AssertNear(Color.Black, Pixel(back, 2, 2))
+        AssertNear(Color.White, Pixel(back, 20, 2))
+        AssertNear(Color.White, Pixel(back, 2, 14))
+    End Sub
+
+    <Theory>
+    <InlineData(TiffCompression.TiffCompressionJPEG, 7)>
+    <InlineData(TiffCompression.TiffCompressionADOBEDEFLATE, 8)>
+    Public Sub Tiff_JpegAndDeflate_AreWrittenWithThatCompression(ByVal compression As TiffCompression, ByVal tag As Integer)
+        Dim id As Integer = NewImage(40, 30)
+        Dim p As String = Path.Combine(m_Dir, "c.tif")
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.SaveAsTiffGdImgPlug(id, p, compression, 90, False))
+        Assert.Equal(tag, TiffCompressionTag(p))
+        Dim back As Integer = Load(p)
+        AssertNear(Color.Red, Pixel(back, 5, 5))
+        AssertNear(Color.Yellow, Pixel(back, 35, 25))
+    End Sub
+
+    <Fact>
+    Public Sub DirectAccess_OpensTheFileThroughThePlugin()
+        Dim id As Integer = NewImage(20, 10, PixelFormat.Format8bppIndexed)
+        Dim p As String = Path.Combine(m_Dir, "da.tga")
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.SaveAsTGAGdImgPlug(NewImage(20, 10), p))
+        Dim dib As IntPtr
+        Assert.Equal(GdPictureStatus.OK, modgdimgplug.GDIMGPLUG_LoaderDA(p, modgdimgplug.GDIMGPLUG_GetFileType(p), True, dib))
+        Dim imaging As New GdPictureImaging()
+        Assert.Equal(20, imaging.DAGetWidth(dib))
+        Assert.Equal(10, imaging.DAGetHeight(dib))
+        Assert.Equal(24, imaging.DAGetBitDepth(dib))
+        Assert.Equal(ImageColorSpace.ImageColorSpaceRGB, imaging.DAGetColorSpace(dib))
+        Assert.False(imaging.DAHasICCProfile(dib))
+        imaging.DAClose(dib)
+    End Sub
+
+    <Fact>
+    Public Sub DirectAccess_MissingFile_IsFileNotFound()
+        Dim dib As IntPtr
+        Assert.Equal(GdPictureStatus.FileNotFound, modgdimgplug.GDIMGPLUG_LoaderDA(Path.Combine(m_Dir, "none.tif"), modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF, True, dib))
+        Assert.Equal(IntPtr.Zero, dib)
+    End Sub
+
+    ''' <summary>
+    ''' An ICC profile (a minimal valid header the test writes) attached to a TIFF through the
+    ''' plug-in, the way ICCAddProfileToFile does it, is in the file when it is opened again.
+    ''' </summary>
+    <Fact>
+    Public Sub Icc_ProfileAttachedThroughThePlugin_IsReadBack()
+        Dim p As String = Path.Combine(m_Dir, "icc.tif")
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.SaveAsTiffGdImgPlug(NewImage(16, 16), p, TiffCompression.TiffCompressionLZW, 75, False))
+        Dim icc(127) As Byte
+        Dim size As Byte() = BitConverter.GetBytes(128)
+        Array.Reverse(size)
+        Array.Copy(size, icc, 4)
+        Array.Copy(Text.Encoding.ASCII.GetBytes("mntrRGB XYZ "), 0, icc, 12, 12)
+        Array.Copy(Text.Encoding.ASCII.GetBytes("acsp"), 0, icc, 36, 4)
+        Dim iccPath As String = Path.Combine(m_Dir, "p.icc")
+        File.WriteAllBytes(iccPath, icc)
+        Dim multi As Boolean
+        Dim dib As IntPtr = modgdimgplug.GDIMGPLUG_LoadFromFile(modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF, p, multi, True, False, False, False)
+        Assert.NotEqual(IntPtr.Zero, dib)
+        Assert.Equal(1, modgdimgplug.GDIMGPLUG_CreateICCProfileFromFile(dib, iccPath))
+        Assert.True(modgdimgplug.GDIMGPLUG_Save(modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF, dib, p, 1 Or modgdimgplug.GDIMGPLUG_GetTiffCompression(dib)))
+        modgdimgplug.GDIMGPLUG_Unload(dib)
+        Assert.Equal(5, TiffCompressionTag(p))
+        Dim da As IntPtr
+        modgdimgplug.GDIMGPLUG_LoaderDA(p, modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF, False, da)
+        Assert.True(New GdPictureImaging().DAHasICCProfile(da))
+        Assert.Equal(128, modgdimgplug.GDIMGPLUG_GetICCProfileLength(da))
+        modgdimgplug.GDIMGPLUG_Unload(da)
+    End Sub
+
+    <Fact>
+    Public Sub LosslessJpeg_RotateAndCrop()
+        Dim p As String = Path.Combine(m_Dir, "a.jpg")
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.SaveAsJPEGGdImgPlug(NewImage(64, 32), p, 95, False))
+        Dim r As String = Path.Combine(m_Dir, "r.jpg"), c As String = Path.Combine(m_Dir, "c.jpg")
+        ' 5 = rotate 90 degrees clockwise, as JPEGLosslessRotate90 passes it
+        Assert.Equal(1, modgdimgplug.GDIMGPLUG_JPEGTransformU(p, r, 5, 1))
+        Dim rot As Integer = Load(r)
+        Assert.Equal(New System.Drawing.Size(32, 64), SizeOf(rot))
+        AssertNear(Color.Blue, Pixel(rot, 4, 4))
+        AssertNear(Color.Red, Pixel(rot, 28, 4))
+        Assert.Equal(1, modgdimgplug.GDIMGPLUG_JPEGCropU(p, c, 32, 0, 64, 16))
+        Dim crop As Integer = Load(c)
+        Assert.Equal(New System.Drawing.Size(32, 16), SizeOf(crop))
+        AssertNear(Color.Lime, Pixel(crop, 8, 8))
+    End Sub
+
+    <Fact>
+    Public Sub LosslessJpeg_NotAJpeg_Fails()
+        Dim p As String = Path.Combine(m_Dir, "a.tga")
+        GdPictureBitmapManager.SaveAsTGAGdImgPlug(NewImage(16, 16), p)
+        Assert.Equal(0, modgdimgplug.GDIMGPLUG_JPEGTransformU(p, Path.Combine(m_Dir, "o.jpg"), 5, 1))
+        Assert.False(File.Exists(Path.Combine(m_Dir, "o.jpg")))
+    End Sub
+
+    ' ---------------------------------------------------------------- filters (cFilters)
+
+    Private Shared Function Filter(ByVal f As modFiltersDll.GdPictureFilter, ByVal id As Integer, ByVal factor As Double, Optional ByVal p1 As Double = 0, Optional ByVal p2 As Double = 0, Optional ByRef output As Double = 0) As GdPictureStatus
+        Dim filters As New cFilters()
+        filters.CheckLicense = False
+        Dim rect As New RECT()
+        Return filters.ApplyFilter(f, id, factor, rect, Nothing, 0, 0.5F, 1.0F, p1, p2, 0, output)
+    End Function
+
+    <Fact>
+    Public Sub Filters_ColourFilters_ChangeThePixels()
+        Dim id As Integer = NewImage(20, 20)
+        Assert.Equal(GdPictureStatus.OK, Filter(modFiltersDll.GdPictureFilter.fNEGATIVE, id, 0))
+        AssertNear(Color.Cyan, Pixel(id, 2, 2), 2)
+        Assert.Equal(GdPictureStatus.OK, Filter(modFiltersDll.GdPictureFilter.fGRAYSCALE, id, 0))
+        Dim g As Color = Pixel(id, 2, 2)
+        Assert.True(g.R = g.G AndAlso g.G = g.B)
+        Dim before As Integer = Pixel(id, 2, 2).R
+        Assert.Equal(GdPictureStatus.OK, Filter(modFiltersDll.GdPictureFilter.fBRIGHTNESS, id, -40))
+        Assert.True(Pixel(id, 2, 2).R < before)
+    End Sub
+
+    <Fact>
+    Public Sub Filters_EffectFilters_Blur_SoftensAnEdge()
+        Dim id As Integer = NewImage(20, 20)
+        Assert.Equal(GdPictureStatus.OK, Filter(modFiltersDll.GdPictureFilter.fBLUR, id, 0))
+        Dim edge As Color = Pixel(id, 9, 5)
+        Assert.True(edge.R > 0 AndAlso edge.G > 0, "the red/green edge is mixed: " & edge.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub Filters_BlankDetection()
+        Dim picture As Integer = NewImage(40, 40)
+        Dim blankPage As Integer = NewBitonalPage(Sub(g)
+                                                  End Sub, 40, 40)
+        Dim blank As Double
+        Assert.Equal(GdPictureStatus.OK, Filter(modFiltersDll.GdPictureFilter.fISBLANK, blankPage, 0, 99, 0, blank))
+        Assert.Equal(1.0, blank)
+        Assert.Equal(GdPictureStatus.OK, Filter(modFiltersDll.GdPictureFilter.fISBLANK, picture, 0, 99, 0, blank))
+        Assert.Equal(0.0, blank)
+    End Sub
+
+    ''' <summary>A page with five 3-degree slanted bars: the detected skew is about 3 degrees.</summary>
+    <Fact>
+    Public Sub Deskew_FindsTheSkewAngle()
+        Dim id As Integer
+        Using bmp As New Bitmap(400, 300, PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+                g.RotateTransform(3)
+                For y As Integer = 20 To 270 Step 12
+                    g.FillRectangle(Brushes.Black, 20, y, 340, 5)
+                Next
+            End Using
+            GdPictureBitmapManager.LoadFromBitmap(id, bmp, False)
+            m_Images.Add(id)
+        End Using
+        Dim bw As Integer
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.ConvertPixelFormat(id, PixelFormat.Format1bppIndexed, True, bw, False, False))
+        m_Images.Add(bw)
+        Dim scan0 As IntPtr, stride As Integer
+        GdPictureBitmapManager.GetScan0(bw, scan0, True)
+        GdPictureBitmapManager.GetImageStride(bw, stride)
+        Dim angle As Double
+        Assert.Equal(0, modFiltersDll.GDPICTUREFILTERS_GetSkewAngle(scan0, 400, 300, stride, angle, 10, 0.1, 1))
+        Assert.InRange(angle, 2.5, 3.5)
+    End Sub
+
+    <Fact>
+    Public Sub Despeckle_RemovesIsolatedDots_KeepsLines()
+        Dim id As Integer = NewBitonalPage(Sub(g)
+                                               g.FillRectangle(Brushes.Black, 10, 10, 1, 1)
+                                               g.FillRectangle(Brushes.Black, 30, 30, 2, 1)
+                                               g.FillRectangle(Brushes.Black, 10, 60, 80, 3)
+                                           End Sub)
+        Assert.Equal(GdPictureStatus.OK, Filter(modFiltersDll.GdPictureFilter.fBITONALDESPECKLE, id, 0))
+        AssertNear(Color.White, Pixel(id, 10, 10), 0)
+        AssertNear(Color.White, Pixel(id, 30, 30), 0)
+        AssertNear(Color.Black, Pixel(id, 50, 61), 0)
+    End Sub
+
+    Private Function NewBitonalPage(ByVal draw As Action(Of Graphics), Optional ByVal w As Integer = 100, Optional ByVal h As Integer = 100) As Integer
+        Dim id As Integer
+        Using bmp As New Bitmap(w, h, PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+                draw(g)
+            End Using
+            GdPictureBitmapManager.LoadFromBitmap(id, bmp, False)
+        End Using
+        m_Images.Add(id)
+        Dim bw As Integer
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.ConvertPixelFormat(id, PixelFormat.Format1bppIndexed, True, bw, False, False))
+        m_Images.Add(bw)
+        Return bw
+    End Function
+
+    <Fact>
+    Public Sub RemoveLines_TakesAwayALongLine_KeepsAShortMark()
+        Dim id As Integer = NewBitonalPage(Sub(g)
+                                               g.FillRectangle(Brushes.Black, 5, 50, 190, 2)
+                                               g.FillRectangle(Brushes.Black, 90, 20, 8, 8)
+                                           End Sub, 200, 100)
+        Dim scan0 As IntPtr, stride As Integer
+        GdPictureBitmapManager.GetScan0(id, scan0, False)
+        GdPictureBitmapManager.GetImageStride(id, stride)
+        Assert.Equal(0, modFiltersDll.GDPICTUREFILTERS_LineRemoval(scan0, 1, 0, 0, 0, 0, 0, 0, 0, 200, 100, 1, stride, 0, 0, 0, 0))
+        AssertNear(Color.White, Pixel(id, 100, 50), 0)
+        AssertNear(Color.Black, Pixel(id, 93, 23), 0)
+    End Sub
+
+    <Fact>
+    Public Sub HolePunch_RemovesTheDiscInTheLeftMargin()
+        Dim id As Integer = NewBitonalPage(Sub(g)
+                                               g.FillEllipse(Brushes.Black, 8, 150, 20, 20)
+                                               g.FillRectangle(Brushes.Black, 100, 100, 200, 6)
+                                           End Sub, 400, 400)
+        Dim hbmp As IntPtr
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.CreateHBITMAPFromBitmap(id, hbmp, 0))
+        Assert.Equal(0, modFiltersDll.GDPICTUREFILTERS_RemoveHolePunch(hbmp, 1))
+        Dim scan0 As IntPtr, stride As Integer
+        GdPictureBitmapManager.GetScan0(id, scan0, False)
+        GdPictureBitmapManager.GetImageStride(id, stride)
+        Assert.Equal(0, modFiltersDll.GDPICTUREFILTERS_HBitmapBitsToImg(hbmp, scan0, 400, 400, 1, stride))
+        AssertNear(Color.White, Pixel(id, 18, 160), 0)
+        AssertNear(Color.Black, Pixel(id, 200, 103), 0)
+    End Sub
+
+    <Fact>
+    Public Sub BorderCrop_FindsTheBlackBorder()
+        Dim id As Integer
+        Using bmp As New Bitmap(100, 80, PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.Black)
+                g.FillRectangle(Brushes.White, 10, 5, 70, 60)
+            End Using
+            GdPictureBitmapManager.LoadFromBitmap(id, bmp, False)
+            m_Images.Add(id)
+        End Using
+        Dim scan0 As IntPtr, stride As Integer
+        GdPictureBitmapManager.GetScan0(id, scan0, True)
+        GdPictureBitmapManager.GetImageStride(id, stride)
+        Dim l, t, r, b As Integer
+        Assert.Equal(0, modFiltersDll.GDPICTUREFILTERS_BordersDetection(scan0, 100, 80, stride, 24, Color.Black.ToArgb(), 30, 0, 99, l, t, r, b))
+        Assert.Equal(New Integer() {10, 5, 80, 65}, New Integer() {l, t, r, b})
+    End Sub
+
+    ' ---------------------------------------------------------------- JBIG2
+
+    <Fact>
+    Public Sub Jbig2_SinglePage_SavedAndLoadedBack()
+        Dim id As Integer = NewImage(64, 40, PixelFormat.Format1bppIndexed, True)
+        Dim p As String = Path.Combine(m_Dir, "a.jb2")
+        Dim scan0 As IntPtr, stride As Integer
+        GdPictureBitmapManager.GetScan0(id, scan0, True)
+        GdPictureBitmapManager.GetImageStride(id, stride)
+        Assert.Equal(0, modJBig2Encoder.JBIG2ENCODER_RAW2JBG2(scan0, 64, 40, stride, 200, 200, p, "", 0, 0, 1, 0))
+        Assert.Equal(DocumentFormat.DocumentFormatJBIG2, GdPictureBitmapManager.GetDocumentFormatFromFile(p))
+        Dim back As Integer = Load(p)
+        Assert.Equal(New System.Drawing.Size(64, 40), SizeOf(back))
+        AssertNear(Color.Black, Pixel(back, 5, 5), 0)
+        AssertNear(Color.White, Pixel(back, 50, 5), 0)
+        AssertNear(Color.White, Pixel(back, 5, 35), 0)
+    End Sub
+
+    <Fact>
+    Public Sub Jbig2_Multipage_HasEveryPage()
+        Dim a As Integer = NewImage(32, 32, PixelFormat.Format1bppIndexed, True)
+        Dim p As String = Path.Combine(m_Dir, "m.jb2")
+        Dim h As IntPtr = modJBig2Encoder.JBIG2ENCODER_NewImage(0, p, -1)
+        Assert.NotEqual(IntPtr.Zero, h)
+        Dim scan0 As IntPtr, stride As Integer
+        GdPictureBitmapManager.GetScan0(a, scan0, True)
+        GdPictureBitmapManager.GetImageStride(a, stride)
+        For i As Integer = 1 To 3
+            Assert.Equal(0, modJBig2Encoder.JBIG2ENCODER_AppendPage(h, scan0, 32, 32, stride, 300, 300))
+        Next
+        Assert.Equal(0, modJBig2Encoder.JBIG2ENCODER_EndImage(h))
+        Dim back As Integer = Load(p)
+        Dim pages As Integer
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.JB2GetPageCount(back, pages))
+        Assert.Equal(3, pages)
+    End Sub
+
+    ' ---------------------------------------------------------------- OMR
+
+    ''' <summary>Three boxes, the middle one filled in: only it reads as marked.</summary>
+    <Fact>
+    Public Sub Omr_FilledBoxIsMarked_EmptyBoxesAreNot()
+        Dim id As Integer = NewBitonalPage(Sub(g)
+                                               For i As Integer = 0 To 2
+                                                   g.DrawRectangle(Pens.Black, 20 + i * 60, 30, 30, 30)
+                                               Next
+                                               g.FillRectangle(Brushes.Black, 84, 34, 22, 22)
+                                           End Sub, 200, 100)
+        Dim hbmp As IntPtr
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.CreateHBITMAPFromBitmap(id, hbmp, 0))
+        Dim marks As IntPtr = modOmrDll.GDPICTUROMR_OMRNewMarks(3), conf As IntPtr = modOmrDll.GDPICTUROMR_NewConfidence(3)
+        For i As Integer = 0 To 2
+            modOmrDll.GDPICTUROMR_SetMarkItemArea(marks, i, 20 + i * 60, 30, 51 + i * 60, 61, 200, 100)
+        Next
+        Assert.Equal(0, modOmrDll.GDPICTUREOMR_OMRDetectMarks(marks, hbmp, 2, conf, 0))
+        Assert.Equal(New Integer() {0, 1, 0}, Enumerable.Range(0, 3).Select(Function(i) modOmrDll.GDPICTUROMR_GetMarkItemResult(marks, i)).ToArray())
+        Assert.InRange(modOmrDll.GDPICTUROMR_GetItemConfidence(conf, 1), 50, 100)
+        modOmrDll.GDPICTUROMR_DeleteMarks(marks)
+        modOmrDll.GDPICTUROMR_DeleteConfidence(conf)
+    End Sub
+End Class

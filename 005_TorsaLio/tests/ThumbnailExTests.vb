@@ -1,0 +1,78 @@
+Option Strict Off
+Option Explicit On
+
+Imports System.Windows.Forms
+Imports GdPictureStatus = TorreZo.GdPictureStatus
+
+''' <summary>
+''' ThumbnailEx beside a viewer under Xvfb. Its public Load* calls begin with the ThumbnailEx licence
+''' check (a message box with no key), so the tests load through the code behind it.
+''' </summary>
+<Collection("Viewer")>
+Public Class ThumbnailExTests
+    Implements IDisposable
+
+    Private ReadOnly m_Host As New ViewerHost()
+    Private ReadOnly m_Thumbs As New ThumbnailEx()
+
+    Public Sub New()
+        m_Host.AddLeft(m_Thumbs, 150)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_Host.Dispose()
+    End Sub
+
+    ''' <summary>Lets the control's timer and worker make the thumbnails.</summary>
+    Private Sub WaitLoaded()
+        Dim deadline As Date = Date.Now.AddSeconds(20)
+        While Not m_Thumbs.AllItemsLoaded AndAlso Date.Now < deadline
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+        Assert.True(m_Thumbs.AllItemsLoaded)
+    End Sub
+
+    <Fact>
+    Public Sub ViewerDocumentGivesOneThumbnailPerPageAndSelectionTurnsThePage()
+        m_Host.Open(m_Host.MakePdf("thumbs.pdf", 3))
+        Assert.Equal(GdPictureStatus.OK, m_Thumbs.LoadFromGdViewer_Internal(m_Host.Viewer))
+        Assert.Equal(3, m_Thumbs.ItemCount)
+        WaitLoaded()
+        Assert.Equal("Page 2", m_Thumbs.GetItemText(1))
+        Dim selected As New List(Of Integer)
+        AddHandler m_Thumbs.SelectedThumbnailChanged, Sub(i) selected.Add(i)
+        Assert.Equal(GdPictureStatus.OK, m_Thumbs.SetItemSelectState(2, True))
+        Application.DoEvents()
+        Assert.Equal(3, m_Host.Viewer.CurrentPage)
+        Assert.Contains(2, selected)
+        ' A page turned in the viewer selects its thumbnail.
+        m_Host.Viewer.DisplayPage(2)
+        Application.DoEvents()
+        Assert.True(m_Thumbs.GetItemSelectState(1))
+    End Sub
+
+    <Fact>
+    Public Sub DirectoryAndFilesAreListedAndItemsMove()
+        Dim a = m_Host.MakeImageFile("a.png", Color.Red, ImageFormat.Png)
+        Dim b = m_Host.MakeImageFile("b.png", Color.Lime, ImageFormat.Png)
+        File.WriteAllText(Path.Combine(m_Host.Dir, "notes.txt"), "not a picture")
+        Assert.Equal(GdPictureStatus.OK, m_Thumbs.LoadFromDirectory_Internal(m_Host.Dir, False, New String() {"*.png"}))
+        Assert.Equal(2, m_Thumbs.ItemCount)
+        WaitLoaded()
+
+        Assert.Equal(GdPictureStatus.OK, m_Thumbs.LoadFromFiles_Internal(New String() {a, b, a}))
+        Assert.Equal(3, m_Thumbs.ItemCount)
+        WaitLoaded()
+        Assert.Equal(b, m_Thumbs.GetItemFileSource(1))
+        ' Moving the first item to the end shifts the others up.
+        m_Thumbs.MoveListItem(0, 2, True)
+        Assert.Equal(b, m_Thumbs.GetItemFileSource(0))
+        Assert.Equal(a, m_Thumbs.GetItemFileSource(2))
+        Dim changes As New List(Of Integer)
+        AddHandler m_Thumbs.ItemSelectionChanged, Sub(i, s) If s Then changes.Add(i)
+        m_Thumbs.SetItemSelectState(0, True)
+        Application.DoEvents()
+        Assert.Equal(New Integer() {0}, changes.ToArray())
+    End Sub
+End Class

@@ -1,0 +1,116 @@
+/*
+ * STAND-IN for the one flat GDI+ call the libraries make that libgdiplus (Mono's GDI+) lacks:
+ * GdipCreateBitmapFromGdiDib, which makes a GDI+ bitmap from a packed DIB (a BITMAPINFO header,
+ * its colour table, and the bits) - the form scanners (TWAIN), the clipboard and GDI hand images
+ * over in. It is built on libgdiplus's own calls: a bitmap of the DIB's size and pixel format,
+ * the rows copied in (bottom-up DIBs flipped), the colour table set as palette, the resolution
+ * taken from the header. The <Assembly>.dll.config maps "gdiplus.dll" onto this library; it links
+ * libgdiplus, so every other GDI+ call resolves there (the one libgdiplus System.Drawing uses too).
+ */
+#include <dlfcn.h>
+#include <stddef.h>
+#include <stdint.h>
+#include <stdlib.h>
+#include <string.h>
+
+#define EXPORT __attribute__((visibility("default")))
+
+enum { Ok = 0, GenericError = 1, InvalidParameter = 2, OutOfMemory = 3, NotImplemented = 6 };
+enum {
+    PixelFormat1bppIndexed = 0x00030101, PixelFormat4bppIndexed = 0x00030402, PixelFormat8bppIndexed = 0x00030803,
+    PixelFormat16bppRGB555 = 0x00021005, PixelFormat24bppRGB = 0x00021808, PixelFormat32bppRGB = 0x00022009
+};
+enum { ImageLockModeWrite = 2, PaletteFlagsGrayScale = 2 };
+
+typedef struct { int32_t x, y, w, h; } Rect;
+typedef struct { uint32_t width, height; int32_t stride; int32_t format; void *scan0; uintptr_t reserved; } BitmapData;
+
+typedef int (*CreateFromScan0)(int, int, int, int, void *, void **);
+typedef int (*LockBits)(void *, const Rect *, unsigned, int, BitmapData *);
+typedef int (*UnlockBits)(void *, BitmapData *);
+typedef int (*SetPalette)(void *, const void *);
+typedef int (*SetResolution)(void *, float, float);
+typedef int (*DisposeImage)(void *);
+
+static void *gdip(const char *name)
+{
+    static void *lib;
+    if (!lib) lib = dlopen("libgdiplus.so.0", RTLD_NOW | RTLD_GLOBAL);
+    return lib ? dlsym(lib, name) : NULL;
+}
+
+static int32_t rd32(const uint8_t *p) { return (int32_t)(p[0] | p[1] << 8 | p[2] << 16 | (uint32_t)p[3] << 24); }
+static uint16_t rd16(const uint8_t *p) { return (uint16_t)(p[0] | p[1] << 8); }
+
+EXPORT int GdipCreateBitmapFromGdiDib(const void *info, void *bits, void **bitmap)
+{
+    CreateFromScan0 create = (CreateFromScan0)gdip("GdipCreateBitmapFromScan0");
+    LockBits lock = (LockBits)gdip("GdipBitmapLockBits");
+    UnlockBits unlock = (UnlockBits)gdip("GdipBitmapUnlockBits");
+    SetPalette setpal = (SetPalette)gdip("GdipSetImagePalette");
+    SetResolution setres = (SetResolution)gdip("GdipBitmapSetResolution");
+    DisposeImage dispose = (DisposeImage)gdip("GdipDisposeImage");
+    if (!create || !lock || !unlock || !setpal || !setres || !dispose) return NotImplemented;
+    if (!info || !bits || !bitmap) return InvalidParameter;
+    *bitmap = NULL;
+
+    const uint8_t *h = info;
+    uint32_t hsize = (uint32_t)rd32(h);
+    int32_t width = rd32(h + 4), height = rd32(h + 8);
+    int bpp = rd16(h + 14);
+    uint32_t compression = (uint32_t)rd32(h + 16);
+    int32_t xppm = rd32(h + 24), yppm = rd32(h + 28);
+    uint32_t used = (uint32_t)rd32(h + 32);
+    if (hsize < 40 || width <= 0 || height == 0 || (compression != 0 && compression != 3)) return InvalidParameter;
+    int format;
+    switch (bpp) {
+    case 1: format = PixelFormat1bppIndexed; break;
+    case 4: format = PixelFormat4bppIndexed; break;
+    case 8: format = PixelFormat8bppIndexed; break;
+    case 16: format = PixelFormat16bppRGB555; break;
+    case 24: format = PixelFormat24bppRGB; break;
+    case 32: format = PixelFormat32bppRGB; break;
+    default: return InvalidParameter;
+    }
+    int bottom_up = height > 0;
+    int rows = bottom_up ? height : -height;
+    size_t stride = ((size_t)width * bpp + 31) / 32 * 4;
+
+    void *bmp = NULL;
+    int st = create(width, rows, 0, format, NULL, &bmp);
+    if (st != Ok) return st;
+
+    if (bpp <= 8) {
+        uint32_t n = used ? used : 1u << bpp;
+        if (n > 1u << bpp) n = 1u << bpp;
+        uint32_t *pal = calloc(2 + n, sizeof(uint32_t));
+        if (!pal) { dispose(bmp); return OutOfMemory; }
+        const uint8_t *q = h + hsize; /* RGBQUAD: blue, green, red, reserved */
+        int gray = 1;
+        for (uint32_t i = 0; i < n; i++, q += 4) {
+            pal[2 + i] = 0xff000000u | (uint32_t)q[2] << 16 | (uint32_t)q[1] << 8 | q[0];
+            if (q[0] != q[1] || q[1] != q[2]) gray = 0;
+        }
+        pal[0] = gray ? PaletteFlagsGrayScale : 0;
+        pal[1] = n;
+        st = setpal(bmp, pal);
+        free(pal);
+        if (st != Ok) { dispose(bmp); return st; }
+    }
+
+    Rect r = { 0, 0, width, rows };
+    BitmapData data;
+    memset(&data, 0, sizeof data);
+    st = lock(bmp, &r, ImageLockModeWrite, format, &data);
+    if (st != Ok) { dispose(bmp); return st; }
+    size_t copy = stride < (size_t)(data.stride < 0 ? -data.stride : data.stride) ? stride : (size_t)(data.stride < 0 ? -data.stride : data.stride);
+    for (int y = 0; y < rows; y++) {
+        const uint8_t *src = (const uint8_t *)bits + (size_t)(bottom_up ? rows - 1 - y : y) * stride;
+        memcpy((uint8_t *)data.scan0 + (ptrdiff_t)y * data.stride, src, copy);
+    }
+    unlock(bmp, &data);
+
+    if (xppm > 0 && yppm > 0) setres(bmp, xppm * 0.0254f, yppm * 0.0254f);
+    *bitmap = bmp;
+    return Ok;
+}
