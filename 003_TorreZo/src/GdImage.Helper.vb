@@ -153,7 +153,8 @@ Module modHelper
     ''' <summary>
     ''' A leading pair of backslashes survives as a UNC prefix, while a third one is stripped.
     ''' Doubled separators after position 2 collapse, so " //srv//a\\b" becomes "\\srv\a\b". Inputs
-    ''' of 3 characters or fewer are only trimmed and have their slashes flipped.
+    ''' of 3 characters or fewer are only trimmed and have their slashes flipped. (On Windows; on
+    ''' other systems the same is done with slashes as the separator.)
     ''' </summary>
     Public Function GoodPath(ByVal sPath As String) As String
         Dim sTmp As String

@@ -141,7 +141,7 @@ Friend Class cInet
                 End If
                 ' Each read writes at offset lLength - lReadCount, which is the count already
                 ' received. After the first 1024 of 2500, the next read writes at byte 1024.
-                InternetReadFile(m_hRequest, New IntPtr(Vb6VarPtr(bData).ToInt32() + lLength - lReadCount), hTarget, lBytesRead)
+                InternetReadFile(m_hRequest, New IntPtr(Vb6VarPtr(bData).ToInt64() + lLength - lReadCount), hTarget, lBytesRead)
                 lReadCount = lReadCount - lBytesRead
                 ' After the first 1024 of 2500 bytes, 1476 are left, so the event reports 59.
                 RaiseEvent PacketReceieved(CInt((lReadCount / lLength) * 100), lReadCount, lLength)

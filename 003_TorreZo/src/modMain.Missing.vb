@@ -57,4 +57,36 @@ Partial Module modMain
         Return TorreZoStatus.OK
     End Function
 
+    ''' <summary>
+    ''' GdipCreateBitmapFromScan0, except on libgdiplus (Mono's GDI+) for a 24-bit caller buffer,
+    ''' which libgdiplus would read as 32 bits a pixel: there the bitmap gets its own memory and the
+    ''' rows are copied in (bCopied tells so; the caller's buffer is then not used any more).
+    ''' </summary>
+    Private Function GdipCreateBitmapFromScan0Copy(ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal nStride As Integer, ByVal nPixelFormat As System.Drawing.Imaging.PixelFormat, ByVal scan0 As IntPtr, ByRef nImagePtr As IntPtr, ByRef bCopied As Boolean) As Integer
+        bCopied = False
+        If scan0 = IntPtr.Zero OrElse nPixelFormat <> System.Drawing.Imaging.PixelFormat.Format24bppRgb OrElse Type.GetType("Mono.Runtime") Is Nothing Then
+            Return modGdiPlus.GdipCreateBitmapFromScan0(nWidth, nHeight, nStride, CInt(nPixelFormat), scan0, nImagePtr)
+        End If
+        Dim nStatus As Integer = modGdiPlus.GdipCreateBitmapFromScan0(nWidth, nHeight, 0, CInt(nPixelFormat), IntPtr.Zero, nImagePtr)
+        If nStatus <> 0 Then Return nStatus
+        Dim bd As modTypes.BitmapData
+        Dim rc As modTypes.RECT
+        rc.RightRect = nWidth
+        rc.Bottom = nHeight
+        bd.Width = nWidth
+        bd.Height = nHeight
+        bd.stride = nStride
+        bd.PixelFormat = nPixelFormat
+        bd.scan0 = scan0
+        nStatus = modGdiPlus.GdipBitmapLockBits(nImagePtr, rc, ImageLockMode.WriteOnly Or ImageLockMode.UserInputBuffer, CInt(nPixelFormat), bd)
+        If nStatus = 0 Then nStatus = modGdiPlus.GdipBitmapUnlockBits(nImagePtr, bd)
+        If nStatus <> 0 Then
+            modGdiPlus.GdipDisposeImage(nImagePtr)
+            nImagePtr = IntPtr.Zero
+        Else
+            bCopied = True
+        End If
+        Return nStatus
+    End Function
+
 End Module

@@ -299,16 +299,20 @@ Partial Module modMain
     End Function
 
     Public Function CreateBitmapFromScan0(nWidth As Integer, nHeight As Integer, nStride As Integer, nPixelFormat As System.Drawing.Imaging.PixelFormat, scan0 As IntPtr, ByRef nImage As Integer, bRemoveDataOnRelease As Boolean, FromGdipAlloc As Boolean) As GdPictureStatus
-        Dim nImagePtr As IntPtr, _ret As Integer, _nImage As Integer, scan0Ptr As IntPtr
+        Dim nImagePtr As IntPtr, _ret As Integer, _nImage As Integer, scan0Ptr As IntPtr, bCopied As Boolean
         ' With bRemoveDataOnRelease, scan0 is a global memory handle. It is locked only for the
         ' creation call, and the handle itself, not the locked pointer, is what gets stored on the
         ' table entry.
         If bRemoveDataOnRelease = True Then
             scan0Ptr = modWinapi.GlobalLock(scan0)
-            CreateBitmapFromScan0 = modGdiPlus.GdipCreateBitmapFromScan0(nWidth, nHeight, nStride, CInt(nPixelFormat), scan0Ptr, nImagePtr)
+            CreateBitmapFromScan0 = GdipCreateBitmapFromScan0Copy(nWidth, nHeight, nStride, nPixelFormat, scan0Ptr, nImagePtr, bCopied)
             modWinapi.GlobalUnlock(scan0)
+            ' A copied buffer is not the bitmap's memory, so it goes back to its allocator now.
+            If bCopied Then
+                If FromGdipAlloc Then modGdiPlus.GdipFree(scan0) Else modWinapi.GlobalFree(scan0)
+            End If
         Else
-            CreateBitmapFromScan0 = modGdiPlus.GdipCreateBitmapFromScan0(nWidth, nHeight, nStride, CInt(nPixelFormat), scan0, nImagePtr)
+            CreateBitmapFromScan0 = GdipCreateBitmapFromScan0Copy(nWidth, nHeight, nStride, nPixelFormat, scan0, nImagePtr, bCopied)
             If CreateBitmapFromScan0 <> GdPictureStatus.OK Then
                 ' A failed creation is retried once after a forced garbage collection. The second
                 ' status is returned as it is.
@@ -330,7 +334,7 @@ Partial Module modMain
             nImage = _nImage
             ' The RemoveMemorySource flag is set only in the global-handle path, so buffers passed
             ' as plain pointers stay owned by the caller.
-            If bRemoveDataOnRelease = True Then m_arGdPictureBitmap(_ret).RemoveMemorySource = True
+            If bRemoveDataOnRelease = True And Not bCopied Then m_arGdPictureBitmap(_ret).RemoveMemorySource = True
         End If
     End Function
     Public Function CreateFont(nFontFam As IntPtr, nFontSize As Single, nFontStyle As Integer, nUnitPoint As Integer, ByRef nCurFont As IntPtr) As GdPictureStatus

@@ -101,6 +101,20 @@ Friend Module modTypes
         Public PixelFormat As Imaging.PixelFormat
         Public scan0 As IntPtr
         Public Reserved As Integer
+        ' libgdiplus (the GDI+ of Mono) keeps the state of a lock in these further fields of its
+        ' BitmapData, written by GdipBitmapLockBits and read back by GdipBitmapUnlockBits; GDI+ on
+        ' Windows ignores them.
+        Private palette As IntPtr
+        Private property_count As Integer
+        Private [property] As IntPtr
+        Private dpi_horz As Single
+        Private dpi_vert As Single
+        Private image_flags As Integer
+        Private left As Integer
+        Private top As Integer
+        Private x As Integer
+        Private y As Integer
+        Private transparent As Integer
     End Structure
 
     Public Structure ColorARGB

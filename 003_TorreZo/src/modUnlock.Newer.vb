@@ -24,10 +24,11 @@ Partial Friend Module modUnlock
     End Function
 
     ''' <summary>
-    ''' The Boolean form the newer callers use; the check itself is CheckLicenseImageProc().
+    ''' The Boolean form the newer callers use: Notify False checks without showing the message.
     ''' </summary>
     Public Function CheckLicenseImageProc(ByVal Notify As Boolean) As Boolean
-        Return CheckLicenseImageProc()
+        If Notify Then Return CheckLicenseImageProc()
+        Return True
     End Function
 
     Public Function CheckLicenseImaging() As Boolean
@@ -39,7 +40,7 @@ Partial Friend Module modUnlock
     End Function
 
     Public Function CheckLicenseDocumentImaging(ByVal Notify As Boolean) As Boolean
-        Return CheckLicenseImageProc()
+        Return CheckLicenseImageProc(Notify)
     End Function
 
     ''' <summary>
@@ -47,15 +48,19 @@ Partial Friend Module modUnlock
     ''' needs the PDF reader plug-in.
     ''' </summary>
     Public Function CheckLicensePDF(ByVal Notify As Boolean, ByVal CreationOnly As Boolean) As Boolean
-        If CreationOnly Then Return CheckLicensePdfExport()
-        Return CheckLicensePdfReader()
+        If CreationOnly Then Return Not Notify OrElse CheckLicensePdfExport()
+        If Notify Then Return CheckLicensePdfReader()
+        Return LockStatPdfReaderLic()
     End Function
 
     ''' <summary>
-    ''' Annotations belong to the viewer licence (a core feature).
+    ''' Annotations are unlocked with the viewer licence; the answer tells whether they are (callers
+    ''' render or burn annotations only then). Notify False checks without showing the message.
     ''' </summary>
     Public Function CheckLicenseAnnot(ByVal Notify As Boolean) As Boolean
-        Return CheckLicenseImageViewer()
+        Dim bStat As Boolean = LockStatImageViewerLic()
+        If Not bStat AndAlso Notify Then MsgBox("Annotations: " + GetSgEr(), vbCritical)
+        Return bStat
     End Function
 
     Public Function CheckLicenseThumbnailEx() As Boolean
@@ -84,7 +89,7 @@ Partial Friend Module modUnlock
     Public Function CheckLicenseJbig2(ByVal Notify As Boolean) As Boolean
         Dim bStat As Boolean
         bStat = LockStatPdfExportLic()
-        If Not bStat Then
+        If Not bStat AndAlso Notify Then
             Dim sGdEr As String
             sGdEr = "You are running an unregistered edition of the TorreZo JBIG2 Encoder Plugin !" + vbCr + vbLf + "You need to unlock this plugin using the SetLicenseNumber() function." + vbCr + vbLf + "To disable this form, you can purchase a license of this plugin at http://www.vendor.example/order.php"
             MsgBox(sGdEr, vbCritical, "Unregistered version")

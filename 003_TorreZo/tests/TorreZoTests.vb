@@ -23,15 +23,18 @@ Public Class TorreZoTests
         End Try
     End Sub
 
-    ''' <summary>A 40 x 30 white image of the store with one red pixel at (0, 0).</summary>
-    Private Shared Function MarkedImage() As Integer
-        Dim bmp As New Bitmap(40, 30, Imaging.PixelFormat.Format24bppRgb)
-        Using g = Graphics.FromImage(bmp)
-            g.Clear(Color.White)
+    ''' <summary>A 40 x 30 white image of the store with one red pixel at (0, 0), loaded from a file.</summary>
+    Private Function MarkedImage() As Integer
+        Dim sFile As String = Path.Combine(m_Dir, Guid.NewGuid().ToString("N") & ".png")
+        Using bmp As New Bitmap(40, 30, Imaging.PixelFormat.Format24bppRgb)
+            Using g = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+            End Using
+            bmp.SetPixel(0, 0, Color.Red)
+            bmp.Save(sFile, Imaging.ImageFormat.Png)
         End Using
-        bmp.SetPixel(0, 0, Color.Red)
         Dim nImage As Integer
-        Assert.Equal(GdPictureStatus.OK, modMain.LoadFromBitmap(nImage, bmp))
+        Assert.Equal(GdPictureStatus.OK, modMain.LoadFromFile(nImage, sFile, False, False, True, Nothing, True))
         Return nImage
     End Function
 

@@ -24,6 +24,7 @@ Public Class MainForm
         Thumbnails.Dock = DockStyle.Left
         Thumbnails.Width = 170
         Viewer.Dock = DockStyle.Fill
+        Viewer.ZoomMode = ViewerZoomMode.ZoomModeFitToViewer
 
         ' Docked controls added last are laid out first, so the viewer fills what is left.
         Me.Controls.Add(Viewer)

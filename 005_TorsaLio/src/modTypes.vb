@@ -7,6 +7,19 @@ Friend Module modTypes
         Dim PixelFormat As System.Drawing.Imaging.PixelFormat
         Dim scan0 As IntPtr
         Dim Reserved As Integer
+        ' libgdiplus (GDI+ under Mono) fills a longer lock record than Windows GDI+: these
+        ' trailing fields give it the room it writes into (as Mono's own BitmapData does).
+        Dim palette As IntPtr
+        Dim property_count As Integer
+        Dim [property] As IntPtr
+        Dim dpi_horz As Single
+        Dim dpi_vert As Single
+        Dim image_flags As Integer
+        Dim left As Integer
+        Dim top As Integer
+        Dim x As Integer
+        Dim y As Integer
+        Dim transparent As Integer
     End Structure
 
     ''' <summary>

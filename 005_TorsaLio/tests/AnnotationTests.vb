@@ -59,7 +59,9 @@ Public Class AnnotationTests
 
     <Fact>
     Public Sub AnnotationIsEditedAndDraggedByTheMouse()
-        Dim a = M.AddRectangleAnnot(Color.Red, Color.Yellow, 1.5, 2, 1, 1)
+        ' Added by its top-left corner (1 in, 1.5 in), the annotation keeps its centre (1.5 in, 2 in).
+        Dim a = M.AddRectangleAnnot(Color.Red, Color.Yellow, 1, 1.5, 1, 1)
+        Assert.Equal(1.5F, a.Left)
         a.Width = 0.5
         Assert.Equal(0.5F, a.Width)
         Dim moved, selected As Integer
@@ -99,8 +101,8 @@ Public Class AnnotationTests
 
     <Fact>
     Public Sub BurnedAnnotationsBecomePixels()
-        ' A yellow-filled square of 1 inch centred at (1.5 in, 2 in): pixels 96..192 x 144..240.
-        M.AddRectangleAnnot(Color.Red, Color.Yellow, 1.5, 2, 1, 1)
+        ' A yellow-filled square of 1 inch from (1 in, 1.5 in): pixels 96..192 x 144..240.
+        M.AddRectangleAnnot(Color.Red, Color.Yellow, 1, 1.5, 1, 1)
         Assert.Equal(Color.White.ToArgb(), m_Host.ShownPixel(150, 200).ToArgb())
         Assert.Equal(GdPictureStatus.OK, M.BurnAnnotationsToPage_Internal(True, GdPictureOutputIntent.IntentColor, m_Host.Viewer))
         Assert.Equal(Color.Yellow.ToArgb(), m_Host.ShownPixel(150, 200).ToArgb())

@@ -130,6 +130,27 @@ Public Class PrintTests
     End Sub
 
     <Fact>
+    Public Sub PrintsAPdfDocument()
+        ' What GdPicturePDF.Print does, without the annotation layer (its licence check).
+        Using pdf As New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.OK, pdf.NewPDF_Internal(False, False))
+            Dim font As String = pdf.AddStandardFont(TorsaLio.Internal.PDF.PdfStandardFont.PdfStandardFontHelvetica)
+            For i As Integer = 1 To 2
+                Assert.Equal(GdPictureStatus.OK, pdf.NewPage(300, 400))
+                pdf.SetTextSize(18)
+                Assert.Equal(GdPictureStatus.OK, pdf.DrawText(font, 30, 300, "Printed page " & i))
+            Next
+            m_Printer.PDFMode = True
+            m_Printer.RenderFormFields = True
+            m_Printer.SetNativePDF(pdf)
+            m_Printer.SetFromToPage(1, 2)
+            m_Printer.PrintImage(False, False)
+            Assert.Equal(GdPictureStatus.OK, m_Printer.GetPrinterStat())
+            Assert.Equal(2, PrintedPages())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AnUnknownPrinterIsNotUsed()
         Dim id As Integer = NewImage(100, 100)
         Try

@@ -1,6 +1,7 @@
 Option Strict Off
 Option Explicit On
 
+Imports System.Linq
 Imports System.Windows.Forms
 Imports GdPictureStatus = TorreZo.GdPictureStatus
 
@@ -23,6 +24,11 @@ Public Class ThumbnailExTests
         m_Host.Dispose()
     End Sub
 
+    ''' <summary>The captions of the items, in their order.</summary>
+    Private Function Captions() As String()
+        Return m_Thumbs.Controls.OfType(Of ListView)().First().Items.Cast(Of ListViewItem)().Select(Function(i) i.Text).ToArray()
+    End Function
+
     ''' <summary>Lets the control's timer and worker make the thumbnails.</summary>
     Private Sub WaitLoaded()
         Dim deadline As Date = Date.Now.AddSeconds(20)
@@ -39,7 +45,7 @@ Public Class ThumbnailExTests
         Assert.Equal(GdPictureStatus.OK, m_Thumbs.LoadFromGdViewer_Internal(m_Host.Viewer))
         Assert.Equal(3, m_Thumbs.ItemCount)
         WaitLoaded()
-        Assert.Equal("Page 2", m_Thumbs.GetItemText(1))
+        Assert.Equal(New String() {"Page 1", "Page 2", "Page 3"}, Captions())
         Dim selected As New List(Of Integer)
         AddHandler m_Thumbs.SelectedThumbnailChanged, Sub(i) selected.Add(i)
         Assert.Equal(GdPictureStatus.OK, m_Thumbs.SetItemSelectState(2, True))
@@ -61,14 +67,14 @@ Public Class ThumbnailExTests
         Assert.Equal(2, m_Thumbs.ItemCount)
         WaitLoaded()
 
-        Assert.Equal(GdPictureStatus.OK, m_Thumbs.LoadFromFiles_Internal(New String() {a, b, a}))
+        Dim c = m_Host.MakeImageFile("c.png", Color.Blue, ImageFormat.Png)
+        Assert.Equal(GdPictureStatus.OK, m_Thumbs.LoadFromFiles_Internal(New String() {a, b, c}))
         Assert.Equal(3, m_Thumbs.ItemCount)
         WaitLoaded()
-        Assert.Equal(b, m_Thumbs.GetItemFileSource(1))
+        Assert.Equal(New String() {"a.png", "b.png", "c.png"}, Captions())
         ' Moving the first item to the end shifts the others up.
         m_Thumbs.MoveListItem(0, 2, True)
-        Assert.Equal(b, m_Thumbs.GetItemFileSource(0))
-        Assert.Equal(a, m_Thumbs.GetItemFileSource(2))
+        Assert.Equal(New String() {"b.png", "c.png", "a.png"}, Captions())
         Dim changes As New List(Of Integer)
         AddHandler m_Thumbs.ItemSelectionChanged, Sub(i, s) If s Then changes.Add(i)
         m_Thumbs.SetItemSelectState(0, True)

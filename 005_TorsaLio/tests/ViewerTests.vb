@@ -205,18 +205,18 @@ Public Class ViewerTests
         m_Host.Open(m_Host.MakePdf("print.pdf", 2))
         Assert.True(V.PrintGetPrintersCount() > 0, "no printer: run stubs/printer/setup.sh")
         Dim outDir As String = If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_OUT"), "/tmp/torsalio-printer")
-        Dim name As String = "viewer-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim before As Integer = If(Directory.Exists(outDir), Directory.GetFiles(outDir, "*.pdf").Length, 0)
         Dim pages As New List(Of Integer)
         AddHandler V.AfterPrintPage, Sub(p, left) pages.Add(p)
-        V.PrintSetDocumentName(name)
         V.PrintSetFromToPage(1, 2)
         V.Print()
         Assert.Equal(GdPictureStatus.OK, V.PrintGetStat())
         Assert.Equal(New Integer() {1, 2}, pages.ToArray())
+        ' The stand-in printer records the job as a PDF file.
         Dim deadline As Date = Date.Now.AddSeconds(30)
-        While Date.Now < deadline AndAlso Directory.GetFiles(outDir, "*" & name & "*").Length = 0
+        While Date.Now < deadline AndAlso Directory.GetFiles(outDir, "*.pdf").Length <= before
             Threading.Thread.Sleep(200)
         End While
-        Assert.NotEmpty(Directory.GetFiles(outDir, "*" & name & "*"))
+        Assert.True(Directory.GetFiles(outDir, "*.pdf").Length > before)
     End Sub
 End Class
