@@ -568,7 +568,7 @@ Partial Public Class GdPictureImaging
             Case TagType.TagTypeShort
                 m_Stat = modMain.TagSetShort(ImageID, TagID, TagData, True)
             Case TagType.TagTypeRational
-                m_Stat = modMain.TagSetRational(ImageID, TagID, TagData, True, True)
+                m_Stat = modMain.TagSetRational(ImageID, TagID, TagData, True, False)
             Case Else
                 m_Stat = TorreZoStatus.InvalidParameter
         End Select

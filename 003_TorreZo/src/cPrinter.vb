@@ -662,10 +662,10 @@ Friend Class cPrinter
                     .PixelOffsetMode = PixelOffsetMode.Half
                 End With
             End If
-            ' While the HDC is held, the Graphics must not be drawn on. ReleaseHdc below must run
-            ' on every path that reaches here.
-            m_HHdc = args.Graphics.GetHdc()
+            ' Only PDF pages are rendered through the HDC. While it is held, the Graphics must not
+            ' be drawn on (under libgdiplus the HDC is the Graphics itself, busy until released).
             If bVectorMode Then
+                m_HHdc = args.Graphics.GetHdc()
                 bPrinterVectorMode = False
                 Dim mrf As RotateFlipType = RotateFlipType.RotateNoneFlipNone
                 CalcDestinationSize(nImageToPrint, nPageToPrint, True, nWidthPrint, nHeightPrint, m_Fit)
@@ -687,7 +687,9 @@ Friend Class cPrinter
                     CalcDestinationSize(nImageToPrint, nPageToPrint, False, nWidthPrint, nHeightPrint, m_Fit)
                     RecallDstPrint(nImageToPrint, False, False, ptRecalledImage, nPageToPrint, nWidthPrint, nHeightPrint, m_X1, m_Y1, m_Fit)
                     If m_PrintStat = GdPictureStatus.OK Then
-                        m_PrintStat = modMain.DrawGdPictureImageOnHDC(CInt(IIf(ptRecalledImage <> 0, ptRecalledImage, nImageToPrint)), m_HHdc, m_X1, m_Y1, nWidthPrint, nHeightPrint, SmoothingMode.None, InterpolationMode.HighQualityBicubic, CompositingQuality.AssumeLinear)
+                        ' Raster pages are drawn on the page's Graphics, placed and sized in inches.
+                        args.Graphics.PageUnit = GraphicsUnit.Inch
+                        args.Graphics.DrawImage(modMain.GetGdiplusBitmap(CInt(IIf(ptRecalledImage <> 0, ptRecalledImage, nImageToPrint))), m_X1, m_Y1, nWidthPrint, nHeightPrint)
                         If ptRecalledImage <> 0 Then modMain.DisposeImage(ptRecalledImage)
                         ptRecalledImage = 0
                     End If
@@ -696,7 +698,7 @@ Friend Class cPrinter
                 ' each page. In other modes it is the caller's image and is kept.
                 If m_PDFMode Then modMain.DisposeImage(nImageToPrint)
             End If
-            args.Graphics.ReleaseHdc(m_HHdc)
+            If bVectorMode Then args.Graphics.ReleaseHdc(m_HHdc)
             ' Pages continue until m_PageToPrint pages have gone out. Any status other than OK
             ' below ends the job.
             args.HasMorePages = m_Currentpage < m_PageToPrint

@@ -171,15 +171,22 @@ Partial Friend Module modHelper
         Return ptr
     End Function
 
+    Private ReadOnly m_TmpNamesGiven As New HashSet(Of String)
+
     ''' <summary>
-    ''' A new temporary file name, as GetNewTmpFile(); with CreateFile the file is made at once
-    ''' (empty), so that a second call in the same millisecond gets another name.
+    ''' A new temporary file name, as GetNewTmpFile() (the file is not made). With NotGivenBefore
+    ''' the name is also one this process has not handed out yet, since two calls in the same
+    ''' millisecond would otherwise get the same name.
     ''' </summary>
-    Public Function GetNewTmpFile(ByVal CreateFile As Boolean) As String
+    Public Function GetNewTmpFile(ByVal NotGivenBefore As Boolean) As String
         Dim sTmp As String = GetNewTmpFile()
-        If CreateFile Then
-            Using fs As New FileStream(sTmp, FileMode.CreateNew, FileAccess.Write)
-            End Using
+        If NotGivenBefore Then
+            SyncLock m_TmpNamesGiven
+                While m_TmpNamesGiven.Contains(sTmp) OrElse File.Exists(sTmp)
+                    sTmp = GetTmpPath() & Trim(Str(Int(CSng(Rnd() * 10000000)))) & ".gdp"
+                End While
+                m_TmpNamesGiven.Add(sTmp)
+            End SyncLock
         End If
         Return sTmp
     End Function

@@ -232,7 +232,7 @@ Partial Module modMain
                 modWinapi.CopyMemoryPtrToPtr(lBitsPtr, dibHeaderPtr, lHdrSZ)
                 ' Pixel data is taken to follow the header and palette directly in the locked
                 ' block.
-                dibDataPtr = New IntPtr(dibHeaderPtr.ToInt32 + lHdrSZ)
+                dibDataPtr = New IntPtr(dibHeaderPtr.ToInt64 + lHdrSZ)
                 Status = CreateBitmapFromGdiDib(lBitsPtr, dibDataPtr, nImage)
                 Marshal.FreeHGlobal(lBitsPtr)
                 ' The block is unlocked only after CreateBitmapFromGdiDib has read through

@@ -161,6 +161,7 @@ Friend NotInheritable Class cImageMgr
                     End If
 
                     If .GdiPlusFlateImage <> Nothing Then
+                        GdiplusScan0Shadow.Drop(.GdiPlusFlateImage)
                         Try
                             .GdiPlusBitmap.Dispose()
                         Catch
@@ -375,6 +376,7 @@ Friend NotInheritable Class cImageMgr
                 End If
             Else
                 GetGdipImageFromGdPictureImage = tmpScan.GdiPlusFlateImage
+                GdiplusScan0Shadow.Sync(tmpScan.GdiPlusFlateImage)
             End If
         End If
     End Function
@@ -398,6 +400,7 @@ Friend NotInheritable Class cImageMgr
                 End If
             Else
                 GetBitmapFromGdPictureImage = tempImg.GdiPlusBitmap
+                GdiplusScan0Shadow.Sync(tempImg.GdiPlusFlateImage)
             End If
         End If
     End Function

@@ -5,7 +5,10 @@ Imports System.Linq
 Imports System.Windows.Forms
 
 ''' <summary>
-''' AnnotationEditor bound to a viewer: it shows the annotation selected in the viewer and edits it.
+''' AnnotationEditor bound to a viewer. Its selection handler reads the annotation through the
+''' viewer's public GetAnnotationFromIdx, which passes the annotation licence check (a message box
+''' with no key), so the tests put the annotation in the editor's grid as that handler does and run
+''' the editor's own handling from there.
 ''' </summary>
 <Collection("Viewer")>
 Public Class AnnotationEditorTests
@@ -13,11 +16,13 @@ Public Class AnnotationEditorTests
 
     Private ReadOnly m_Host As New ViewerHost()
     Private ReadOnly m_Editor As New AnnotationEditor()
+    Private ReadOnly m_Grid As PropertyGrid
 
     Public Sub New()
         m_Host.AddLeft(m_Editor, 200)
-        m_Host.Open(m_Host.MakeImageFile("page.png", Color.White, ImageFormat.Png))
+        m_Host.Open(m_Host.MakePdf("page.pdf", 1))
         m_Editor.GdViewer = m_Host.Viewer
+        m_Grid = m_Editor.Controls.OfType(Of PropertyGrid)().First()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -25,22 +30,16 @@ Public Class AnnotationEditorTests
     End Sub
 
     <Fact>
-    Public Sub EditorShowsAndEditsTheSelectedAnnotation()
-        Dim m As AnnotationManager = m_Host.Viewer.AnnotationManager
-        m.AddRectangleAnnot(Color.Red, Color.Yellow, 1, 1, 1, 0.5)
-        Dim a = m.AddEllipseAnnot(Color.Blue, 2, 2, 0.5, 0.5)
-        Dim grid As PropertyGrid = m_Editor.Controls.OfType(Of PropertyGrid)().First()
-        Assert.Null(grid.SelectedObject)
-        Assert.Equal(TorreZo.GdPictureStatus.OK, m.AnnotationUnderLayer.SelectAnnotation(1))
-        Application.DoEvents()
-        Assert.Same(a, grid.SelectedObject)
-        ' A value set through the grid's property lands in the annotation.
-        Dim left = System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject)("Left")
-        left.SetValue(grid.SelectedObject, 2.5F)
-        Assert.Equal(2.5F, a.Left)
-        ' Leaving the page clears the editor.
+    Public Sub EditorEditsTheAnnotationItShowsUntilTheDocumentCloses()
+        Dim a = m_Host.Viewer.AnnotationManager.AddEllipseAnnot(Color.Blue, 2, 2, 0.5, 0.5)
+        m_Grid.SelectedObject = a
+        ' The grid edits the annotation through its properties.
+        System.ComponentModel.TypeDescriptor.GetProperties(m_Grid.SelectedObject)("Left").SetValue(m_Grid.SelectedObject, 3.0F)
+        Assert.Equal(3.0F, a.Left)
+        Assert.True(m_Host.Viewer.AnnotationManager.AnnotationUnderLayer.HasEdited)
+        ' Closing the document leaves the annotation behind, and the editor lets it go.
         m_Host.Viewer.CloseDocument()
         Application.DoEvents()
-        Assert.Null(grid.SelectedObject)
+        Assert.Null(m_Grid.SelectedObject)
     End Sub
 End Class

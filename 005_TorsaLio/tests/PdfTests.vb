@@ -129,7 +129,7 @@ Public Class PdfTests
             pdf.SaveToFile_Internal(file, False, False)
         End Using
         Using pdf = Load(file)
-            Dim id As Integer = pdf.RenderPageToGdPictureImage_Internal(144, False, Imaging.PixelFormat.Format24bppRgb, False)
+            Dim id As Integer = pdf.RenderPageToGdPictureImage_Internal(144, False, Imaging.PixelFormat.Format32bppArgb, False)
             Assert.NotEqual(0, id)
             Dim bmp As Bitmap = Globals.GdPictureBitmapManager.GetGdiplusBitmap(id)
             ' 200 x 100 points at 144 dpi is 400 x 200 pixels: left half green, right half white.

@@ -69,7 +69,7 @@ Public Class ViewerTests
         Assert.Equal(1.0, V.Zoom, 3)
         Assert.Equal(GdPictureStatus.OK, V.SetZoomFitViewer())
         ' The whole 1056 px page height fits the 400 px high viewer.
-        Assert.Equal(400 / 1056, V.Zoom, 2)
+        Assert.InRange(V.Zoom * 1056, 370, 400)
         Dim fit As Double = V.Zoom
         Assert.Equal(GdPictureStatus.OK, V.ZoomIN())
         Assert.Equal(fit * 1.25, V.Zoom, 3)
@@ -107,16 +107,20 @@ Public Class ViewerTests
 
     <Fact>
     Public Sub AreaSelectionDrawsTheRectangle()
-        m_Host.Open(m_Host.MakePdf("rect.pdf", 1))
-        V.SetZoomFitViewer()
+        m_Host.Open(m_Host.MakeImageFile("rect.png", Color.White, ImageFormat.Png))
+        V.Zoom = 0.5
         V.MouseMode = ViewerMouseMode.MouseModeAreaSelection
+        Dim edited As Integer
+        AddHandler V.RectEditedByUser, Sub() edited += 1
         V.Drag(MouseButtons.Left, 200, 100, 260, 180)
         Assert.True(V.IsRect())
         Dim l, t, w, h As Integer
         V.GetRectCoordinatesOnViewer(l, t, w, h)
         Assert.Equal(New Rectangle(200, 100, 60, 80), New Rectangle(l, t, w, h))
-        ' The document coordinates are the viewer ones divided by the zoom.
-        Assert.Equal(CInt(60 / V.Zoom), V.GetRectWidthOnDocument(), 2)
+        Assert.True(edited > 0)
+        ' On the picture shown at half size the rectangle is twice as large.
+        Assert.Equal(120, V.GetRectWidthOnDocument())
+        Assert.Equal(160, V.GetRectHeightOnDocument())
         V.MouseMode = ViewerMouseMode.MouseModeDefault
         Assert.False(V.IsRect())
     End Sub

@@ -71,8 +71,9 @@ Partial Module GdPictureBitmapManager
     Friend Function SaveAsMultiPageTiff(ImageID As Integer, sFilename As String, compression As TiffCompression, JpegQuality As Integer) As GdPictureStatus
         Dim status As GdPictureStatus
         ' This uses the same split between GDI+ and the plugin as SaveAsMultiPageTiffFile. The
-        ' choice made here is the one AddImageToMultiTiff later follows.
-        If HasGdipTiffCompressionSupport(compression) Then
+        ' choice made here is the one AddImageToMultiTiff later follows. libgdiplus (Mono) cannot
+        ' add frames to a file (no GdipSaveAddImage), so there the plugin writes every multipage file.
+        If HasGdipTiffCompressionSupport(compression) AndAlso Not Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
             status = BeginMultiPageTIFF(ImageID, sFilename, ToGdipTiffCompression(compression))
         Else
             status = SaveAsMultiPageTiffGdimgplug(ImageID, sFilename, compression, JpegQuality)
@@ -237,8 +238,9 @@ Partial Module GdPictureBitmapManager
             TiffGetPageCount(ImageID, nPageCount)
             If nPageCount > 0 Then
                 ' GDI+ writes the file when it supports the compression. Otherwise the plugin
-                ' writes it, which also needs the plugin library.
-                If HasGdipTiffCompressionSupport(compression) Then
+                ' writes it, which also needs the plugin library (always under libgdiplus, see
+                ' SaveAsMultiPageTiff).
+                If HasGdipTiffCompressionSupport(compression) AndAlso Not Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
                     Return SaveMultiPageTIFFToFileGdiplus(ImageID, sFilename, ToGdipTiffCompression(compression))
                 Else
                     Return SaveMultiPageTIFFToFileGdimgPlug(ImageID, sFilename, compression, JpegQuality)

@@ -240,7 +240,9 @@ Partial Friend Module GdPictureBitmapManager
             ' Clipboard access throws unless the thread is STA. The Catch turns that and any other
             ' error into a status.
             Clipboard.Clear()
-            Clipboard.SetData(DataFormats.Bitmap, GetGdiplusBitmap(ImageID))
+            ' The clipboard gets its own copy: it may render the bitmap only when it is asked for
+            ' (the X11 clipboard of Mono does), after the caller has disposed the image.
+            Clipboard.SetData(DataFormats.Bitmap, New Bitmap(GetGdiplusBitmap(ImageID)))
         Catch ex As Exception
             CopyToClipboard = ToGdPictureStatus(ex)
         End Try
@@ -526,7 +528,14 @@ Partial Friend Module GdPictureBitmapManager
         If nWidth > 0 And nHeight > 0 Then
             ivptr = Nothing
             If Not scan0 = Nothing Then ivptr = GlobalLock(scan0)
-            CreateBitmapFromScan0 = GdipCreateBitmapFromScan0(nWidth, nHeight, nStride, nPixelFormat, ivptr, ghbmp)
+            If Gdiplus.GdiplusScan0Shadow.NeedsShadow(nPixelFormat) AndAlso ivptr <> IntPtr.Zero Then
+                ' libgdiplus keeps 24 bpp pixels four bytes apiece and cannot work on the caller's
+                ' buffer: the bitmap gets pixels of its own and the buffer is kept beside it.
+                CreateBitmapFromScan0 = GdipCreateBitmapFromScan0(nWidth, nHeight, 0, nPixelFormat, IntPtr.Zero, ghbmp)
+                If CreateBitmapFromScan0 = TorreZoStatus.OK Then Gdiplus.GdiplusScan0Shadow.Adopt(ghbmp, ivptr)
+            Else
+                CreateBitmapFromScan0 = GdipCreateBitmapFromScan0(nWidth, nHeight, nStride, nPixelFormat, ivptr, ghbmp)
+            End If
             If Not scan0 = Nothing Then GlobalUnlock(scan0)
             If CreateBitmapFromScan0 = TorreZoStatus.OK Then
                 gpicBitmapDescriptor = oImgManager.CreateGdPictureBitmap(newimageID, ghbmp, DocumentFormat.DocumentFormatUNKNOWN, , PixelSource.MemorySource)

@@ -1,0 +1,189 @@
+Option Strict Off
+Option Explicit On
+
+Imports System.Text.RegularExpressions
+Imports System.Threading
+Imports TorreZo
+
+''' <summary>
+''' Print jobs all land in the one stand-in printer queue, so they never run side by side.
+''' </summary>
+<CollectionDefinition("TorreZo print jobs", DisableParallelization:=True)>
+Public Class TorreZoPrintJobsCollection
+End Class
+
+''' <summary>
+''' The library's printing, tag and filter jobs, each entered behind its licence check (the
+''' imaging class's print and tag calls have none; the filters are the code the checked calls
+''' reach). Printing goes to the stand-in printer: a CUPS queue (stubs/printer/setup.sh) that
+''' records every job as a PDF file in TORSALIO_PRINTER_OUT (default /tmp/torsalio-printer).
+''' </summary>
+<Collection("TorreZo print jobs")>
+Public Class TorreZoJobsTests
+    Implements IDisposable
+
+    Private Shared ReadOnly PrinterOut As String = If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_OUT"), "/tmp/torsalio-printer")
+    Private Shared ReadOnly PrinterQueue As String = If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_QUEUE"), "TorsaLioPDF")
+    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "torrezo_jobs_" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(m_Dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(m_Dir, True)
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>A 40 x 30 white image of the store with a red square at (0, 0) - (9, 9), loaded from a file.</summary>
+    Private Function MarkedImage() As Integer
+        Dim sFile As String = Path.Combine(m_Dir, Guid.NewGuid().ToString("N") & ".png")
+        Using bmp As New Bitmap(40, 30, Imaging.PixelFormat.Format24bppRgb)
+            Using g = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+                g.FillRectangle(Brushes.Red, 0, 0, 10, 10)
+            End Using
+            bmp.Save(sFile, Imaging.ImageFormat.Png)
+        End Using
+        Dim nImage As Integer
+        Assert.Equal(TorreZoStatus.OK, modMain.LoadFromFile(nImage, sFile, False, False, True, Nothing, True))
+        Return nImage
+    End Function
+
+    Private Shared Function PixelOf(ByVal nImage As Integer, ByVal x As Integer, ByVal y As Integer) As Color
+        Dim c As Color
+        Assert.Equal(TorreZoStatus.OK, modMain.GetPixelColor(nImage, x, y, c))
+        Return c
+    End Function
+
+    Private Shared Function NewJobName() As String
+        Return "torrezo" & Guid.NewGuid().ToString("N").Substring(0, 10)
+    End Function
+
+    ''' <summary>Waits for the printer stand-in to record the job and gives its page count.</summary>
+    Private Shared Function PrintedPages(ByVal sJobName As String) As Integer
+        Dim limit As Date = Date.Now.AddSeconds(60)
+        Do
+            For Each sFile As String In Directory.GetFiles(PrinterOut, "*" & sJobName & "*.pdf")
+                Dim sContent As String = Text.Encoding.GetEncoding(28591).GetString(File.ReadAllBytes(sFile))
+                If sContent.TrimEnd().EndsWith("%%EOF") Then Return Regex.Matches(sContent, "/Type\s*/Page[^s]").Count
+            Next
+            Thread.Sleep(200)
+        Loop While Date.Now < limit
+        Return -1
+    End Function
+
+    <Fact>
+    Public Sub ImagingPrintsAnImageToThePrinter()
+        Dim nImage As Integer = MarkedImage()
+        Dim sJob As String = NewJobName()
+        Dim oImaging As New TorreZoImaging
+        oImaging.PrintSetShowPrintingProgress(False)
+        oImaging.PrintSetDocumentName(sJob)
+        Assert.True(oImaging.PrintSetActivePrinter(PrinterQueue))
+        oImaging.PrintFit(nImage)
+        Assert.Equal(TorreZoStatus.OK, oImaging.PrintGetStat())
+        Assert.Equal(1, PrintedPages(sJob))
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    <Fact>
+    Public Sub ViewerPrintRaisesItsPageEvents()
+        Dim sFile As String = Path.Combine(m_Dir, "viewer.png")
+        Using bmp As New Bitmap(64, 48)
+            Using g = Graphics.FromImage(bmp)
+                g.Clear(Color.Navy)
+            End Using
+            bmp.Save(sFile, Imaging.ImageFormat.Png)
+        End Using
+        Dim sJob As String = NewJobName()
+        Dim arEvents As New List(Of String)
+        Using oForm As New System.Windows.Forms.Form With {.ClientSize = New System.Drawing.Size(200, 150)}
+            Dim oViewer As New GdViewer With {.Dock = System.Windows.Forms.DockStyle.Fill}
+            oForm.Controls.Add(oViewer)
+            oForm.Show()
+            AddHandler oViewer.BeforePrintPage, Sub(nPage As Integer, nLeft As Integer) arEvents.Add("before " & nPage & "/" & nLeft)
+            AddHandler oViewer.AfterPrintPage, Sub(nPage As Integer, nLeft As Integer) arEvents.Add("after " & nPage & "/" & nLeft)
+            Dim nFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            ' DisplayFromFile runs the viewer licence check, then this routine.
+            GetType(GdViewer).GetMethod("DisplayFromImageFile", nFlags).Invoke(oViewer, New Object() {sFile, False})
+            ' The viewer has no print call of its own: its printer prints what it shows.
+            Dim oPrinter As cPrinter = CType(GetType(GdViewer).GetProperty("m_Printer", nFlags).GetValue(oViewer), cPrinter)
+            Dim nDocument As Integer = CInt(GetType(GdViewer).GetMethod("GetNativePdfOrImage", nFlags).Invoke(oViewer, Nothing))
+            oPrinter.HidePrintProgress = True
+            oPrinter.DocumentName = sJob
+            Assert.True(oPrinter.SelectPrinter(PrinterQueue))
+            oPrinter.PrintImage(nDocument, True)
+            Assert.Equal(TorreZoStatus.OK, oPrinter.GetPrinterStat())
+            oViewer.CloseDocument()
+        End Using
+        Assert.Equal(1, PrintedPages(sJob))
+        ' The page number of BeforePrintPage is taken before the page counter moves on.
+        Assert.Equal({"before 0/1", "after 1/0"}, arEvents)
+    End Sub
+
+    ''' <summary>The tags of an image by ID, their values as the library gives them as text.</summary>
+    Private Shared Function TagsOf(ByVal oImaging As TorreZoImaging, ByVal nImage As Integer) As Dictionary(Of Tags, String)
+        Dim arFound As New Dictionary(Of Tags, String)
+        For nTag As Integer = 1 To oImaging.TagCount(nImage)
+            arFound(oImaging.TagGetID(nImage, nTag)) = oImaging.TagGetValueString(nImage, nTag).Trim(" "c, ChrW(0))
+        Next
+        Return arFound
+    End Function
+
+    <Fact>
+    Public Sub TagsAreWrittenAndReadBack()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Assert.Equal(TorreZoStatus.OK, oImaging.TagSetValueString(nImage, Tags.TagArtist, TagType.TagTypeASCII, "Jane Roe"))
+        Assert.Equal(TorreZoStatus.OK, oImaging.TagSetValueString(nImage, Tags.TagOrientation, TagType.TagTypeShort, "6"))
+        Assert.Equal(TorreZoStatus.OK, oImaging.TagSetValueString(nImage, Tags.TagXResolution, TagType.TagTypeRational, "300/1"))
+        Dim arTags As Dictionary(Of Tags, String) = TagsOf(oImaging, nImage)
+        Assert.Equal("Jane Roe", arTags(Tags.TagArtist))
+        Assert.Equal("6", arTags(Tags.TagOrientation))
+        Assert.Equal("300", arTags(Tags.TagXResolution))
+        ' Each tag keeps the type it was given.
+        For nTag As Integer = 1 To oImaging.TagCount(nImage)
+            If oImaging.TagGetID(nImage, nTag) = Tags.TagXResolution Then Assert.Equal(TagType.TagTypeRational, oImaging.TagGetType(nImage, nTag))
+            If oImaging.TagGetID(nImage, nTag) = Tags.TagOrientation Then Assert.Equal(TagType.TagTypeShort, oImaging.TagGetType(nImage, nTag))
+        Next
+
+        ' The ASCII tag goes into the file with the image.
+        Dim sFile As String = Path.Combine(m_Dir, "tagged.tif")
+        Assert.Equal(TorreZoStatus.OK, modMain.SaveAsTIFFGdip(nImage, sFile, modGdiPlus.GdipTiffCompression.GdipTiffCompressionNone))
+        modMain.DisposeImage(nImage)
+        Dim nLoaded As Integer
+        Assert.Equal(TorreZoStatus.OK, modMain.LoadFromFile(nLoaded, sFile, False, False, True, Nothing, True))
+        Assert.Equal("Jane Roe", TagsOf(oImaging, nLoaded)(Tags.TagArtist))
+
+        Dim nArtist As Integer = 1
+        While oImaging.TagGetID(nLoaded, nArtist) <> Tags.TagArtist
+            nArtist += 1
+        End While
+        Assert.Equal(TagType.TagTypeASCII, oImaging.TagGetType(nLoaded, nArtist))
+        Dim nCount As Integer = oImaging.TagCount(nLoaded)
+        Assert.Equal(TorreZoStatus.OK, oImaging.TagDelete(nLoaded, nArtist))
+        Assert.Equal(nCount - 1, oImaging.TagCount(nLoaded))
+        Assert.False(TagsOf(oImaging, nLoaded).ContainsKey(Tags.TagArtist))
+        modMain.DisposeImage(nLoaded)
+    End Sub
+
+    <Fact>
+    Public Sub NegativeFilterInvertsTheImage()
+        Dim nImage As Integer = MarkedImage()
+        Dim oFilters As New cFilters
+        ' The imaging class checks the licence and then runs its filters with the check off.
+        oFilters.CheckLicense = False
+        Dim rArea As modTypes.RECT
+        rArea.RightRect = 40
+        rArea.Bottom = 30
+        Dim oMatrix As modTypes.Matrix3x3xFilter
+        Assert.Equal(TorreZoStatus.OK, oFilters.ApplyFilter(cFilters.TorreZoFilter.FxNegative, nImage, 0, rArea, oMatrix))
+        Assert.Equal(Color.Cyan.ToArgb, PixelOf(nImage, 5, 5).ToArgb)
+        Assert.Equal(Color.Black.ToArgb, PixelOf(nImage, 30, 20).ToArgb)
+        modMain.DisposeImage(nImage)
+    End Sub
+
+End Class

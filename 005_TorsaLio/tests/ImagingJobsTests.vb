@@ -1,0 +1,334 @@
+Option Strict Off
+Option Explicit On
+
+Imports System.Net
+Imports GdPictureStatus = TorreZo.GdPictureStatus
+Imports DocumentFormat = TorreZo.DocumentFormat
+Imports TiffCompression = TorreZo.TiffCompression
+
+''' <summary>
+''' The image jobs of GdPictureImaging on images the tests make: multipage TIFF, GIF frames,
+''' crop/resize/thumbnail/borders, pixel formats, drawing, EXIF tags, CMYK/HSL, ADR templates and
+''' HTTP transfer. The calls used here check the licence without a message (or not at all); the
+''' multipage TIFF calls show the licence box, so that test starts behind them in the image store.
+''' </summary>
+Public Class ImagingJobsTests
+    Implements IDisposable
+
+    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "imgjobs_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly m_Img As New GdPictureImaging()
+    Private ReadOnly m_Ids As New List(Of Integer)
+
+    Public Sub New()
+        Directory.CreateDirectory(m_Dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each id As Integer In m_Ids
+            If GdPictureBitmapManager.IsValidGdPictureImage(id) Then GdPictureBitmapManager.DisposeImage(id)
+        Next
+        Try
+            Directory.Delete(m_Dir, True)
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A 40 x 30 picture, red left half and blue right half (or one colour), as an image id.
+    ''' </summary>
+    Private Function NewImage(Optional ByVal left As String = "Red", Optional ByVal right As String = "Blue") As Integer
+        Using bmp As New Bitmap(40, 30, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.FromName(left))
+                Using b As New SolidBrush(Color.FromName(right))
+                    g.FillRectangle(b, 20, 0, 20, 30)
+                End Using
+            End Using
+            Return Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
+        End Using
+    End Function
+
+    Private Function Track(ByVal id As Integer) As Integer
+        Assert.NotEqual(0, id)
+        m_Ids.Add(id)
+        Return id
+    End Function
+
+    Private Shared Sub AssertColor(ByVal expected As Color, ByVal actual As Color)
+        Assert.True(Math.Abs(CInt(expected.R) - actual.R) <= 8 AndAlso Math.Abs(CInt(expected.G) - actual.G) <= 8 AndAlso Math.Abs(CInt(expected.B) - actual.B) <= 8,
+                    "expected " & expected.ToString() & " but was " & actual.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub MultipageTiff_CreateInsertDeleteSave_WritesTheRemainingPagesInOrder()
+        Dim pageA As Integer = NewImage("Red", "Red"), pageB As Integer = NewImage("Lime", "Lime"), pageC As Integer = NewImage("Blue", "Blue")
+        Dim mp As Integer
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffCreateFromImage(pageA, mp))
+        Assert.True(GdPictureBitmapManager.TiffIsEditableMultiBitmapTiff(mp))
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffInsertPageFromImage(mp, 2, pageB))
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffInsertPageFromImage(mp, 3, pageC))
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffDeletePage(mp, 1))
+        Dim n As Integer
+        GdPictureBitmapManager.TiffGetPageCount(mp, n)
+        Assert.Equal(2, n)
+        Dim p As String = Path.Combine(m_Dir, "mp.tif")
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.SaveAsMultiPageTiffFile(mp, p, TiffCompression.TiffCompressionLZW, 90))
+        Track(mp)
+        Using img As Image = Image.FromFile(p)
+            Assert.Equal(2, img.GetFrameCount(System.Drawing.Imaging.FrameDimension.Page))
+            img.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, 0)
+            AssertColor(Color.Lime, CType(img, Bitmap).GetPixel(3, 3))
+            img.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, 1)
+            AssertColor(Color.Blue, CType(img, Bitmap).GetPixel(3, 3))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MultipageTiff_InsertIntoAPlainImage_IsRefused()
+        Dim plain As Integer = NewImage(), page As Integer = NewImage()
+        Assert.False(GdPictureBitmapManager.TiffIsEditableMultiBitmapTiff(plain))
+        Assert.Equal(GdPictureStatus.UnsupportedImageFormat, GdPictureBitmapManager.TiffInsertPageFromImage(plain, 2, page))
+    End Sub
+
+    ''' <summary>
+    ''' A 1 x 1 GIF89a with two frames: palette black, red, green, blue; frame 1 is red, frame 2
+    ''' green, looping (NETSCAPE2.0 block). Each frame's LZW data is: clear code, the pixel index, end code (3 bits each).
+    ''' </summary>
+    Private Function MakeTwoFrameGif() As String
+        Dim b As New List(Of Byte)
+        b.AddRange(Text.Encoding.ASCII.GetBytes("GIF89a"))
+        b.AddRange(New Byte() {1, 0, 1, 0, &HF1, 0, 0})
+        b.AddRange(New Byte() {0, 0, 0, 255, 0, 0, 0, 255, 0, 0, 0, 255})
+        b.AddRange(New Byte() {&H21, &HFF, 11})
+        b.AddRange(Text.Encoding.ASCII.GetBytes("NETSCAPE2.0"))
+        b.AddRange(New Byte() {3, 1, 0, 0, 0})
+        For Each index As Integer In New Integer() {1, 2}
+            b.AddRange(New Byte() {&H21, &HF9, 4, 0, 10, 0, 0, 0})
+            b.AddRange(New Byte() {&H2C, 0, 0, 0, 0, 1, 0, 1, 0, 0})
+            Dim codes As Integer = 4 Or (index << 3) Or (5 << 6)
+            b.AddRange(New Byte() {2, 2, CByte(codes And &HFF), CByte(codes >> 8), 0})
+        Next
+        b.Add(&H3B)
+        Dim p As String = Path.Combine(m_Dir, "two.gif")
+        File.WriteAllBytes(p, b.ToArray())
+        Return p
+    End Function
+
+    <Fact>
+    Public Sub Gif_FramesOfAnAnimatedGif_AreReadOneByOne()
+        Dim id As Integer = Track(m_Img.CreateGdPictureImageFromFile(MakeTwoFrameGif()))
+        Assert.True(m_Img.GifIsMultiFrame(id))
+        Assert.Equal(2, m_Img.GifGetFrameCount(id))
+        Assert.Equal(GdPictureStatus.OK, m_Img.GifSelectFrame(id, 1))
+        Dim first As Color = m_Img.PixelGetColor(id, 0, 0)
+        Assert.True(first.R > 100 AndAlso first.G < 50 AndAlso first.B < 50, "frame 1 is red, was " & first.ToString())
+        Assert.Equal(GdPictureStatus.OK, m_Img.GifSelectFrame(id, 2))
+        Dim second As Color = m_Img.PixelGetColor(id, 0, 0)
+        Assert.True(second.G > 100 AndAlso second.R < 50 AndAlso second.B < 50, "frame 2 is green, was " & second.ToString())
+        Assert.NotEqual(GdPictureStatus.OK, m_Img.GifSelectFrame(id, 3))
+    End Sub
+
+    <Fact>
+    Public Sub CropResizeThumbnailBorders_ChangeTheGeometry()
+        Dim crop As Integer = NewImage()
+        Assert.Equal(GdPictureStatus.OK, m_Img.Crop(crop, 15, 5, 10, 10))
+        Assert.Equal(10, m_Img.GetWidth(crop))
+        AssertColor(Color.Red, m_Img.PixelGetColor(crop, 2, 2))
+        AssertColor(Color.Blue, m_Img.PixelGetColor(crop, 7, 2))
+
+        Dim big As Integer = NewImage()
+        Assert.Equal(GdPictureStatus.OK, m_Img.Resize(big, 80, 60, Drawing2D.InterpolationMode.NearestNeighbor))
+        Assert.Equal(80, m_Img.GetWidth(big))
+        Assert.Equal(60, m_Img.GetHeight(big))
+        AssertColor(Color.Blue, m_Img.PixelGetColor(big, 70, 50))
+
+        Dim thumb As Integer = Track(m_Img.CreateThumbnail(NewImage(), 20, 20))
+        Assert.Equal(20, m_Img.GetWidth(thumb))
+        Assert.Equal(20, m_Img.GetHeight(thumb))
+
+        Dim framed As Integer = NewImage()
+        Assert.Equal(GdPictureStatus.OK, m_Img.AddBorders(framed, 5, Color.Lime))
+        Assert.Equal(50, m_Img.GetWidth(framed))
+        AssertColor(Color.Lime, m_Img.PixelGetColor(framed, 1, 1))
+        AssertColor(Color.Red, m_Img.PixelGetColor(framed, 7, 7))
+    End Sub
+
+    <Fact>
+    Public Sub Crop_OutsideTheImage_IsInvalidParameter()
+        Dim id As Integer = NewImage()
+        Assert.Equal(GdPictureStatus.InvalidParameter, m_Img.Crop(id, 30, 0, 20, 10))
+        Assert.Equal(40, m_Img.GetWidth(id))
+    End Sub
+
+    <Fact>
+    Public Sub PixelFormats_AndGreyPalette_AreConverted()
+        Dim argb As Integer = NewImage()
+        Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo32BppARGB(argb))
+        Assert.Equal(System.Drawing.Imaging.PixelFormat.Format32bppArgb, m_Img.GetPixelFormat(argb))
+        AssertColor(Color.Blue, m_Img.PixelGetColor(argb, 30, 2))
+
+        Dim bitonal As Integer = NewImage("White", "Black")
+        Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo1Bpp(bitonal))
+        Assert.Equal(System.Drawing.Imaging.PixelFormat.Format1bppIndexed, m_Img.GetPixelFormat(bitonal))
+        AssertColor(Color.White, m_Img.PixelGetColor(bitonal, 2, 2))
+        AssertColor(Color.Black, m_Img.PixelGetColor(bitonal, 30, 2))
+
+        Dim grey As Integer = NewImage("White", "Black")
+        Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo8BppGrayScale(grey))
+        Assert.Equal(System.Drawing.Imaging.PixelFormat.Format8bppIndexed, m_Img.GetPixelFormat(grey))
+        AssertColor(Color.White, m_Img.PixelGetColor(grey, 2, 2))
+        AssertColor(Color.Black, m_Img.PixelGetColor(grey, 30, 2))
+    End Sub
+
+    <Fact>
+    Public Sub Drawing_ShapesTextAndImages_PaintTheImage()
+        Dim id As Integer = NewImage("White", "White")
+        Assert.Equal(GdPictureStatus.OK, m_Img.DrawFilledRectangle(id, 0, 0, 10, 10, Color.Yellow, False))
+        AssertColor(Color.Yellow, m_Img.PixelGetColor(id, 5, 5))
+        Assert.Equal(GdPictureStatus.OK, m_Img.DrawRectangle(id, 12, 0, 10, 10, 1, Color.Black, False))
+        AssertColor(Color.Black, m_Img.PixelGetColor(id, 12, 5))
+        AssertColor(Color.White, m_Img.PixelGetColor(id, 17, 5))
+        Dim stamp As Integer = NewImage("Blue", "Blue")
+        Assert.Equal(GdPictureStatus.OK, m_Img.DrawGdPictureImage(stamp, id, 30, 0, 8, 8, Drawing2D.InterpolationMode.NearestNeighbor))
+        AssertColor(Color.Blue, m_Img.PixelGetColor(id, 33, 3))
+        Assert.Equal(GdPictureStatus.OK, m_Img.DrawText(id, "WWW", 0, 12, 12, FontStyle.Bold, Color.Black, "DejaVu Sans", False))
+        Dim dark As Integer = 0
+        For x As Integer = 0 To 39
+            For y As Integer = 12 To 29
+                If m_Img.PixelGetColor(id, x, y).R < 128 Then dark += 1
+            Next
+        Next
+        Assert.True(dark > 10, "the text left " & dark & " dark pixels")
+    End Sub
+
+    ''' <summary>
+    ''' A JPEG with an EXIF block (IFD0: Artist "Jane") right after its start marker.
+    ''' </summary>
+    Private Function MakeJpegWithArtist() As String
+        Dim jpeg() As Byte
+        Using ms As New MemoryStream()
+            Using bmp As New Bitmap(8, 8)
+                bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
+            End Using
+            jpeg = ms.ToArray()
+        End Using
+        Dim value() As Byte = Text.Encoding.ASCII.GetBytes("Jane" & Chr(0))
+        Dim tiff As New List(Of Byte)
+        tiff.AddRange(New Byte() {&H49, &H49, &H2A, 0, 8, 0, 0, 0, 1, 0})
+        tiff.AddRange(New Byte() {&H3B, 1, 2, 0})
+        tiff.AddRange(BitConverter.GetBytes(value.Length))
+        tiff.AddRange(BitConverter.GetBytes(8 + 2 + 12 + 4))
+        tiff.AddRange(New Byte() {0, 0, 0, 0})
+        tiff.AddRange(value)
+        Dim body As New List(Of Byte)(Text.Encoding.ASCII.GetBytes("Exif" & Chr(0) & Chr(0)))
+        body.AddRange(tiff)
+        Dim seg As New List(Of Byte) From {&HFF, &HE1, CByte((body.Count + 2) >> 8), CByte((body.Count + 2) And &HFF)}
+        seg.AddRange(body)
+        Dim all As New List(Of Byte) From {jpeg(0), jpeg(1)}
+        all.AddRange(seg)
+        For i As Integer = 2 To jpeg.Length - 1 : all.Add(jpeg(i)) : Next
+        Dim p As String = Path.Combine(m_Dir, "tagged.jpg")
+        File.WriteAllBytes(p, all.ToArray())
+        Return p
+    End Function
+
+    Private Function FindTag(ByVal id As Integer, ByVal tag As TorreZo.Tags) As Integer
+        For i As Integer = 1 To m_Img.TagCount(id)
+            If m_Img.TagGetID(id, i) = tag Then Return i
+        Next
+        Return 0
+    End Function
+
+    <Fact>
+    Public Sub ExifTags_AreReadAndSet()
+        Dim id As Integer = Track(m_Img.CreateGdPictureImageFromFile(MakeJpegWithArtist()))
+        Dim artist As Integer = FindTag(id, TorreZo.Tags.TagArtist)
+        Assert.True(artist > 0)
+        Assert.StartsWith("Jane", m_Img.TagGetValueString(id, artist))
+        Assert.Equal(GdPictureStatus.OK, m_Img.TagSetValueString(id, TorreZo.Tags.TagCopyright, TorreZo.TagType.TagTypeASCII, "ACME"))
+        Dim copyright As Integer = FindTag(id, TorreZo.Tags.TagCopyright)
+        Assert.True(copyright > 0)
+        Assert.StartsWith("ACME", m_Img.TagGetValueString(id, copyright))
+    End Sub
+
+    <Fact>
+    Public Sub CmykAndHsl_ConvertColoursBothWays()
+        Dim c, m, y, k As Integer
+        m_Img.ColorRGBtoCMYK(255, 128, 0, c, m, y, k)
+        Assert.Equal(New Integer() {0, 127, 255, 0}, New Integer() {c, m, y, k})
+        Dim r, g, b As Integer
+        m_Img.ColorCMYKtoRGB(c, m, y, k, r, g, b)
+        Assert.Equal(New Integer() {255, 128, 0}, New Integer() {r, g, b})
+        Dim hue, sat, light As Single
+        m_Img.ColorRGBtoHSL(255, 0, 0, hue, sat, light)
+        Assert.Equal(0.0F, hue)
+        Assert.Equal(1.0F, sat)
+        Assert.Equal(0.5F, light, 3)
+        Dim rb, gb, bb As Byte
+        m_Img.ColorHSLtoRGB(2, 1, 0.5F, rb, gb, bb)
+        Assert.Equal(New Byte() {0, 255, 0}, New Byte() {rb, gb, bb})
+    End Sub
+
+    <Fact>
+    Public Sub AdrTemplates_AreMadeFromImages_AndSurviveASaveAndLoad()
+        Dim t1 As Integer = m_Img.ADRCreateTemplateFromGdPictureImage(NewImage())
+        Assert.NotEqual(0, t1)
+        Assert.Equal(GdPictureStatus.OK, m_Img.ADRAddGdPictureImageToTemplate(t1, NewImage("Red", "Lime")))
+        Assert.Equal(2, m_Img.ADRGetTemplateImageCount(t1))
+        Dim t2 As Integer = m_Img.ADRCreateTemplateFromGdPictureImage(NewImage("White", "White"))
+        Assert.NotEqual(0, t2)
+        Assert.Equal(2, m_Img.ADRGetTemplateCount())
+        Dim cfg As String = Path.Combine(m_Dir, "adr.cfg")
+        Assert.True(m_Img.ADRSaveTemplateConfig(cfg))
+        Dim other As New GdPictureImaging()
+        Assert.True(other.ADRLoadTemplateConfig(cfg))
+        Assert.Equal(2, other.ADRGetTemplateCount())
+        Assert.Equal(2, other.ADRGetTemplateImageCount(t1))
+        Assert.Equal(GdPictureStatus.TemplateNotFound, m_Img.ADRAddGdPictureImageToTemplate(t2 + 100, NewImage()))
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return port
+    End Function
+
+    <Fact>
+    Public Sub Http_ImageIsDownloaded_AndAMissingOneIsNotLoaded()
+        Dim png() As Byte
+        Using ms As New MemoryStream()
+            Using bmp As New Bitmap(5, 4)
+                bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
+            End Using
+            png = ms.ToArray()
+        End Using
+        Dim port As Integer = FreePort()
+        Using server As New HttpListener()
+            server.Prefixes.Add("http://127.0.0.1:" & port & "/")
+            server.Start()
+            Dim serve As Threading.Tasks.Task = Threading.Tasks.Task.Run(
+                Sub()
+                    For i As Integer = 1 To 2
+                        Dim ctx As HttpListenerContext = server.GetContext()
+                        If ctx.Request.Url.AbsolutePath = "/img.png" Then
+                            ctx.Response.ContentType = "image/png"
+                            ctx.Response.OutputStream.Write(png, 0, png.Length)
+                        Else
+                            ctx.Response.StatusCode = 404
+                        End If
+                        ctx.Response.Close()
+                    Next
+                End Sub)
+            Dim id As Integer = m_Img.CreateGdPictureImageFromHTTP("127.0.0.1", "img.png", port)
+            Assert.Equal(GdPictureStatus.OK, m_Img.GetStat())
+            Track(id)
+            Assert.Equal(5, m_Img.GetWidth(id))
+            Assert.Equal(0, m_Img.CreateGdPictureImageFromHTTP("127.0.0.1", "/none.png", port))
+            Assert.NotEqual(GdPictureStatus.OK, m_Img.GetStat())
+            Assert.True(serve.Wait(10000))
+        End Using
+    End Sub
+
+End Class
