@@ -16,7 +16,7 @@ Module modgdimgplug
     ''' Private. Callers go through _GDIMGPLUG_GetFileType, which also checks the plugin version and
     ''' compares the result with the extension.
     ''' </summary>
-    Private Declare Unicode Function GDIMGPLUG_GetFileTypeU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetFileTypeU@8" (ByVal FileName As String, Optional ByVal Size As Integer = 0) As Integer
+    Private Declare Unicode Function GDIMGPLUG_GetFileTypeU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetFileTypeU@8" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FileName As String, Optional ByVal Size As Integer = 0) As Integer
     Public Declare Function GDIMGPLUG_GetVersionEx Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetVersionEx@0" () As Integer
     Public Declare Sub GDIMGPLUG_Unload Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_Unload@4" (ByVal dib As IntPtr)
 
@@ -24,8 +24,8 @@ Module modgdimgplug
     ''' Declare Unicode passes strings as UTF-16 to the U entry points. Declares without Unicode
     ''' pass ANSI strings, so names outside the code page may not reach the plugin intact.
     ''' </summary>
-    Public Declare Unicode Function GDIMGPLUG_LoadU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_LoadU@12" (ByVal fif As Integer, ByVal FileName As String, Optional ByVal flags As Integer = 0) As IntPtr
-    Public Declare Unicode Function GDIMGPLUG_SaveU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SaveU@16" (ByVal fif As Integer, ByVal dib As IntPtr, ByVal FileName As String, Optional ByVal flags As Integer = 0) As Integer
+    Public Declare Unicode Function GDIMGPLUG_LoadU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_LoadU@12" (ByVal fif As Integer, <MarshalAs(UnmanagedType.LPWStr)> ByVal FileName As String, Optional ByVal flags As Integer = 0) As IntPtr
+    Public Declare Unicode Function GDIMGPLUG_SaveU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SaveU@16" (ByVal fif As Integer, ByVal dib As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal FileName As String, Optional ByVal flags As Integer = 0) As Integer
 
     Public Declare Function GDIMGPLUG_GetPitch Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetPitch@4" (ByVal dib As IntPtr) As Integer
     Public Declare Function GDIMGPLUG_GetWidth Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetWidth@4" (ByVal dib As IntPtr) As Integer
@@ -53,7 +53,7 @@ Module modgdimgplug
     ''' The declared name has no U, but the aliased export is the Unicode variant, matching the
     ''' Unicode modifier.
     ''' </summary>
-    Private Declare Unicode Function GDIMGPLUG_GetFIFFromFilename Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetFIFFromFilenameU@4" (ByVal FileName As String) As Integer
+    Private Declare Unicode Function GDIMGPLUG_GetFIFFromFilename Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetFIFFromFilenameU@4" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FileName As String) As Integer
 
     Public Declare Function GDIMGPLUG_ZLibCompress2 Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_ZLibCompress2@16" (ByVal Target As IntPtr, ByVal target_size As Integer, ByVal Source As IntPtr, ByVal source_size As Integer) As Integer
     Public Declare Function GDIMGPLUG_CompressCCITT4 Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_CompressCCITT4@20" (ByVal source As IntPtr, ByVal target As IntPtr, ByVal imwidth As Integer, ByVal imheight As Integer, ByVal imstride As Integer) As Integer
@@ -76,7 +76,7 @@ Module modgdimgplug
     ''' </summary>
     Public Declare Function GDIMGPLUG_OpenMultiBitmapU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_OpenMultiBitmapU@12" (ByVal fif As Integer, ByVal flags As Integer, ByVal FileHandle As IntPtr) As IntPtr
 
-    Public Declare Unicode Function GDIMGPLUG_OpenFileU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_OpenFileU@4" (ByVal FileName As String) As IntPtr
+    Public Declare Unicode Function GDIMGPLUG_OpenFileU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_OpenFileU@4" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FileName As String) As IntPtr
     Public Declare Sub GDIMGPLUG_CloseFileHandle Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_CloseFileHandle@4" (ByVal handle As IntPtr)
     Public Declare Function GDIMGPLUG_CloseMultiBitmap Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_CloseMultiBitmap@8" (ByVal Bitmap As IntPtr, Optional ByVal flags As Integer = 0) As Integer
     Public Declare Function GDIMGPLUG_GetPageCount Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetPageCount@4" (ByVal Bitmap As IntPtr) As Integer
@@ -131,8 +131,8 @@ Module modgdimgplug
     Private Delegate Sub GDIMGPLUG_CALLBACK(ByVal param As Integer, ByVal Msg As IntPtr)
     Private Declare Sub GDIMGPLUG_SetOutputMessage Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetOutputMessageEx@4" (ByVal omf As GDIMGPLUG_CALLBACK)
 
-    Public Declare Unicode Function GDIMGPLUG_JPEGTransformU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JPEGTransformU@16" (ByVal FileName As String, ByVal FileDest As String, ByVal operation As Integer, ByVal perfect As Integer) As Integer
-    Public Declare Unicode Function GDIMGPLUG_JPEGCropU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JPEGCropU@24" (ByVal FileName As String, ByVal FileDest As String, ByVal Left As Integer, ByVal Top As Integer, ByVal Right As Integer, ByVal Bottom As Integer) As Integer
+    Public Declare Unicode Function GDIMGPLUG_JPEGTransformU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JPEGTransformU@16" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FileName As String, <MarshalAs(UnmanagedType.LPWStr)> ByVal FileDest As String, ByVal operation As Integer, ByVal perfect As Integer) As Integer
+    Public Declare Unicode Function GDIMGPLUG_JPEGCropU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JPEGCropU@24" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FileName As String, <MarshalAs(UnmanagedType.LPWStr)> ByVal FileDest As String, ByVal Left As Integer, ByVal Top As Integer, ByVal Right As Integer, ByVal Bottom As Integer) As Integer
 
     Public Declare Function GDIMGPLUG_HasICCProfile Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_HasICCProfile@4" (ByVal dib As IntPtr) As Integer
     Public Declare Function GDIMGPLUG_GetICCProfileLength Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetICCProfileLength@4" (ByVal dib As IntPtr) As Integer

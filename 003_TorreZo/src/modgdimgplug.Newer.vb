@@ -180,12 +180,24 @@ Partial Friend Module modgdimgplug
     End Function
 
     ''' <summary>
-    ''' Load options for a format: TIFF reads CMYK separations when ICM is asked, GIF composes frames.
+    ''' Load flag asking the plug-in for the rows top row first. The newer callers take TIFF, JPEG,
+    ''' PNG and JPEG 2000 bitmaps in that order (GdImgPlugDibToGdPictureImage flips only the others).
+    ''' </summary>
+    Private Const LOAD_TOPDOWN As Integer = &H40000000
+
+    ''' <summary>
+    ''' Load options for a format: TIFF reads CMYK separations when ICM is asked, GIF composes frames;
+    ''' TIFF, JPEG, PNG, J2K and JP2 come top row first.
     ''' </summary>
     Private Function LoadFlags(ByVal fif As GDIMGPLUG_FORMAT, ByVal bICM As Boolean) As Integer
         If fif = GDIMGPLUG_FORMAT.FIF_GIF Then Return GDIMGPLUG_LOAD_OPTIONS.FILO_GIF_PLAYBACK
-        If bICM AndAlso fif = GDIMGPLUG_FORMAT.FIF_TIFF Then Return GDIMGPLUG_LOAD_OPTIONS.FISO_TIFF_CMYK
-        Return GDIMGPLUG_LOAD_OPTIONS.FILO_LOAD_DEFAULT
+        Dim topDown As Integer = 0
+        Select Case fif
+            Case GDIMGPLUG_FORMAT.FIF_TIFF, GDIMGPLUG_FORMAT.FIF_JPEG, GDIMGPLUG_FORMAT.FIF_PNG, GDIMGPLUG_FORMAT.FIF_J2K, GDIMGPLUG_FORMAT.FIF_JP2
+                topDown = LOAD_TOPDOWN
+        End Select
+        If bICM AndAlso fif = GDIMGPLUG_FORMAT.FIF_TIFF Then Return GDIMGPLUG_LOAD_OPTIONS.FISO_TIFF_CMYK Or topDown
+        Return GDIMGPLUG_LOAD_OPTIONS.FILO_LOAD_DEFAULT Or topDown
     End Function
 
     ''' <summary>

@@ -25,6 +25,7 @@ Public Class TorreZoJobsTests
     Private Shared ReadOnly PrinterOut As String = If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_OUT"), "/tmp/torsalio-printer")
     Private Shared ReadOnly PrinterQueue As String = If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_QUEUE"), "TorsaLioPDF")
     Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "torrezo_jobs_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly m_Before As New HashSet(Of String)(Directory.GetFiles(PrinterOut, "*.pdf"))
 
     Public Sub New()
         Directory.CreateDirectory(m_Dir)
@@ -58,34 +59,39 @@ Public Class TorreZoJobsTests
         Return c
     End Function
 
-    Private Shared Function NewJobName() As String
-        Return "torrezo" & Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
-    ''' <summary>Waits for the printer stand-in to record the job and gives its page count.</summary>
-    Private Shared Function PrintedPages(ByVal sJobName As String) As Integer
+    ''' <summary>
+    ''' Waits for the printer stand-in to record the job on paper of the given size in points (the
+    ''' queue names every job "Untitled", so the paper tells the test's job apart) and gives its PDF text.
+    ''' </summary>
+    Private Function PrintedJob(ByVal nWidthPt As Integer, ByVal nHeightPt As Integer) As String
         Dim limit As Date = Date.Now.AddSeconds(60)
         Do
-            For Each sFile As String In Directory.GetFiles(PrinterOut, "*" & sJobName & "*.pdf")
+            For Each sFile As String In Directory.GetFiles(PrinterOut, "*.pdf")
+                If m_Before.Contains(sFile) Then Continue For
                 Dim sContent As String = Text.Encoding.GetEncoding(28591).GetString(File.ReadAllBytes(sFile))
-                If sContent.TrimEnd().EndsWith("%%EOF") Then Return Regex.Matches(sContent, "/Type\s*/Page[^s]").Count
+                If sContent.Contains("/MediaBox [0 0 " & nWidthPt & " " & nHeightPt & "]") AndAlso sContent.TrimEnd().EndsWith("%%EOF") Then Return sContent
             Next
             Thread.Sleep(200)
         Loop While Date.Now < limit
-        Return -1
+        Return ""
+    End Function
+
+    Private Shared Function PageCount(ByVal sPdf As String) As Integer
+        Return Regex.Matches(sPdf, "/Type\s*/Page[^s]").Count
     End Function
 
     <Fact>
     Public Sub ImagingPrintsAnImageToThePrinter()
         Dim nImage As Integer = MarkedImage()
-        Dim sJob As String = NewJobName()
         Dim oImaging As New TorreZoImaging
         oImaging.PrintSetShowPrintingProgress(False)
-        oImaging.PrintSetDocumentName(sJob)
         Assert.True(oImaging.PrintSetActivePrinter(PrinterQueue))
+        oImaging.PrintSetUserPaperSize(3, 2)
         oImaging.PrintFit(nImage)
         Assert.Equal(TorreZoStatus.OK, oImaging.PrintGetStat())
-        Assert.Equal(1, PrintedPages(sJob))
+        Dim sPdf As String = PrintedJob(216, 144)
+        Assert.Equal(1, PageCount(sPdf))
+        Assert.Contains("/Subtype/Image", sPdf)
         modMain.DisposeImage(nImage)
     End Sub
 
@@ -98,7 +104,6 @@ Public Class TorreZoJobsTests
             End Using
             bmp.Save(sFile, Imaging.ImageFormat.Png)
         End Using
-        Dim sJob As String = NewJobName()
         Dim arEvents As New List(Of String)
         Using oForm As New System.Windows.Forms.Form With {.ClientSize = New System.Drawing.Size(200, 150)}
             Dim oViewer As New GdViewer With {.Dock = System.Windows.Forms.DockStyle.Fill}
@@ -113,13 +118,13 @@ Public Class TorreZoJobsTests
             Dim oPrinter As cPrinter = CType(GetType(GdViewer).GetProperty("m_Printer", nFlags).GetValue(oViewer), cPrinter)
             Dim nDocument As Integer = CInt(GetType(GdViewer).GetMethod("GetNativePdfOrImage", nFlags).Invoke(oViewer, Nothing))
             oPrinter.HidePrintProgress = True
-            oPrinter.DocumentName = sJob
             Assert.True(oPrinter.SelectPrinter(PrinterQueue))
+            oPrinter.SetUserPaperSize(4, 2)
             oPrinter.PrintImage(nDocument, True)
             Assert.Equal(TorreZoStatus.OK, oPrinter.GetPrinterStat())
             oViewer.CloseDocument()
         End Using
-        Assert.Equal(1, PrintedPages(sJob))
+        Assert.Equal(1, PageCount(PrintedJob(288, 144)))
         ' The page number of BeforePrintPage is taken before the page counter moves on.
         Assert.Equal({"before 0/1", "after 1/0"}, arEvents)
     End Sub

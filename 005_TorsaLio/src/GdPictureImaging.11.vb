@@ -254,7 +254,7 @@ Partial Public NotInheritable Class GdPictureImaging
                         GDIMGPLUG_DestroyICCProfile(hBmp)
                         ' Only TIFF files are handled, and the file is rewritten in place with the
                         ' profile removed.
-                        m_Stat = GDIMGPLUG_Save(FIO, hBmp, FilePath, 1)
+                        m_Stat = If(GDIMGPLUG_Save(FIO, hBmp, FilePath, 1), GdPictureStatus.OK, GdPictureStatus.GenericError)
                     Else
                         m_Stat = GdPictureStatus.ProfileNotFound
                     End If
@@ -305,15 +305,15 @@ Partial Public NotInheritable Class GdPictureImaging
                             tmpTiffCompression = GDIMGPLUG_GetTiffCompression(hBmp)
                             ' The original TIFF compression is read back and ORed into the save
                             ' flags, so the rewrite keeps the file's compression.
-                            m_Stat = GDIMGPLUG_Save(FIO, hBmp, ImagePath, 1 Or tmpTiffCompression)
+                            m_Stat = If(GDIMGPLUG_Save(FIO, hBmp, ImagePath, 1 Or tmpTiffCompression), GdPictureStatus.OK, GdPictureStatus.GenericError)
                         Case GDIMGPLUG_FORMAT.FIF_JPEG
                             ' JPEG and PNG pixel rows are flipped vertically before saving. The
                             ' TIFF branch saves without a flip.
                             GDPICTUREFILTERS_FlipY(GDIMGPLUG_GetBits(hBmp), GDIMGPLUG_GetHeight(hBmp), GDIMGPLUG_GetPitch(hBmp))
-                            m_Stat = GDIMGPLUG_Save(FIO, hBmp, ImagePath, 0)
+                            m_Stat = If(GDIMGPLUG_Save(FIO, hBmp, ImagePath, 0), GdPictureStatus.OK, GdPictureStatus.GenericError)
                         Case GDIMGPLUG_FORMAT.FIF_PNG
                             GDPICTUREFILTERS_FlipY(GDIMGPLUG_GetBits(hBmp), GDIMGPLUG_GetHeight(hBmp), GDIMGPLUG_GetPitch(hBmp))
-                            m_Stat = GDIMGPLUG_Save(FIO, hBmp, ImagePath, 0)
+                            m_Stat = If(GDIMGPLUG_Save(FIO, hBmp, ImagePath, 0), GdPictureStatus.OK, GdPictureStatus.GenericError)
                     End Select
                     If Multi Then
                         GDIMGPLUG_CloseMultiBitmap(hBmp, 0)

@@ -22,8 +22,11 @@ Public Class BarcodeTests
         Next
     End Sub
 
-    ''' <summary>A white 24bpp page of the given size with the symbol drawn at (x, y).</summary>
-    Private Function PageWith(ByVal symbol As Bitmap, ByVal x As Integer, ByVal y As Integer, Optional ByVal w As Integer = 420, Optional ByVal h As Integer = 320) As Integer
+    ''' <summary>
+    ''' A white page of the given size with the symbol drawn at (x, y): 24bpp, or bitonal (1bpp,
+    ''' the form of a scanned document, which the readers take as it is).
+    ''' </summary>
+    Private Function PageWith(ByVal symbol As Bitmap, ByVal x As Integer, ByVal y As Integer, Optional ByVal w As Integer = 420, Optional ByVal h As Integer = 320, Optional ByVal bitonal As Boolean = False) As Integer
         Using page As New Bitmap(w, h, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
             page.SetResolution(200, 200)
             Using g As Graphics = Graphics.FromImage(page)
@@ -31,15 +34,38 @@ Public Class BarcodeTests
                 If symbol IsNot Nothing Then g.DrawImageUnscaled(symbol, x, y)
             End Using
             Dim id As Integer
-            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, page, False))
+            If bitonal Then
+                Using bw As Bitmap = ToBitonal(page)
+                    Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, bw, False))
+                End Using
+            Else
+                Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, page, False))
+            End If
             m_Images.Add(id)
             Return id
         End Using
     End Function
 
+    Private Shared Function ToBitonal(ByVal page As Bitmap) As Bitmap
+        Dim bw As New Bitmap(page.Width, page.Height, System.Drawing.Imaging.PixelFormat.Format1bppIndexed)
+        bw.SetResolution(page.HorizontalResolution, page.VerticalResolution)
+        Dim bd As System.Drawing.Imaging.BitmapData = bw.LockBits(New Rectangle(0, 0, bw.Width, bw.Height), System.Drawing.Imaging.ImageLockMode.WriteOnly, System.Drawing.Imaging.PixelFormat.Format1bppIndexed)
+        Dim row(bd.Stride - 1) As Byte
+        For y As Integer = 0 To page.Height - 1
+            Array.Clear(row, 0, row.Length)
+            For x As Integer = 0 To page.Width - 1
+                If page.GetPixel(x, y).R >= 128 Then row(x \ 8) = row(x \ 8) Or CByte(&H80 >> (x And 7))
+            Next
+            System.Runtime.InteropServices.Marshal.Copy(row, 0, New IntPtr(bd.Scan0.ToInt64() + CLng(y) * bd.Stride), row.Length)
+        Next
+        bw.UnlockBits(bd)
+        Return bw
+    End Function
+
     ''' <summary>The symbol's modules (no quiet zone) drawn moduleSize pixels each, black on white.</summary>
     Private Shared Function DrawSymbol(ByVal format As BarcodeFormat, ByVal text As String, ByVal moduleSize As Integer) As Bitmap
         Dim hints As New Dictionary(Of EncodeHintType, Object) From {{EncodeHintType.MARGIN, 0}}
+        If format = BarcodeFormat.DATA_MATRIX Then hints(EncodeHintType.DATA_MATRIX_SHAPE) = Datamatrix.Encoder.SymbolShapeHint.FORCE_SQUARE
         Dim m As Common.BitMatrix = New MultiFormatWriter().encode(text, format, 1, 1, hints)
         Dim bmp As New Bitmap(m.Width * moduleSize, m.Height * moduleSize, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
         Using g As Graphics = Graphics.FromImage(bmp)
@@ -79,7 +105,7 @@ Public Class BarcodeTests
                     right = x
                 End If
             Next
-            id = PageWith(symbol, 60, 100)
+            id = PageWith(symbol, 60, 100, bitonal:=True)
         End Using
         Dim reader As New cBarcode1DReader()
         Assert.Equal(GdPictureStatus.OK, reader.ReadBarcodes(id, Whole(id), TorsaLio.Barcode1DReaderScanMode.BestSpeed, False, Barcode1DReaderType.Barcode1DReaderNone, False, False, 0, 1))
@@ -104,7 +130,7 @@ Public Class BarcodeTests
         Dim side As Integer
         Using symbol As Bitmap = DrawSymbol(BarcodeFormat.DATA_MATRIX, "DM 005 test", 6)
             side = symbol.Width
-            id = PageWith(symbol, 80, 50)
+            id = PageWith(symbol, 80, 50, bitonal:=True)
         End Using
         Dim reader As New cBarcodeDMReader()
         Assert.Equal(GdPictureStatus.OK, reader.ReadBarcodes(id, Whole(id), TorsaLio.BarcodeDataMatrixReaderScanMode.BestSpeed, False, False, 1))
@@ -144,7 +170,7 @@ Public Class BarcodeTests
         Dim sw As Integer, sh As Integer
         Using symbol As Bitmap = DrawSymbol(BarcodeFormat.PDF_417, "PDF417 from the test", 2)
             sw = symbol.Width : sh = symbol.Height
-            id = PageWith(symbol, 30, 90, sw + 60, sh + 180)
+            id = PageWith(symbol, 30, 90, sw + 60, sh + 180, True)
         End Using
         Dim reader As New cBarcodePDF417Reader()
         Assert.Equal(GdPictureStatus.OK, reader.ReadBarcodes(id, Whole(id), TorsaLio.BarcodePDF417ReaderScanMode.BestSpeed, False, False, 1))

@@ -57,7 +57,11 @@ Public Class NativeImagingTests
             Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, bmp, False))
         End Using
         m_Images.Add(id)
-        If fmt <> PixelFormat.Format24bppRgb Then
+        If fmt = PixelFormat.Format1bppIndexed Then
+            ' libgdiplus converts to no indexed format while locking bits: the bitonal copy comes
+            ' from the library's own threshold conversion.
+            Assert.Equal(GdPictureStatus.OK, New GdPictureImaging().ConvertTo1Bpp(id))
+        ElseIf fmt <> PixelFormat.Format24bppRgb Then
             Dim conv As Integer
             Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.ConvertPixelFormat(id, fmt, True, conv, False, False))
             m_Images.Add(conv)
@@ -158,7 +162,6 @@ Public Class NativeImagingTests
 
     <Fact>
     Public Sub DirectAccess_OpensTheFileThroughThePlugin()
-        Dim id As Integer = NewImage(20, 10, PixelFormat.Format8bppIndexed)
         Dim p As String = Path.Combine(m_Dir, "da.tga")
         Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.SaveAsTGAGdImgPlug(NewImage(20, 10), p))
         Dim dib As IntPtr
@@ -291,12 +294,10 @@ Public Class NativeImagingTests
             GdPictureBitmapManager.LoadFromBitmap(id, bmp, False)
             m_Images.Add(id)
         End Using
-        Dim bw As Integer
-        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.ConvertPixelFormat(id, PixelFormat.Format1bppIndexed, True, bw, False, False))
-        m_Images.Add(bw)
+        Assert.Equal(GdPictureStatus.OK, New GdPictureImaging().ConvertTo1Bpp(id))
         Dim scan0 As IntPtr, stride As Integer
-        GdPictureBitmapManager.GetScan0(bw, scan0, True)
-        GdPictureBitmapManager.GetImageStride(bw, stride)
+        GdPictureBitmapManager.GetScan0(id, scan0, True)
+        GdPictureBitmapManager.GetImageStride(id, stride)
         Dim angle As Double
         Assert.Equal(0, modFiltersDll.GDPICTUREFILTERS_GetSkewAngle(scan0, 400, 300, stride, angle, 10, 0.1, 1))
         Assert.InRange(angle, 2.5, 3.5)
@@ -325,10 +326,8 @@ Public Class NativeImagingTests
             GdPictureBitmapManager.LoadFromBitmap(id, bmp, False)
         End Using
         m_Images.Add(id)
-        Dim bw As Integer
-        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.ConvertPixelFormat(id, PixelFormat.Format1bppIndexed, True, bw, False, False))
-        m_Images.Add(bw)
-        Return bw
+        Assert.Equal(GdPictureStatus.OK, New GdPictureImaging().ConvertTo1Bpp(id))
+        Return id
     End Function
 
     <Fact>

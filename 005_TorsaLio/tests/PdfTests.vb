@@ -119,6 +119,67 @@ Public Class PdfTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The imaging class's PDF export (SaveAsPDF) behind its licence check: an image of the image
+    ''' store becomes a page of its own size, written to a stream with the asked encryption.
+    ''' </summary>
+    <Fact>
+    Public Sub ImageOfTheStoreIsExportedAsAPdfPage()
+        Dim id As Integer
+        Using source As New Bitmap(200, 100)
+            Using g = Graphics.FromImage(source)
+                g.Clear(Color.Green)
+            End Using
+            Assert.Equal(GdPictureStatus.OK, Globals.GdPictureBitmapManager.CreateBitmapFromScan0(200, 100, 0, Imaging.PixelFormat.Format32bppArgb, IntPtr.Zero, id))
+            Using g = Graphics.FromImage(Globals.GdPictureBitmapManager.GetGdiplusBitmap(id))
+                g.DrawImageUnscaled(source, 0, 0)
+            End Using
+        End Using
+        Globals.GdPictureBitmapManager.SetResolution(id, 100, 100)
+        Dim ms As New MemoryStream()
+        Using pdf = NewDoc()
+            pdf.SetJpegQuality(90)
+            Assert.NotEqual("", pdf.AddImageFromGdPictureImage(id, False, True))
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToStream_Internal(ms, TorsaLio.PdfEncryption.PdfEncryption128BitRC4, "u", "o", True, True, True, True, True, True, True, True, False))
+        End Using
+        Globals.GdPictureBitmapManager.DisposeImage(id)
+        ms.Position = 0
+        Using pdf As New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.OK, pdf.LoadFromStream_Internal(ms))
+            Assert.True(pdf.SetPassword("u"))
+            Assert.Equal(TorsaLio.PdfEncryption.PdfEncryption128BitRC4, pdf.GetEncryptionScheme())
+            ' 200 x 100 pixels at 100 dpi: 144 x 72 points.
+            Assert.Equal(144.0F, pdf.GetPageWidth(), 1)
+            Assert.Equal(72.0F, pdf.GetPageHeight(), 1)
+            Assert.Equal(1, pdf.GetPageImageCount())
+        End Using
+    End Sub
+
+    ''' <summary>A page that is one full-page image: its place and its own pixels are read back.</summary>
+    <Fact>
+    Public Sub FullPageImageIsFoundWithItsPlaceAndPixels()
+        Using pdf = NewDoc()
+            Using bmp As New Bitmap(100, 50, Imaging.PixelFormat.Format24bppRgb)
+                bmp.SetResolution(50, 50)
+                Using g = Graphics.FromImage(bmp)
+                    g.Clear(Color.Yellow)
+                End Using
+                Assert.NotEqual("", pdf.AddImageFromBitmap(bmp, False, True))
+            End Using
+            Assert.Equal(1, pdf.GetPageImageCount())
+            Assert.False(pdf.GetNativePDF().HasText())
+            Dim x0, y0, x1, y1, x2, y2 As Single
+            Assert.True(pdf.GetNativePDF().GetImageCoordinates(0, x0, y0, x1, y1, x2, y2))
+            Assert.Equal(New Single() {0, 0, 144, 0, 0, 72}, New Single() {x0, y0, x1, y1, x2, y2})
+            Dim pf As Imaging.PixelFormat, bits As Byte() = Nothing, w, h, stride, colors As Integer, pal As Byte() = Nothing
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().GetImage(0, pf, bits, w, h, stride, colors, pal))
+            Assert.Equal(100, w)
+            Assert.Equal(50, h)
+            ' Yellow in BGRx order.
+            Assert.Equal(New Byte() {0, 255, 255}, New Byte() {bits(0), bits(1), bits(2)})
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PageIsRenderedAtTheAskedResolution()
         Dim file As String = TempFile("shape.pdf")
@@ -325,6 +386,11 @@ Public Class PdfTests
             Assert.True(checkedNow)
             Assert.Equal(1, page)
             Assert.Equal(GdPictureStatus.InvalidParameter, native.GetFormFieldValue("missing", value))
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().FlattenFormFields())
+            Dim count As Integer
+            native.GetFormFieldCount(count)
+            Assert.Equal(0, count)
+            Assert.Contains("Jane", pdf.GetPageText())
         End Using
     End Sub
 
@@ -436,31 +502,6 @@ Public Class PdfTests
         End Using
     End Sub
 
-    ''' <summary>Printed on the printer stand-in (a CUPS queue recording each job as a PDF file).</summary>
-    <Fact>
-    Public Sub DocumentIsPrinted()
-        Dim outDir As String = If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_OUT"), "/tmp/torsalio-printer")
-        Dim jobName As String = "pdfprint" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Using pdf = Load(MakeTextPdf(2))
-            Assert.True(pdf.PrintSetActivePrinter(If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_QUEUE"), "TorsaLioPDF")))
-            pdf.PrintSetShowPrintingProgress(False)
-            pdf.PrintSetDocumentName(jobName)
-            pdf.Print()
-            Assert.Equal(GdPictureStatus.OK, pdf.PrintGetStat())
-        End Using
-        ' The queue writes the job asynchronously.
-        Dim printed As String = Nothing
-        For i As Integer = 1 To 100
-            If Directory.Exists(outDir) Then printed = Directory.GetFiles(outDir, "*" & jobName & "*").FirstOrDefault()
-            If printed IsNot Nothing AndAlso New FileInfo(printed).Length > 0 Then Exit For
-            Threading.Thread.Sleep(200)
-        Next
-        Assert.NotNull(printed)
-        Using copy = Load(printed)
-            Assert.Equal(2, copy.GetPageCount())
-        End Using
-    End Sub
-
     <Fact>
     Public Sub ErrorPathsGiveTheirStatus()
         Using pdf As New GdPicturePDF()
@@ -471,6 +512,61 @@ Public Class PdfTests
             Assert.Equal(GdPictureStatus.InvalidParameter, pdf.SelectPage(3))
             Assert.Equal(GdPictureStatus.InvalidParameter, pdf.DeletePage(0))
             Assert.Equal(1, pdf.GetCurrentPage())
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>
+''' Pages printed on the printer stand-in (a CUPS queue recording each job as a PDF file), the way
+''' cPrinter prints a PDF after its licence check: each page drawn into the printer's Graphics by
+''' GDPDFPLUGRenderPageToGraphics. The queue names its files itself, so the job is the file that
+''' appears; print jobs share one queue and run one at a time.
+''' </summary>
+<Collection("Print jobs")>
+Public Class PdfPrintTests
+
+    <Fact>
+    Public Sub DocumentIsPrinted()
+        Dim outDir As String = If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_OUT"), "/tmp/torsalio-printer")
+        Dim before As New HashSet(Of String)(If(Directory.Exists(outDir), Directory.GetFiles(outDir), New String() {}))
+        Dim file As String = Path.Combine(Path.GetTempPath(), "pdfprint_" & Guid.NewGuid().ToString("N") & ".pdf")
+        Using pdf As New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.OK, pdf.NewPDF_Internal(False, False))
+            Dim font As String = pdf.AddStandardFont(Eng.PdfStandardFont.PdfStandardFontHelvetica)
+            For i As Integer = 1 To 2
+                pdf.NewPage(300, 400)
+                pdf.DrawText(font, 30, 300, "Printed page " & i)
+            Next
+            Using job As New Printing.PrintDocument()
+                job.PrinterSettings.PrinterName = If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_QUEUE"), "TorsaLioPDF")
+                Assert.True(job.PrinterSettings.IsValid)
+                job.PrintController = New Printing.StandardPrintController()
+                Dim page As Integer = 0
+                Dim stat As GdPictureStatus = GdPictureStatus.OK
+                AddHandler job.PrintPage, Sub(sender, e)
+                                              page += 1
+                                              pdf.SelectPage(page)
+                                              Dim st = pdf.GDPDFPLUGRenderPageToGraphics(e.Graphics, 1, 100, True, False, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDPrinter, 0, 0)
+                                              If st <> GdPictureStatus.OK Then stat = st
+                                              e.HasMorePages = page < pdf.GetPageCount()
+                                          End Sub
+                job.Print()
+                Assert.Equal(2, page)
+                Assert.Equal(GdPictureStatus.OK, stat)
+            End Using
+        End Using
+        ' The queue writes the job asynchronously.
+        Dim printed As String = Nothing
+        For i As Integer = 1 To 150
+            If Directory.Exists(outDir) Then printed = Directory.GetFiles(outDir, "*.pdf").FirstOrDefault(Function(f) Not before.Contains(f) AndAlso IO.File.ReadAllText(f).TrimEnd().EndsWith("%%EOF"))
+            If printed IsNot Nothing Then Exit For
+            Threading.Thread.Sleep(200)
+        Next
+        Assert.NotNull(printed)
+        Using copy As New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.OK, copy.LoadFromFile_internal(printed, False))
+            Assert.Equal(2, copy.GetPageCount())
         End Using
     End Sub
 

@@ -324,8 +324,29 @@ int Scan(Scanner *s)
     hints.setReturnErrors(true);
     hints.setBinarizer(s->family == F1D ? Binarizer::GlobalHistogram : Binarizer::LocalAverage);
     ImageView view(s->lum.data(), s->w, s->h, ImageFormat::Lum);
-    Results results = ReadBarcodes(view, hints);
-    for (auto &r : results) {
+    std::vector<std::pair<Result, PointI>> found;  // result, offset of the part it was read in
+    for (auto &r : ReadBarcodes(view, hints)) found.push_back({r, {0, 0}});
+    if (s->family == FDM) {
+        // The served DataMatrix detector searches outward from the middle of the picture, so a
+        // symbol away from the middle is looked for again in overlapping parts of the picture.
+        int win = std::max(96, std::min(s->w, s->h) / 2), step = win / 3;
+        for (int y = 0; y < s->h; y += step) {
+            for (int x = 0; x < s->w; x += step) {
+                for (auto &r : ReadBarcodes(view.cropped(x, y, win, win), hints)) {
+                    if (!r.isValid()) continue;
+                    PointI c = Center(r.position()) + PointI(x, y);
+                    bool seen = false;
+                    for (auto &f : found)
+                        if (f.first.text() == r.text() && IsInside(c - f.second, f.first.position())) seen = true;
+                    if (!seen) found.push_back({r, {x, y}});
+                }
+                if (x + win >= s->w) break;
+            }
+            if (y + win >= s->h) break;
+        }
+    }
+    for (auto &fr : found) {
+        const Result &r = fr.first;
         bool ok = r.isValid();
         if (!ok) {
             s->corrupted++;
@@ -336,8 +357,8 @@ int Scan(Scanner *s)
         if (ok) c.value = r.text();
         auto &p = r.position();
         for (int i = 0; i < 4; i++) {
-            c.x[i] = p[i].x;
-            c.y[i] = p[i].y;
+            c.x[i] = p[i].x + fr.second.x;
+            c.y[i] = p[i].y + fr.second.y;
         }
         double a = -r.orientation();  // served value is clockwise in image coordinates
         while (a < 0) a += 360;

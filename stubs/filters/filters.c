@@ -867,7 +867,7 @@ API int GDPICTUREFILTERS_GrayScaleImgLum(void *src, int sbpp, int sstride, uint8
 API int GDPICTUREFILTERS_GrayScaleImg(void *src, int sbpp, int sstride, uint8_t *dst, int dstride, int w, int h) { return grey(src, sbpp, sstride, dst, dstride, w, h, 1); }
 API int GDPICTUREFILTERS_GrayScaleImgFast(void *src, int sbpp, int sstride, uint8_t *dst, int dstride, int w, int h) { return grey(src, sbpp, sstride, dst, dstride, w, h, 2); }
 
-/* Colour quantisation of a 32 bpp (B,G,R,A) image to an 8 or 4 bpp index image. The first
+/* Colour quantisation of a 24 bpp (B,G,R) image to an 8 or 4 bpp index image. The first
  * ReserveSize palette entries are copied from ReservePalette (ARGB) and kept; the remaining
  * PaletteSize - ReserveSize come from Leptonica's median cut (sampling = its subsampling). */
 static int quantize(uint8_t *data, int w, int h, int stride, uint8_t *dest, int dstride, int psize, int rsize,
@@ -878,7 +878,7 @@ static int quantize(uint8_t *data, int w, int h, int stride, uint8_t *dest, int 
     PIX *p = pixCreate(w, h, 32);
     for (int y = 0; y < h; y++)
         for (int x = 0; x < w; x++) {
-            uint8_t *q = data + (size_t)y * stride + x * 4;
+            uint8_t *q = data + (size_t)y * stride + x * 3;
             pixSetPixel(p, x, y, (l_uint32)q[2] << L_RED_SHIFT | (l_uint32)q[1] << L_GREEN_SHIFT | (l_uint32)q[0] << L_BLUE_SHIFT);
         }
     PIX *qz = pixMedianCutQuantGeneral(p, 0, 8, psize - rsize, 0, sampling > 0 ? sampling : 1, 0);

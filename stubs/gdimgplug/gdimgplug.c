@@ -251,16 +251,31 @@ static int save_tiff_jpeg(FIBITMAP *dib, const char *file)
     return ok;
 }
 
+/* PBM stores 1 for black, and FreeImage's writer puts the bits out as they are (its reader
+ * inverts them): a 1 bpp bitmap whose index 0 is the darker colour is written from an inverted
+ * copy. NULL when the bitmap needs none. */
+static FIBITMAP *pbm_copy(int fif, FIBITMAP *dib)
+{
+    if ((fif != FIF_PBM && fif != FIF_PBMRAW) || FreeImage_GetBPP(dib) != 1) return NULL;
+    RGBQUAD *p = FreeImage_GetPalette(dib);
+    if (!p || p[0].rgbRed + p[0].rgbGreen + p[0].rgbBlue >= p[1].rgbRed + p[1].rgbGreen + p[1].rgbBlue) return NULL;
+    FIBITMAP *c = FreeImage_Clone(dib);
+    if (c) FreeImage_Invert(c);
+    return c;
+}
+
 API int _GDIMGPLUG_SaveU$16(int fif, FIBITMAP *dib, const char16_t *name, int flags)
 {
     char *s = u8(name);
     int r = 0;
     if (s && dib) {
+        FIBITMAP *pbm = pbm_copy(fif, dib);
         if (fif == FIF_TIFF && (flags & TIFF_JPEG) == TIFF_JPEG && !(flags & TIFF_CMYK) && g_tiffjpegq > 0 &&
             FreeImage_GetImageType(dib) == FIT_BITMAP)
             r = save_tiff_jpeg(dib, s);
         else
-            r = FreeImage_Save((FREE_IMAGE_FORMAT)fif, dib, s, flags);
+            r = FreeImage_Save((FREE_IMAGE_FORMAT)fif, pbm ? pbm : dib, s, flags);
+        if (pbm) FreeImage_Unload(pbm);
     }
     free(s);
     return r ? 1 : 0;
@@ -305,7 +320,10 @@ API FIBITMAP *_GDIMGPLUG_LoadFromHandle$16(int fif, vbio *io, void *handle, int 
 API int _GDIMGPLUG_SaveToHandle$20(int fif, FIBITMAP *dib, vbio *io, void *handle, int flags)
 {
     ioctx x = {*io, handle};
-    return FreeImage_SaveToHandle((FREE_IMAGE_FORMAT)fif, dib, &g_trio, &x, flags) ? 1 : 0;
+    FIBITMAP *pbm = pbm_copy(fif, dib);
+    int r = FreeImage_SaveToHandle((FREE_IMAGE_FORMAT)fif, pbm ? pbm : dib, &g_trio, &x, flags);
+    if (pbm) FreeImage_Unload(pbm);
+    return r ? 1 : 0;
 }
 
 /* ---------------------------------------------------------------- multi-page */

@@ -1,6 +1,8 @@
 /*
- * STAND-IN for the one flat GDI+ call the libraries make that libgdiplus (Mono's GDI+) lacks:
- * GdipCreateBitmapFromGdiDib, which makes a GDI+ bitmap from a packed DIB (a BITMAPINFO header,
+ * STAND-IN for the flat GDI+ calls the libraries make that libgdiplus (Mono's GDI+) lacks or
+ * narrows. GdipSetPropertyItem (at the end): libgdiplus keeps property items only on bitmaps read
+ * from a file or stream, Windows GDI+ on memory bitmaps too.
+ * GdipCreateBitmapFromGdiDib makes a GDI+ bitmap from a packed DIB (a BITMAPINFO header,
  * its colour table, and the bits) - the form scanners (TWAIN), the clipboard and GDI hand images
  * over in. It is built on libgdiplus's own calls: a bitmap of the DIB's size and pixel format,
  * the rows copied in (bottom-up DIBs flipped), the colour table set as palette, the resolution
@@ -15,7 +17,7 @@
 
 #define EXPORT __attribute__((visibility("default")))
 
-enum { Ok = 0, GenericError = 1, InvalidParameter = 2, OutOfMemory = 3, NotImplemented = 6 };
+enum { Ok = 0, GenericError = 1, InvalidParameter = 2, OutOfMemory = 3, NotImplemented = 6, PropertyNotSupported = 20 };
 enum {
     PixelFormat1bppIndexed = 0x00030101, PixelFormat4bppIndexed = 0x00030402, PixelFormat8bppIndexed = 0x00030803,
     PixelFormat16bppRGB555 = 0x00021005, PixelFormat24bppRGB = 0x00021808, PixelFormat32bppRGB = 0x00022009
@@ -113,4 +115,25 @@ EXPORT int GdipCreateBitmapFromGdiDib(const void *info, void *bits, void **bitma
     if (xppm > 0 && yppm > 0) setres(bmp, xppm * 0.0254f, yppm * 0.0254f);
     *bitmap = bmp;
     return Ok;
+}
+
+/* Property items on memory bitmaps (GdipCreateBitmapFromScan0), as Windows GDI+ keeps them: the
+ * images the libraries build from a codec plug-in's or a scanner's pixels carry their tags there.
+ * libgdiplus refuses by the image's source format (its GpImage starts with the image type and the
+ * source format); for a memory bitmap the item is set as for a BMP read from a file, and the
+ * format is put back. */
+enum { ImageTypeBitmap = 1, FormatBMP = 0, FormatMEMBMP = 9 };
+typedef int (*SetPropertyItem)(void *, const void *);
+EXPORT int GdipSetPropertyItem(void *image, const void *item)
+{
+    SetPropertyItem set = (SetPropertyItem)gdip("GdipSetPropertyItem");
+    if (!set) return NotImplemented;
+    int st = set(image, item);
+    int32_t *head = image;
+    if (st == PropertyNotSupported && head[0] == ImageTypeBitmap && head[1] == FormatMEMBMP) {
+        head[1] = FormatBMP;
+        st = set(image, item);
+        head[1] = FormatMEMBMP;
+    }
+    return st;
 }

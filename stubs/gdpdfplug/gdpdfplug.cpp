@@ -41,7 +41,10 @@ namespace {
 // ---- libgdiplus, loaded at run time (the instance Mono's System.Drawing already uses) ----
 typedef int GpStatus;
 struct GpRect { int X, Y, Width, Height; };
-struct GpBitmapData { unsigned Width, Height; int Stride; int PixelFormat; void *Scan0; uintptr_t Reserved; };
+// libgdiplus keeps the state of a lock in further fields after Reserved (palette, properties,
+// resolution, flags, lock origin...), which GdipBitmapLockBits writes and GdipBitmapUnlockBits
+// reads back: the structure handed in must have room for them.
+struct GpBitmapData { unsigned Width, Height; int Stride; int PixelFormat; void *Scan0; uintptr_t Reserved; unsigned char LibgdiplusState[128]; };
 const int PixelFormat24bppRGB = 0x21808;
 const int ImageLockModeWrite = 2;
 

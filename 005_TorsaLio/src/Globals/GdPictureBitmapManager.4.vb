@@ -51,7 +51,7 @@ Partial Module GdPictureBitmapManager
                             nOptions = nOptions Or modgdimgplug.GDIMGPLUG_JPEG_OPTION.JPEG_PROGRESSIVE
                         End If
 
-                        status = modgdimgplug.GDIMGPLUG_Save(modgdimgplug.GDIMGPLUG_FORMAT.FIF_JPEG, lDib, sFilename, nOptions)
+                        status = If(modgdimgplug.GDIMGPLUG_Save(modgdimgplug.GDIMGPLUG_FORMAT.FIF_JPEG, lDib, sFilename, nOptions), GdPictureStatus.OK, GdPictureStatus.GenericError)
                         ' The dib is unloaded whether or not the save succeeded.
                         modgdimgplug.GDIMGPLUG_Unload(lDib)
                     End If

@@ -323,7 +323,7 @@ Partial Module GdPictureBitmapManager
                     If eSt = TorreZoStatus.OK Then
                         ' nCompRate is passed through as the plugin save flags. The DIB is
                         ' unloaded after every save attempt.
-                        eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_J2K, nGdImgPlugDIB, sFilename, nCompRate)
+                        eSt = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_J2K, nGdImgPlugDIB, sFilename, nCompRate), TorreZoStatus.OK, TorreZoStatus.GenericError)
                         GDIMGPLUG_Unload(nGdImgPlugDIB)
                     End If
                 Else
@@ -354,7 +354,7 @@ Partial Module GdPictureBitmapManager
                     Dim nRGBFDIB As IntPtr = GDIMGPLUG_ConvertToRGBF(nGdImgPlugDIB)
                     GDIMGPLUG_Unload(nGdImgPlugDIB)
                     If nRGBFDIB <> Nothing Then
-                        eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_EXR, nRGBFDIB, sFilename, ComOpt)
+                        eSt = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_EXR, nRGBFDIB, sFilename, ComOpt), TorreZoStatus.OK, TorreZoStatus.GenericError)
                         GDIMGPLUG_Unload(nRGBFDIB)
                     Else
                         eSt = TorreZoStatus.OutOfMemory
@@ -381,7 +381,7 @@ Partial Module GdPictureBitmapManager
                 Dim nGdImgPlugDIB As IntPtr
                 eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                 If eSt = TorreZoStatus.OK Then
-                    eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_ICO, nGdImgPlugDIB, sFilename, 0)
+                    eSt = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_ICO, nGdImgPlugDIB, sFilename, 0), TorreZoStatus.OK, TorreZoStatus.GenericError)
                     GDIMGPLUG_Unload(nGdImgPlugDIB)
                 End If
             Else
@@ -406,7 +406,7 @@ Partial Module GdPictureBitmapManager
                     Dim nGdImgPlugDIB As IntPtr
                     eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                     If eSt = TorreZoStatus.OK Then
-                        eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_PBM, nGdImgPlugDIB, sFilename, 0)
+                        eSt = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_PBM, nGdImgPlugDIB, sFilename, 0), TorreZoStatus.OK, TorreZoStatus.GenericError)
                         GDIMGPLUG_Unload(nGdImgPlugDIB)
                     End If
                 Else
@@ -434,7 +434,7 @@ Partial Module GdPictureBitmapManager
                     Dim nGdImgPlugDIB As IntPtr
                     eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                     If eSt = TorreZoStatus.OK Then
-                        eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_JBIG, nGdImgPlugDIB, sFilename, 0)
+                        eSt = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_JBIG, nGdImgPlugDIB, sFilename, 0), TorreZoStatus.OK, TorreZoStatus.GenericError)
                         GDIMGPLUG_Unload(nGdImgPlugDIB)
                     End If
                 Else
@@ -462,7 +462,7 @@ Partial Module GdPictureBitmapManager
                     Dim nGdImgPlugDIB As IntPtr
                     eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                     If eSt = TorreZoStatus.OK Then
-                        eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_JP2, nGdImgPlugDIB, sFilename, nCompRate)
+                        eSt = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_JP2, nGdImgPlugDIB, sFilename, nCompRate), TorreZoStatus.OK, TorreZoStatus.GenericError)
                         GDIMGPLUG_Unload(nGdImgPlugDIB)
                     End If
                 Else
@@ -489,7 +489,7 @@ Partial Module GdPictureBitmapManager
                 Dim nGdImgPlugDIB As IntPtr
                 eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                 If eSt = TorreZoStatus.OK Then
-                    eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_TARGA, nGdImgPlugDIB, sFilename, 0)
+                    eSt = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_TARGA, nGdImgPlugDIB, sFilename, 0), TorreZoStatus.OK, TorreZoStatus.GenericError)
                     GDIMGPLUG_Unload(nGdImgPlugDIB)
                 End If
             Else
@@ -567,7 +567,7 @@ Partial Module GdPictureBitmapManager
                     lCMYKFlag = 0
                 End If
                 If eSt = TorreZoStatus.OK Then
-                    eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_TIFF, nGdImgPlugDIB, sFilename, ToGdimgplugTiffCompression(compression) Or lCMYKFlag)
+                    eSt = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_TIFF, nGdImgPlugDIB, sFilename, ToGdimgplugTiffCompression(compression) Or lCMYKFlag), TorreZoStatus.OK, TorreZoStatus.GenericError)
                 End If
                 GDIMGPLUG_Unload(nGdImgPlugDIB)
             End If
@@ -630,7 +630,7 @@ Partial Module GdPictureBitmapManager
                 Dim nGdImgPlugDIB As IntPtr
                 eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                 If eSt = TorreZoStatus.OK Then
-                    eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_WBMP, nGdImgPlugDIB, sFilename, 0)
+                    eSt = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_WBMP, nGdImgPlugDIB, sFilename, 0), TorreZoStatus.OK, TorreZoStatus.GenericError)
                     GDIMGPLUG_Unload(nGdImgPlugDIB)
                 Else
                     eSt = TorreZoStatus.InvalidParameter
@@ -655,7 +655,7 @@ Partial Module GdPictureBitmapManager
                 Dim nGdImgPlugDIB As IntPtr
                 eSt = GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False)
                 If eSt = TorreZoStatus.OK Then
-                    eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_XPM, nGdImgPlugDIB, sFilename, 0)
+                    eSt = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_XPM, nGdImgPlugDIB, sFilename, 0), TorreZoStatus.OK, TorreZoStatus.GenericError)
                     GDIMGPLUG_Unload(nGdImgPlugDIB)
                 Else
                     eSt = TorreZoStatus.InvalidParameter
@@ -701,7 +701,7 @@ Partial Module GdPictureBitmapManager
                 WriteImagePropertiesTags(ImageID)
                 Dim nGdImgPlugDIB As IntPtr
                 If GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False) = TorreZoStatus.OK Then
-                    eSt = GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_JPEG, nGdImgPlugDIB, sFilename, nQuality)
+                    eSt = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_JPEG, nGdImgPlugDIB, sFilename, nQuality), TorreZoStatus.OK, TorreZoStatus.GenericError)
                     If eSt = TorreZoStatus.OK Then bUseGdipToSave = False
                     GDIMGPLUG_Unload(nGdImgPlugDIB)
                 End If

@@ -296,7 +296,7 @@ Namespace Internal.PDF
             Dim page = CurrentPage()
             Dim r = d.Elements.GetRectangle("/Rect")
             Left = Math.Min(ToUserX(r.X1, page), ToUserX(r.X2, page))
-            Top = If(OriginTop(), ToUserY(r.Y2, page), ToUserY(r.Y2, page))
+            Top = ToUserY(r.Y2, page)
             Width = CSng(r.Width / UnitFactor())
             Height = CSng(r.Height / UnitFactor())
             Return True

@@ -313,18 +313,97 @@ Namespace Internal.PDF
             Return GdPictureStatus.OK
         End Function
 
-        ''' <summary>Paints every field's appearance into its page and removes the form.</summary>
+        ''' <summary>
+        ''' Paints every form field into its page and removes the form: a widget's appearance stream
+        ''' (the state in /AS for buttons) is drawn as a form XObject in its rectangle; a field with
+        ''' no appearance has its value written with the font and size of its default appearance.
+        ''' </summary>
         Friend Function FlattenFormFields() As GdPictureStatus
             If m_Doc Is Nothing Then Return GdPictureStatus.GenericError
             EndDraw()
-            Try
-                m_Doc.Flatten()
-            Catch ex As Exception
-                Return GdPictureStatus.GenericError
-            End Try
+            Dim keepPage As Integer = m_CurPage
+            Dim counter As Integer = 0
+            For Each f In Fields()
+                Dim value As String = ItemText(Inherited(f, "/V"))
+                Dim fontName As String = "Helvetica", size As Single = 10
+                DefaultAppearance(f, fontName, size)
+                If size <= 0 Then size = 10
+                For Each w In Widgets(f)
+                    Dim p As Integer = WidgetPage(w)
+                    If p = 0 Then Continue For
+                    Dim page = m_Doc.Pages(p - 1)
+                    Dim r = w.Elements.GetRectangle("/Rect")
+                    Dim ap = TryCast(Deref(w.Elements("/AP")), PdfDictionary)
+                    Dim normal As PdfItem = If(ap IsNot Nothing, Deref(ap.Elements("/N")), Nothing)
+                    Dim stream = TryCast(normal, PdfDictionary)
+                    If stream IsNot Nothing AndAlso stream.Stream Is Nothing Then
+                        ' A dictionary of states: the one named by /AS.
+                        Dim st As String = w.Elements.GetName("/AS")
+                        stream = If(st <> "" AndAlso stream.Elements.ContainsKey(st), TryCast(Deref(stream.Elements(st)), PdfDictionary), Nothing)
+                    End If
+                    If stream IsNot Nothing AndAlso stream.Stream IsNot Nothing Then
+                        counter += 1
+                        DrawAppearance(page, stream, r, "/Fl" & counter.ToString())
+                    ElseIf value <> "" AndAlso ItemText(Inherited(f, "/FT")) <> "Btn" Then
+                        m_CurPage = p
+                        Dim g = Gfx()
+                        Dim font As New XFont(PdfFontResolver.Instance.MapFamily(FontFamilyOf(fontName)), size, XFontStyleEx.Regular, New XPdfFontOptions(PdfFontEncoding.Unicode))
+                        Dim mb = page.MediaBox
+                        g.DrawString(value, font, XBrushes.Black, New XRect(r.X1 - mb.X1 + 2, mb.Y2 - r.Y2, Math.Max(0, r.Width - 4), r.Height), XStringFormats.CenterLeft)
+                        EndDraw()
+                    End If
+                Next
+            Next
+            ' The widgets leave the pages and the form leaves the catalog.
+            For i As Integer = 0 To m_Doc.PageCount - 1
+                Dim arr = TryCast(Deref(m_Doc.Pages(i).Elements("/Annots")), PdfArray)
+                If arr Is Nothing Then Continue For
+                For j As Integer = arr.Elements.Count - 1 To 0 Step -1
+                    Dim a = TryCast(Deref(arr.Elements(j)), PdfDictionary)
+                    If a IsNot Nothing AndAlso a.Elements.GetName("/Subtype") = "/Widget" Then arr.Elements.RemoveAt(j)
+                Next
+            Next
+            Catalog().Elements.Remove("/AcroForm")
+            m_CurPage = keepPage
             Touch()
             Return GdPictureStatus.OK
         End Function
+
+        ''' <summary>A standard font name of a form (Helv, TiRo, Cour...) as a family to resolve.</summary>
+        Private Shared Function FontFamilyOf(ByVal name As String) As String
+            Dim n As String = If(name, "").ToLowerInvariant()
+            If n.StartsWith("ti") Then Return "Times"
+            If n.StartsWith("co") Then Return "Courier"
+            Return "Helvetica"
+        End Function
+
+        ''' <summary>Draws an appearance stream in a rectangle of the page, as a form XObject.</summary>
+        Private Sub DrawAppearance(ByVal page As PdfPage, ByVal stream As PdfDictionary, ByVal rect As PdfRectangle, ByVal name As String)
+            stream.Elements.SetName("/Type", "/XObject")
+            stream.Elements.SetName("/Subtype", "/Form")
+            Dim bbox = stream.Elements.GetRectangle("/BBox")
+            If bbox Is Nothing OrElse bbox.IsZero Then
+                bbox = New PdfRectangle(New XPoint(0, 0), New XPoint(rect.Width, rect.Height))
+                stream.Elements.SetRectangle("/BBox", bbox)
+            End If
+            If stream.Reference Is Nothing Then m_Doc.Internals.AddObject(stream)
+            Dim res = page.Elements.GetDictionary("/Resources")
+            If res Is Nothing Then
+                res = New PdfDictionary(m_Doc)
+                page.Elements.SetValue("/Resources", res)
+            End If
+            Dim xobj = res.Elements.GetDictionary("/XObject")
+            If xobj Is Nothing Then
+                xobj = New PdfDictionary(m_Doc)
+                res.Elements.SetValue("/XObject", xobj)
+            End If
+            xobj.Elements.SetReference(name, stream)
+            Dim sx As Double = If(bbox.Width > 0, rect.Width / bbox.Width, 1)
+            Dim sy As Double = If(bbox.Height > 0, rect.Height / bbox.Height, 1)
+            Dim ops As String = String.Format(Globalization.CultureInfo.InvariantCulture, "q {0:0.#####} 0 0 {1:0.#####} {2:0.###} {3:0.###} cm {4} Do Q" & vbLf,
+                                              sx, sy, rect.X1 - bbox.X1 * sx, rect.Y1 - bbox.Y1 * sy, name)
+            page.Contents.AppendContent().CreateStream(System.Text.Encoding.ASCII.GetBytes(ops))
+        End Sub
 
 #End Region
 

@@ -470,7 +470,7 @@ Namespace Internal.PDF
 
         ''' <summary>
         ''' The decoded pixels of the Index-th image of the page: grey images as 8-bit indexed
-        ''' with a grey palette (ARGB bytes), colour ones as 24-bit or 32-bit BGR rows.
+        ''' with a grey palette (ARGB bytes), colour ones as 32-bit BGRx or BGRA rows.
         ''' </summary>
         Friend Function GetImage(ByVal Index As Integer, ByRef PixelFormat As Imaging.PixelFormat, ByRef Bits() As Byte, ByRef Width As Integer, ByRef Height As Integer, ByRef Stride As Integer, ByRef ColorCount As Integer, ByRef Palette() As Byte) As GdPictureStatus
             Dim result = WithImageObject(Of Object())(Index, Function(pg As IntPtr, o As IntPtr) As Object()
@@ -499,7 +499,19 @@ Namespace Internal.PDF
                     For i As Integer = 0 To 255
                         Palette(i * 4) = 255 : Palette(i * 4 + 1) = CByte(i) : Palette(i * 4 + 2) = CByte(i) : Palette(i * 4 + 3) = CByte(i)
                     Next
-                Case 2 : PixelFormat = Imaging.PixelFormat.Format24bppRgb
+                Case 2
+                    ' BGR rows are widened to BGRx: libgdiplus keeps 24-bit images four bytes a
+                    ' pixel, so a 32-bit image takes these rows as they are.
+                    Dim wide(Width * 4 * Height - 1) As Byte
+                    For y As Integer = 0 To Height - 1
+                        For x As Integer = 0 To Width - 1
+                            Dim src As Integer = y * Stride + x * 3, dst As Integer = (y * Width + x) * 4
+                            wide(dst) = Bits(src) : wide(dst + 1) = Bits(src + 1) : wide(dst + 2) = Bits(src + 2) : wide(dst + 3) = 255
+                        Next
+                    Next
+                    Bits = wide
+                    Stride = Width * 4
+                    PixelFormat = Imaging.PixelFormat.Format32bppRgb
                 Case 3 : PixelFormat = Imaging.PixelFormat.Format32bppRgb
                 Case Else : PixelFormat = Imaging.PixelFormat.Format32bppArgb
             End Select

@@ -115,7 +115,7 @@ Namespace Internal.PDF
         Private Function Unlock(ByVal data As Byte(), ByVal password As String) As GdPictureStatus
             Dim clean As Byte() = data
             Using pd As New PdfiumDocument(data, password)
-                If Not pd.IsOpen Then Return If(pd.LastError = PdfiumNative.FPDF_ERR_PASSWORD, GdPictureStatus.GenericError, GdPictureStatus.GenericError)
+                If Not pd.IsOpen Then Return If(pd.LastError = PdfiumNative.FPDF_ERR_PASSWORD, GdPictureStatus.PdfBadPassword, GdPictureStatus.PdfCanNotOpenFile)
                 Dim revision As Integer
                 SyncLock PdfiumNative.SyncRoot
                     revision = PdfiumNative.FPDF_GetSecurityHandlerRevision(pd.Handle)

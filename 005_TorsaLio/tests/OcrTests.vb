@@ -1,0 +1,137 @@
+Option Strict Off
+Option Explicit On
+
+Imports GdPictureStatus = TorreZo.GdPictureStatus
+Imports TorsaLio.Tesseract3
+
+''' <summary>
+''' OCR of a page the test draws, through the OCR class that the public OCR calls hand on to
+''' after the OCR plug-in licence check (which shows a message box and refuses with no key).
+''' The English dictionary is Debian's tesseract-ocr-eng; the path is handed over with forward
+''' slashes, which the class turns into backslashes (MONO_IOMAP=all maps them back).
+''' </summary>
+Public Class OcrTests
+    Implements IDisposable
+
+    Private ReadOnly m_Images As New List(Of Integer)
+    Private ReadOnly m_Ocr As New cTesseractOCR()
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each id As Integer In m_Images
+            GdPictureBitmapManager.DisposeImage(id)
+        Next
+        m_Ocr.Dispose()
+    End Sub
+
+    Private Shared Function DictionaryPath() As String
+        For Each d As String In Directory.GetDirectories("/usr/share/tesseract-ocr")
+            If File.Exists(Path.Combine(d, "tessdata", "eng.traineddata")) Then Return Path.Combine(d, "tessdata")
+        Next
+        Return "/usr/share/tesseract-ocr/tessdata"
+    End Function
+
+    ''' <summary>A white 300 dpi page with two lines of black text, the first at (40, 30).</summary>
+    Private Function TextPage() As Integer
+        Using page As New Bitmap(900, 260, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            page.SetResolution(300, 300)
+            Using g As Graphics = Graphics.FromImage(page), f As New Font(FontFamily.GenericSansSerif, 48, FontStyle.Regular, GraphicsUnit.Pixel)
+                g.Clear(Color.White)
+                g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
+                g.DrawString("QUICK BROWN FOX", f, Brushes.Black, 40, 30)
+                g.DrawString("jumps over 42 dogs", f, Brushes.Black, 40, 140)
+            End Using
+            Dim id As Integer
+            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, page, False))
+            m_Images.Add(id)
+            Return id
+        End Using
+    End Function
+
+    ''' <summary>What OCRTesseractDoOCR does after its licence check: recognise, read the characters back.</summary>
+    Private Function Recognise(ByVal id As Integer, ByRef chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR, ByRef count As Integer) As GdPictureStatus
+        Dim w, h As Integer
+        GdPictureBitmapManager.GetWidth(id, w)
+        GdPictureBitmapManager.GetHeight(id, h)
+        Dim pChars As IntPtr
+        Dim st As GdPictureStatus = m_Ocr.TesseractOCR(id, 0, 0, w, h, "eng", DictionaryPath(), "", pChars, count, 1, 0)
+        If st = GdPictureStatus.OK AndAlso count > 0 Then
+            m_Ocr.DerefTesseractChars(pChars, count, chars, New GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR_FILTERS(), w)
+        End If
+        Return st
+    End Function
+
+    <Fact>
+    Public Sub OCR_ReadsTheTextOfADrawnPageWithItsPlace()
+        Dim id As Integer = TextPage()
+        Dim chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR = Nothing
+        Dim count As Integer
+        Assert.Equal(GdPictureStatus.OK, Recognise(id, chars, count))
+        Dim text As String = m_Ocr.GetFormatedText(chars, count)
+        Dim lines() As String = text.Split(New String() {vbNewLine}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, lines.Length)
+        Assert.Equal("QUICK BROWN FOX", lines(0).Trim())
+        Assert.Equal("jumps over 42 dogs", lines(1).Trim())
+        ' The first character, Q, starts where the text was drawn.
+        Assert.Equal(AscW("Q"c), chars(0).char_code)
+        Assert.InRange(CInt(chars(0).Left), 38, 52)
+        Assert.InRange(CInt(chars(0).Top), 30, 50)
+        Assert.True(chars(0).confidence > 50)
+        Assert.True(m_Ocr.TesseractOCRMeanTextConf() > 50)
+    End Sub
+
+    <Fact>
+    Public Sub OCR_OfABlankPageGivesNoText()
+        Dim id As Integer
+        Using page As New Bitmap(300, 200, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(page)
+                g.Clear(Color.White)
+            End Using
+            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, page, False))
+            m_Images.Add(id)
+        End Using
+        Dim chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR = Nothing
+        Dim count As Integer
+        Assert.Equal(GdPictureStatus.OK, Recognise(id, chars, count))
+        Assert.Equal(0, count)
+    End Sub
+
+    <Fact>
+    Public Sub OCR_WithAMissingDictionary_IsRefused()
+        Dim id As Integer = TextPage()
+        Dim pChars As IntPtr, count As Integer
+        Assert.Equal(GdPictureStatus.OCRDictionaryNotFound, m_Ocr.TesseractOCR(id, 0, 0, 900, 260, "xx_none", DictionaryPath(), "", pChars, count, 1, 0))
+    End Sub
+
+    <Fact>
+    Public Sub OCR_MakesASearchablePdfOfThePage()
+        ' What SaveAsPDFOCR does after its licence checks: the page image, then the recognised
+        ' words as invisible text over it.
+        Dim id As Integer = TextPage()
+        Dim pdfFile As String = Path.Combine(Path.GetTempPath(), "ocr_" & Guid.NewGuid().ToString("N") & ".pdf")
+        Try
+            Dim ocrPdf As GdPictureTesseract3Invokes.TesseractPdfOCR
+            ocrPdf.PDF = New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.OK, ocrPdf.PDF.NewPDF_Internal(False, False))
+            Assert.NotEqual("", ocrPdf.PDF.AddImageFromGdPictureImage(id, False, True))
+            Dim chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR = Nothing
+            Dim count As Integer
+            Assert.Equal(GdPictureStatus.OK, Recognise(id, chars, count))
+            Dim pageText As String = m_Ocr.DrawPDFOCR(chars, count, ocrPdf, 300, 300)
+            Assert.Equal("QUICK BROWN FOX jumps over 42 dogs", String.Join(" ", pageText.Split(New Char() {" "c, ChrW(13), ChrW(10)}, StringSplitOptions.RemoveEmptyEntries)))
+            Assert.Equal(GdPictureStatus.OK, ocrPdf.PDF.SaveToFile_Internal(pdfFile, PdfEncryption.PdfEncryptionNone, "", "", True, True, True, True, True, True, True, True, False, False))
+            ocrPdf.PDF.CloseDocument()
+            Using pdf As New GdPicturePDF()
+                Assert.Equal(GdPictureStatus.OK, pdf.LoadFromFile_internal(pdfFile, False))
+                Assert.Equal(1, pdf.GetPageCount())
+                ' 900 x 260 pixels at 300 dpi is 216 x 62.4 points.
+                Assert.Equal(216.0, pdf.GetPageWidth(), 0)
+                Dim found As String = pdf.GetPageText()
+                Assert.Contains("QUICK", found)
+                Assert.Contains("dogs", found)
+            End Using
+        Finally
+            If File.Exists(pdfFile) Then File.Delete(pdfFile)
+        End Try
+    End Sub
+
+End Class
