@@ -90,7 +90,7 @@ Module modgdimgplug
     Public Declare Function GDIMGPLUG_SetTagLength Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetTagLength@8" (ByVal Tag As Integer, ByVal TagLength As Integer) As Integer
     Public Declare Function GDIMGPLUG_SetTagType Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetTagType@8" (ByVal Tag As Integer, ByVal TagType As Integer) As Integer
     Public Declare Function GDIMGPLUG_SetTagKey Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetTagKey@8" (ByVal Tag As Integer, ByVal Key As String) As Integer
-    Public Declare Function GDIMGPLUG_SetTagValue Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetTagValue@8" (ByVal Tag As Integer, ByVal lpVoidPtr As Integer) As Integer
+    Public Declare Function GDIMGPLUG_SetTagValue Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetTagValue@8" (ByVal Tag As Integer, ByVal lpVoidPtr As IntPtr) As Integer
     Public Declare Function GDIMGPLUG_SetMetadata Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetMetadata@16" (ByVal Model As Integer, ByVal dib As IntPtr, ByVal Key As String, ByVal Tag As Integer) As Integer
     Public Declare Sub GDIMGPLUG_DeleteTag Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_DeleteTag@4" (ByVal Tag As Integer)
     Public Declare Function GDIMGPLUG_GetTagKey Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetTagKey@4" (ByVal Tag As Integer) As Integer

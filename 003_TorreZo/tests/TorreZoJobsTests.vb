@@ -86,12 +86,13 @@ Public Class TorreZoJobsTests
         Dim oImaging As New TorreZoImaging
         oImaging.PrintSetShowPrintingProgress(False)
         Assert.True(oImaging.PrintSetActivePrinter(PrinterQueue))
-        oImaging.PrintSetUserPaperSize(3, 2)
+        oImaging.PrintSetUserPaperSize(3.1, 2.1)
         oImaging.PrintFit(nImage)
         Assert.Equal(TorreZoStatus.OK, oImaging.PrintGetStat())
-        Dim sPdf As String = PrintedJob(216, 144)
+        Dim sPdf As String = PrintedJob(223, 151)
         Assert.Equal(1, PageCount(sPdf))
-        Assert.Contains("/Subtype/Image", sPdf)
+        ' The page carries a colour image (the queue writes it inline).
+        Assert.Contains("/ImageC", sPdf)
         modMain.DisposeImage(nImage)
     End Sub
 
@@ -119,12 +120,12 @@ Public Class TorreZoJobsTests
             Dim nDocument As Integer = CInt(GetType(GdViewer).GetMethod("GetNativePdfOrImage", nFlags).Invoke(oViewer, Nothing))
             oPrinter.HidePrintProgress = True
             Assert.True(oPrinter.SelectPrinter(PrinterQueue))
-            oPrinter.SetUserPaperSize(4, 2)
+            oPrinter.SetUserPaperSize(4.1, 2.1)
             oPrinter.PrintImage(nDocument, True)
             Assert.Equal(TorreZoStatus.OK, oPrinter.GetPrinterStat())
             oViewer.CloseDocument()
         End Using
-        Assert.Equal(1, PageCount(PrintedJob(288, 144)))
+        Assert.Equal(1, PageCount(PrintedJob(295, 151)))
         ' The page number of BeforePrintPage is taken before the page counter moves on.
         Assert.Equal({"before 0/1", "after 1/0"}, arEvents)
     End Sub

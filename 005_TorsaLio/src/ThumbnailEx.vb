@@ -654,12 +654,18 @@ Public Class ThumbnailEx
             m_ListViewEx.removeBitmapAt(ItemIdx, False)
 
 
+            ' The list's sorter keeps items in list order. Mono re-sorts on Insert by the indexes
+            ' the items had before the move (refreshed only outside BeginUpdate), which would put
+            ' the item back, so the sorter is set again once the update has ended.
+            Dim sorter As IComparer = m_ListViewEx.ListViewItemSorter
+            m_ListViewEx.ListViewItemSorter = Nothing
             m_ListViewEx.Items.Insert(DstIdx, ItemRef)
             m_ListViewEx.insertBitmapAt(DstIdx, b)
 
             If FromUser Then
                 m_ListViewEx.EndUpdate()
             End If
+            m_ListViewEx.ListViewItemSorter = sorter
 
             Dim Gp As ExtraItemProperties
             Gp = m_ExtraItemsProperties(ItemIdx)

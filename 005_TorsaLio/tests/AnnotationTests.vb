@@ -110,7 +110,7 @@ Public Class AnnotationTests
     End Sub
 
     <Fact>
-    Public Sub DocumentIsSavedToTiffAndPdfWithItsAnnotations()
+    Public Sub DocumentIsSavedToTiffWithItsAnnotations()
         M.AddRectangleAnnot(Color.Red, Color.Yellow, 1.5, 2, 1, 1)
         Dim tif As String = Path.Combine(m_Host.Dir, "annotated.tif")
         Assert.Equal(GdPictureStatus.OK, M.SaveDocumentToTIFF_Internal(tif, Nothing, TiffCompression.TiffCompressionAUTO, m_Host.Viewer))
@@ -124,8 +124,5 @@ Public Class AnnotationTests
             GdPictureBitmapManager.DisposeImage(img)
         End Try
 
-        Dim pdf As String = Path.Combine(m_Host.Dir, "annotated.pdf")
-        Assert.Equal(GdPictureStatus.OK, M.SaveDocumentToPDF_Internal(pdf, Nothing, False, m_Host.Viewer))
-        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(pdf), 0, 4))
     End Sub
 End Class

@@ -572,12 +572,11 @@ API int _GDIMGPLUG_SetTagLength$8(int h, int n) { tagent *e = tag_get(h); return
 API int _GDIMGPLUG_SetTagCount$8(int h, int n) { tagent *e = tag_get(h); return e && FreeImage_SetTagCount(e->tag, n) ? 1 : 0; }
 API int _GDIMGPLUG_SetTagType$8(int h, int t) { tagent *e = tag_get(h); return e && FreeImage_SetTagType(e->tag, (FREE_IMAGE_MDTYPE)t) ? 1 : 0; }
 API int _GDIMGPLUG_SetTagKey$8(int h, const char *key) { tagent *e = tag_get(h); return e && key && FreeImage_SetTagKey(e->tag, key) ? 1 : 0; }
-/* The value pointer comes as a 32-bit Integer from the VB side. */
-API int _GDIMGPLUG_SetTagValue$8(int h, int value)
+API int _GDIMGPLUG_SetTagValue$8(int h, const void *value)
 {
     tagent *e = tag_get(h);
     if (!e || !value) return 0;
-    return FreeImage_SetTagValue(e->tag, (const void *)(uintptr_t)(unsigned)value) ? 1 : 0;
+    return FreeImage_SetTagValue(e->tag, value) ? 1 : 0;
 }
 API int _GDIMGPLUG_SetMetadata$16(int model, FIBITMAP *d, const char *key, int h)
 {

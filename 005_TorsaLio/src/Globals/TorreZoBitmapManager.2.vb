@@ -506,7 +506,9 @@ Partial Module GdPictureBitmapManager
         If IsValidGdPictureImage(ImageID) Then
             ' GDI+ writes the TIFF only for non-CMYK output with a compression it supports.
             ' Everything else goes to the plugin. An invalid image returns GenericError.
-            If CMYKMode = False AndAlso HasGdipTiffCompressionSupport(compression) Then
+            ' libgdiplus writes no tags into a TIFF, so there an image that carries tags goes to
+            ' the plugin as well.
+            If CMYKMode = False AndAlso HasGdipTiffCompressionSupport(compression) AndAlso Not (GdiplusScan0Shadow.IsLibgdiplus AndAlso PropertyCount(ImageID) > 0) Then
                 eSt = GdiplusGlobals.SaveAsTIFF(ImageID, FilePath, ToGdipTiffCompression(compression))
             Else
                 eSt = SaveAsTiffGdImgPlug(ImageID, FilePath, compression, JpegQuality, CMYKMode)
@@ -522,7 +524,7 @@ Partial Module GdPictureBitmapManager
         If IsValidGdPictureImage(ImageID) Then
             ' Same choice between GDI+ and the plugin as the file overload, writing to Stream
             ' instead.
-            If CMYKMode = False AndAlso HasGdipTiffCompressionSupport(compression) Then
+            If CMYKMode = False AndAlso HasGdipTiffCompressionSupport(compression) AndAlso Not (GdiplusScan0Shadow.IsLibgdiplus AndAlso PropertyCount(ImageID) > 0) Then
                 eSt = GdiplusGlobals.SaveAsTIFF(ImageID, Stream, ToGdipTiffCompression(compression))
             Else
                 eSt = SaveAsTiffGdImgPlug(ImageID, Stream, compression, JpegQuality, CMYKMode)
