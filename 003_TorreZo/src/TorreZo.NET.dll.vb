@@ -69,7 +69,7 @@ Module modgdimgplug
     ''' <summary>
     ''' Declared without Unicode, so the file name is passed as an ANSI string.
     ''' </summary>
-    Public Declare Function GDIMGPLUG_OpenMultiBitmap Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_OpenMultiBitmap@24" (ByVal fif As Integer, ByVal FileName As String, ByVal create_new As Integer, ByVal read_only As Integer, Optional ByVal keep_cache_in_memory As Integer = 0, Optional ByVal flags As Integer = 0) As IntPtr
+    Public Declare Function GDIMGPLUG_OpenMultiBitmap Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_OpenMultiBitmap@24" (ByVal fif As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal FileName As String, ByVal create_new As Integer, ByVal read_only As Integer, Optional ByVal keep_cache_in_memory As Integer = 0, Optional ByVal flags As Integer = 0) As IntPtr
     ''' <summary>
     ''' Takes a handle from GDIMGPLUG_OpenFileU instead of a name. That handle must stay open for as
     ''' long as the multi-page bitmap is in use.
@@ -89,16 +89,16 @@ Module modgdimgplug
     Public Declare Function GDIMGPLUG_SetTagID Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetTagID@8" (ByVal Tag As Integer, ByVal TagID As Integer) As Integer
     Public Declare Function GDIMGPLUG_SetTagLength Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetTagLength@8" (ByVal Tag As Integer, ByVal TagLength As Integer) As Integer
     Public Declare Function GDIMGPLUG_SetTagType Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetTagType@8" (ByVal Tag As Integer, ByVal TagType As Integer) As Integer
-    Public Declare Function GDIMGPLUG_SetTagKey Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetTagKey@8" (ByVal Tag As Integer, ByVal Key As String) As Integer
+    Public Declare Function GDIMGPLUG_SetTagKey Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetTagKey@8" (ByVal Tag As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal Key As String) As Integer
     Public Declare Function GDIMGPLUG_SetTagValue Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetTagValue@8" (ByVal Tag As Integer, ByVal lpVoidPtr As IntPtr) As Integer
-    Public Declare Function GDIMGPLUG_SetMetadata Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetMetadata@16" (ByVal Model As Integer, ByVal dib As IntPtr, ByVal Key As String, ByVal Tag As Integer) As Integer
+    Public Declare Function GDIMGPLUG_SetMetadata Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetMetadata@16" (ByVal Model As Integer, ByVal dib As IntPtr, <MarshalAs(UnmanagedType.LPStr)> ByVal Key As String, ByVal Tag As Integer) As Integer
     Public Declare Sub GDIMGPLUG_DeleteTag Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_DeleteTag@4" (ByVal Tag As Integer)
     Public Declare Function GDIMGPLUG_GetTagKey Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetTagKey@4" (ByVal Tag As Integer) As Integer
     Public Declare Function GDIMGPLUG_SetTagCount Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetTagCount@8" (ByVal Tag As Integer, ByVal TagCount As Integer) As Integer
 
     Public Declare Function GDIMGPLUG_GetICCProfile Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_GetICCProfile@4" (ByVal dib As IntPtr) As Integer
     Public Declare Sub GDIMGPLUG_DestroyICCProfile Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_DestroyICCProfile@4" (ByVal dib As IntPtr)
-    Public Declare Function GDIMGPLUG_CreateICCProfileFromFile Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_CreateICCProfileFromFile@8" (ByVal dib As IntPtr, ByVal sFilePath As String) As Integer
+    Public Declare Function GDIMGPLUG_CreateICCProfileFromFile Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_CreateICCProfileFromFile@8" (ByVal dib As IntPtr, <MarshalAs(UnmanagedType.LPStr)> ByVal sFilePath As String) As Integer
 
     Public Declare Function GDIMGPLUG_Invert Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_Invert@4" (ByVal dib As IntPtr) As Integer
 

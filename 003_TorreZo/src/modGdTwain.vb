@@ -32,7 +32,7 @@ Friend Module modGdTwain
 
 #Region "GdTwain Function"
 
-    Public Declare Sub GDTWAIN_RegisterApp Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal nMajorNum As Integer, ByVal nMinorNum As Integer, ByVal nLanguage As Integer, ByVal nCountry As Integer, ByVal sVersion As String, ByVal sCompanyName As String, ByVal sFamilyName As String, ByVal sProductName As String)
+    Public Declare Sub GDTWAIN_RegisterApp Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal nMajorNum As Integer, ByVal nMinorNum As Integer, ByVal nLanguage As Integer, ByVal nCountry As Integer, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal sVersion As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal sCompanyName As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal sFamilyName As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal sProductName As String)
     Public Declare Sub GDTWAIN_SetHideUI Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal bHide As Integer)
     Public Declare Sub GDTWAIN_SetModalUI Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal bHide As Integer)
     Public Declare Function GDTWAIN_IsAvailable Lib "GdPicture.NET.twain.gdtwain.dll" () As Integer
@@ -73,9 +73,9 @@ Friend Module modGdTwain
     ''' Declare Unicode sends the path as UTF-16. A Declare with no charset keyword, such as
     ''' GDTWAIN_OpenSource2 or GDTWAIN_StartLog, sends its strings as ANSI.
     ''' </summary>
-    Public Declare Unicode Function GDTWAIN_GetCustomDSDataToFile Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal FileDest As String) As Integer
-    Public Declare Unicode Function GDTWAIN_SetCustomDSDataFromFile Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal FileSrc As String) As Integer
-    Public Declare Function GDTWAIN_OpenSource2 Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal HANDLE As IntPtr, ByVal sSourceName As String) As Integer
+    Public Declare Unicode Function GDTWAIN_GetCustomDSDataToFile Lib "GdPicture.NET.twain.gdtwain.dll" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal FileDest As String) As Integer
+    Public Declare Unicode Function GDTWAIN_SetCustomDSDataFromFile Lib "GdPicture.NET.twain.gdtwain.dll" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal FileSrc As String) As Integer
+    Public Declare Function GDTWAIN_OpenSource2 Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal HANDLE As IntPtr, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal sSourceName As String) As Integer
 
     Public Declare Function GDTWAIN_SetCurrentResolution Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal nRes As Double) As Integer
     Public Declare Function GDTWAIN_GetCurrentResolution Lib "GdPicture.NET.twain.gdtwain.dll" () As Double
@@ -139,7 +139,7 @@ Friend Module modGdTwain
     Public Declare Function GDTWAIN_ResetImageLayout Lib "GdPicture.NET.twain.gdtwain.dll" () As Integer
     Public Declare Function GDTWAIN_GetCapItemType Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal nCap As Integer) As Integer
     Public Declare Function GDTWAIN_SetCapOneValue Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal Cap As Integer, ByVal ItemType As Integer, ByVal ItemVal As Integer) As Integer
-    Public Declare Function GDTWAIN_SetCapOneValueS Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal Cap As Integer, ByVal ItemType As Integer, ByVal ItemVal As String) As Integer
+    Public Declare Function GDTWAIN_SetCapOneValueS Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal Cap As Integer, ByVal ItemType As Integer, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal ItemVal As String) As Integer
     Public Declare Function GDTWAIN_Reset Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal Cap As Integer) As Integer
     ''' <summary>
     ''' TWAIN FIX32 is a 16.16 fixed-point value with a signed whole part and an unsigned fraction
@@ -148,7 +148,7 @@ Friend Module modGdTwain
     Public Declare Function GDTWAIN_ToFix32 Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal d As Double) As Integer
     Public Declare Function GDTWAIN_UserClosedSource Lib "GdPicture.NET.twain.gdtwain.dll" () As Integer
     Public Declare Function GDTWAIN_XferFail Lib "GdPicture.NET.twain.gdtwain.dll" () As Integer
-    Public Declare Function GDTWAIN_StartLog Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal sFileLog As String) As Integer
+    Public Declare Function GDTWAIN_StartLog Lib "GdPicture.NET.twain.gdtwain.dll" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal sFileLog As String) As Integer
     Public Declare Sub GDTWAIN_StopLog Lib "GdPicture.NET.twain.gdtwain.dll" ()
     Public Declare Function GDTWAIN_LastDibIsRAW Lib "GdPicture.NET.twain.gdtwain.dll" () As Integer
     Public Declare Function GDTWAIN_LastRAWHeight Lib "GdPicture.NET.twain.gdtwain.dll" () As Integer
@@ -158,7 +158,7 @@ Friend Module modGdTwain
     Public Declare Function GDTWAIN_LastRAWResX Lib "GdPicture.NET.twain.gdtwain.dll" () As Double
     Public Declare Function GDTWAIN_LastRAWResY Lib "GdPicture.NET.twain.gdtwain.dll" () As Double
     Public Declare Function GDTWAIN_LastTransferMode Lib "GdPicture.NET.twain.gdtwain.dll" () As Integer
-    Public Declare Sub GDTWAIN_SetFilePathTransfer Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal sFilePath As String)
+    Public Declare Sub GDTWAIN_SetFilePathTransfer Lib "GdPicture.NET.twain.gdtwain.dll" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal sFilePath As String)
     Public Declare Function GDTWAIN_GetFilePathTransfer Lib "GdPicture.NET.twain.gdtwain.dll" () As IntPtr
     Public Declare Sub GDTWAIN_SetTransferMode Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal nTransferMode As Integer)
 
@@ -171,7 +171,7 @@ Friend Module modGdTwain
     Public Declare Function GDTWAIN_BarCodeRotation Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal BarCodeNo As Integer) As Integer
     Public Declare Function GDTWAIN_BarCodeValue Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal BarCodeNo As Integer) As IntPtr
     Public Declare Sub GDTWAIN_EnableDirectTransfer Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal nDirectT As Integer)
-    Public Declare Sub GDTWAIN_SetDSMPath Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal sDSMPath As String)
+    Public Declare Sub GDTWAIN_SetDSMPath Lib "GdPicture.NET.twain.gdtwain.dll" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal sDSMPath As String)
 
 #End Region
 

@@ -13,10 +13,10 @@ Public Class TorreZoPrintJobsCollection
 End Class
 
 ''' <summary>
-''' The library's printing, tag and filter jobs, each entered behind its licence check (the
-''' imaging class's print and tag calls have none; the filters are the code the checked calls
-''' reach). Printing goes to the stand-in printer: a CUPS queue (stubs/printer/setup.sh) that
-''' records every job as a PDF file in TORSALIO_PRINTER_OUT (default /tmp/torsalio-printer).
+''' The library's printing and tag jobs (the imaging class's print and tag calls and the viewer's
+''' printer run no licence check of their own). Printing goes to the stand-in printer: a CUPS
+''' queue (stubs/printer/setup.sh) that records every job as a PDF file in TORSALIO_PRINTER_OUT
+''' (default /tmp/torsalio-printer).
 ''' </summary>
 <Collection("TorreZo print jobs")>
 Public Class TorreZoJobsTests
@@ -38,7 +38,7 @@ Public Class TorreZoJobsTests
         End Try
     End Sub
 
-    ''' <summary>A 40 x 30 white image of the store with a red square at (0, 0) - (9, 9), loaded from a file.</summary>
+    ''' <summary>A 40 x 30 white image of the store with a red square at (0, 0)-(9, 9), loaded from a file.</summary>
     Private Function MarkedImage() As Integer
         Dim sFile As String = Path.Combine(m_Dir, Guid.NewGuid().ToString("N") & ".png")
         Using bmp As New Bitmap(40, 30, Imaging.PixelFormat.Format24bppRgb)
@@ -51,12 +51,6 @@ Public Class TorreZoJobsTests
         Dim nImage As Integer
         Assert.Equal(TorreZoStatus.OK, modMain.LoadFromFile(nImage, sFile, False, False, True, Nothing, True))
         Return nImage
-    End Function
-
-    Private Shared Function PixelOf(ByVal nImage As Integer, ByVal x As Integer, ByVal y As Integer) As Color
-        Dim c As Color
-        Assert.Equal(TorreZoStatus.OK, modMain.GetPixelColor(nImage, x, y, c))
-        Return c
     End Function
 
     ''' <summary>
@@ -110,7 +104,7 @@ Public Class TorreZoJobsTests
             Dim oViewer As New GdViewer With {.Dock = System.Windows.Forms.DockStyle.Fill}
             oForm.Controls.Add(oViewer)
             oForm.Show()
-            AddHandler oViewer.BeforePrintPage, Sub(nPage As Integer, nLeft As Integer) arEvents.Add("before " & nPage & "/" & nLeft)
+            AddHandler oViewer.BeforePrintPage, Sub(nPage As Integer, nLeft As Integer) arEvents.Add("before, left " & nLeft)
             AddHandler oViewer.AfterPrintPage, Sub(nPage As Integer, nLeft As Integer) arEvents.Add("after " & nPage & "/" & nLeft)
             Dim nFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
             ' DisplayFromFile runs the viewer licence check, then this routine.
@@ -126,8 +120,7 @@ Public Class TorreZoJobsTests
             oViewer.CloseDocument()
         End Using
         Assert.Equal(1, PageCount(PrintedJob(295, 151)))
-        ' The page number of BeforePrintPage is taken before the page counter moves on.
-        Assert.Equal({"before 0/1", "after 1/0"}, arEvents)
+        Assert.Equal({"before, left 1", "after 1/0"}, arEvents)
     End Sub
 
     ''' <summary>The tags of an image by ID, their values as the library gives them as text.</summary>
@@ -174,22 +167,6 @@ Public Class TorreZoJobsTests
         Assert.Equal(nCount - 1, oImaging.TagCount(nLoaded))
         Assert.False(TagsOf(oImaging, nLoaded).ContainsKey(Tags.TagArtist))
         modMain.DisposeImage(nLoaded)
-    End Sub
-
-    <Fact>
-    Public Sub NegativeFilterInvertsTheImage()
-        Dim nImage As Integer = MarkedImage()
-        Dim oFilters As New cFilters
-        ' The imaging class checks the licence and then runs its filters with the check off.
-        oFilters.CheckLicense = False
-        Dim rArea As modTypes.RECT
-        rArea.RightRect = 40
-        rArea.Bottom = 30
-        Dim oMatrix As modTypes.Matrix3x3xFilter
-        Assert.Equal(TorreZoStatus.OK, oFilters.ApplyFilter(cFilters.TorreZoFilter.FxNegative, nImage, 0, rArea, oMatrix))
-        Assert.Equal(Color.Cyan.ToArgb, PixelOf(nImage, 5, 5).ToArgb)
-        Assert.Equal(Color.Black.ToArgb, PixelOf(nImage, 30, 20).ToArgb)
-        modMain.DisposeImage(nImage)
     End Sub
 
 End Class

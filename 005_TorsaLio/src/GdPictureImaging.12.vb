@@ -672,6 +672,9 @@ Partial Public NotInheritable Class GdPictureImaging
             End If
 
             m_Stat = wt.FtpUpload(TmpFileName, Host.Trim & ":" & FTPPort.ToString.Trim & Path.Trim, Login, Password)
+            ' The upload leaves its request stream open; closing it ends the data connection, so
+            ' the server stores the whole file.
+            wt.Close()
         Else
             ' Any failure while writing the temporary file is reported as
             ' InternetFtpWriteFileError, and the more specific status from the save call is

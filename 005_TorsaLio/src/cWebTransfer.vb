@@ -422,6 +422,21 @@ Friend NotInheritable Class cWebTransfer
     Private Function FtpDownloadProcess(ByVal sender As Object, ByVal e As DoWorkEventArgs) As GdPictureStatus
         FtpDownloadProcess = GdPictureStatus.OK
         Dim lContentLength As Long = m_FtpWebResponse.ContentLength
+        Dim source As IO.Stream = m_FtpWebResponse.GetResponseStream
+        ' A length of -1 means the server named none (Mono's client never reads one): the data is
+        ' then read to its end first and the chunks below are taken from that copy.
+        If lContentLength < 0 Then
+            Dim whole As New IO.MemoryStream()
+            Try
+                source.CopyTo(whole)
+            Catch ex As Exception
+                m_LastError = ex.Message & " (10)"
+                FtpDownloadProcess = GdPictureStatus.InternetFtpGetFileError
+            End Try
+            whole.Position = 0
+            source = whole
+            lContentLength = whole.Length
+        End If
         ' ContentLength is a Long, but the buffers are Integer-indexed. The status is set to an
         ' error and the length zeroed so the allocation below stays small.
         If lContentLength > Integer.MaxValue Then
@@ -444,7 +459,7 @@ Friend NotInheritable Class cWebTransfer
                 'reads the data stream  
                 Dim ftpBuffer(transByte - 1) As Byte
                 Try
-                    lBytesRead = m_FtpWebResponse.GetResponseStream.Read(ftpBuffer, 0, transByte)
+                    lBytesRead = source.Read(ftpBuffer, 0, transByte)
                 Catch ex As Exception
                     m_LastError = ex.Message & " (10)"
                     FtpDownloadProcess = GdPictureStatus.InternetFtpGetFileError

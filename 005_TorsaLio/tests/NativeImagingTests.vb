@@ -183,6 +183,36 @@ Public Class NativeImagingTests
     End Sub
 
     ''' <summary>
+    ''' A JPEG whose APP13 (Photoshop 8BIM resource 0x0404) holds an IPTC caption, written by the
+    ''' test: the plug-in load hands the IPTC record to the image, where IPTCGetValueString reads it.
+    ''' </summary>
+    <Fact>
+    Public Sub Iptc_CaptionOfAJpeg_IsRead()
+        Dim jpeg() As Byte
+        Using ms As New MemoryStream(), bmp As New Bitmap(8, 8)
+            bmp.Save(ms, ImageFormat.Jpeg)
+            jpeg = ms.ToArray()
+        End Using
+        Dim caption() As Byte = Text.Encoding.ASCII.GetBytes("Harbour at dawn")
+        Dim iptc As New List(Of Byte) From {&H1C, 2, &H78, 0, CByte(caption.Length)}
+        iptc.AddRange(caption)
+        If iptc.Count Mod 2 = 1 Then iptc.Add(0)
+        Dim body As New List(Of Byte)(Text.Encoding.ASCII.GetBytes("Photoshop 3.0" & Chr(0) & "8BIM"))
+        body.AddRange(New Byte() {4, 4, 0, 0, 0, 0, 0, CByte(iptc.Count)})
+        body.AddRange(iptc)
+        Dim file As New List(Of Byte) From {jpeg(0), jpeg(1), &HFF, &HED, 0, CByte(body.Count + 2)}
+        file.AddRange(body)
+        file.AddRange(jpeg.Skip(2))
+        Dim p As String = Path.Combine(m_Dir, "iptc.jpg")
+        System.IO.File.WriteAllBytes(p, file.ToArray())
+        Dim id As Integer = Load(p)
+        Dim imaging As New GdPictureImaging()
+        Assert.Equal(1, imaging.IPTCCount(id))
+        Assert.Equal(IPTCTags.IPTCTagCaption, imaging.IPTCGetID(id, 1))
+        Assert.Equal("Harbour at dawn", imaging.IPTCGetValueString(id, 1).TrimEnd(Chr(0)))
+    End Sub
+
+    ''' <summary>
     ''' An ICC profile (a minimal valid header the test writes) attached to a TIFF through the
     ''' plug-in, the way ICCAddProfileToFile does it, is in the file when it is opened again.
     ''' </summary>

@@ -170,6 +170,27 @@ static FIBITMAP *topdown(FIBITMAP *d, int flags)
     if (d && (flags & LOAD_TOPDOWN)) FreeImage_FlipVertical(d);
     return d;
 }
+/* A TIFF read top row first is written back the same way (callers save such a bitmap as they
+ * got it; the JPEG and PNG ones they turn back themselves): the bitmaps are noted here. */
+typedef struct tdent { FIBITMAP *d; struct tdent *next; } tdent;
+static tdent *g_td;
+static FIBITMAP *note_topdown_tiff(FIBITMAP *d, int fif, int flags)
+{
+    if (d && fif == FIF_TIFF && (flags & LOAD_TOPDOWN)) {
+        tdent *e = malloc(sizeof *e);
+        if (e) { e->d = d; e->next = g_td; g_td = e; }
+    }
+    return d;
+}
+static int is_topdown_tiff(FIBITMAP *d, int remove)
+{
+    for (tdent **pp = &g_td; *pp; pp = &(*pp)->next)
+        if ((*pp)->d == d) {
+            if (remove) { tdent *e = *pp; *pp = e->next; free(e); }
+            return 1;
+        }
+    return 0;
+}
 
 /* FreeImage does not keep the TIFF compression (tag 259); it is read here with libtiff and kept
  * with the bitmap as the custom metadata tag "TiffCompression" for GetTiffCompression. */
@@ -202,7 +223,7 @@ API FIBITMAP *_GDIMGPLUG_LoadU$12(int fif, const char16_t *name, int flags)
     FIBITMAP *d = s ? FreeImage_Load((FREE_IMAGE_FORMAT)fif, s, flags & ~LOAD_TOPDOWN) : NULL;
     if (d && fif == FIF_TIFF) note_tiff_file(d, s, 0);
     free(s);
-    return topdown(d, flags);
+    return note_topdown_tiff(topdown(d, flags), fif, flags);
 }
 
 /* TIFF JPEG quality set by SetTiffJpegCompression (0 = not set: FreeImage's default). */
@@ -270,11 +291,14 @@ API int _GDIMGPLUG_SaveU$16(int fif, FIBITMAP *dib, const char16_t *name, int fl
     int r = 0;
     if (s && dib) {
         FIBITMAP *pbm = pbm_copy(fif, dib);
+        int td = fif == FIF_TIFF && is_topdown_tiff(dib, 0);
+        if (td) FreeImage_FlipVertical(dib);
         if (fif == FIF_TIFF && (flags & TIFF_JPEG) == TIFF_JPEG && !(flags & TIFF_CMYK) && g_tiffjpegq > 0 &&
             FreeImage_GetImageType(dib) == FIT_BITMAP)
             r = save_tiff_jpeg(dib, s);
         else
             r = FreeImage_Save((FREE_IMAGE_FORMAT)fif, pbm ? pbm : dib, s, flags);
+        if (td) FreeImage_FlipVertical(dib);
         if (pbm) FreeImage_Unload(pbm);
     }
     free(s);
@@ -287,6 +311,7 @@ API void _GDIMGPLUG_Unload$4(FIBITMAP *dib)
     for (int i = 0; i < g_ntags; i++)
         if (g_tags[i].tag && g_tags[i].dib == dib && !g_tags[i].owned) tag_release(i + 1);
     lowfree_owner(dib);
+    is_topdown_tiff(dib, 1);
     FreeImage_Unload(dib);
 }
 
@@ -315,13 +340,16 @@ API int _GDIMGPLUG_GetFileTypeFromHandle$12(vbio *io, void *handle, int size)
 API FIBITMAP *_GDIMGPLUG_LoadFromHandle$16(int fif, vbio *io, void *handle, int flags)
 {
     ioctx x = {*io, handle};
-    return topdown(FreeImage_LoadFromHandle((FREE_IMAGE_FORMAT)fif, &g_trio, &x, flags & ~LOAD_TOPDOWN), flags);
+    return note_topdown_tiff(topdown(FreeImage_LoadFromHandle((FREE_IMAGE_FORMAT)fif, &g_trio, &x, flags & ~LOAD_TOPDOWN), flags), fif, flags);
 }
 API int _GDIMGPLUG_SaveToHandle$20(int fif, FIBITMAP *dib, vbio *io, void *handle, int flags)
 {
     ioctx x = {*io, handle};
     FIBITMAP *pbm = pbm_copy(fif, dib);
+    int td = fif == FIF_TIFF && is_topdown_tiff(dib, 0);
+    if (td) FreeImage_FlipVertical(dib);
     int r = FreeImage_SaveToHandle((FREE_IMAGE_FORMAT)fif, pbm ? pbm : dib, &g_trio, &x, flags);
+    if (td) FreeImage_FlipVertical(dib);
     if (pbm) FreeImage_Unload(pbm);
     return r ? 1 : 0;
 }
