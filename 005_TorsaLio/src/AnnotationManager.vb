@@ -1027,7 +1027,8 @@ Public NotInheritable Class AnnotationManager
                     If m_Stat = TorreZoStatus.OK Then
                         If GdViewer IsNot Nothing Then GdViewer.ActivateProgressBar(PageCount, True)
                         For I As Integer = 1 To PageCount
-                            m_Stat = Globals.GdPictureBitmapManager.SelectPageInMultiBitmap(Me.m_NativeImage, I)
+                            ' A single-frame picture or a metafile is its one page: nothing to select.
+                            If PageCount > 1 Then m_Stat = Globals.GdPictureBitmapManager.SelectPageInMultiBitmap(Me.m_NativeImage, I)
                             ' The first frame that cannot be selected ends the loop, and the PDF
                             ' is then not saved.
                             If Not m_Stat = TorreZoStatus.OK Then Exit For
