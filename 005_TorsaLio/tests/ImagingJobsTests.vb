@@ -10,7 +10,8 @@ Imports TiffCompression = TorreZo.TiffCompression
 ''' The image jobs of GdPictureImaging on images the tests make: multipage TIFF, GIF frames,
 ''' crop/resize/thumbnail/borders, pixel formats, drawing, EXIF tags, CMYK/HSL, ADR templates and
 ''' HTTP transfer. The calls used here check the licence without a message (or not at all); the
-''' multipage TIFF calls show the licence box, so that test starts behind them in the image store.
+''' multipage TIFF calls show the licence box, so that test starts behind them in the image store;
+''' ADR matching shows it inside its only path, and the test answers it like a user.
 ''' </summary>
 Public Class ImagingJobsTests
     Implements IDisposable
@@ -275,7 +276,7 @@ Public Class ImagingJobsTests
         Assert.NotEqual(0, t1)
         Assert.Equal(GdPictureStatus.OK, m_Img.ADRAddGdPictureImageToTemplate(t1, NewImage("Red", "Lime")))
         Assert.Equal(2, m_Img.ADRGetTemplateImageCount(t1))
-        Dim t2 As Integer = m_Img.ADRCreateTemplateFromGdPictureImage(NewImage("White", "White"))
+        Dim t2 As Integer = m_Img.ADRCreateTemplateFromGdPictureImage(NewImage("Black", "Black"))
         Assert.NotEqual(0, t2)
         Assert.Equal(2, m_Img.ADRGetTemplateCount())
         Dim cfg As String = Path.Combine(m_Dir, "adr.cfg")
@@ -285,6 +286,10 @@ Public Class ImagingJobsTests
         Assert.Equal(2, other.ADRGetTemplateCount())
         Assert.Equal(2, other.ADRGetTemplateImageCount(t1))
         Assert.Equal(GdPictureStatus.TemplateNotFound, m_Img.ADRAddGdPictureImageToTemplate(t2 + 100, NewImage()))
+        ' Matching shows the core licence message, answered like a user, and goes on.
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(t1, other.ADRGetCloserTemplateForGdPictureImage(NewImage("White", "White")))
+        Assert.Equal(t2, other.ADRGetCloserTemplateForGdPictureImage(NewImage("Navy", "Black")))
     End Sub
 
     Private Shared Function FreePort() As Integer

@@ -134,4 +134,32 @@ Public Class OcrTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub OCR_OfAMultipageTiffReportsProgressPerPage()
+        ' The searchable PDF of a two-page TIFF, as the public call does after its plug-in licence
+        ' check; the page selection on the way shows the core licence message, answered like a user.
+        LicenceMessage.AnswerWhenShown()
+        Dim mp As Integer
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffCreateFromImage(TextPage(), mp))
+        m_Images.Add(mp)
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffInsertPageFromImage(mp, 2, TextPage()))
+        Dim img As New GdPictureImaging()
+        Dim progress As New List(Of Integer)
+        AddHandler img.OCRTesseractProgress, Sub(p As Integer) progress.Add(p)
+        Dim pdfFile As String = Path.Combine(Path.GetTempPath(), "ocrtiff_" & Guid.NewGuid().ToString("N") & ".pdf")
+        Try
+            Dim create As Reflection.MethodInfo = GetType(GdPictureImaging).GetMethods(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Single(Function(m) m.Name = "PdfOCRCreateFromMultipageTIFF")
+            Dim text As String = CStr(create.Invoke(img, New Object() {mp, "eng", DictionaryPath(), "", pdfFile, False, "", "", "", "", "", PdfEncryption.PdfEncryptionNone, PdfRight.PdfRightUndefined, "", ""}))
+            Assert.Equal(GdPictureStatus.OK, img.GetStat())
+            Assert.Equal(New Integer() {50, 100}, progress.ToArray())
+            Assert.Equal(2, text.Split(New String() {"QUICK"}, StringSplitOptions.None).Length - 1)
+            Using pdf As New GdPicturePDF()
+                Assert.Equal(GdPictureStatus.OK, pdf.LoadFromFile_internal(pdfFile, False))
+                Assert.Equal(2, pdf.GetPageCount())
+            End Using
+        Finally
+            If File.Exists(pdfFile) Then File.Delete(pdfFile)
+        End Try
+    End Sub
+
 End Class
