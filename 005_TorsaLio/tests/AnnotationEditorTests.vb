@@ -7,8 +7,8 @@ Imports System.Windows.Forms
 ''' <summary>
 ''' AnnotationEditor bound to a viewer. Its selection handler reads the annotation through the
 ''' viewer's public GetAnnotationFromIdx, which passes the annotation licence check (a message box
-''' with no key), so the tests put the annotation in the editor's grid as that handler does and run
-''' the editor's own handling from there.
+''' with no key), so one test puts the annotation in the editor's grid as that handler does and runs
+''' the editor's own handling from there; the other answers the message and lets the viewer select.
 ''' </summary>
 <Collection("Viewer")>
 Public Class AnnotationEditorTests
@@ -40,6 +40,25 @@ Public Class AnnotationEditorTests
         ' Closing the document leaves the annotation behind, and the editor lets it go.
         m_Host.Viewer.CloseDocument()
         Application.DoEvents()
+        Assert.Null(m_Grid.SelectedObject)
+    End Sub
+
+    <Fact>
+    Public Sub EditorFollowsTheAnnotationTheViewerSelects()
+        ' The editor's selection handler passes the annotation check; its message is answered.
+        LicenceMessage.AnswerWhenShown()
+        Dim v = m_Host.Viewer
+        ' An ellipse at the middle of the page, which the viewer shows at 100 %.
+        Dim a = v.AnnotationManager.AddEllipseAnnot(Color.Blue, 4.25, 5.5, 1, 1)
+        ' A click on its centre selects it, and the editor shows it.
+        Dim vx, vy As Integer
+        v.CoordDocumentToViewer(CInt(a.Left * v.HorizontalResolution), CInt(a.Top * v.VerticalResolution), vx, vy)
+        v.Mouse(True, MouseButtons.Left, vx, vy)
+        v.Mouse(False, MouseButtons.Left, vx, vy)
+        Assert.Same(a, m_Grid.SelectedObject)
+        ' A click away from it lets it go.
+        v.Mouse(True, MouseButtons.Left, vx - 80, vy - 80)
+        v.Mouse(False, MouseButtons.Left, vx - 80, vy - 80)
         Assert.Null(m_Grid.SelectedObject)
     End Sub
 End Class

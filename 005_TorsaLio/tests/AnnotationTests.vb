@@ -125,4 +125,22 @@ Public Class AnnotationTests
         End Try
 
     End Sub
+
+    <Fact>
+    Public Sub DocumentIsSavedToPdfWithItsAnnotations()
+        ' The new PDF passes the PDF creation check, whose message (no key) is answered like a user.
+        LicenceMessage.AnswerWhenShown()
+        M.AddTextAnnot(1.5, 2.5, 1.5, 0.4, "in the pdf")
+        Dim pdfFile As String = Path.Combine(m_Host.Dir, "annotated.pdf")
+        Assert.Equal(GdPictureStatus.OK, M.SaveDocumentToPDF_Internal(pdfFile, Nothing, False, m_Host.Viewer))
+        ' One page of the picture's size (300 x 400 px at 96 dpi = 225 x 300 pt) carrying the
+        ' annotation in its metadata.
+        Using pdf As New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.OK, pdf.LoadFromFile_internal(pdfFile, False))
+            Assert.Equal(1, pdf.GetPageCount())
+            Assert.Equal(225.0F, pdf.GetPageWidth(), 1)
+            Assert.Equal(300.0F, pdf.GetPageHeight(), 1)
+            Assert.Contains("in the pdf", pdf.GetPageMetadata())
+        End Using
+    End Sub
 End Class
