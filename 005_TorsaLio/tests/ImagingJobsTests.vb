@@ -292,6 +292,16 @@ Public Class ImagingJobsTests
         Assert.Equal(t2, other.ADRGetCloserTemplateForGdPictureImage(NewImage("Navy", "Black")))
     End Sub
 
+    <Fact>
+    Public Sub Clipboard_TakesARegionOfTheImage_AndIsCleared()
+        ' Mono's X11 clipboard keeps the bitmap but hands none back, so the copy is checked here.
+        Assert.Equal(GdPictureStatus.OK, m_Img.CopyRegionToClipboard(NewImage(), 0, 0, 20, 30))
+        Assert.True(System.Windows.Forms.Clipboard.ContainsImage())
+        m_Img.DeleteClipboardData()
+        Assert.False(System.Windows.Forms.Clipboard.ContainsImage())
+        Assert.Equal(GdPictureStatus.InvalidParameter, m_Img.CopyRegionToClipboard(0, 0, 0, 20, 30))
+    End Sub
+
     Private Shared Function FreePort() As Integer
         Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
         l.Start()
