@@ -53,11 +53,6 @@ namespace eDoc.Organizer.OP.Migration.Utility
                 get { return Rows.Count; }
             }
 
-            public TRow this[int index]
-            {
-                get { return (TRow)Rows[index]; }
-            }
-
             protected DataColumn Add(string name, Type type, bool allowNull = true)
             {
                 DataColumn column = Columns.Add(name, type);

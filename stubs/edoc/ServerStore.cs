@@ -131,8 +131,6 @@ namespace EDoc.Organizer
                 {
                     if (checksum != done.Checksum)
                         throw new InvalidDataException("Upload " + done.ClientId + ": checksum does not match the received data.");
-                    if (done.DocumentId != Guid.Empty && !Exists(DocumentsKind, done.DocumentId.ToString()))
-                        throw new InvalidOperationException("Document " + done.DocumentId + " not found.");
                     string target = Path.Combine(eDocOrganizerConfiguration.Instance.DocumentDirectoryPath, Path.GetFileName(done.Filename));
                     File.Copy(part + ".part", target, true);
                     Add(UploadsKind, done.ClientId, record);

@@ -22,21 +22,6 @@ namespace System.Windows
             Console.Error.WriteLine("[" + icon + "] " + caption + ": " + messageBoxText);
             return button == MessageBoxButton.OK || button == MessageBoxButton.OKCancel ? MessageBoxResult.OK : MessageBoxResult.Yes;
         }
-
-        public static MessageBoxResult Show(string messageBoxText, string caption, MessageBoxButton button)
-        {
-            return Show(messageBoxText, caption, button, MessageBoxImage.None);
-        }
-
-        public static MessageBoxResult Show(string messageBoxText, string caption)
-        {
-            return Show(messageBoxText, caption, MessageBoxButton.OK, MessageBoxImage.None);
-        }
-
-        public static MessageBoxResult Show(string messageBoxText)
-        {
-            return Show(messageBoxText, string.Empty, MessageBoxButton.OK, MessageBoxImage.None);
-        }
     }
 
     public class Application
@@ -56,7 +41,7 @@ namespace System.Windows
         }
 
         /// <summary>
-        /// Finds a resource given as pack://application:,,,/path, /path or /Assembly;component/path.
+        /// Finds a resource given as pack://application:,,,/path or /path.
         /// </summary>
         public static StreamResourceInfo GetResourceStream(Uri uriResource)
         {
@@ -64,12 +49,6 @@ namespace System.Windows
                 throw new ArgumentNullException(nameof(uriResource));
             string path = Uri.UnescapeDataString(uriResource.IsAbsoluteUri ? uriResource.AbsolutePath : uriResource.OriginalString).TrimStart('/');
             Assembly assembly = ResourceAssembly;
-            int component = path.IndexOf(";component/", StringComparison.OrdinalIgnoreCase);
-            if (component >= 0)
-            {
-                assembly = Assembly.Load(path.Substring(0, component));
-                path = path.Substring(component + ";component/".Length);
-            }
             if (assembly == null)
                 throw new InvalidOperationException("No resource assembly.");
             string key = path.ToLowerInvariant();
@@ -81,7 +60,7 @@ namespace System.Windows
                     foreach (DictionaryEntry entry in reader)
                     {
                         if ((string)entry.Key == key)
-                            return new StreamResourceInfo((Stream)entry.Value, Path.GetExtension(key) == ".png" ? "image/png" : "application/octet-stream");
+                            return new StreamResourceInfo((Stream)entry.Value);
                     }
                 }
             }
@@ -94,13 +73,11 @@ namespace System.Windows.Resources
 {
     public class StreamResourceInfo
     {
-        public StreamResourceInfo(Stream stream, string contentType)
+        public StreamResourceInfo(Stream stream)
         {
             Stream = stream;
-            ContentType = contentType;
         }
 
-        public string ContentType { get; }
         public Stream Stream { get; }
     }
 }
