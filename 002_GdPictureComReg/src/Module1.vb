@@ -30,10 +30,10 @@ Module Module1
 			RegAsmPath = FwkPath + "v4.0.30319\regasm.exe"
 			RegAsmExists = True
 		End If
-		Parameter = """" + WorkingDirectory + "\GdPicture.NET.9.dll"" /codebase /tlb"
+		Parameter = """" + WorkingDirectory + "\TorsaLio.dll"" /codebase /tlb"
 		If x64 Then
 			' A separate type library name stops the 64-bit run from overwriting the 32-bit one.
-			Parameter += ":GdPicture.NET.9.64.tlb"
+			Parameter += ":TorsaLio.64.tlb"
 		End If
 		If RegAsmExists Then
 			Dim Prc As Process = Process.Start(RegAsmPath, Parameter)

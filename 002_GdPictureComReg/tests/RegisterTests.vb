@@ -1,20 +1,19 @@
 Public Class RegisterTests
 
     ' Main finds regasm under %SystemRoot% (here the stand-in in stubs/regasm) and registers the
-    ' library once for the 32-bit framework and, in a 64-bit process, once more for Framework64.
+    ' library beside the program for COM: GdPictureImaging's class then runs from that file.
     <Fact>
-    Public Sub MainRegistersTheLibraryWithRegasm()
+    Public Sub MainRegistersTheLibraryBesideIt()
         Dim root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/regasm"))
-        Dim log As String = Path.GetTempFileName()
-        File.Delete(log)
+        Dim clsid As String = "CLSID\{" + TorsaLio.GdPictureImaging.ClassId + "}"
+        Registry.ClassesRoot.DeleteSubKeyTree(clsid, False)
         Environment.SetEnvironmentVariable("SystemRoot", root)
-        Environment.SetEnvironmentVariable("REGASM_LOG", log)
         Module1.Main()
-        Dim lines As String() = File.ReadAllLines(log)
-        Assert.Equal(If(IntPtr.Size = 8, 2, 1), lines.Length)
-        Assert.EndsWith("\GdPicture.NET.9.dll /codebase /tlb", lines(0))
-        If IntPtr.Size = 8 Then Assert.EndsWith("\GdPicture.NET.9.dll /codebase /tlb:GdPicture.NET.9.64.tlb", lines(1))
-        File.Delete(log)
+        Using server As RegistryKey = Registry.ClassesRoot.OpenSubKey(clsid + "\InprocServer32")
+            Assert.Equal("mscoree.dll", server.GetValue(""))
+            Assert.Equal("TorsaLio.GdPictureImaging", server.GetValue("Class"))
+            Assert.Equal(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TorsaLio.dll"), New Uri(CStr(server.GetValue("CodeBase"))).LocalPath)
+        End Using
     End Sub
 
 End Class
