@@ -3,9 +3,10 @@
 // It writes what regasm writes into this machine's Mono registry (Microsoft.Win32.Registry): for each
 // public, creatable, COM-visible class with a Guid attribute, HKCR\CLSID\{guid} (InprocServer32 =
 // mscoree.dll with Class, Assembly, RuntimeVersion, ThreadingModel and, with /codebase, CodeBase; ProgId)
-// and HKCR\<ProgId>\CLSID. With /tlb it records the type library file (no type library is exported:
-// there is no COM here) under HKCR\TypeLib\{libid}\<version>\0\win32 (win64 for Framework64's regasm);
-// the libid is the assembly's Guid attribute or, as Mono cannot generate regasm's, one made from its name.
+// and HKCR\<ProgId>\CLSID. Classes without a Guid attribute are skipped (Mono cannot generate regasm's).
+// With /tlb it records the type library file (none is exported: there is no COM here) under
+// HKCR\TypeLib\{libid}\<version>\0\win32 (win64 for Framework64's regasm); the libid is the assembly's
+// Guid attribute or, likewise, one made from the assembly's name (MD5).
 // A missing file or one that is no .NET assembly is refused with regasm's message and exit code 100.
 using System;
 using System.IO;
