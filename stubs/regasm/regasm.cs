@@ -92,7 +92,7 @@ static class RegAsm
             using (RegistryKey sub = key.CreateSubKey(@"0\" + (Environment.GetEnvironmentVariable("REGASM_PLATFORM") ?? "win32")))
                 sub.SetValue("", tlb);
         }
-        Console.WriteLine("Assembly exported to '" + tlb + "', and the type library was registered successfully");
+        Console.WriteLine("Type library '" + tlb + "' registered (no file is written)");
         return 0;
     }
 
