@@ -37,7 +37,7 @@ Public Enum PixelFormat
     Format24bppRGB = 137224
     Format32bppRGB = 139273
     Format32bppARGB = 2498570
-    Format32bppPARGB = 860171
+    Format32bppPARGB = 925707
     Format48bppRGB = 1060876
     Format64bppARGB = 3424269
     Format64bppPARGB = 1851406

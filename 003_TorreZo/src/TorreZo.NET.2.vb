@@ -1117,8 +1117,12 @@ L0:
         End If
         If ImageID <> 0 Then
             ' The GDI+ TIFF encoder has no JPEG compression, so JPEG and OJPEG go through the
-            ' plug-in. That branch is the only one that uses JpegQuality.
-            If Compression <> TiffCompression.TiffCompressionJPEG And Compression <> TiffCompression.TiffCompressionOJPEG Then
+            ' plug-in. libgdiplus (Mono) ignores the compression: there the plug-in writes the
+            ' other compressions too, as a multipage TIFF of one page.
+            If Type.GetType("Mono.Runtime") IsNot Nothing And Compression <> TiffCompression.TiffCompressionJPEG And Compression <> TiffCompression.TiffCompressionOJPEG Then
+                m_Stat = modMain.SaveAsMultiPageTiff(ImageID, FilePath, Compression, JpegQuality)
+                If m_Stat = GdPictureStatus.OK Then m_Stat = modMain.CloseMultiTiff(ImageID)
+            ElseIf Compression <> TiffCompression.TiffCompressionJPEG And Compression <> TiffCompression.TiffCompressionOJPEG Then
                 m_Stat = modMain.SaveAsTIFFGdip(ImageID, FilePath, modMain.ToGdipTiffCompression(Compression), False)
             Else
                 m_Stat = modMain.SaveAsTiffJpgGdImgPlug(ImageID, FilePath, JpegQuality)

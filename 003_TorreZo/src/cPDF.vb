@@ -97,6 +97,7 @@ Public Class cPDF
 
     ''' <summary>Opens a new document, written at ClosePDFFile to FilePath or to StreamOut.</summary>
     Public Function NewPdfFile(ByVal OutputMode As PdfOutputMode, ByRef StreamOut As Stream, ByVal FilePath As String, ByVal Title As String, ByVal Author As String, ByVal Subject As String, ByVal Keywords As String, ByVal Creator As String, ByVal PDFA As Boolean, ByVal Encryption As PdfEncryption, ByVal Rights As PdfRight, ByVal OwnerPassword As String, ByVal UserPassword As String) As GdPictureStatus
+        If Not modUnlock.CheckLicensePdfExport() Then Return GdPictureStatus.InvalidLicense
         If OutputMode = PdfOutputMode.PdfOutputModeStream Then
             If StreamOut Is Nothing OrElse Not StreamOut.CanWrite Then Return GdPictureStatus.InvalidParameter
         Else

@@ -448,8 +448,10 @@ Partial Module modMain
 
     Public Function SaveAsMultiPageTiff(ByVal nImage As Integer, ByVal sFilename As String, ByVal compression As Global.TorreZo.TiffCompression, ByVal JpegQuality As Integer) As TorreZoStatus
         ' JPEG, old-style JPEG and both Deflate variants go to the native plugin; every other
-        ' compression is mapped to its GDI+ value and saved through GDI+.
-        If compression = TiffCompression.TiffCompressionJPEG Or compression = TiffCompression.TiffCompressionOJPEG Or compression = TiffCompression.TiffCompressionADOBEDEFLATE Or compression = TiffCompression.TiffCompressionDEFLATE Then
+        ' compression is mapped to its GDI+ value and saved through GDI+, except under Mono:
+        ' libgdiplus adds no pages to a file and ignores the compression, so there the plugin
+        ' writes every multipage TIFF.
+        If compression = TiffCompression.TiffCompressionJPEG Or compression = TiffCompression.TiffCompressionOJPEG Or compression = TiffCompression.TiffCompressionADOBEDEFLATE Or compression = TiffCompression.TiffCompressionDEFLATE Or Type.GetType("Mono.Runtime") IsNot Nothing Then
             Return SaveAsMultiPageTiffGdimgplug(nImage, sFilename, compression, JpegQuality)
         Else
             Return SaveAsMultiPageTiffGdiplus(nImage, sFilename, ToGdipTiffCompression(compression))

@@ -125,8 +125,7 @@ Partial Module modMain
     End Function
 
     ''' <summary>
-    ''' Each byte maps to a character through the system ANSI code page (Encoding.Default). The
-    ''' string gives back the same bytes only when encoded with that same code page.
+    ''' Each byte maps to a character through code page 1252, as LoadFromString reads it back.
     ''' </summary>
     Public Function SaveAsString(ByVal nImage As Integer, ByRef sImageString As String, ByVal ImageFormat As DocumentFormat, Optional ByVal nEncoderParameter As Integer = 0) As GdPictureStatus
         Dim arBytes(0) As Byte
@@ -135,7 +134,7 @@ Partial Module modMain
         If nStatus = GdPictureStatus.OK Then
             ' Only the first nLength bytes are decoded, and sImageString keeps its old value on
             ' failure.
-            sImageString = System.Text.Encoding.Default.GetString(arBytes, 0, nLength)
+            sImageString = System.Text.Encoding.GetEncoding(1252).GetString(arBytes, 0, nLength)
         End If
         arBytes = Nothing
         Return nStatus

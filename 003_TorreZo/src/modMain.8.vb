@@ -540,6 +540,11 @@ Partial Module modMain
                 ' on the image at the end, since Rotate180FlipX mirrors top to bottom.
                 Dim bIsFlippedvertical As Boolean = True
                 If bProcessOrientationTag Then bIsFlippedvertical = (modgdimgplug.GDIMGPLUG_FlipVertical(dib) <> Nothing)
+                ' A 24 bpp bitmap made under Mono holds a copy of the DIB's rows taken before the
+                ' flips (GdipCreateBitmapFromScan0Copy), so the flipped rows are copied in again.
+                If PixelFormat = Imaging.PixelFormat.Format24bppRgb AndAlso Type.GetType("Mono.Runtime") IsNot Nothing Then
+                    GdipBitmapCopyIn(modgdimgplug.GDIMGPLUG_GetWidth(dib), modgdimgplug.GDIMGPLUG_GetHeight(dib), modgdimgplug.GDIMGPLUG_GetPitch(dib), PixelFormat, modgdimgplug.GDIMGPLUG_GetBits(dib), GetGdipImageFromTorreZoImage(nImage))
+                End If
 
                 ' Tags are copied before the resolution is applied. The resolution variables are
                 ' passed ByRef, so values found in the tags can replace the ones read from the DIB
@@ -581,12 +586,12 @@ Partial Module modMain
         Dim nDib As IntPtr
         Dim Y As Int32
         Dim Height As Int32
-        Dim Scan0 As IntPtr
+        Dim bmpData As modTypes.BitmapData, lRect As modTypes.RECT
         Dim HasAlpha As Boolean
         Dim s_PixelFormat As Imaging.PixelFormat
         Dim PixelFormatBPP As Int32
         Dim enumResult As GdPictureStatus
-        Dim Width, Stride As Int32
+        Dim Width As Int32
         Dim cPaletteARGB As modTypes.ColorPaletteARGB
         cPaletteARGB = New modTypes.ColorPaletteARGB
 
@@ -600,7 +605,9 @@ Partial Module modMain
         ' Only formats of 32 bits per pixel or less are converted. Deeper formats return
         ' UnsupportedPixelFormat and leave dib as Nothing.
         If PixelFormatBPP <= 32 Then
-            enumResult = GetScan0(nImage, Scan0)
+            lRect.RightRect = Width
+            lRect.Bottom = Height
+            enumResult = BitmapLockBits(nImage, lRect, ImageLockMode.ReadOnly, s_PixelFormat, bmpData, False)
         Else
             enumResult = GdPictureStatus.UnsupportedPixelFormat
         End If
@@ -609,11 +616,10 @@ Partial Module modMain
 
             cPaletteARGB.Initialize()
 
-            GetImageStride(nImage, Stride)
-            ' The pixel memory is locked only for the duration of the raw copy.
-            GlobalLock(Scan0)
-            dib = modgdimgplug.GDIMGPLUG_ConvertFromRawBits(Scan0, Width, Height, Stride, PixelFormatBPP, 0, 0, 0, 1)
-            GlobalUnlock(Scan0)
+            ' The bitmap stays locked for the raw copy: under Mono a 24 bpp lock hands out a copy
+            ' of the pixels that the unlock frees.
+            dib = modgdimgplug.GDIMGPLUG_ConvertFromRawBits(bmpData.scan0, Width, Height, bmpData.stride, PixelFormatBPP, 0, 0, 0, 1)
+            BitmapUnlockBits(nImage, bmpData)
 
             If Not dib = Nothing Then
 

@@ -69,6 +69,21 @@ Partial Module modMain
         End If
         Dim nStatus As Integer = modGdiPlus.GdipCreateBitmapFromScan0(nWidth, nHeight, 0, CInt(nPixelFormat), IntPtr.Zero, nImagePtr)
         If nStatus <> 0 Then Return nStatus
+        nStatus = GdipBitmapCopyIn(nWidth, nHeight, nStride, nPixelFormat, scan0, nImagePtr)
+        If nStatus <> 0 Then
+            modGdiPlus.GdipDisposeImage(nImagePtr)
+            nImagePtr = IntPtr.Zero
+        Else
+            bCopied = True
+        End If
+        Return nStatus
+    End Function
+
+    ''' <summary>
+    ''' Copies the rows of a caller buffer into a bitmap of its size and format.
+    ''' </summary>
+    Private Function GdipBitmapCopyIn(ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal nStride As Integer, ByVal nPixelFormat As System.Drawing.Imaging.PixelFormat, ByVal scan0 As IntPtr, ByVal nImagePtr As IntPtr) As Integer
+        Dim nStatus As Integer
         Dim bd As modTypes.BitmapData
         Dim rc As modTypes.RECT
         rc.RightRect = nWidth
@@ -80,12 +95,6 @@ Partial Module modMain
         bd.scan0 = scan0
         nStatus = modGdiPlus.GdipBitmapLockBits(nImagePtr, rc, ImageLockMode.WriteOnly Or ImageLockMode.UserInputBuffer, CInt(nPixelFormat), bd)
         If nStatus = 0 Then nStatus = modGdiPlus.GdipBitmapUnlockBits(nImagePtr, bd)
-        If nStatus <> 0 Then
-            modGdiPlus.GdipDisposeImage(nImagePtr)
-            nImagePtr = IntPtr.Zero
-        Else
-            bCopied = True
-        End If
         Return nStatus
     End Function
 

@@ -62,7 +62,8 @@ Partial Module modMain
             ' Clipboard calls throw on a thread that is not single-threaded apartment. That
             ' exception, like any other here, is reported as GenericError.
             System.Windows.Forms.Clipboard.Clear()
-            System.Windows.Forms.Clipboard.SetData(System.Windows.Forms.DataFormats.Bitmap, GetGdiplusBitmap(nImage))
+            ' The clipboard gets its own copy: the image may be disposed before another program pastes.
+            System.Windows.Forms.Clipboard.SetData(System.Windows.Forms.DataFormats.Bitmap, GetGdiplusBitmap(nImage).Clone())
         Catch
             CopyToClipboard = GdPictureStatus.GenericError
         End Try

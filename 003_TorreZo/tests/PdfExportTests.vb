@@ -17,6 +17,8 @@ Public Class PdfExportTests
 
     Public Sub New()
         Directory.CreateDirectory(m_Dir)
+        ' A new PDF begins with the PDF creation licence check, which shows its message.
+        LicenceMessage.AnswerWhenShown()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -50,7 +52,9 @@ Public Class PdfExportTests
     Public Sub ImageIsExportedAsAPageOfItsSize()
         Dim file As String = Path.Combine(m_Dir, "image.pdf")
         Dim pdf As New cPDF()
+        Dim nAnswered As Integer = LicenceMessage.Answered
         Assert.Equal(GdPictureStatus.OK, pdf.NewPdfFile(cPDF.PdfOutputMode.PdfOutputModeFile, Nothing, file, "Title", "Author", "Subject", "Keys", "Creator", False, PdfEncryption.PdfEncryptionNone, PdfRight.PdfRightUndefined, "", ""))
+        Assert.True(LicenceMessage.Answered > nAnswered)
         Dim n As Integer = pdf.PdfAddImage(RedImage(), cPDF.PdfAddImageFrom.PdfAddImageFromGdPictureImage, False)
         Assert.Equal(1, n)
         Assert.Equal(200, pdf.ImageWidth(n))
@@ -70,6 +74,17 @@ Public Class PdfExportTests
         Dim xobj = doc.Pages(0).Resources.Elements.GetDictionary("/XObject")
         Assert.NotNull(xobj)
         Assert.Equal(1, xobj.Elements.Count)
+    End Sub
+
+    <Fact>
+    Public Sub NewImageIsSavedAsAPage()
+        Dim file As String = Path.Combine(m_Dir, "new.pdf")
+        Dim oImaging As New GdPictureImaging()
+        Dim id As Integer = oImaging.CreateNewGdPictureImage(300, 150, CShort(24), Color.Blue)
+        Assert.Equal(GdPictureStatus.OK, oImaging.SaveAsPDF(id, file, False, "", "", "", "", ""))
+        modMain.DisposeImage(id)
+        ' A new image has 96 dpi: 300 pixels are 225 points.
+        Assert.Equal(225.0, ReadBack(file).Pages(0).Width.Point, 1)
     End Sub
 
     <Fact>

@@ -5,7 +5,8 @@ Imports TorreZo
 
 ''' <summary>
 ''' One test a job of the library, each entering behind its licence check (the Friend code the
-''' public calls reach after the check).
+''' public calls reach after the check) or, where the check stands in the only path, answering its
+''' message as a user would.
 ''' </summary>
 Public Class TorreZoTests
     Implements IDisposable
@@ -14,6 +15,7 @@ Public Class TorreZoTests
 
     Public Sub New()
         Directory.CreateDirectory(m_Dir)
+        LicenceMessage.AnswerWhenShown()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -122,6 +124,129 @@ Public Class TorreZoTests
         modUnlock.Unlock("4118459918758727573272040")
         Assert.False(modUnlock.IsCommercialViewer())
         Assert.False(modUnlock.CheckLicensePdfViewer())
+    End Sub
+
+    ''' <summary>
+    ''' A 41 x 30 JPEG, red top half and blue bottom half, with an Exif APP1 whose IFD0 points to an
+    ''' Exif sub-IFD (tag 34665) holding ExifVersion (tag 36864).
+    ''' </summary>
+    <Fact>
+    Public Sub JpegWithExifLoadsUprightThroughThePlugIn()
+        Dim arJpeg() As Byte
+        Using bmp As New Bitmap(41, 30, Imaging.PixelFormat.Format24bppRgb), ms As New MemoryStream()
+            Using g = Graphics.FromImage(bmp)
+                g.Clear(Color.Red)
+                g.FillRectangle(Brushes.Blue, 0, 15, 41, 15)
+            End Using
+            bmp.Save(ms, Imaging.ImageFormat.Jpeg)
+            arJpeg = ms.ToArray()
+        End Using
+        Dim arApp1() As Byte = {&HFF, &HE1, 0, 52, &H45, &H78, &H69, &H66, 0, 0, &H49, &H49, 42, 0, 8, 0, 0, 0,
+                                1, 0, &H69, &H87, 4, 0, 1, 0, 0, 0, 26, 0, 0, 0, 0, 0, 0, 0,
+                                1, 0, 0, &H90, 7, 0, 4, 0, 0, 0, &H30, &H32, &H33, &H30, 0, 0, 0, 0}
+        Dim sFile As String = Path.Combine(m_Dir, "halves.jpg")
+        File.WriteAllBytes(sFile, arJpeg.Take(2).Concat(arApp1).Concat(arJpeg.Skip(2)).ToArray())
+        Dim nImage As Integer
+        Assert.Equal(GdPictureStatus.OK, modMain.LoadFromFile(nImage, sFile, False, False, True, Nothing, True))
+        Dim cTop As Color = PixelOf(nImage, 20, 3), cBottom As Color = PixelOf(nImage, 20, 26)
+        Assert.True(cTop.R > 200 AndAlso cTop.B < 60, cTop.ToString())
+        Assert.True(cBottom.B > 200 AndAlso cBottom.R < 60, cBottom.ToString())
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    <Fact>
+    Public Sub GreyImageIsFiltered()
+        Dim oImaging As New TorreZoImaging
+        Dim nImage As Integer = oImaging.CreateNewGdPictureImage(41, 30, CShort(24), Color.FromArgb(128, 128, 128))
+        Assert.Equal(GdPictureStatus.OK, oImaging.FxGrayscale(nImage))
+        Dim c As Color = PixelOf(nImage, 20, 15)
+        Assert.True(c.R = c.G AndAlso c.G = c.B, c.ToString())
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    <Fact>
+    Public Sub RedHistogramCountsEveryPixel()
+        Dim oImaging As New TorreZoImaging
+        Dim nImage As Integer = oImaging.CreateNewGdPictureImage(41, 30, CShort(24), Color.FromArgb(200, 10, 10))
+        Dim arRed() As Integer = Nothing
+        Assert.Equal(GdPictureStatus.OK, oImaging.HistogramGetRed(nImage, arRed))
+        Assert.Equal(41 * 30, arRed(200))
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    <Fact>
+    Public Sub TwoColourImageIsSavedAsXpmOfTwoColours()
+        Dim nImage As Integer = MarkedImage()
+        Dim sFile As String = Path.Combine(m_Dir, "marked.xpm")
+        Assert.Equal(GdPictureStatus.OK, New TorreZoImaging().SaveAsXPM(nImage, sFile))
+        ' The values line: width, height, colours, characters a pixel.
+        Assert.Contains("""40 30 2 ", File.ReadAllText(sFile))
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    ''' <summary>The compression (tag 259) of each page of a little-endian TIFF file, read from its IFDs.</summary>
+    Private Shared Function TiffPageCompressions(ByVal sFile As String) As List(Of Integer)
+        Dim arFile() As Byte = File.ReadAllBytes(sFile)
+        Dim arPages As New List(Of Integer)
+        Dim nIfd As Integer = BitConverter.ToInt32(arFile, 4)
+        While nIfd <> 0
+            For i As Integer = 0 To BitConverter.ToUInt16(arFile, nIfd) - 1
+                If BitConverter.ToUInt16(arFile, nIfd + 2 + i * 12) = 259 Then arPages.Add(BitConverter.ToUInt16(arFile, nIfd + 2 + i * 12 + 8))
+            Next
+            nIfd = BitConverter.ToInt32(arFile, nIfd + 2 + BitConverter.ToUInt16(arFile, nIfd) * 12)
+        End While
+        Return arPages
+    End Function
+
+    <Fact>
+    Public Sub TiffIsSavedWithLzw()
+        Dim nImage As Integer = MarkedImage()
+        Dim sFile As String = Path.Combine(m_Dir, "marked.tif")
+        Assert.Equal(GdPictureStatus.OK, New TorreZoImaging().SaveAsTIFF(nImage, sFile, TiffCompression.TiffCompressionLZW))
+        Assert.Equal({5}, TiffPageCompressions(sFile))
+        Using bmp As New Bitmap(sFile)
+            Assert.Equal(Color.Red.ToArgb, bmp.GetPixel(0, 0).ToArgb)
+            Assert.Equal(Color.White.ToArgb, bmp.GetPixel(39, 29).ToArgb)
+        End Using
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    <Fact>
+    Public Sub MultipageTiffGetsEveryPage()
+        Dim oImaging As New TorreZoImaging
+        Dim nFirst As Integer = MarkedImage(), nSecond As Integer = oImaging.CreateNewGdPictureImage(40, 30, CShort(24), Color.Blue)
+        Dim sFile As String = Path.Combine(m_Dir, "pages.tif")
+        Assert.Equal(GdPictureStatus.OK, oImaging.TiffSaveAsMultiPageFile(nFirst, sFile, TiffCompression.TiffCompressionLZW))
+        Assert.Equal(GdPictureStatus.OK, oImaging.TiffAddToMultiPageFile(nFirst, nSecond))
+        Assert.Equal(GdPictureStatus.OK, oImaging.TiffCloseMultiPageFile(nFirst))
+        Assert.Equal({5, 5}, TiffPageCompressions(sFile))
+        Using bmp As New Bitmap(sFile)
+            bmp.SelectActiveFrame(Imaging.FrameDimension.Page, 1)
+            Assert.Equal(Color.Blue.ToArgb, bmp.GetPixel(39, 29).ToArgb)
+        End Using
+        modMain.DisposeImage(nFirst)
+        modMain.DisposeImage(nSecond)
+    End Sub
+
+    <Fact>
+    Public Sub RegionCopiedToTheClipboardOutlivesTheImage()
+        Dim nImage As Integer = MarkedImage()
+        Assert.Equal(GdPictureStatus.OK, New TorreZoImaging().CopyRegionToClipboard(nImage, 0, 0, 20, 10))
+        modMain.DisposeImage(nImage)
+        ' Under Mono this asks the clipboard's owner over X, as a paste by another program does.
+        Assert.True(System.Windows.Forms.Clipboard.ContainsImage())
+    End Sub
+
+    <Fact>
+    Public Sub ImageSavedAsAStringLoadsBack()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Dim nLoaded As Integer = oImaging.CreateGdPictureImageFromString(oImaging.SaveAsString(nImage, DocumentFormat.DocumentFormatPNG, 0))
+        Assert.Equal(GdPictureStatus.OK, oImaging.GetStat())
+        Assert.Equal(Color.Red.ToArgb, PixelOf(nLoaded, 0, 0).ToArgb)
+        Assert.Equal(Color.White.ToArgb, PixelOf(nLoaded, 39, 29).ToArgb)
+        modMain.DisposeImage(nImage)
+        modMain.DisposeImage(nLoaded)
     End Sub
 
 End Class
