@@ -8,7 +8,8 @@ Imports Xunit
 
 ''' <summary>
 ''' PDF export of the imaging class through cPDF, as SaveAsPDF and the Pdf* calls drive it
-''' (behind their licence check). The written files are read back with PDFsharp.
+''' (behind their licence check; cPDF's own PDF creation check shows its message, which is answered).
+''' The written files are read back with PDFsharp.
 ''' </summary>
 Public Class PdfExportTests
     Implements IDisposable
