@@ -405,13 +405,13 @@ Partial Public NotInheritable Class GdPicturePDF
             SupportFunc = m_Stat
             Exit Function
         End If
-        ' Only SupportID 112211 does anything. Other IDs return the current status, and the ByRef
-        ' parameters are never written.
+        ' Every ID returns the current status, and the ByRef parameters are never written.
+        ' SupportID 112211 (disable PDF errors reporting) has nothing to do: the engine reports
+        ' no errors itself.
         Select Case SupportID
 
             Case 112211
                 'Disable PDF errors reporting
-                Call m_NativePDF.SetSilentMode(0)
         End Select
         SupportFunc = m_Stat
     End Function

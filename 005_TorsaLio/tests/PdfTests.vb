@@ -224,6 +224,57 @@ Public Class PdfTests
     End Sub
 
     <Fact>
+    Public Sub FortyBitRc4IsReportedAsFortyBit()
+        Dim ms As New MemoryStream()
+        Using pdf = Load(MakeTextPdf(1))
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToStream_Internal(ms, TorsaLio.PdfEncryption.PdfEncryption40BitRC4, "u", "o", True, True, True, True, True, True, True, True, False))
+        End Using
+        ms.Position = 0
+        Using pdf As New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.OK, pdf.LoadFromStream_Internal(ms))
+            Assert.True(pdf.SetPassword("u"))
+            Assert.Equal(TorsaLio.PdfEncryption.PdfEncryption40BitRC4, pdf.GetEncryptionScheme())
+        End Using
+    End Sub
+
+    ''' <summary>A loaded encrypted file saved again stays encrypted with its rights; a file with an
+    ''' owner password only is encrypted and takes no wrong password.</summary>
+    <Fact>
+    Public Sub EncryptedDocumentSavedAgainKeepsItsEncryption()
+        Dim locked As String = TempFile("locked.pdf"), ownerOnly As String = TempFile("owner.pdf")
+        Dim again As String = TempFile("again.pdf"), ownerAgain As String = TempFile("owneragain.pdf")
+        Using pdf = Load(MakeTextPdf(1))
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(locked, TorsaLio.PdfEncryption.PdfEncryption128BitAES, "user", "owner", True, False, False, False, False, False, False, False, False, False))
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(ownerOnly, TorsaLio.PdfEncryption.PdfEncryption128BitAES, "", "owner", True, False, False, False, False, False, False, False, False, False))
+        End Using
+        Using pdf = Load(locked)
+            Assert.True(pdf.SetPassword("user"))
+            pdf.SetTitle("Edited")
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(again, False, False))
+        End Using
+        Using pdf = Load(ownerOnly)
+            Assert.True(pdf.IsEncrypted())
+            Assert.Equal(TorsaLio.PdfEncryption.PdfEncryption128BitAES, pdf.GetEncryptionScheme())
+            Assert.False(pdf.SetPassword("wrong"))
+            Assert.True(pdf.SetPassword("owner"))
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(ownerAgain, False, False))
+        End Using
+        Using pdf = Load(again)
+            Assert.Equal(0, pdf.GetPageCount())
+            Assert.True(pdf.SetPassword("user"))
+            Assert.Equal(TorsaLio.PdfEncryption.PdfEncryption128BitAES, pdf.GetEncryptionScheme())
+            Assert.Equal("Edited", pdf.GetTitle())
+            Assert.True(pdf.GetRight(TorsaLio.PdfRight.PdfRightCanPrint))
+            Assert.False(pdf.GetRight(TorsaLio.PdfRight.PdfRightCanCopy))
+        End Using
+        Using pdf = Load(ownerAgain)
+            Assert.True(pdf.IsEncrypted())
+            Assert.Equal(1, pdf.GetPageCount())
+            Assert.False(pdf.GetRight(TorsaLio.PdfRight.PdfRightCanCopy))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub IncrementalSaveKeepsTheChanges()
         Dim file As String = MakeTextPdf(1)
         Dim outFile As String = TempFile("inc.pdf")
@@ -251,6 +302,22 @@ Public Class PdfTests
             Assert.Equal(GdPictureStatus.OK, pdf.SetMetadata("<x:xmpmeta xmlns:x=""adobe:ns:meta/""/>"))
             Assert.Contains("xmpmeta", pdf.GetMetadata())
             Assert.StartsWith("1.", pdf.GetVersion())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub XmpGivenToTheDocumentIsSaved()
+        Dim file As String = TempFile("xmp.pdf")
+        Dim xmp As String = "<x:xmpmeta xmlns:x=""adobe:ns:meta/""><rdf:RDF xmlns:rdf=""http://www.w3.org/1999/02/22-rdf-syntax-ns#""><rdf:Description rdf:about="""" xmlns:dc=""http://purl.org/dc/elements/1.1/""><dc:source>Scanner 7</dc:source></rdf:Description></rdf:RDF></x:xmpmeta>"
+        Using pdf = Load(MakeTextPdf(2))
+            Assert.Equal(GdPictureStatus.OK, pdf.SetMetadata(xmp))
+            pdf.SetTitle("Changed after")
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(file, False, False))
+        End Using
+        Using pdf = Load(file)
+            Assert.Equal(xmp, pdf.GetMetadata())
+            Assert.Equal("Changed after", pdf.GetTitle())
+            Assert.Equal(2, pdf.GetPageCount())
         End Using
     End Sub
 
@@ -302,7 +369,7 @@ Public Class PdfTests
     End Sub
 
     ''' <summary>A page with a text field "name" = "John" and an unchecked check box "agree".</summary>
-    Private Function MakeFormPdf() As String
+    Private Function MakeFormPdf(Optional ByVal withChoice As Boolean = False) As String
         Dim file As String = TempFile("form.pdf")
         Dim doc As New PdfSharp.Pdf.PdfDocument()
         Dim page = doc.AddPage()
@@ -339,7 +406,28 @@ Public Class PdfTests
         ap.Elements.SetValue("/N", n)
         box.Elements.SetValue("/AP", ap)
         doc.Internals.AddObject(box)
-        For Each f In {text, box}
+        Dim fieldList As New List(Of PdfSharp.Pdf.PdfDictionary) From {text, box}
+        If withChoice Then
+            ' A combo box "color" (red, green, blue) showing red, selected by index too.
+            Dim choice As New PdfSharp.Pdf.PdfDictionary(doc)
+            choice.Elements.SetName("/Type", "/Annot")
+            choice.Elements.SetName("/Subtype", "/Widget")
+            choice.Elements.SetName("/FT", "/Ch")
+            choice.Elements.SetInteger("/Ff", 131072)
+            choice.Elements.SetString("/T", "color")
+            choice.Elements.SetString("/V", "red")
+            choice.Elements.SetString("/DA", "/Helv 11 Tf 0 g")
+            Dim opts As New PdfSharp.Pdf.PdfArray(doc)
+            For Each o In {"red", "green", "blue"}
+                opts.Elements.Add(New PdfSharp.Pdf.PdfString(o))
+            Next
+            choice.Elements.SetValue("/Opt", opts)
+            choice.Elements.SetValue("/I", New PdfSharp.Pdf.PdfArray(doc, New PdfSharp.Pdf.PdfInteger(0)))
+            choice.Elements.SetValue("/Rect", New PdfSharp.Pdf.PdfRectangle(New PdfSharp.Drawing.XPoint(20, 200), New PdfSharp.Drawing.XPoint(120, 220)))
+            doc.Internals.AddObject(choice)
+            fieldList.Add(choice)
+        End If
+        For Each f In fieldList
             f.Elements.SetReference("/P", page)
             fields.Elements.Add(f.Reference)
             annots.Elements.Add(f.Reference)
@@ -395,6 +483,37 @@ Public Class PdfTests
     End Sub
 
     <Fact>
+    Public Sub ChoiceFieldFilledSelectsTheNewOption()
+        Dim saved As String = TempFile("choice.pdf")
+        Using pdf = Load(MakeFormPdf(True))
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().SetFormFieldValue("color", "blue"))
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(saved, False, False))
+        End Using
+        Dim doc = PdfSharp.Pdf.IO.PdfReader.Open(saved, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+        Dim fields = doc.Internals.Catalog.Elements.GetDictionary("/AcroForm").Elements.GetArray("/Fields")
+        Dim choice = fields.Elements.OfType(Of PdfSharp.Pdf.Advanced.PdfReference)().Select(Function(r) CType(r.Value, PdfSharp.Pdf.PdfDictionary)).Single(Function(f) f.Elements.GetString("/T") = "color")
+        Assert.Equal("blue", choice.Elements.GetString("/V"))
+        ' The selected indices, when kept, name blue (2) and no longer red (0).
+        Dim sel = choice.Elements.GetArray("/I")
+        Assert.True(sel Is Nothing OrElse (sel.Elements.Count = 1 AndAlso sel.Elements.GetInteger(0) = 2))
+    End Sub
+
+    <Fact>
+    Public Sub OnlyButtonsAnswerChecked()
+        Using pdf = Load(MakeFormPdf(True))
+            Dim native = pdf.GetNativePDF()
+            Assert.Equal(GdPictureStatus.OK, native.SetFormFieldChecked("agree", True))
+            Dim isChecked As Boolean
+            For Each name In {"name", "color"}
+                Assert.Equal(GdPictureStatus.OK, native.GetFormFieldChecked(name, isChecked))
+                Assert.False(isChecked)
+            Next
+            native.GetFormFieldChecked("agree", isChecked)
+            Assert.True(isChecked)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AnnotationsAreAddedAndChanged()
         Dim file As String = TempFile("annots.pdf")
         Using pdf = Load(MakeTextPdf(1))
@@ -422,6 +541,27 @@ Public Class PdfTests
     End Sub
 
     <Fact>
+    Public Sub AnnotationFlagsAreThePdfFlags()
+        Dim file As String = TempFile("flags.pdf")
+        Using pdf = Load(MakeTextPdf(1))
+            Dim native = pdf.GetNativePDF()
+            Assert.Equal(0, native.AddSquareAnnotation(20, 200, 120, 150, "Reviewer", "Look here", 2, 0, 0, 0, 1, 1, 0, 0))
+            Assert.Equal(1, native.AddCircleAnnotation(20, 300, 120, 250, "Reviewer", "And here", 2, 0, 0, 0, 1, 0, 0, 1))
+            ' A new annotation is printed, and nothing else.
+            Assert.Equal(TorsaLio.PdfAnnotationFlag.PdfAnnotationFlagPrint, pdf.GetAnnotationFlags(0))
+            Assert.True(native.SetAnnotationFlags(1, TorsaLio.PdfAnnotationFlag.PdfAnnotationFlagPrint Or TorsaLio.PdfAnnotationFlag.PdfAnnotationFlagNoZoom))
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(file, False, False))
+        End Using
+        ' PDF's own bits: Print 4, NoZoom 8.
+        Dim page = PdfSharp.Pdf.IO.PdfReader.Open(file, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import).Pages(0)
+        Dim circle = CType(CType(page.Elements.GetArray("/Annots").Elements(1), PdfSharp.Pdf.Advanced.PdfReference).Value, PdfSharp.Pdf.PdfDictionary)
+        Assert.Equal(12, circle.Elements.GetInteger("/F"))
+        Using pdf = Load(file)
+            Assert.Equal(TorsaLio.PdfAnnotationFlag.PdfAnnotationFlagPrint Or TorsaLio.PdfAnnotationFlag.PdfAnnotationFlagNoZoom, pdf.GetAnnotationFlags(1))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EmbeddedFilesAreAttachedAndExtracted()
         Dim attachment As String = TempFile("notes.txt")
         IO.File.WriteAllText(attachment, "attached notes")
@@ -442,6 +582,43 @@ Public Class PdfTests
             Assert.Equal(GdPictureStatus.OK, pdf.DeleteEmbeddedFile(0, data))
             Assert.Equal(0, pdf.GetEmbeddedFileCount())
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub TrueTypeFontAddedNotEmbeddedIsNotEmbedded()
+        Dim file As String = TempFile("fonts.pdf")
+        Using pdf = NewDoc()
+            pdf.NewPage(300, 400)
+            Dim loose As String = pdf.GetNativePDF().AddTrueTypeFontA("DejaVu Sans", False, False, False, Eng.FontCharSet.ANSI_CHARSET)
+            Dim kept As String = pdf.GetNativePDF().AddTrueTypeFontA("DejaVu Serif", False, False, True, Eng.FontCharSet.ANSI_CHARSET)
+            pdf.SetTextSize(14)
+            Assert.Equal(GdPictureStatus.OK, pdf.DrawText(loose, 20, 300, "Not embedded"))
+            Assert.Equal(GdPictureStatus.OK, pdf.DrawText(kept, 20, 200, "Kept inside"))
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(file, False, False))
+        End Using
+        ' One font file, DejaVu Serif's; DejaVu Sans is named by its PostScript name.
+        Dim raw As String = System.Text.Encoding.GetEncoding(28591).GetString(IO.File.ReadAllBytes(file))
+        Assert.Equal(1, System.Text.RegularExpressions.Regex.Matches(raw, "/FontFile2").Count)
+        Assert.Matches("/BaseFont\s*/DejaVuSans\b", raw)
+        Using pdf = Load(file)
+            Assert.Contains("Not embedded", pdf.GetPageText())
+            Assert.Contains("Kept inside", pdf.GetPageText())
+        End Using
+    End Sub
+
+    ''' <summary>Every PDFium build that TorsaLio.dll.config maps, x86-64 and Arm (armv8), is the
+    ''' build for that machine and is copied beside the assembly.</summary>
+    <Fact>
+    Public Sub PdfiumIsMappedForX64AndArm64()
+        Dim dir As String = Path.GetDirectoryName(GetType(GdPicturePDF).Assembly.Location)
+        Dim config = Xml.Linq.XDocument.Load(Path.Combine(dir, "TorsaLio.dll.config"))
+        Dim maps = config.Root.Elements("dllmap").Where(Function(m) CStr(m.Attribute("dll")) = "pdfium").ToList()
+        Dim machines As New Dictionary(Of String, Integer) From {{"x86-64", 62}, {"armv8", 183}}
+        Assert.Equal(machines.Keys.OrderBy(Function(k) k), maps.Select(Function(m) CStr(m.Attribute("cpu"))).OrderBy(Function(k) k))
+        For Each m In maps
+            Dim elf As Byte() = IO.File.ReadAllBytes(Path.Combine(dir, CStr(m.Attribute("target"))))
+            Assert.Equal(machines(CStr(m.Attribute("cpu"))), CInt(BitConverter.ToUInt16(elf, 18)))
+        Next
     End Sub
 
     <Fact>

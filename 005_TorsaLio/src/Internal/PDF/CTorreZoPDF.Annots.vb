@@ -217,17 +217,19 @@ Namespace Internal.PDF
             Return True
         End Function
 
+        ''' <summary>AnnotationFlags sit one bit above PDF's /F bits, Invisible (1) apart.</summary>
         Friend Function GetAnnotationFlags(ByVal Index As Integer, ByRef Flags As AnnotationFlags) As Boolean
             Dim d = Annot(Index)
             If d Is Nothing Then Return False
-            Flags = CType(d.Elements.GetInteger("/F"), AnnotationFlags)
+            Dim f As Integer = d.Elements.GetInteger("/F")
+            Flags = CType((f And 1) Or ((f And Not 1) << 1), AnnotationFlags)
             Return True
         End Function
 
         Friend Function SetAnnotationFlags(ByVal Index As Integer, ByVal Flags As Integer) As Boolean
             Dim d = Annot(Index)
             If d Is Nothing Then Return False
-            d.Elements.SetInteger("/F", Flags)
+            d.Elements.SetInteger("/F", (Flags And 1) Or ((Flags And Not 1) >> 1))
             Touch()
             Return True
         End Function

@@ -14,6 +14,7 @@ Namespace Internal.PDF
             Friend Family As String
             Friend Bold As Boolean
             Friend Italic As Boolean
+            Friend Embedded As Boolean = True
         End Class
 
         Private Class DrawState
@@ -440,8 +441,38 @@ Namespace Internal.PDF
 
         Friend Function AddTrueTypeFontA(ByVal FontName As String, ByVal Bold As Boolean, ByVal Italic As Boolean, ByVal Embedded As Boolean, ByVal CharSet As FontCharSet) As String
             If m_Doc Is Nothing OrElse String.IsNullOrEmpty(FontName) Then Return ""
-            Return NewFontRes(New FontSpec With {.Family = FontName, .Bold = Bold, .Italic = Italic})
+            Return NewFontRes(New FontSpec With {.Family = FontName, .Bold = Bold, .Italic = Italic, .Embedded = Embedded})
         End Function
+
+        ''' <summary>
+        ''' A font not to embed is drawn as a WinAnsi TrueType font (MakeFont), which the only
+        ''' PdfFont objects of that subtype are. Before a save each gets a plain copy of its
+        ''' descriptor and a name without subset tag and spaces (as a PostScript name): PDFsharp
+        ''' then adds its font file to the old descriptor only, which is no longer referenced and
+        ''' is not written.
+        ''' </summary>
+        Private Sub UnembedFonts()
+            For Each page As PdfPage In m_Doc.Pages
+                Dim res = page.Elements.GetDictionary("/Resources")
+                Dim fonts = If(res IsNot Nothing, res.Elements.GetDictionary("/Font"), Nothing)
+                If fonts Is Nothing Then Continue For
+                For Each key In fonts.Elements.Keys
+                    Dim f = TryCast(Deref(fonts.Elements(key)), PdfSharp.Pdf.Advanced.PdfFont)
+                    If f Is Nothing OrElse f.Elements.GetName("/Subtype") <> "/TrueType" Then Continue For
+                    Dim fd = TryCast(Deref(f.Elements("/FontDescriptor")), PdfDictionary)
+                    If fd Is Nothing Then Continue For
+                    Dim plain As New PdfDictionary(m_Doc)
+                    For Each k In fd.Elements.Keys
+                        plain.Elements(k) = fd.Elements(k)
+                    Next
+                    Dim name As String = System.Text.RegularExpressions.Regex.Replace(f.Elements.GetName("/BaseFont"), "^/[A-Z]{6}\+", "/").Replace(" ", "")
+                    plain.Elements.SetName("/FontName", name)
+                    f.Elements.SetName("/BaseFont", name)
+                    m_Doc.Internals.AddObject(plain)
+                    f.Elements.SetReference("/FontDescriptor", plain)
+                Next
+            Next
+        End Sub
 
         Friend Function AddType3FontFromNameU(ByVal FontName As String, ByVal CharSet As FontCharSet, ByVal Bold As Boolean, ByVal Italic As Boolean, ByVal Underline As Boolean, ByVal StrikeOut As Boolean, ByVal Embedded As Boolean, ByVal Vertical As Boolean, ByVal Symbolic As Boolean) As String
             Return AddTrueTypeFontA(FontName, Bold, Italic, Embedded, CharSet)
@@ -491,7 +522,7 @@ Namespace Internal.PDF
             Dim style As XFontStyleEx = XFontStyleEx.Regular
             If spec.Bold Then style = style Or XFontStyleEx.Bold
             If spec.Italic Then style = style Or XFontStyleEx.Italic
-            Return New XFont(spec.Family, size, style, New XPdfFontOptions(PdfFontEncoding.Unicode))
+            Return New XFont(spec.Family, size, style, New XPdfFontOptions(If(spec.Embedded, PdfFontEncoding.Unicode, PdfFontEncoding.WinAnsi)))
         End Function
 
         ''' <summary>The text brush; invisible text (mode 3) is painted fully transparent, so it

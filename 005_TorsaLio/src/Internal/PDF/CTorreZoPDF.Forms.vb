@@ -16,8 +16,6 @@ Namespace Internal.PDF
     ''' </summary>
     Partial Friend Class CTorreZoPDF
 
-        Private m_FormFieldCache As List(Of PdfDictionary)
-
 #Region "Form fields"
 
         Private Function AcroForm() As PdfDictionary
@@ -158,6 +156,8 @@ Namespace Internal.PDF
                 Return SetFormFieldChecked(FieldID, Not String.IsNullOrEmpty(Value) AndAlso Value <> "Off")
             End If
             f.Elements.SetString("/V", If(Value, ""))
+            ' A choice field's selected indices (/I) would still name the old option.
+            If ft = "Ch" Then f.Elements.Remove("/I")
             For Each w In Widgets(f)
                 w.Elements.Remove("/AP")
             Next
@@ -185,7 +185,7 @@ Namespace Internal.PDF
             Dim f = FieldByID(FieldID)
             If f Is Nothing Then Return GdPictureStatus.InvalidParameter
             Dim v As String = ItemText(Inherited(f, "/V"))
-            Checked = v <> "" AndAlso v <> "Off"
+            Checked = ItemText(Inherited(f, "/FT")) = "Btn" AndAlso v <> "" AndAlso v <> "Off"
             Return GdPictureStatus.OK
         End Function
 

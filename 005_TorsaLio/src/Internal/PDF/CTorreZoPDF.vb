@@ -37,11 +37,12 @@ Namespace Internal.PDF
         Private m_Unit As PdfUnitMode = PdfUnitMode.PdfUnitPoint
         Private m_Origin As PdfOrigin = PdfOrigin.PdfOriginBottomLeft
         Private m_Compression As PdfCompressionOption = PdfCompressionOption.PdfLosslessBestResult
-        Private m_SilentMode As Integer = 1
         ' Encryption of the loaded source (public PdfEncryption values) and its permission bits.
         Private m_SourceScheme As Integer = 0
         Private m_Permissions As UInteger = &HFFFFFFFFUI
         Private m_PdfA As Integer
+        ' The XMP given to SetMetadata, which PDFsharp would replace with its own on every save.
+        Private m_Xmp As String
         ' Encryption asked for by SetEncryption, applied when saving.
         Private m_EncScheme As Integer = 0
         Private m_EncUser As String = ""
@@ -122,9 +123,25 @@ Namespace Internal.PDF
                     m_Permissions = PdfiumNative.FPDF_GetDocPermissions(pd.Handle)
                 End SyncLock
                 m_SourceScheme = SchemeFromRevision(revision)
+                ' Revision 3 is RC4 of 40 to 128 bits: the key length tells.
+                If revision = 3 AndAlso SourceKeyBits(data, password) <= 40 Then m_SourceScheme = 1
                 If revision >= 0 Then
                     clean = PdfiumNative.SaveCopy(pd.Handle, PdfiumNative.FPDF_REMOVE_SECURITY)
                     If clean Is Nothing Then Return GdPictureStatus.GenericError
+                    ' Saving again keeps the source's encryption and restrictions: the password
+                    ' that opened it stays the one that opens it.
+                    m_EncScheme = Math.Max(m_SourceScheme, 0)
+                    m_EncUser = If(password, "")
+                    m_EncOwner = If(m_Permissions = &HFFFFFFFFUI, m_EncUser, "")
+                    Dim userPerms As UInteger
+                    SyncLock PdfiumNative.SyncRoot
+                        userPerms = PdfiumNative.FPDF_GetDocUserPermissions(pd.Handle)
+                    End SyncLock
+                    Dim perms As New List(Of PdfRight)
+                    For Each r As PdfRight In [Enum].GetValues(GetType(PdfRight))
+                        If r > 0 AndAlso (userPerms And CUInt(r)) <> 0UI Then perms.Add(r)
+                    Next
+                    m_EncPerms = perms.ToArray()
                 End If
             End Using
             Try
@@ -152,6 +169,16 @@ Namespace Internal.PDF
                 Case 5, 6 : Return 4
                 Case Else : Return -1
             End Select
+        End Function
+
+        ''' <summary>The key length (/Length, bits) of the source's encryption; 128 when unreadable.</summary>
+        Private Shared Function SourceKeyBits(ByVal data As Byte(), ByVal password As String) As Integer
+            Try
+                Dim e = PdfReader.Open(New MemoryStream(data), If(password, ""), PdfDocumentOpenMode.Import).SecurityHandler.Elements
+                Return If(e.ContainsKey("/Length"), e.GetInteger("/Length"), 40)
+            Catch ex As Exception
+                Return 128
+            End Try
         End Function
 
         Friend Function NewPDF() As GdPictureStatus
@@ -188,18 +215,14 @@ Namespace Internal.PDF
             m_SourceScheme = 0
             m_Permissions = &HFFFFFFFFUI
             m_PdfA = 0
+            m_Xmp = Nothing
             m_EncScheme = 0
             m_EncPerms = Nothing
-            m_FormFieldCache = Nothing
             ResetDrawState()
         End Sub
 
         Friend Sub SetCompressionMode(ByVal Mode As PdfCompressionOption)
             m_Compression = Mode
-        End Sub
-
-        Friend Sub SetSilentMode(ByVal Mode As Integer)
-            m_SilentMode = Mode
         End Sub
 
         ''' <summary>Marks the document changed, so the next reader sees a fresh commit.</summary>
@@ -222,14 +245,42 @@ Namespace Internal.PDF
             If Not m_Dirty AndAlso m_Bytes IsNot Nothing Then Exit Sub
             EndDraw()
             ApplyCompression(m_Doc)
+            UnembedFonts()
             Using ms As New MemoryStream()
                 m_Doc.Save(ms, False)
-                m_Bytes = ms.ToArray()
+                m_Bytes = WithOwnXmp(ms.ToArray())
             End Using
             m_Doc = PdfReader.Open(New MemoryStream(m_Bytes), PdfDocumentOpenMode.Modify)
             m_Dirty = False
             ResetPdfium()
         End Sub
+
+        ''' <summary>Puts the XMP of SetMetadata back over the one PDFsharp wrote, by an incremental
+        ''' update that gives the catalog's metadata stream object new contents.</summary>
+        Private Function WithOwnXmp(ByVal data As Byte()) As Byte()
+            If m_Xmp Is Nothing Then Return data
+            Dim latin As System.Text.Encoding = System.Text.Encoding.GetEncoding(28591)
+            Dim pdf As String = latin.GetString(data)
+            Dim tr = System.Text.RegularExpressions.Regex.Match(pdf.Substring(Math.Max(0, pdf.LastIndexOf("trailer"))), "^trailer\s*<<(.*)>>[^\n]*\s*startxref\s*(\d+)", System.Text.RegularExpressions.RegexOptions.Singleline)
+            If Not tr.Success Then Return data
+            Dim root = System.Text.RegularExpressions.Regex.Match(tr.Groups(1).Value, "/Root\s+(\d+)\s+(\d+)\s+R")
+            Dim cat = System.Text.RegularExpressions.Regex.Match(pdf, "(?<!\d)" & root.Groups(1).Value & "\s+" & root.Groups(2).Value & "\s+obj(.*?)endobj", System.Text.RegularExpressions.RegexOptions.Singleline)
+            Dim md = System.Text.RegularExpressions.Regex.Match(cat.Groups(1).Value, "/Metadata\s+(\d+)\s+(\d+)\s+R")
+            If Not root.Success OrElse Not md.Success Then Return data
+            Dim xmp As Byte() = System.Text.Encoding.UTF8.GetBytes(m_Xmp)
+            Dim head As String = vbLf & md.Groups(1).Value & " " & md.Groups(2).Value & " obj" & vbLf & "<</Type/Metadata/Subtype/XML/Length " & xmp.Length & ">>" & vbLf & "stream" & vbLf
+            Dim tail As String = vbLf & "endstream" & vbLf & "endobj" & vbLf
+            Dim xrefAt As Long = data.Length + head.Length + xmp.Length + tail.Length
+            tail &= "xref" & vbLf & md.Groups(1).Value & " 1" & vbLf & (data.Length + 1).ToString("D10") & " " & CInt(md.Groups(2).Value).ToString("D5") & " n" & vbCr & vbLf &
+                "trailer" & vbLf & "<</Prev " & tr.Groups(2).Value & tr.Groups(1).Value & ">>" & vbLf & "startxref" & vbLf & xrefAt & vbLf & "%%EOF" & vbLf
+            Using ms As New MemoryStream()
+                ms.Write(data, 0, data.Length)
+                For Each part As Byte() In {latin.GetBytes(head), xmp, latin.GetBytes(tail)}
+                    ms.Write(part, 0, part.Length)
+                Next
+                Return ms.ToArray()
+            End Using
+        End Function
 
         Private Sub ApplyCompression(ByVal doc As PdfDocument)
             Dim none As Boolean = (m_Compression = PdfCompressionOption.PdfCompressionNone)
@@ -374,7 +425,7 @@ Namespace Internal.PDF
 #Region "Information"
 
         Friend Function HasEncryption() As Boolean
-            Return m_Locked
+            Return m_Locked OrElse m_SourceScheme <> 0
         End Function
 
         Friend Function GetEncryptionScheme() As Integer
@@ -382,7 +433,14 @@ Namespace Internal.PDF
         End Function
 
         Friend Function SetPassword(ByVal Password As String) As Boolean
-            If Not m_Locked Then Return m_Doc IsNot Nothing
+            If Not m_Locked Then
+                ' A source that opened without a password (an owner password only) takes the
+                ' empty password or one of its own.
+                If m_Doc Is Nothing OrElse m_SourceScheme = 0 OrElse String.IsNullOrEmpty(Password) Then Return m_Doc IsNot Nothing
+                Using pd As New PdfiumDocument(m_OriginalBytes, Password)
+                    Return pd.IsOpen
+                End Using
+            End If
             Dim source As Byte() = m_Bytes
             m_Locked = False
             m_Bytes = Nothing
@@ -463,6 +521,7 @@ Namespace Internal.PDF
         Friend Function SetMetadata(ByVal XMP As String) As GdPictureStatus
             If m_Doc Is Nothing Then Return GdPictureStatus.GenericError
             m_Doc.Internals.Catalog.Elements.SetReference("/Metadata", NewMetadataStream(XMP))
+            m_Xmp = If(XMP, "")
             Touch()
             Return GdPictureStatus.OK
         End Function

@@ -60,6 +60,8 @@ Namespace Internal.PDF
         End Function
         <DllImport("pdfium")> Friend Function FPDF_GetDocPermissions(ByVal doc As IntPtr) As UInteger
         End Function
+        <DllImport("pdfium")> Friend Function FPDF_GetDocUserPermissions(ByVal doc As IntPtr) As UInteger
+        End Function
         <DllImport("pdfium")> Friend Function FPDF_GetSecurityHandlerRevision(ByVal doc As IntPtr) As Integer
         End Function
 
