@@ -149,4 +149,62 @@ Public Class PdfImagePathTests
             GdPictureBitmapManager.DisposeImage(id)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Bitonal scans (1 bpp, 1001 x 603 px at 200 dpi: two black blocks and a checkerboard of
+    ''' 8 px squares, its phase given) added as CCITT G4 and as JBIG2, each on a page of its own.
+    ''' The JBIG2 choice is made behind its plug-in check, which refuses with no key. Each page's
+    ''' image is stored with the asked filter and renders back to the scan's pixels.
+    ''' </summary>
+    <Fact>
+    Public Sub BitonalImagesAreStoredAsCcittG4AndJbig2()
+        Dim black = Function(x As Integer, y As Integer, phase As Integer) (x >= 100 AndAlso x < 400 AndAlso y >= 100 AndAlso y < 300) OrElse
+                                                                           (x >= 600 AndAlso x < 950 AndAlso y >= 350 AndAlso y < 580) OrElse
+                                                                           (x >= 450 AndAlso x < 594 AndAlso y >= 40 AndAlso y < 248 AndAlso ((x \ 8) + (y \ 8)) Mod 2 = phase)
+        Dim file As String = Path.Combine(m_Dir, "bitonal.pdf")
+        Using pdf As New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.OK, pdf.NewPDF_Internal(False, False))
+            For phase As Integer = 0 To 1
+                Using scan As New Bitmap(1001, 603, Imaging.PixelFormat.Format1bppIndexed)
+                    scan.SetResolution(200, 200)
+                    Dim data = scan.LockBits(New Rectangle(0, 0, scan.Width, scan.Height), Imaging.ImageLockMode.WriteOnly, scan.PixelFormat)
+                    Dim bits(data.Stride * scan.Height - 1) As Byte
+                    For y As Integer = 0 To scan.Height - 1
+                        For x As Integer = 0 To scan.Width - 1
+                            ' Palette index 1 is white.
+                            If Not black(x, y, phase) Then bits(y * data.Stride + x \ 8) = bits(y * data.Stride + x \ 8) Or CByte(&H80 >> (x Mod 8))
+                        Next
+                    Next
+                    Runtime.InteropServices.Marshal.Copy(bits, 0, data.Scan0, bits.Length)
+                    scan.UnlockBits(data)
+                    If phase = 0 Then
+                        pdf.SetCompressionForBitonalImage(TorsaLio.PdfCompression.PdfCompressionCCITT4)
+                    Else
+                        pdf.GetNativePDF().BitonalImageCompression = TorsaLio.Internal.PDF.ImageCompression.ImageCompressionJBig2
+                    End If
+                    Assert.NotEqual("", pdf.AddImageFromBitmap(scan, False, True))
+                End Using
+            Next
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(file, False, False))
+        End Using
+        Dim doc = PdfSharp.Pdf.IO.PdfReader.Open(file, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+        Using pdf As New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.OK, pdf.LoadFromFile_internal(file, False))
+            For Each phase In {0, 1}
+                Dim xobjects = doc.Pages(phase).Resources.Elements.GetDictionary("/XObject")
+                Dim image = CType(CType(xobjects.Elements.Values.Single(), PdfSharp.Pdf.Advanced.PdfReference).Value, PdfSharp.Pdf.PdfDictionary)
+                Assert.Equal(If(phase = 0, "/CCITTFaxDecode", "/JBIG2Decode"), image.Elements.GetName("/Filter"))
+                Assert.Equal(GdPictureStatus.OK, pdf.SelectPage(phase + 1))
+                Dim id As Integer = pdf.RenderPageToGdPictureImage_Internal(200, False, Imaging.PixelFormat.Format32bppArgb, False)
+                Dim page As Bitmap = GdPictureBitmapManager.GetGdiplusBitmap(id)
+                Assert.Equal(1001, page.Width, 1)
+                For y As Integer = 4 To 600 Step 8
+                    For x As Integer = 4 To 1000 Step 8
+                        Assert.True(black(x, y, phase) = (page.GetPixel(x, y).GetBrightness() < 0.5F), "page " & (phase + 1) & " pixel " & x & "," & y)
+                    Next
+                Next
+                GdPictureBitmapManager.DisposeImage(id)
+            Next
+        End Using
+    End Sub
 End Class

@@ -6,7 +6,7 @@ Namespace JBIG2EncoderImports
 Friend Module modJBig2Encoder
 
     Private Const JBIG2ENCODER_VERSION As Double = 104
-    Private Const JBIG2ENCODER_LIC As Integer = 15874528
+    Friend Const JBIG2ENCODER_LIC As Integer = 15874528
 
 
     ''' <summary>

@@ -53,6 +53,8 @@ Namespace Internal.PDF
         Private m_Fonts As New Dictionary(Of String, FontSpec)
         Private m_Images As New Dictionary(Of String, XImage)
         Private m_ImageKeys As New Dictionary(Of String, String)
+        ' The CCITT G4 or JBIG2 code of bitonal images (BitonalCode).
+        Private m_BitonalCodes As New Dictionary(Of XImage, KeyValuePair(Of String, Byte()))
         Private m_ResCounter As Integer
 
         Private Sub ResetDrawState()
@@ -638,8 +640,8 @@ Namespace Internal.PDF
 
         ''' <summary>
         ''' Adds a bitmap as an image resource and returns its name. Colour images are stored as
-        ''' JPEG when ColorImageCompression asks for it, otherwise losslessly (PNG, Flate in the
-        ''' PDF). With ImageMask the image is a stencil: dark pixels take the fill colour, light ones
+        ''' JPEG when ColorImageCompression asks for it, 1 bpp images as BitonalImageCompression
+        ''' asks (CCITT G4, JBIG2), otherwise losslessly (PNG, Flate in the PDF). With ImageMask the image is a stencil: dark pixels take the fill colour, light ones
         ''' are transparent.
         ''' </summary>
         Friend Function AddBitmap(ByVal Bitmap As Bitmap, ByVal ImageMask As Boolean, ByRef ImageName As String, ByVal Collect As Boolean) As GdPictureStatus
@@ -660,6 +662,8 @@ Namespace Internal.PDF
 
         Private Function ToXImage(ByVal bmp As Bitmap, ByVal mask As Boolean) As XImage
             Dim ms As New MemoryStream()
+            Dim code As KeyValuePair(Of String, Byte()) = Nothing
+            If Not mask Then code = BitonalCode(bmp)
             If mask Then
                 Using stencil As New Bitmap(bmp.Width, bmp.Height, Imaging.PixelFormat.Format32bppArgb)
                     Dim ink As Color = Color.FromArgb(CInt(Math.Round(m_FillAlpha * 255)), Drawing.Color.FromArgb(m_Fill.R, m_Fill.G, m_Fill.B))
@@ -679,8 +683,68 @@ Namespace Internal.PDF
                 bmp.Save(ms, Imaging.ImageFormat.Png)
             End If
             ms.Position = 0
-            Return XImage.FromStream(ms)
+            Dim img As XImage = XImage.FromStream(ms)
+            If code.Value IsNot Nothing Then m_BitonalCodes(img) = code
+            Return img
         End Function
+
+        ''' <summary>
+        ''' A 1 bpp image asked for as CCITT G4 or JBIG2, coded by the image plug-in (G4, K -1) or by
+        ''' the JBIG2 encoder in its PDF mode: the PDF filter and the coded data, which DrawImage
+        ''' puts into the image XObject that PDFsharp writes. Nothing when not asked or not coded.
+        ''' </summary>
+        Private Function BitonalCode(ByVal bmp As Bitmap) As KeyValuePair(Of String, Byte())
+            Dim g4 As Boolean = (BitonalImageCompression = ImageCompression.Image_CCITT_G4)
+            If Not IsBitonal(bmp) OrElse Not (g4 OrElse BitonalImageCompression = ImageCompression.ImageCompressionJBig2) Then Return Nothing
+            ' Rows top first; G4 codes 1 bits as black, the JBIG2 encoder takes 0 as black.
+            Dim data = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format1bppIndexed)
+            Dim bits(data.Stride * bmp.Height - 1) As Byte
+            Runtime.InteropServices.Marshal.Copy(data.Scan0, bits, 0, bits.Length)
+            bmp.UnlockBits(data)
+            If (bmp.Palette.Entries(0).GetBrightness() < 0.5F) = g4 Then
+                For i As Integer = 0 To bits.Length - 1
+                    bits(i) = Not bits(i)
+                Next
+            End If
+            Dim coded As Byte() = New Byte(bits.Length * 2 + 1024) {}
+            Dim src = Runtime.InteropServices.GCHandle.Alloc(bits, Runtime.InteropServices.GCHandleType.Pinned)
+            Dim dst = Runtime.InteropServices.GCHandle.Alloc(coded, Runtime.InteropServices.GCHandleType.Pinned)
+            Dim tmp As String = Path.GetTempFileName()
+            Try
+                If g4 Then
+                    Dim n As Integer = modgdimgplug.GDIMGPLUG_CompressCCITT4(src.AddrOfPinnedObject(), dst.AddrOfPinnedObject(), bmp.Width, bmp.Height, data.Stride)
+                    If n > 0 Then Return New KeyValuePair(Of String, Byte())("/CCITTFaxDecode", coded.Take(n).ToArray())
+                ElseIf JBIG2EncoderImports.modJBig2Encoder.JBIG2ENCODER_RAW2JBG2(src.AddrOfPinnedObject(), bmp.Width, bmp.Height, data.Stride, bmp.HorizontalResolution, bmp.VerticalResolution, tmp, "", 1, 0, 0, JBIG2EncoderImports.modJBig2Encoder.JBIG2ENCODER_LIC) = 0 Then
+                    Return New KeyValuePair(Of String, Byte())("/JBIG2Decode", File.ReadAllBytes(tmp))
+                End If
+            Catch ex As Exception
+                ' No encoder: the image stays Flate.
+            Finally
+                src.Free()
+                dst.Free()
+                File.Delete(tmp)
+            End Try
+            Return Nothing
+        End Function
+
+        ''' <summary>Gives an image XObject the coded data of BitonalCode.</summary>
+        Private Sub PutBitonalCode(ByVal x As PdfDictionary, ByVal code As KeyValuePair(Of String, Byte()))
+            x.Elements.SetName("/Filter", code.Key)
+            x.Elements.Remove("/DecodeParms")
+            If code.Key = "/CCITTFaxDecode" Then
+                Dim parms As New PdfDictionary(m_Doc)
+                parms.Elements.SetInteger("/K", -1)
+                parms.Elements.SetInteger("/Columns", x.Elements.GetInteger("/Width"))
+                parms.Elements.SetInteger("/Rows", x.Elements.GetInteger("/Height"))
+                x.Elements.SetValue("/DecodeParms", parms)
+            End If
+            x.Elements.SetName("/ColorSpace", "/DeviceGray")
+            x.Elements.SetInteger("/BitsPerComponent", 1)
+            For Each k In {"/Decode", "/SMask", "/Mask"}
+                x.Elements.Remove(k)
+            Next
+            x.Stream.Value = code.Value
+        End Sub
 
         Private Shared Function IsBitonal(ByVal bmp As Bitmap) As Boolean
             Return bmp.PixelFormat = Imaging.PixelFormat.Format1bppIndexed
@@ -708,6 +772,10 @@ Namespace Internal.PDF
                     If Not before.Contains(k) Then m_ImageKeys(ImageName) = k.TrimStart("/"c)
                 Next
             End If
+            Dim code As KeyValuePair(Of String, Byte()) = Nothing
+            Dim owner As PdfDictionary = Nothing
+            Dim placed = PageResource(ImageName, "XObject", owner)
+            If placed IsNot Nothing AndAlso m_BitonalCodes.TryGetValue(img, code) Then PutBitonalCode(placed, code)
             Return GdPictureStatus.OK
         End Function
 
