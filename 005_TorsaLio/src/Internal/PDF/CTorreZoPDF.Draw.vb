@@ -641,8 +641,8 @@ Namespace Internal.PDF
         ''' <summary>
         ''' Adds a bitmap as an image resource and returns its name. Colour images are stored as
         ''' JPEG when ColorImageCompression asks for it, 1 bpp images as BitonalImageCompression
-        ''' asks (CCITT G4, JBIG2), otherwise losslessly (PNG, Flate in the PDF). With ImageMask the image is a stencil: dark pixels take the fill colour, light ones
-        ''' are transparent.
+        ''' asks (CCITT G4, JBIG2), otherwise losslessly (PNG, Flate in the PDF). With ImageMask the
+        ''' image is a stencil: dark pixels take the fill colour, light ones are transparent.
         ''' </summary>
         Friend Function AddBitmap(ByVal Bitmap As Bitmap, ByVal ImageMask As Boolean, ByRef ImageName As String, ByVal Collect As Boolean) As GdPictureStatus
             ImageName = ""

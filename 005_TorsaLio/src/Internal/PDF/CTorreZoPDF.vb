@@ -43,7 +43,7 @@ Namespace Internal.PDF
         Private m_PdfA As Integer
         ' The XMP given to SetMetadata, which PDFsharp would replace with its own on every save.
         Private m_Xmp As String
-        ' Encryption asked for by SetEncryption, applied when saving.
+        ' Encryption applied when saving: the loaded source's, or what SetEncryption asks for.
         Private m_EncScheme As Integer = 0
         Private m_EncUser As String = ""
         Private m_EncOwner As String = ""
@@ -129,7 +129,8 @@ Namespace Internal.PDF
                     clean = PdfiumNative.SaveCopy(pd.Handle, PdfiumNative.FPDF_REMOVE_SECURITY)
                     If clean Is Nothing Then Return GdPictureStatus.GenericError
                     ' Saving again keeps the source's encryption and restrictions: the password
-                    ' that opened it stays the one that opens it.
+                    ' that opened it stays the one that opens it (an owner password, whose user
+                    ' password is not known, becomes both).
                     m_EncScheme = Math.Max(m_SourceScheme, 0)
                     m_EncUser = If(password, "")
                     m_EncOwner = If(m_Permissions = &HFFFFFFFFUI, m_EncUser, "")
