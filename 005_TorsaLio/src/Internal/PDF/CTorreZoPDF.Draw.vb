@@ -706,7 +706,8 @@ Namespace Internal.PDF
                     bits(i) = Not bits(i)
                 Next
             End If
-            Dim coded As Byte() = New Byte(bits.Length * 2 + 1024) {}
+            ' G4 of noise takes about twice the bits' room; the plug-in writes the whole code here.
+            Dim coded As Byte() = New Byte(bits.Length * 8 + 1024) {}
             Dim src = Runtime.InteropServices.GCHandle.Alloc(bits, Runtime.InteropServices.GCHandleType.Pinned)
             Dim dst = Runtime.InteropServices.GCHandle.Alloc(coded, Runtime.InteropServices.GCHandleType.Pinned)
             Dim tmp As String = Path.GetTempFileName()
