@@ -181,6 +181,79 @@ Public Class ImagingJobsTests
         AssertColor(Color.Black, m_Img.PixelGetColor(grey, 30, 2))
     End Sub
 
+    Private Function Solid(ByVal c As Color, Optional ByVal w As Integer = 41, Optional ByVal h As Integer = 27) As Integer
+        Using bmp As New Bitmap(w, h, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(c)
+            End Using
+            Return Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub SwapColors_PutEachChannelWhereTheNameSays()
+        Dim bgr As Integer = Solid(Color.FromArgb(10, 20, 200)), rbg As Integer = Solid(Color.FromArgb(10, 20, 200)), brg As Integer = Solid(Color.FromArgb(10, 20, 200))
+        Assert.Equal(GdPictureStatus.OK, m_Img.SwapColorsRGBtoBGR(bgr))
+        AssertColor(Color.FromArgb(200, 20, 10), m_Img.PixelGetColor(bgr, 40, 26))
+        Assert.Equal(GdPictureStatus.OK, m_Img.SwapColorsRGBtoRBG(rbg))
+        AssertColor(Color.FromArgb(10, 200, 20), m_Img.PixelGetColor(rbg, 3, 3))
+        ' R->B, G->R, B->G
+        Assert.Equal(GdPictureStatus.OK, m_Img.SwapColorsRGBtoBRG(brg))
+        AssertColor(Color.FromArgb(20, 200, 10), m_Img.PixelGetColor(brg, 3, 3))
+    End Sub
+
+    <Fact>
+    Public Sub ScaleGreenComponent_MultipliesTheGreen()
+        Dim id As Integer = Solid(Color.FromArgb(30, 60, 90))
+        Assert.Equal(GdPictureStatus.OK, m_Img.ScaleGreenComponent(id, 2))
+        AssertColor(Color.FromArgb(30, 120, 90), m_Img.PixelGetColor(id, 40, 26))
+    End Sub
+
+    ''' <summary>Sepia of mid grey: hue 30 degrees, saturation 0.25, the grey's own lightness.</summary>
+    <Fact>
+    Public Sub FxSepia_TintsGreyBrown()
+        Dim id As Integer = Solid(Color.FromArgb(100, 100, 100))
+        Assert.Equal(GdPictureStatus.OK, m_Img.FxSepia(id))
+        AssertColor(Color.FromArgb(125, 100, 75), m_Img.PixelGetColor(id, 20, 13))
+    End Sub
+
+    <Fact>
+    Public Sub DrawGdPictureImageTransparency_BlendsHalfWay()
+        Dim page As Integer = Solid(Color.White), stamp As Integer = Solid(Color.Black, 10, 10)
+        Assert.Equal(GdPictureStatus.OK, m_Img.DrawGdPictureImageTransparency(stamp, page, 128, 5, 5, 10, 10, Drawing2D.InterpolationMode.NearestNeighbor))
+        AssertColor(Color.FromArgb(128, 128, 128), m_Img.PixelGetColor(page, 9, 9))
+        AssertColor(Color.White, m_Img.PixelGetColor(page, 30, 20))
+    End Sub
+
+    <Fact>
+    Public Sub RemoveLines_TakesAwayOnlyTheOrientationAsked()
+        Dim id As Integer = Solid(Color.White, 301, 203)
+        m_Img.DrawFilledRectangle(id, 10, 100, 280, 3, Color.Black, False)
+        m_Img.DrawFilledRectangle(id, 150, 10, 3, 180, Color.Black, False)
+        m_Img.DrawFilledRectangle(id, 40, 30, 10, 10, Color.Black, False)
+        Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo1Bpp(id))
+        Assert.Equal(GdPictureStatus.OK, m_Img.RemoveLines(id, LineRemoveOrientation.Horizontal))
+        AssertColor(Color.White, m_Img.PixelGetColor(id, 60, 101))
+        AssertColor(Color.Black, m_Img.PixelGetColor(id, 151, 50))
+        AssertColor(Color.Black, m_Img.PixelGetColor(id, 45, 35))
+        Assert.Equal(GdPictureStatus.OK, m_Img.RemoveLines(id, LineRemoveOrientation.Vertical))
+        AssertColor(Color.White, m_Img.PixelGetColor(id, 151, 50))
+        AssertColor(Color.Black, m_Img.PixelGetColor(id, 45, 35))
+    End Sub
+
+    ''' <summary>Grey separations carry the ink amount: full cyan and no other ink give cyan.</summary>
+    <Fact>
+    Public Sub CreateGdPictureImageFromCMYKSep_CombinesTheInks()
+        Dim planes(3) As Integer
+        For i As Integer = 0 To 3
+            planes(i) = Solid(If(i = 0, Color.White, Color.Black))
+            Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo8BppGrayScale(planes(i)))
+        Next
+        Dim id As Integer = Track(m_Img.CreateGdPictureImageFromCMYKSep(planes(0), planes(1), planes(2), planes(3)))
+        Assert.Equal(GdPictureStatus.OK, m_Img.GetStat())
+        AssertColor(Color.Cyan, m_Img.PixelGetColor(id, 40, 26))
+    End Sub
+
     ''' <summary>
     ''' A 21 x 21 module symbol (5 px modules, three finder squares) near the top-left of a white
     ''' letter page at 150 dpi: the adaptive threshold keeps every black module and the white paper.

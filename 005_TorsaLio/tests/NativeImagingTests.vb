@@ -391,23 +391,23 @@ Public Class NativeImagingTests
         AssertNear(Color.Black, Pixel(id, 200, 103), 0)
     End Sub
 
+    ''' <summary>A 200 x 150 white page with a 100 x 60 block: the crop keeps the block.</summary>
     <Fact>
-    Public Sub BorderCrop_FindsTheBlackBorder()
+    Public Sub BorderCrop_KeepsTheContent()
         Dim id As Integer
-        Using bmp As New Bitmap(100, 80, PixelFormat.Format24bppRgb)
+        Using bmp As New Bitmap(200, 150, PixelFormat.Format24bppRgb)
             Using g As Graphics = Graphics.FromImage(bmp)
-                g.Clear(Color.Black)
-                g.FillRectangle(Brushes.White, 10, 5, 70, 60)
+                g.Clear(Color.White)
+                g.FillRectangle(Brushes.Navy, 30, 40, 100, 60)
             End Using
             GdPictureBitmapManager.LoadFromBitmap(id, bmp, False)
             m_Images.Add(id)
         End Using
-        Dim scan0 As IntPtr, stride As Integer
-        GdPictureBitmapManager.GetScan0(id, scan0, True)
-        GdPictureBitmapManager.GetImageStride(id, stride)
-        Dim l, t, r, b As Integer
-        Assert.Equal(0, modFiltersDll.GDPICTUREFILTERS_BordersDetection(scan0, 100, 80, stride, 24, Color.Black.ToArgb(), 30, 0, 99, l, t, r, b))
-        Assert.Equal(New Integer() {10, 5, 80, 65}, New Integer() {l, t, r, b})
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(GdPictureStatus.OK, New GdPictureImaging().CropWhiteBorders(id))
+        Assert.Equal(New System.Drawing.Size(100, 60), SizeOf(id))
+        AssertNear(Color.Navy, Pixel(id, 0, 0), 8)
+        AssertNear(Color.Navy, Pixel(id, 99, 59), 8)
     End Sub
 
     ' ---------------------------------------------------------------- JBIG2

@@ -160,7 +160,7 @@ static int component(void *data, ROI_ARGS, int ch, int mode, int f)
         uint8_t *p = px(&m, x, y);
         if (mode == 0) { for (int k = 0; k < 3; k++) if (k != ch) p[k] = 0; }      /* keep one channel */
         else if (mode == 1) p[ch] = 0;                                                /* remove it */
-        else p[ch] = clamp8(p[ch] * f / 100.0);                                       /* scale it, percent */
+        else p[ch] = clamp8((double)p[ch] * f);                                       /* scale it, multiplier */
     }
     return OK;
 }
@@ -180,12 +180,13 @@ API int GDPICTUREFILTERS_AdjustRGB(void *data, int r, int g, int b, ROI_ARGS)
     FOR_ROI(&m) { uint8_t *p = px(&m, x, y); p[2] = clamp8(p[2] + r); p[1] = clamp8(p[1] + g); p[0] = clamp8(p[0] + b); }
     return OK;
 }
-/* Channel order permutations 0..5 of (R,G,B): RGB, RBG, GRB, GBR, BRG, BGR. */
+/* Channel swaps as the callers number them, 1..5: BRG (R->B, G->R, B->G), GBR (R->G, G->B, B->R),
+ * RBG, BGR, GRB; the table gives the old channel (0 B, 1 G, 2 R) each new R, G, B takes. */
 API int GDPICTUREFILTERS_SwapBank(void *data, int mode, ROI_ARGS)
 {
-    static const int perm[6][3] = {{2, 1, 0}, {2, 0, 1}, {1, 2, 0}, {1, 0, 2}, {0, 2, 1}, {0, 1, 2}};
+    static const int perm[6][3] = {{2, 1, 0}, {1, 0, 2}, {0, 2, 1}, {2, 0, 1}, {0, 1, 2}, {1, 2, 0}};
     MK(m); NEED_RGB(m);
-    if (mode < 0 || mode > 5) return INVALIDPARAM;
+    if (mode < 1 || mode > 5) return INVALIDPARAM;
     FOR_ROI(&m) {
         uint8_t *p = px(&m, x, y), r = p[2], g = p[1], b = p[0], s[3] = {b, g, r};
         p[2] = s[perm[mode][0]]; p[1] = s[perm[mode][1]]; p[0] = s[perm[mode][2]];
@@ -216,17 +217,6 @@ API int GDPICTUREFILTERS_HistogramEqualize(void *data, ROI_ARGS)
     apply_lut(&m, lut);
     return OK;
 }
-static void rgb2hsl(double r, double g, double b, double *h, double *s, double *l)
-{
-    double mx = fmax(r, fmax(g, b)), mn = fmin(r, fmin(g, b)), d = mx - mn;
-    *l = (mx + mn) / 2;
-    if (d == 0) { *h = *s = 0; return; }
-    *s = *l > 0.5 ? d / (2 - mx - mn) : d / (mx + mn);
-    if (mx == r) *h = fmod((g - b) / d + 6, 6);
-    else if (mx == g) *h = (b - r) / d + 2;
-    else *h = (r - g) / d + 4;
-    *h *= 60;
-}
 static double hue2rgb(double p, double q, double t)
 {
     if (t < 0) t += 1;
@@ -236,17 +226,16 @@ static double hue2rgb(double p, double q, double t)
     if (t < 2.0 / 3) return p + (q - p) * (2.0 / 3 - t) * 6;
     return p;
 }
-/* Hue in degrees, saturation and luminosity in percent (luminosity 0 keeps the pixel's own). */
+/* Hue in sextants (0..6, 0 red, 2 green, 4 blue), saturation 0..1; the lightness is the pixel's
+ * grey (channel mean, 0..1) times luminosity. */
 API int GDPICTUREFILTERS_Colorize(void *data, double hue, double sat, double lumi, ROI_ARGS)
 {
     MK(m); NEED_COLOR(m);
     if (m.bpp == 8) return OK;
     FOR_ROI(&m) {
         uint8_t *p = px(&m, x, y);
-        double hh, ss, ll;
-        rgb2hsl(p[2] / 255.0, p[1] / 255.0, p[0] / 255.0, &hh, &ss, &ll);
-        hh = fmod(hue, 360) / 360; ss = sat / 100;
-        if (lumi) ll = fmin(1, ll * lumi / 100);
+        double hh = fmod(hue, 6) / 6, ss = fmin(1, fmax(0, sat));
+        double ll = fmin(1, fmax(0, (p[0] + p[1] + p[2]) / 765.0 * lumi));
         double q = ll < 0.5 ? ll * (1 + ss) : ll + ss - ll * ss, pp = 2 * ll - q;
         p[2] = clamp8(255 * hue2rgb(pp, q, hh + 1.0 / 3));
         p[1] = clamp8(255 * hue2rgb(pp, q, hh));
@@ -254,11 +243,11 @@ API int GDPICTUREFILTERS_Colorize(void *data, double hue, double sat, double lum
     }
     return OK;
 }
-/* Alpha set to f (0..255). */
+/* f added to alpha (negative lowers it), clamped to 0..255. */
 API int GDPICTUREFILTERS_Transparency(void *data, int f, ROI_ARGS)
 {
     MK(m); NEED_ARGB(m);
-    FOR_ROI(&m) px(&m, x, y)[3] = clamp8(f);
+    FOR_ROI(&m) px(&m, x, y)[3] = clamp8(px(&m, x, y)[3] + f);
     return OK;
 }
 static inline int cdist(const uint8_t *p, int argb)
@@ -651,7 +640,7 @@ API int GDPICTUREFILTERS_IsBlank(void *data, int T, double confidence, int margi
 /* Borders of the given colour (within ColorDist, summed channel difference) around the page:
  * a row or column counts as border when at least Confidence percent of its pixels match; the
  * first UncheckedLines rows/columns on each side are taken as border unseen. Crop* receive the
- * content box (left, top, right, bottom; right/bottom exclusive). */
+ * border width found on each side (left, top, right, bottom), as the caller crops with them. */
 API int GDPICTUREFILTERS_BordersDetection(void *data, int w, int h, int stride, int bpp, int color, int dist, int unchecked,
                                           float confidence, int *cl, int *ct, int *cr, int *cb)
 {
@@ -669,7 +658,7 @@ API int GDPICTUREFILTERS_BordersDetection(void *data, int w, int h, int stride, 
     for (; left < right; left++) { int n = 0; for (int y = top; y < bottom; y++) n += MATCH(left, y); if (100.0 * n / (bottom - top) < confidence) break; }
     for (; right > left; right--) { int n = 0; for (int y = top; y < bottom; y++) n += MATCH(right - 1, y); if (100.0 * n / (bottom - top) < confidence) break; }
 #undef MATCH
-    *cl = left; *ct = top; *cr = right; *cb = bottom;
+    *cl = left; *ct = top; *cr = w - right; *cb = h - bottom;
     return OK;
 }
 
@@ -679,6 +668,19 @@ API void GDPICTUREFILTERS_CMYKToRGB(uint8_t c, uint8_t m, uint8_t y, uint8_t k, 
     *r = (uint8_t)((255 - c) * (255 - k) / 255);
     *g = (uint8_t)((255 - m) * (255 - k) / 255);
     *b = (uint8_t)((255 - y) * (255 - k) / 255);
+}
+
+/* Four 8 bpp separations (ink amount 0..255 each, own strides) into a 24 bpp B,G,R image. */
+API int GDPICTUREFILTERS_CMYKChannels2BGR_8(uint8_t *dst, int w, int h, int dstride, const uint8_t *c, int cs, const uint8_t *m,
+                                             int ms, const uint8_t *y, int ys, const uint8_t *k, int ks)
+{
+    if (!dst || !c || !m || !y || !k || w <= 0 || h <= 0) return INVALIDPARAM;
+    for (int j = 0; j < h; j++)
+        for (int i = 0; i < w; i++) {
+            uint8_t *p = dst + (size_t)j * dstride + i * 3;
+            GDPICTUREFILTERS_CMYKToRGB(c[(size_t)j * cs + i], m[(size_t)j * ms + i], y[(size_t)j * ys + i], k[(size_t)j * ks + i], &p[2], &p[1], &p[0]);
+        }
+    return OK;
 }
 
 API int GDPICTUREFILTERS_FlipY(void *data, int h, int stride)
@@ -738,8 +740,9 @@ API int GDPICTUREFILTERS_GetSkewAngle(void *data, int w, int h, int stride, doub
     return OK;
 }
 
-/* Removes horizontal and vertical lines: runs of black at least MinLineLength long (auto: an
- * eighth of the page side), at most MaxLineThickness thick, with gaps up to MaxLineGap closed. */
+/* Removes horizontal lines (the caller turns the page for vertical ones): runs of black at least
+ * MinLineLength long (auto: an eighth of the page width), at most MaxLineThickness thick, with
+ * gaps up to MaxLineGap closed. */
 API int GDPICTUREFILTERS_LineRemoval(void *data, int bAuto, int maxgap, int maxthick, int minlen, int maxint, int maxintpct,
                                      int tol, int reconnect, ROI_ARGS)
 {
@@ -749,24 +752,22 @@ API int GDPICTUREFILTERS_LineRemoval(void *data, int bAuto, int maxgap, int maxt
     if (!p) return OUTOFMEMORY;
     if (bAuto || maxthick <= 0) maxthick = 6;
     if (bAuto || maxgap < 0) maxgap = 2;
-    for (int dir = 0; dir < 2; dir++) {
-        int len = bAuto || minlen <= 0 ? (dir ? m.h : m.w) / 8 : minlen;
-        if (len < 3) len = 3;
-        PIX *c = maxgap > 0 ? pixCloseBrick(NULL, p, dir ? 1 : maxgap + 1, dir ? maxgap + 1 : 1) : pixCopy(NULL, p);
-        PIX *lines = pixOpenBrick(NULL, c, dir ? 1 : len, dir ? len : 1);
-        /* drop strokes thicker than maxthick (filled areas, not lines) */
-        PIX *thick = pixOpenBrick(NULL, lines, dir ? maxthick + 1 : 1, dir ? 1 : maxthick + 1);
-        pixSubtract(lines, lines, thick);
-        pixSubtract(p, p, lines);
-        if (reconnect) {
-            /* close characters that the removed line cut, across the line's thickness */
-            PIX *r = pixCloseBrick(NULL, p, dir ? maxthick + 2 : 1, dir ? 1 : maxthick + 2);
-            pixAnd(r, r, lines);
-            pixOr(p, p, r);
-            pixDestroy(&r);
-        }
-        pixDestroy(&c); pixDestroy(&lines); pixDestroy(&thick);
+    int len = bAuto || minlen <= 0 ? m.w / 8 : minlen;
+    if (len < 3) len = 3;
+    PIX *c = maxgap > 0 ? pixCloseBrick(NULL, p, maxgap + 1, 1) : pixCopy(NULL, p);
+    PIX *lines = pixOpenBrick(NULL, c, len, 1);
+    /* drop strokes thicker than maxthick (filled areas, not lines) */
+    PIX *thick = pixOpenBrick(NULL, lines, 1, maxthick + 1);
+    pixSubtract(lines, lines, thick);
+    pixSubtract(p, p, lines);
+    if (reconnect) {
+        /* close characters that the removed line cut, across the line's thickness */
+        PIX *r = pixCloseBrick(NULL, p, 1, maxthick + 2);
+        pixAnd(r, r, lines);
+        pixOr(p, p, r);
+        pixDestroy(&r);
     }
+    pixDestroy(&c); pixDestroy(&lines); pixDestroy(&thick);
     /* everything that was black and is no longer goes white */
     PIX *orig = to_pix1(&m);
     pixSubtract(orig, orig, p);
