@@ -134,6 +134,7 @@ Friend NotInheritable Class cWebTransfer
             HTTPDownload = GdPictureStatus.InternetHttpOpenRequestError
         End Try
         If HTTPDownload = GdPictureStatus.OK Then HTTPDownload = HttpDownloadProcess(Nothing, otSendsEventArgs)
+        If m_HttpWebResponse IsNot Nothing Then m_HttpWebResponse.Close()
         ' If GetResponse failed, Result was never set, so Data becomes Nothing.
         Data = CType(otSendsEventArgs.Result, Byte())
     End Function

@@ -432,7 +432,7 @@ Public Class ImagingJobsTests
             server.Start()
             Dim serve As Threading.Tasks.Task = Threading.Tasks.Task.Run(
                 Sub()
-                    For i As Integer = 1 To 2
+                    For i As Integer = 1 To 5
                         Dim ctx As HttpListenerContext = server.GetContext()
                         If ctx.Request.Url.AbsolutePath = "/img.png" Then
                             ctx.Response.ContentType = "image/png"
@@ -443,10 +443,13 @@ Public Class ImagingJobsTests
                         ctx.Response.Close()
                     Next
                 End Sub)
-            Dim id As Integer = m_Img.CreateGdPictureImageFromHTTP("127.0.0.1", "img.png", port)
-            Assert.Equal(GdPictureStatus.OK, m_Img.GetStat())
-            Track(id)
-            Assert.Equal(5, m_Img.GetWidth(id))
+            ' Four downloads in a row: each one hands its connection back.
+            For i As Integer = 1 To 4
+                Dim id As Integer = m_Img.CreateGdPictureImageFromHTTP("127.0.0.1", "img.png", port)
+                Assert.Equal(GdPictureStatus.OK, m_Img.GetStat())
+                Track(id)
+                Assert.Equal(5, m_Img.GetWidth(id))
+            Next
             Assert.Equal(0, m_Img.CreateGdPictureImageFromHTTP("127.0.0.1", "/none.png", port))
             Assert.NotEqual(GdPictureStatus.OK, m_Img.GetStat())
             Assert.True(serve.Wait(10000))
