@@ -1295,8 +1295,8 @@ Friend NotInheritable Class cFilters
             j = 0
             Do While j < m_Width
                 If (j - 1) Mod PixSize = 0 Then
-                    Left = (j - 1) \ PixSize * PixSize + 1
-                    Top = (i - 1) \ PixSize * PixSize + 1
+                    Left = ((j - 1) \ PixSize) * PixSize + 1
+                    Top = ((i - 1) \ PixSize) * PixSize + 1
                     RedSum = 0
                     GreenSum = 0
                     BlueSum = 0

@@ -226,6 +226,25 @@ Public Class ImagingJobsTests
     End Sub
 
     <Fact>
+    Public Sub FxPixelize_KeepsEachQuarterItsColour()
+        Dim id As Integer
+        Using bmp As New Bitmap(41, 31, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.Red)
+                g.FillRectangle(Brushes.Lime, 21, 0, 20, 15)
+                g.FillRectangle(Brushes.Blue, 0, 15, 21, 16)
+                g.FillRectangle(Brushes.Yellow, 21, 15, 20, 16)
+            End Using
+            id = Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
+        End Using
+        Assert.Equal(GdPictureStatus.OK, m_Img.FxPixelize(id))
+        AssertColor(Color.Red, m_Img.PixelGetColor(id, 5, 5))
+        AssertColor(Color.Lime, m_Img.PixelGetColor(id, 35, 5))
+        AssertColor(Color.Blue, m_Img.PixelGetColor(id, 5, 25))
+        AssertColor(Color.Yellow, m_Img.PixelGetColor(id, 35, 25))
+    End Sub
+
+    <Fact>
     Public Sub RemoveLines_TakesAwayOnlyTheOrientationAsked()
         Dim id As Integer = Solid(Color.White, 301, 203)
         m_Img.DrawFilledRectangle(id, 10, 100, 280, 3, Color.Black, False)
