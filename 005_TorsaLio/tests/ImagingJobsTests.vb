@@ -308,6 +308,18 @@ Public Class ImagingJobsTests
     End Sub
 
     <Fact>
+    Public Sub ArgbPixels_AreReachedThroughGetBitsAndSetAlphaChannel()
+        Dim id As Integer = Track(m_Img.CreateNewGdPictureImage(40, 30, System.Drawing.Imaging.PixelFormat.Format32bppArgb, Color.Red))
+        Dim alpha(40 * 30 - 1) As Byte
+        For i As Integer = 0 To alpha.Length - 1 : alpha(i) = 77 : Next
+        Assert.Equal(GdPictureStatus.OK, m_Img.SetAlphaChannel(id, alpha, 0, 0, 40, 30))
+        Assert.Equal(77, CInt(m_Img.PixelGetColor(id, 5, 5).A))
+        Runtime.InteropServices.Marshal.WriteInt32(m_Img.GetBits(id), m_Img.GetStride(id) * 29 + 4 * 39, &HFF00FF00)
+        Assert.Equal(Color.Lime.ToArgb(), m_Img.PixelGetColor(id, 39, 29).ToArgb())
+        Assert.Equal(77, CInt(m_Img.PixelGetColor(id, 38, 29).A))
+    End Sub
+
+    <Fact>
     Public Sub Drawing_ShapesTextAndImages_PaintTheImage()
         Dim id As Integer = NewImage("White", "White")
         Assert.Equal(GdPictureStatus.OK, m_Img.DrawFilledRectangle(id, 0, 0, 10, 10, Color.Yellow, False))

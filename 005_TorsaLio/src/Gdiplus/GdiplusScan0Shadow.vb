@@ -3,14 +3,15 @@ Imports System.Runtime.InteropServices
 Namespace Gdiplus
 
 ''' <summary>
-''' Direct pixel access to 24 bpp images under libgdiplus (the GDI+ of Mono). Windows GDI+ hands
-''' out the bitmap's own memory when a bitmap is locked in its own format, so the library reads
-''' Scan0 from a lock, unlocks at once and goes on working through the pointer. libgdiplus keeps
-''' 24 bpp pixels four bytes apiece and a 24 bpp lock always gives a converted copy that the
-''' unlock frees. For those images GetScan0 hands out a buffer kept per image instead (three
-''' bytes a pixel, the stride GetImageStride reports), filled from the bitmap; what is written
+''' Direct pixel access to 24 bpp and 32 bpp ARGB images under libgdiplus (the GDI+ of Mono).
+''' Windows GDI+ hands out the bitmap's own memory when a bitmap is locked in its own format, so
+''' the library reads Scan0 from a lock, unlocks at once and goes on working through the pointer.
+''' libgdiplus keeps 24 bpp pixels four bytes apiece and ARGB pixels premultiplied, and a lock in
+''' those formats always gives a converted copy that the unlock frees. For those images GetScan0
+''' hands out a buffer kept per image instead (in the image's format, the stride GetImageStride
+''' reports), filled from the bitmap; what is written
 ''' into it goes back into the bitmap the next time the image's GDI+ handle is asked for. A 24 bpp
-''' bitmap made on the caller's pixel buffer (CreateBitmapFromScan0) gets its own pixels, copied
+''' bitmap of those formats made on the caller's pixel buffer (CreateBitmapFromScan0) gets its own pixels, copied
 ''' from that buffer, which then serves as its kept buffer. Inactive on Windows.
 ''' </summary>
 Friend Module GdiplusScan0Shadow
@@ -24,6 +25,7 @@ Friend Module GdiplusScan0Shadow
         Public Height As Integer
         Public Stride As Integer
         Public Owned As Boolean = True
+        Public Format As Imaging.PixelFormat
     End Class
 
     Private ReadOnly m_Shadows As New Dictionary(Of IntPtr, Shadow)
@@ -34,7 +36,7 @@ Friend Module GdiplusScan0Shadow
     End Function
 
     Friend Function NeedsShadow(ByVal Format As Imaging.PixelFormat) As Boolean
-        Return IsLibgdiplus AndAlso Format = Imaging.PixelFormat.Format24bppRgb
+        Return IsLibgdiplus AndAlso (Format = Imaging.PixelFormat.Format24bppRgb OrElse Format = Imaging.PixelFormat.Format32bppArgb)
     End Function
 
     Private Function LockIO(ByVal hImg As IntPtr, ByVal s As Shadow, ByVal Read As Boolean) As Boolean
@@ -45,30 +47,31 @@ Friend Module GdiplusScan0Shadow
         bd.Width = s.Width
         bd.Height = s.Height
         bd.stride = s.Stride
-        bd.PixelFormat = Imaging.PixelFormat.Format24bppRgb
+        bd.PixelFormat = s.Format
         bd.scan0 = s.Buffer
         Dim mode As Integer = Imaging.ImageLockMode.UserInputBuffer Or If(Read, Imaging.ImageLockMode.ReadOnly, Imaging.ImageLockMode.WriteOnly)
-        If GdiPlusImports.GdipBitmapLockBits(hImg, r, mode, Imaging.PixelFormat.Format24bppRgb, bd) <> 0 Then Return False
+        If GdiPlusImports.GdipBitmapLockBits(hImg, r, mode, s.Format, bd) <> 0 Then Return False
         Return GdiPlusImports.GdipBitmapUnlockBits(hImg, bd) = 0
     End Function
 
     ''' <summary>
-    ''' The kept buffer of a 24 bpp image, refreshed from its pixels; IntPtr.Zero on failure.
+    ''' The kept buffer of a 24 bpp or ARGB image, refreshed from its pixels; IntPtr.Zero on failure.
     ''' </summary>
     Friend Function Scan0Of(ByVal hImg As IntPtr) As IntPtr
         If hImg = IntPtr.Zero Then Return IntPtr.Zero
-        Dim w, h As Integer
+        Dim w, h As Integer, f As Imaging.PixelFormat
         GdiPlusImports.GdipGetImageWidth(hImg, w)
         GdiPlusImports.GdipGetImageHeight(hImg, h)
+        GdiPlusImports.GdipGetImagePixelFormat(hImg, f)
         If w <= 0 Or h <= 0 Then Return IntPtr.Zero
         SyncLock m_Lock
             Dim s As Shadow = Nothing
-            If m_Shadows.TryGetValue(hImg, s) AndAlso (s.Width <> w Or s.Height <> h) Then
+            If m_Shadows.TryGetValue(hImg, s) AndAlso (s.Width <> w Or s.Height <> h Or s.Format <> f) Then
                 Drop(hImg)
                 s = Nothing
             End If
             If s Is Nothing Then
-                s = New Shadow With {.Width = w, .Height = h, .Stride = ((w * 24 + 31) \ 32) * 4}
+                s = New Shadow With {.Width = w, .Height = h, .Format = f, .Stride = ((w * Image.GetPixelFormatSize(f) + 31) \ 32) * 4}
                 s.Buffer = Marshal.AllocHGlobal(s.Stride * h)
                 ReDim s.Synced(s.Stride * h - 1)
                 m_Shadows(hImg) = s
@@ -103,14 +106,15 @@ Friend Module GdiplusScan0Shadow
     End Sub
 
     ''' <summary>
-    ''' Copies the caller's 24 bpp pixels (Buffer, stride of GetImageStride) into a bitmap made
+    ''' Copies the caller's 24 bpp or ARGB pixels (Buffer, stride of GetImageStride) into a bitmap made
     ''' without pixels of its own, and keeps Buffer as that bitmap's pixel memory.
     ''' </summary>
     Friend Sub Adopt(ByVal hImg As IntPtr, ByVal Buffer As IntPtr)
-        Dim w, h As Integer
+        Dim w, h As Integer, f As Imaging.PixelFormat
         GdiPlusImports.GdipGetImageWidth(hImg, w)
         GdiPlusImports.GdipGetImageHeight(hImg, h)
-        Dim s As New Shadow With {.Width = w, .Height = h, .Stride = ((w * 24 + 31) \ 32) * 4, .Buffer = Buffer, .Owned = False}
+        GdiPlusImports.GdipGetImagePixelFormat(hImg, f)
+        Dim s As New Shadow With {.Width = w, .Height = h, .Format = f, .Stride = ((w * Image.GetPixelFormatSize(f) + 31) \ 32) * 4, .Buffer = Buffer, .Owned = False}
         ReDim s.Synced(s.Stride * h - 1)
         SyncLock m_Lock
             m_Shadows(hImg) = s

@@ -646,7 +646,7 @@ Partial Friend Module GdPictureBitmapManager
             sta = ConvertPixelFormat(ImageID, PixelFormat.Format24bppRgb, False, 0, True, True)
             forcewrite = True
         End If
-        ' libgdiplus hands a 24 bpp lock out as a converted copy: a write-only lock would start from
+        ' libgdiplus hands a 24 bpp or ARGB lock out as a converted copy: a write-only lock would start from
         ' undefined bytes where Windows GDI+ exposes the bitmap's own pixels, so the copy is filled
         ' from the pixels first.
         If GdiplusScan0Shadow.NeedsShadow(nLockPixelFormat) AndAlso nLockFlag = CInt(ImageLockMode.WriteOnly) Then nLockFlag = CInt(ImageLockMode.ReadWrite)
