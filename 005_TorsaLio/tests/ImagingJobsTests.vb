@@ -93,7 +93,7 @@ Public Class ImagingJobsTests
 
     ''' <summary>
     ''' A 1 x 1 GIF89a with two frames: palette black, red, green, blue; frame 1 is red, frame 2
-    ''' green, looping (NETSCAPE2.0 block). Each frame's LZW data is: clear code, the pixel index, end code (3 bits each).
+    ''' green, looping (NETSCAPE2.0 block), delays 10 and 30. Each frame's LZW data is: clear code, the pixel index, end code (3 bits each).
     ''' </summary>
     Private Function MakeTwoFrameGif() As String
         Dim b As New List(Of Byte)
@@ -104,7 +104,7 @@ Public Class ImagingJobsTests
         b.AddRange(Text.Encoding.ASCII.GetBytes("NETSCAPE2.0"))
         b.AddRange(New Byte() {3, 1, 0, 0, 0})
         For Each index As Integer In New Integer() {1, 2}
-            b.AddRange(New Byte() {&H21, &HF9, 4, 0, 10, 0, 0, 0})
+            b.AddRange(New Byte() {&H21, &HF9, 4, 0, CByte(index * 20 - 10), 0, 0, 0})
             b.AddRange(New Byte() {&H2C, 0, 0, 0, 0, 1, 0, 1, 0, 0})
             Dim codes As Integer = 4 Or (index << 3) Or (5 << 6)
             b.AddRange(New Byte() {2, 2, CByte(codes And &HFF), CByte(codes >> 8), 0})
@@ -121,12 +121,22 @@ Public Class ImagingJobsTests
         Assert.True(m_Img.GifIsMultiFrame(id))
         Assert.Equal(2, m_Img.GifGetFrameCount(id))
         Assert.Equal(GdPictureStatus.OK, m_Img.GifSelectFrame(id, 1))
-        Dim first As Color = m_Img.PixelGetColor(id, 0, 0)
-        Assert.True(first.R > 100 AndAlso first.G < 50 AndAlso first.B < 50, "frame 1 is red, was " & first.ToString())
+        AssertColor(Color.Red, m_Img.PixelGetColor(id, 0, 0))
         Assert.Equal(GdPictureStatus.OK, m_Img.GifSelectFrame(id, 2))
-        Dim second As Color = m_Img.PixelGetColor(id, 0, 0)
-        Assert.True(second.G > 100 AndAlso second.R < 50 AndAlso second.B < 50, "frame 2 is green, was " & second.ToString())
+        AssertColor(Color.Lime, m_Img.PixelGetColor(id, 0, 0))
         Assert.NotEqual(GdPictureStatus.OK, m_Img.GifSelectFrame(id, 3))
+        Assert.Equal(10, m_Img.GifGetFrameTime(id, 1))
+        Assert.Equal(30, m_Img.GifGetFrameTime(id, 2))
+        ' The library's own animated GIF reads back the same.
+        Dim p As String = Path.Combine(m_Dir, "again.gif")
+        Dim multi As Integer = Track(m_Img.GifCreateMultiFrameFromGdPictureImage(NewImage("Red", "Red")))
+        Assert.Equal(GdPictureStatus.OK, m_Img.GifAppendFrameFromGdPictureImage(multi, NewImage("Blue", "Blue")))
+        Assert.Equal(GdPictureStatus.OK, m_Img.GifSaveMultiFrameToFile(multi, p))
+        Dim back As Integer = Track(m_Img.CreateGdPictureImageFromFile(p))
+        Assert.Equal(2, m_Img.GifGetFrameCount(back))
+        AssertColor(Color.Red, m_Img.PixelGetColor(back, 3, 3))
+        Assert.Equal(GdPictureStatus.OK, m_Img.GifSelectFrame(back, 2))
+        AssertColor(Color.Blue, m_Img.PixelGetColor(back, 3, 3))
     End Sub
 
     <Fact>

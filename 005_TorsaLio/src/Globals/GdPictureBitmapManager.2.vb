@@ -92,8 +92,9 @@ Partial Friend Module GdPictureBitmapManager
 
     Friend Function GetImagePalette(ImageID As Integer, ByRef oPalette As ColorPalette) As GdPictureStatus
         GetImagePalette = GdPictureStatus.OK
-        Dim oImg As GdPictureBitmapDescriptor = oImgManager.GetGdPictureImage(ImageID, True)
-        If oImg Is Nothing Then Return GdPictureStatus.InvalidParameter
+        ' The bitmap the pixels come from: while a page is being selected, the container's own.
+        Dim oBmp As System.Drawing.Bitmap = oImgManager.GetBitmapFromGdPictureImage(ImageID)
+        If oBmp Is Nothing Then Return GdPictureStatus.InvalidParameter
 
         Dim i As Integer
         Try
@@ -101,13 +102,13 @@ Partial Friend Module GdPictureBitmapManager
 
             ' An image without palette entries is reported as NotIndexedPixelFormat rather than as
             ' an error. Any exception raised here becomes a status instead of propagating.
-            If oImg.GdiPlusBitmap.Palette.Entries.Length > 0 Then
-                oPalette.flags = CType(oImg.GdiPlusBitmap.Palette.Flags, PaletteFlags)
+            If oBmp.Palette.Entries.Length > 0 Then
+                oPalette.flags = CType(oBmp.Palette.Flags, PaletteFlags)
                 oPalette.Initialize()
 
-                For i = 0 To oImg.GdiPlusBitmap.Palette.Entries.Length - 1
-                    oPalette.Count = oImg.GdiPlusBitmap.Palette.Entries.Length
-                    oPalette.Entries(i) = oImg.GdiPlusBitmap.Palette.Entries(i).ToArgb
+                For i = 0 To oBmp.Palette.Entries.Length - 1
+                    oPalette.Count = oBmp.Palette.Entries.Length
+                    oPalette.Entries(i) = oBmp.Palette.Entries(i).ToArgb
                 Next
             Else
                 GetImagePalette = GdPictureStatus.NotIndexedPixelFormat
@@ -554,16 +555,22 @@ Partial Friend Module GdPictureBitmapManager
                         ReDim arFrameDelay(nFrameCount - 1)
                         Dim rawData() As Byte = Nothing
                         If pItem.GetData(rawData) Then
-                            ' Each delay is a four-byte integer at offset m * 4. A frame whose
-                            ' bytes are missing gets 0: with 3 frames and 8 bytes of data, frames
-                            ' 0 and 1 are read and frame 2 is 0.
+                            ' Each delay is a four-byte integer at offset m * 4. libgdiplus holds
+                            ' the active frame's delay only: a frame whose bytes are missing is made
+                            ' active and its own delay read (0 if that fails); frame 0 is active after.
                             For m = 0 To nFrameCount - 1
                                 If Not rawData Is Nothing AndAlso rawData.Length >= m * 4 + 4 Then
                                     arFrameDelay(m) = BitConverter.ToInt32(rawData, m * 4)
                                 Else
-                                    arFrameDelay(m) = 0
+                                    Try
+                                        GifSelectFrameGdip(ImageID, m)
+                                        arFrameDelay(m) = BitConverter.ToInt32(GetGdiplusBitmap(ImageID).GetPropertyItem(&H5100).Value, 0)
+                                    Catch
+                                        arFrameDelay(m) = 0
+                                    End Try
                                 End If
                             Next
+                            GifSelectFrameGdip(ImageID, 0)
                         End If
                         Exit For
                     End If
