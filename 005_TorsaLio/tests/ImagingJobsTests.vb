@@ -62,13 +62,15 @@ Public Class ImagingJobsTests
 
     <Fact>
     Public Sub MultipageTiff_CreateInsertDeleteSave_WritesTheRemainingPagesInOrder()
-        Dim pageA As Integer = NewImage("Red", "Red"), pageB As Integer = NewImage("Lime", "Lime"), pageC As Integer = NewImage("Blue", "Blue")
+        ' The first page is bitonal.
+        Dim pageA As Integer = NewImage("White", "Black"), pageB As Integer = NewImage("Lime", "Lime"), pageC As Integer = NewImage("Blue", "Blue")
+        Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo1Bpp(pageA))
         Dim mp As Integer
         Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffCreateFromImage(pageA, mp))
         Assert.True(GdPictureBitmapManager.TiffIsEditableMultiBitmapTiff(mp))
         Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffInsertPageFromImage(mp, 2, pageB))
         Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffInsertPageFromImage(mp, 3, pageC))
-        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffDeletePage(mp, 1))
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffDeletePage(mp, 2))
         Dim n As Integer
         GdPictureBitmapManager.TiffGetPageCount(mp, n)
         Assert.Equal(2, n)
@@ -78,7 +80,8 @@ Public Class ImagingJobsTests
         Using img As Image = Image.FromFile(p)
             Assert.Equal(2, img.GetFrameCount(System.Drawing.Imaging.FrameDimension.Page))
             img.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, 0)
-            AssertColor(Color.Lime, CType(img, Bitmap).GetPixel(3, 3))
+            AssertColor(Color.White, CType(img, Bitmap).GetPixel(3, 3))
+            AssertColor(Color.Black, CType(img, Bitmap).GetPixel(30, 3))
             img.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, 1)
             AssertColor(Color.Blue, CType(img, Bitmap).GetPixel(3, 3))
         End Using

@@ -510,7 +510,11 @@ Namespace Globals
                         ' images take the second encoding branch.
                         bSupportColor = HasGrayPalette(ImageID, False)
                     End If
-                    If bSupportColor Then
+                    If Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
+                        ' libgdiplus has no CCITT encoder: under Mono the plug-in writes the page
+                        ' with the same compression, as it writes every multipage TIFF there.
+                        CreateMultiBitmapFromImage = SaveAsTiffGdImgPlug(ImageID, myStream, If(bSupportColor, TiffCompression.TiffCompressionCCITT4, TiffCompression.TiffCompressionLZW), 75, False)
+                    ElseIf bSupportColor Then
                         CreateMultiBitmapFromImage = SaveAsStreamGdip(ImageID, myStream, DocumentFormat.DocumentFormatTIFF, 4, True, True)
                     Else
                         CreateMultiBitmapFromImage = SaveAsStreamGdip(ImageID, myStream, DocumentFormat.DocumentFormatTIFF, 2, True, True)
