@@ -186,7 +186,7 @@ Partial Friend Module modgdimgplug
     Private Const LOAD_TOPDOWN As Integer = &H40000000
 
     ''' <summary>
-    ''' Load options for a format: TIFF reads CMYK separations when ICM is asked, GIF composes frames;
+    ''' Load options for a format: TIFF and JPEG read CMYK separations when ICM is asked, GIF composes frames;
     ''' TIFF, JPEG, PNG, J2K and JP2 come top row first.
     ''' </summary>
     Private Function LoadFlags(ByVal fif As GDIMGPLUG_FORMAT, ByVal bICM As Boolean) As Integer
@@ -197,6 +197,7 @@ Partial Friend Module modgdimgplug
                 topDown = LOAD_TOPDOWN
         End Select
         If bICM AndAlso fif = GDIMGPLUG_FORMAT.FIF_TIFF Then Return GDIMGPLUG_LOAD_OPTIONS.FISO_TIFF_CMYK Or topDown
+        If bICM AndAlso fif = GDIMGPLUG_FORMAT.FIF_JPEG Then Return GDIMGPLUG_LOAD_OPTIONS.FILO_JPEG_CMYK Or topDown
         Return GDIMGPLUG_LOAD_OPTIONS.FILO_LOAD_DEFAULT Or topDown
     End Function
 

@@ -403,6 +403,32 @@ Public Class ImagingJobsTests
         Assert.StartsWith("ACME", m_Img.TagGetValueString(id, copyright))
     End Sub
 
+    ''' <summary>
+    ''' A 64 x 48 baseline JPEG with four components and Adobe's marker (transform 0), as CMYK JPEGs
+    ''' are written; every block has a zero DC difference and ends at once (one bit each with the
+    ''' one-code tables), so each MCU of four blocks is one zero byte.
+    ''' </summary>
+    <Fact>
+    Public Sub IsCMYKFile_TellsACmykJpeg()
+        Dim b As New List(Of Byte) From {&HFF, &HD8, &HFF, &HEE, 0, 14}
+        b.AddRange(Text.Encoding.ASCII.GetBytes("Adobe"))
+        b.AddRange(New Byte() {0, 100, 0, 0, 0, 0, 0, &HFF, &HDB, 0, 67, 0})
+        b.AddRange(Enumerable.Repeat(CByte(1), 64))
+        b.AddRange(New Byte() {&HFF, &HC0, 0, 20, 8, 0, 48, 0, 64, 4, 1, &H11, 0, 2, &H11, 0, 3, &H11, 0, 4, &H11, 0})
+        For Each tc As Byte In New Byte() {0, &H10}
+            b.AddRange(New Byte() {&HFF, &HC4, 0, 20, tc, 1})
+            b.AddRange(New Byte(15) {})
+        Next
+        b.AddRange(New Byte() {&HFF, &HDA, 0, 14, 4, 1, 0, 2, 0, 3, 0, 4, 0, 0, 63, 0})
+        b.AddRange(New Byte(8 * 6 - 1) {})
+        b.AddRange(New Byte() {&HFF, &HD9})
+        Dim cmyk As String = Path.Combine(m_Dir, "cmyk.jpg"), rgb As String = Path.Combine(m_Dir, "rgb.jpg")
+        File.WriteAllBytes(cmyk, b.ToArray())
+        Assert.Equal(GdPictureStatus.OK, m_Img.SaveAsJPEG(NewImage(), rgb))
+        Assert.True(m_Img.IsCMYKFile(cmyk))
+        Assert.False(m_Img.IsCMYKFile(rgb))
+    End Sub
+
     <Fact>
     Public Sub CmykAndHsl_ConvertColoursBothWays()
         Dim c, m, y, k As Integer
