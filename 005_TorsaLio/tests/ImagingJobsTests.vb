@@ -430,6 +430,20 @@ Public Class ImagingJobsTests
     End Sub
 
     <Fact>
+    Public Sub TransformJPEG_TurnsAPlainJpeg()
+        Dim src As String = Path.Combine(m_Dir, "plain.jpg"), dst As String = Path.Combine(m_Dir, "turned.jpg")
+        Dim id As Integer = NewImage()
+        Assert.Equal(GdPictureStatus.OK, m_Img.Resize(id, 64, 48, Drawing2D.InterpolationMode.NearestNeighbor))
+        Assert.Equal(GdPictureStatus.OK, m_Img.SaveAsJPEG(id, src, 95))
+        Assert.Equal(GdPictureStatus.OK, m_Img.TransformJPEG(src, dst, JPEGTransformation.JPEGTransformationotate90))
+        Using img As New Bitmap(dst)
+            Assert.Equal(New System.Drawing.Size(48, 64), img.Size)
+            AssertColor(Color.Red, img.GetPixel(24, 8))
+            AssertColor(Color.Blue, img.GetPixel(24, 56))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CmykAndHsl_ConvertColoursBothWays()
         Dim c, m, y, k As Integer
         m_Img.ColorRGBtoCMYK(255, 128, 0, c, m, y, k)

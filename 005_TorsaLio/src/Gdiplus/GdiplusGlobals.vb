@@ -242,8 +242,6 @@ Namespace Gdiplus
         Friend Function TransformJPEG(sImagePath As String, sOutputImagePath As String, Transformation As Integer) As TorreZoStatus
             Dim imageID As Integer
             Dim oStatus As TorreZoStatus = TorreZoStatus.OK
-            Dim oBitmap As GdPictureBitmapDescriptor = Globals.GdPictureBitmapManager.oImgManager.GetGdPictureImage(imageID, False)
-            If oBitmap Is Nothing Then Return TorreZoStatus.InvalidParameter
             oStatus = Globals.GdPictureBitmapManager.LoadFromFileGdiPlusCodec(sImagePath, imageID, False, False, False)
             If oStatus = TorreZoStatus.OK Then
                 Dim oParameters As New Drawing.Imaging.EncoderParameters(1)
