@@ -200,7 +200,14 @@ Partial Public NotInheritable Class GdPictureImaging
 
             m_LastPath = FilePath
 
-            m_Stat = Gdiplus.GdiplusGlobals.SaveAsPNG(ImageID, FilePath)
+            ' libgdiplus writes no tags: there an image that carries tags goes through the plug-in.
+            Dim Dib As IntPtr
+            If Gdiplus.GdiplusScan0Shadow.IsLibgdiplus AndAlso GdPictureBitmapManager.PropertyCount(ImageID) > 0 AndAlso GdPictureBitmapManager.GdPictureImageToGdImgPlugDib(Dib, ImageID) = GdPictureStatus.OK Then
+                m_Stat = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_PNG, Dib, FilePath, 0), GdPictureStatus.OK, GdPictureStatus.GenericError)
+                GDIMGPLUG_Unload(Dib)
+            Else
+                m_Stat = Gdiplus.GdiplusGlobals.SaveAsPNG(ImageID, FilePath)
+            End If
         Else
             m_Stat = GdPictureStatus.InvalidParameter
         End If

@@ -443,6 +443,43 @@ Public Class ImagingJobsTests
         End Using
     End Sub
 
+    Private Shared Function Contains(ByVal data() As Byte, ByVal s As String) As Boolean
+        Return Text.Encoding.ASCII.GetString(data).Contains(s)
+    End Function
+
+    ''' <summary>
+    ''' Artist, an XMP packet and an ICC profile (a 132-byte profile without tags, written by the
+    ''' test) set on an image are in the JPEG, TIFF and PNG files saved from it.
+    ''' </summary>
+    <Theory>
+    <InlineData("jpg")>
+    <InlineData("tif")>
+    <InlineData("png")>
+    Public Sub TagsXmpAndIcc_ReachTheSavedFile(ByVal ext As String)
+        Dim icc(131) As Byte
+        icc(3) = 132 : icc(8) = 2 : icc(9) = &H10
+        Array.Copy(Text.Encoding.ASCII.GetBytes("mntrRGB XYZ "), 0, icc, 12, 12)
+        Array.Copy(Text.Encoding.ASCII.GetBytes("acspProfTest"), 0, icc, 36, 12)
+        Array.Copy(New Byte() {0, 0, &HF6, &HD6, 0, 1, 0, 0, 0, 0, &HD3, &H2D}, 0, icc, 68, 12)
+        Dim iccPath As String = Path.Combine(m_Dir, "p.icc"), p As String = Path.Combine(m_Dir, "tagged." & ext)
+        File.WriteAllBytes(iccPath, icc)
+        Dim id As Integer = NewImage()
+        Assert.Equal(GdPictureStatus.OK, m_Img.TagSetValueString(id, TorreZo.Tags.TagArtist, TorreZo.TagType.TagTypeASCII, "Jane Doe"))
+        Assert.Equal(GdPictureStatus.OK, m_Img.TagSetXMLPacket(id, "<x:xmpmeta xmlns:x='adobe:ns:meta/'><xmpTest/></x:xmpmeta>"))
+        Assert.Equal(GdPictureStatus.OK, m_Img.ICCAddFromFile(id, iccPath))
+        Select Case ext
+            Case "jpg" : Assert.Equal(GdPictureStatus.OK, m_Img.SaveAsJPEG(id, p))
+            Case "tif" : Assert.Equal(GdPictureStatus.OK, m_Img.SaveAsTIFF(id, p, TiffCompression.TiffCompressionLZW))
+            Case Else : Assert.Equal(GdPictureStatus.OK, m_Img.SaveAsPNG(id, p))
+        End Select
+        Dim data() As Byte = File.ReadAllBytes(p)
+        Assert.True(Contains(data, "Jane Doe"), "Artist")
+        Assert.True(Contains(data, "<xmpTest/>"), "XMP")
+        ' PNG keeps the profile compressed in its iCCP chunk.
+        Assert.True(Contains(data, If(ext = "png", "iCCP", "acspProfTest")), "ICC")
+        AssertColor(Color.Red, m_Img.PixelGetColor(Track(m_Img.CreateGdPictureImageFromFile(p)), 5, 5))
+    End Sub
+
     <Fact>
     Public Sub CmykAndHsl_ConvertColoursBothWays()
         Dim c, m, y, k As Integer

@@ -285,6 +285,103 @@ static FIBITMAP *pbm_copy(int fif, FIBITMAP *dib)
     return c;
 }
 
+/* Metadata at save. The callers put every GDI+ property item under the EXIF model (see
+ * SetMetadata); FreeImage writes EXIF into a JPEG only from a raw block, and into a PNG no EXIF at
+ * all. So a JPEG gets a raw block built here (little-endian TIFF layout: IFD0 from the main EXIF
+ * model, an Exif sub-IFD from the EXIF model) unless it has one, and a PNG gets the main model's
+ * text tags as text chunks. */
+typedef struct { WORD id, type; DWORD count, len; const void *v; } exent;
+static int exent_cmp(const void *a, const void *b) { return (int)((const exent *)a)->id - (int)((const exent *)b)->id; }
+static int exif_collect(FIBITMAP *d, FREE_IMAGE_MDMODEL model, exent *e, int max)
+{
+    FITAG *t = NULL;
+    int n = 0;
+    FIMETADATA *m = FreeImage_FindFirstMetadata(model, d, &t);
+    if (!m) return 0;
+    do {
+        WORD id = FreeImage_GetTagID(t), ty = (WORD)FreeImage_GetTagType(t);
+        /* image structure, GDI+'s own items (0x5000s) and IFD pointers are not carried over */
+        int skip = id < 0x010E || id == 0x0111 || (id >= 0x0115 && id <= 0x0117) || id == 0x011C || id == 0x0140 ||
+                   (id >= 0x0201 && id <= 0x0202) || (id >= 0x5000 && id < 0x6000) || id == 0x8769 || id == 0x8825 || id == 0xA005;
+        if (!skip && n < max && FreeImage_GetTagValue(t) && ty >= 1 && ty <= 12)
+            e[n++] = (exent){id, ty, FreeImage_GetTagCount(t), FreeImage_GetTagLength(t), FreeImage_GetTagValue(t)};
+    } while (FreeImage_FindNextMetadata(m, &t));
+    FreeImage_FindCloseMetadata(m);
+    qsort(e, n, sizeof *e, exent_cmp);
+    return n;
+}
+static int ifd_size(const exent *e, int n)
+{
+    int s = 2 + 12 * n + 4;
+    for (int i = 0; i < n; i++) if (e[i].len > 4) s += (e[i].len + 1) & ~1u;
+    return s;
+}
+static void put16(uint8_t *p, unsigned v) { p[0] = v; p[1] = v >> 8; }
+static void put32(uint8_t *p, unsigned v) { put16(p, v & 0xFFFF); put16(p + 2, v >> 16); }
+static void ifd_write(uint8_t *tiff, int off, const exent *e, int n)
+{
+    uint8_t *p = tiff + off;
+    int data = off + 2 + 12 * n + 4;
+    put16(p, n);
+    p += 2;
+    for (int i = 0; i < n; i++, p += 12) {
+        put16(p, e[i].id); put16(p + 2, e[i].type); put32(p + 4, e[i].count);
+        memset(p + 8, 0, 4);
+        if (e[i].len <= 4) memcpy(p + 8, e[i].v, e[i].len);
+        else { put32(p + 8, data); memcpy(tiff + data, e[i].v, e[i].len); data += (e[i].len + 1) & ~1u; }
+    }
+    put32(p, 0);
+}
+static void save_meta(int fif, FIBITMAP *d)
+{
+    FITAG *t = NULL;
+    if (fif == FIF_PNG) {
+        FIMETADATA *m = FreeImage_FindFirstMetadata(FIMD_EXIF_MAIN, d, &t);
+        if (m) {
+            do if (FreeImage_GetTagType(t) == FIDT_ASCII && FreeImage_GetTagKey(t)) FreeImage_SetMetadata(FIMD_COMMENTS, d, FreeImage_GetTagKey(t), t);
+            while (FreeImage_FindNextMetadata(m, &t));
+            FreeImage_FindCloseMetadata(m);
+        }
+    }
+    if (fif != FIF_JPEG || FreeImage_GetMetadata(FIMD_EXIF_RAW, d, "ExifRaw", &t)) return;
+    exent e0[65], e1[64];
+    int n1 = exif_collect(d, FIMD_EXIF_EXIF, e1, 64), n0 = exif_collect(d, FIMD_EXIF_MAIN, e0, 64);
+    if (n0 + n1 == 0) return;
+    DWORD subofs = 0;
+    if (n1) { e0[n0++] = (exent){0x8769, FIDT_LONG, 1, 4, &subofs}; qsort(e0, n0, sizeof *e0, exent_cmp); }
+    int s0 = ifd_size(e0, n0), total = 6 + 8 + s0 + (n1 ? ifd_size(e1, n1) : 0);
+    if (total > 65000) return;
+    uint8_t *b = calloc(1, total), *tiff = b + 6;
+    memcpy(b, "Exif\0\0II*\0\x08\0\0\0", 14);
+    subofs = 8 + s0;
+    ifd_write(tiff, 8, e0, n0);
+    if (n1) ifd_write(tiff, subofs, e1, n1);
+    FITAG *raw = FreeImage_CreateTag();
+    if (raw && FreeImage_SetTagKey(raw, "ExifRaw") && FreeImage_SetTagType(raw, FIDT_BYTE) && FreeImage_SetTagCount(raw, total) &&
+        FreeImage_SetTagLength(raw, total) && FreeImage_SetTagValue(raw, b))
+        FreeImage_SetMetadata(FIMD_EXIF_RAW, d, "ExifRaw", raw);
+    if (raw) FreeImage_DeleteTag(raw);
+    free(b);
+}
+
+/* FreeImage writes no main EXIF tags into a TIFF: the text ones libtiff knows (Artist, Copyright,
+ * ImageDescription...) are put into the saved file's first directory here. */
+static void tiff_text_tags(const char *path, FIBITMAP *d)
+{
+    FITAG *t = NULL;
+    FIMETADATA *m = FreeImage_FindFirstMetadata(FIMD_EXIF_MAIN, d, &t);
+    TIFF *tif = m ? TIFFOpen(path, "r+") : NULL;
+    if (tif) {
+        int n = 0;
+        do if (FreeImage_GetTagType(t) == FIDT_ASCII && FreeImage_GetTagValue(t) && TIFFFindField(tif, FreeImage_GetTagID(t), TIFF_ASCII))
+            n += TIFFSetField(tif, FreeImage_GetTagID(t), (const char *)FreeImage_GetTagValue(t));
+        while (FreeImage_FindNextMetadata(m, &t));
+        if (n) TIFFRewriteDirectory(tif);
+        TIFFClose(tif);
+    }
+    if (m) FreeImage_FindCloseMetadata(m);
+}
+
 API int _GDIMGPLUG_SaveU$16(int fif, FIBITMAP *dib, const char16_t *name, int flags)
 {
     char *s = u8(name);
@@ -293,11 +390,13 @@ API int _GDIMGPLUG_SaveU$16(int fif, FIBITMAP *dib, const char16_t *name, int fl
         FIBITMAP *pbm = pbm_copy(fif, dib);
         int td = fif == FIF_TIFF && is_topdown_tiff(dib, 0);
         if (td) FreeImage_FlipVertical(dib);
+        save_meta(fif, dib);
         if (fif == FIF_TIFF && (flags & TIFF_JPEG) == TIFF_JPEG && !(flags & TIFF_CMYK) && g_tiffjpegq > 0 &&
             FreeImage_GetImageType(dib) == FIT_BITMAP)
             r = save_tiff_jpeg(dib, s);
         else
             r = FreeImage_Save((FREE_IMAGE_FORMAT)fif, pbm ? pbm : dib, s, flags);
+        if (r && fif == FIF_TIFF) tiff_text_tags(s, dib);
         if (td) FreeImage_FlipVertical(dib);
         if (pbm) FreeImage_Unload(pbm);
     }
@@ -348,6 +447,7 @@ API int _GDIMGPLUG_SaveToHandle$20(int fif, FIBITMAP *dib, vbio *io, void *handl
     FIBITMAP *pbm = pbm_copy(fif, dib);
     int td = fif == FIF_TIFF && is_topdown_tiff(dib, 0);
     if (td) FreeImage_FlipVertical(dib);
+    if (dib) save_meta(fif, dib);
     int r = FreeImage_SaveToHandle((FREE_IMAGE_FORMAT)fif, pbm ? pbm : dib, &g_trio, &x, flags);
     if (td) FreeImage_FlipVertical(dib);
     if (pbm) FreeImage_Unload(pbm);
@@ -606,10 +706,18 @@ API int _GDIMGPLUG_SetTagValue$8(int h, const void *value)
     if (!e || !value) return 0;
     return FreeImage_SetTagValue(e->tag, value) ? 1 : 0;
 }
+/* The callers put every GDI+ property item under the EXIF model: the ICC profile (0x8773) becomes
+ * the bitmap's profile, IFD0 items (below 0x8000, and Copyright) go to the main EXIF model, which
+ * FreeImage writes into a TIFF; the others stay in the EXIF (sub-IFD) model. */
 API int _GDIMGPLUG_SetMetadata$16(int model, FIBITMAP *d, const char *key, int h)
 {
     tagent *e = tag_get(h);
     if (!d || !key) return 0;
+    if (model == FIMD_EXIF_EXIF && e && FreeImage_GetTagValue(e->tag)) {
+        WORD id = FreeImage_GetTagID(e->tag);
+        if (id == 0x8773) return FreeImage_CreateICCProfile(d, (void *)FreeImage_GetTagValue(e->tag), FreeImage_GetTagLength(e->tag)) ? 1 : 0;
+        if (id < 0x8000 || id == 0x8298) model = FIMD_EXIF_MAIN;
+    }
     return FreeImage_SetMetadata((FREE_IMAGE_MDMODEL)model, d, key, e ? e->tag : NULL) ? 1 : 0;
 }
 

@@ -698,8 +698,9 @@ Partial Module GdPictureBitmapManager
         Dim eSt As TorreZoStatus
         If DisableGdImgPlug = False Then
             ' The plugin is used only for 8bpp grey-palette images, and only when it is not
-            ' disabled.
-            If BitDepthFromGdPictureImage(ImageID) = 8 AndAlso modgdimgplug.EnableGdImgPlug(True) = True AndAlso HasGrayPalette(ImageID, True) = True Then
+            ' disabled; under libgdiplus, which writes no tags, also for an image that carries tags.
+            If (BitDepthFromGdPictureImage(ImageID) = 8 AndAlso modgdimgplug.EnableGdImgPlug(True) = True AndAlso HasGrayPalette(ImageID, True) = True) OrElse
+               (GdiplusScan0Shadow.IsLibgdiplus AndAlso PropertyCount(ImageID) > 0 AndAlso modgdimgplug.EnableGdImgPlug(True) = True) Then
                 WriteImagePropertiesTags(ImageID)
                 Dim nGdImgPlugDIB As IntPtr
                 If GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False) = TorreZoStatus.OK Then
