@@ -6,13 +6,13 @@ Namespace Gdiplus
 ''' Direct pixel access to 24 bpp and 32 bpp ARGB images under libgdiplus (the GDI+ of Mono).
 ''' Windows GDI+ hands out the bitmap's own memory when a bitmap is locked in its own format, so
 ''' the library reads Scan0 from a lock, unlocks at once and goes on working through the pointer.
-''' libgdiplus keeps 24 bpp pixels four bytes apiece and ARGB pixels premultiplied, and a lock in
-''' those formats always gives a converted copy that the unlock frees. For those images GetScan0
+''' libgdiplus keeps 24 bpp pixels four bytes apiece and ARGB pixels premultiplied once drawn on,
+''' and a lock in those formats then gives a converted copy that the unlock frees. For those images GetScan0
 ''' hands out a buffer kept per image instead (in the image's format, the stride GetImageStride
-''' reports), filled from the bitmap; what is written
-''' into it goes back into the bitmap the next time the image's GDI+ handle is asked for. A 24 bpp
-''' bitmap of those formats made on the caller's pixel buffer (CreateBitmapFromScan0) gets its own pixels, copied
-''' from that buffer, which then serves as its kept buffer. Inactive on Windows.
+''' reports), filled from the bitmap; what is written into it goes back into the bitmap the next
+''' time the image's GDI+ handle is asked for. A bitmap of those formats made on the caller's pixel
+''' buffer (CreateBitmapFromScan0) gets its own pixels, copied from that buffer, which then serves
+''' as its kept buffer. Inactive on Windows.
 ''' </summary>
 Friend Module GdiplusScan0Shadow
 
