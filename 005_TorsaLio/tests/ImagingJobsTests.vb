@@ -62,13 +62,15 @@ Public Class ImagingJobsTests
 
     <Fact>
     Public Sub MultipageTiff_CreateInsertDeleteSave_WritesTheRemainingPagesInOrder()
-        Dim pageA As Integer = NewImage("Red", "Red"), pageB As Integer = NewImage("Lime", "Lime"), pageC As Integer = NewImage("Blue", "Blue")
+        ' The first page is bitonal.
+        Dim pageA As Integer = NewImage("White", "Black"), pageB As Integer = NewImage("Lime", "Lime"), pageC As Integer = NewImage("Blue", "Blue")
+        Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo1Bpp(pageA))
         Dim mp As Integer
         Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffCreateFromImage(pageA, mp))
         Assert.True(GdPictureBitmapManager.TiffIsEditableMultiBitmapTiff(mp))
         Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffInsertPageFromImage(mp, 2, pageB))
         Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffInsertPageFromImage(mp, 3, pageC))
-        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffDeletePage(mp, 1))
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffDeletePage(mp, 2))
         Dim n As Integer
         GdPictureBitmapManager.TiffGetPageCount(mp, n)
         Assert.Equal(2, n)
@@ -78,7 +80,8 @@ Public Class ImagingJobsTests
         Using img As Image = Image.FromFile(p)
             Assert.Equal(2, img.GetFrameCount(System.Drawing.Imaging.FrameDimension.Page))
             img.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, 0)
-            AssertColor(Color.Lime, CType(img, Bitmap).GetPixel(3, 3))
+            AssertColor(Color.White, CType(img, Bitmap).GetPixel(3, 3))
+            AssertColor(Color.Black, CType(img, Bitmap).GetPixel(30, 3))
             img.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, 1)
             AssertColor(Color.Blue, CType(img, Bitmap).GetPixel(3, 3))
         End Using
@@ -93,7 +96,7 @@ Public Class ImagingJobsTests
 
     ''' <summary>
     ''' A 1 x 1 GIF89a with two frames: palette black, red, green, blue; frame 1 is red, frame 2
-    ''' green, looping (NETSCAPE2.0 block). Each frame's LZW data is: clear code, the pixel index, end code (3 bits each).
+    ''' green, looping (NETSCAPE2.0 block), delays 10 and 30. Each frame's LZW data is: clear code, the pixel index, end code (3 bits each).
     ''' </summary>
     Private Function MakeTwoFrameGif() As String
         Dim b As New List(Of Byte)
@@ -104,7 +107,7 @@ Public Class ImagingJobsTests
         b.AddRange(Text.Encoding.ASCII.GetBytes("NETSCAPE2.0"))
         b.AddRange(New Byte() {3, 1, 0, 0, 0})
         For Each index As Integer In New Integer() {1, 2}
-            b.AddRange(New Byte() {&H21, &HF9, 4, 0, 10, 0, 0, 0})
+            b.AddRange(New Byte() {&H21, &HF9, 4, 0, CByte(index * 20 - 10), 0, 0, 0})
             b.AddRange(New Byte() {&H2C, 0, 0, 0, 0, 1, 0, 1, 0, 0})
             Dim codes As Integer = 4 Or (index << 3) Or (5 << 6)
             b.AddRange(New Byte() {2, 2, CByte(codes And &HFF), CByte(codes >> 8), 0})
@@ -121,12 +124,22 @@ Public Class ImagingJobsTests
         Assert.True(m_Img.GifIsMultiFrame(id))
         Assert.Equal(2, m_Img.GifGetFrameCount(id))
         Assert.Equal(GdPictureStatus.OK, m_Img.GifSelectFrame(id, 1))
-        Dim first As Color = m_Img.PixelGetColor(id, 0, 0)
-        Assert.True(first.R > 100 AndAlso first.G < 50 AndAlso first.B < 50, "frame 1 is red, was " & first.ToString())
+        AssertColor(Color.Red, m_Img.PixelGetColor(id, 0, 0))
         Assert.Equal(GdPictureStatus.OK, m_Img.GifSelectFrame(id, 2))
-        Dim second As Color = m_Img.PixelGetColor(id, 0, 0)
-        Assert.True(second.G > 100 AndAlso second.R < 50 AndAlso second.B < 50, "frame 2 is green, was " & second.ToString())
+        AssertColor(Color.Lime, m_Img.PixelGetColor(id, 0, 0))
         Assert.NotEqual(GdPictureStatus.OK, m_Img.GifSelectFrame(id, 3))
+        Assert.Equal(10, m_Img.GifGetFrameTime(id, 1))
+        Assert.Equal(30, m_Img.GifGetFrameTime(id, 2))
+        ' The library's own animated GIF reads back the same.
+        Dim p As String = Path.Combine(m_Dir, "again.gif")
+        Dim multi As Integer = Track(m_Img.GifCreateMultiFrameFromGdPictureImage(NewImage("Red", "Red")))
+        Assert.Equal(GdPictureStatus.OK, m_Img.GifAppendFrameFromGdPictureImage(multi, NewImage("Blue", "Blue")))
+        Assert.Equal(GdPictureStatus.OK, m_Img.GifSaveMultiFrameToFile(multi, p))
+        Dim back As Integer = Track(m_Img.CreateGdPictureImageFromFile(p))
+        Assert.Equal(2, m_Img.GifGetFrameCount(back))
+        AssertColor(Color.Red, m_Img.PixelGetColor(back, 3, 3))
+        Assert.Equal(GdPictureStatus.OK, m_Img.GifSelectFrame(back, 2))
+        AssertColor(Color.Blue, m_Img.PixelGetColor(back, 3, 3))
     End Sub
 
     <Fact>
@@ -203,6 +216,144 @@ Public Class ImagingJobsTests
         AssertColor(Color.Black, m_Img.PixelGetColor(grey, 30, 2))
     End Sub
 
+    Private Function Solid(ByVal c As Color, Optional ByVal w As Integer = 41, Optional ByVal h As Integer = 27) As Integer
+        Using bmp As New Bitmap(w, h, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(c)
+            End Using
+            Return Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub SwapColors_PutEachChannelWhereTheNameSays()
+        Dim bgr As Integer = Solid(Color.FromArgb(10, 20, 200)), rbg As Integer = Solid(Color.FromArgb(10, 20, 200)), brg As Integer = Solid(Color.FromArgb(10, 20, 200))
+        Assert.Equal(GdPictureStatus.OK, m_Img.SwapColorsRGBtoBGR(bgr))
+        AssertColor(Color.FromArgb(200, 20, 10), m_Img.PixelGetColor(bgr, 40, 26))
+        Assert.Equal(GdPictureStatus.OK, m_Img.SwapColorsRGBtoRBG(rbg))
+        AssertColor(Color.FromArgb(10, 200, 20), m_Img.PixelGetColor(rbg, 3, 3))
+        ' R->B, G->R, B->G
+        Assert.Equal(GdPictureStatus.OK, m_Img.SwapColorsRGBtoBRG(brg))
+        AssertColor(Color.FromArgb(20, 200, 10), m_Img.PixelGetColor(brg, 3, 3))
+    End Sub
+
+    <Fact>
+    Public Sub ScaleGreenComponent_MultipliesTheGreen()
+        Dim id As Integer = Solid(Color.FromArgb(30, 60, 90))
+        Assert.Equal(GdPictureStatus.OK, m_Img.ScaleGreenComponent(id, 2))
+        AssertColor(Color.FromArgb(30, 120, 90), m_Img.PixelGetColor(id, 40, 26))
+    End Sub
+
+    ''' <summary>Sepia of mid grey: hue 30 degrees, saturation 0.25, the grey's own lightness.</summary>
+    <Fact>
+    Public Sub FxSepia_TintsGreyBrown()
+        Dim id As Integer = Solid(Color.FromArgb(100, 100, 100))
+        Assert.Equal(GdPictureStatus.OK, m_Img.FxSepia(id))
+        AssertColor(Color.FromArgb(125, 100, 75), m_Img.PixelGetColor(id, 20, 13))
+    End Sub
+
+    <Fact>
+    Public Sub DrawGdPictureImageTransparency_BlendsHalfWay()
+        Dim page As Integer = Solid(Color.White), stamp As Integer = Solid(Color.Black, 10, 10)
+        Assert.Equal(GdPictureStatus.OK, m_Img.DrawGdPictureImageTransparency(stamp, page, 128, 5, 5, 10, 10, Drawing2D.InterpolationMode.NearestNeighbor))
+        AssertColor(Color.FromArgb(128, 128, 128), m_Img.PixelGetColor(page, 9, 9))
+        AssertColor(Color.White, m_Img.PixelGetColor(page, 30, 20))
+    End Sub
+
+    <Fact>
+    Public Sub FxPixelize_KeepsEachQuarterItsColour()
+        Dim id As Integer
+        Using bmp As New Bitmap(41, 31, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.Red)
+                g.FillRectangle(Brushes.Lime, 21, 0, 20, 15)
+                g.FillRectangle(Brushes.Blue, 0, 15, 21, 16)
+                g.FillRectangle(Brushes.Yellow, 21, 15, 20, 16)
+            End Using
+            id = Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
+        End Using
+        Assert.Equal(GdPictureStatus.OK, m_Img.FxPixelize(id))
+        AssertColor(Color.Red, m_Img.PixelGetColor(id, 5, 5))
+        AssertColor(Color.Lime, m_Img.PixelGetColor(id, 35, 5))
+        AssertColor(Color.Blue, m_Img.PixelGetColor(id, 5, 25))
+        AssertColor(Color.Yellow, m_Img.PixelGetColor(id, 35, 25))
+    End Sub
+
+    <Fact>
+    Public Sub RemoveLines_TakesAwayOnlyTheOrientationAsked()
+        Dim id As Integer = Solid(Color.White, 301, 203)
+        m_Img.DrawFilledRectangle(id, 10, 100, 280, 3, Color.Black, False)
+        m_Img.DrawFilledRectangle(id, 150, 10, 3, 180, Color.Black, False)
+        m_Img.DrawFilledRectangle(id, 40, 30, 10, 10, Color.Black, False)
+        Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo1Bpp(id))
+        Assert.Equal(GdPictureStatus.OK, m_Img.RemoveLines(id, LineRemoveOrientation.Horizontal))
+        AssertColor(Color.White, m_Img.PixelGetColor(id, 60, 101))
+        AssertColor(Color.Black, m_Img.PixelGetColor(id, 151, 50))
+        AssertColor(Color.Black, m_Img.PixelGetColor(id, 45, 35))
+        Assert.Equal(GdPictureStatus.OK, m_Img.RemoveLines(id, LineRemoveOrientation.Vertical))
+        AssertColor(Color.White, m_Img.PixelGetColor(id, 151, 50))
+        AssertColor(Color.Black, m_Img.PixelGetColor(id, 45, 35))
+    End Sub
+
+    ''' <summary>Grey separations carry the ink amount: full cyan and no other ink give cyan.</summary>
+    <Fact>
+    Public Sub CreateGdPictureImageFromCMYKSep_CombinesTheInks()
+        Dim planes(3) As Integer
+        For i As Integer = 0 To 3
+            planes(i) = Solid(If(i = 0, Color.White, Color.Black))
+            Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo8BppGrayScale(planes(i)))
+        Next
+        Dim id As Integer = Track(m_Img.CreateGdPictureImageFromCMYKSep(planes(0), planes(1), planes(2), planes(3)))
+        Assert.Equal(GdPictureStatus.OK, m_Img.GetStat())
+        AssertColor(Color.Cyan, m_Img.PixelGetColor(id, 40, 26))
+    End Sub
+
+    ''' <summary>
+    ''' A 21 x 21 module symbol (5 px modules, three finder squares) near the top-left of a white
+    ''' letter page at 150 dpi: the adaptive threshold keeps every black module and the white paper.
+    ''' </summary>
+    <Fact>
+    Public Sub ConvertTo1BppAT_KeepsASymbolOnAWhitePage()
+        Dim drawn As Integer = 0, id As Integer
+        Using bmp As New Bitmap(1275, 1650, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            bmp.SetResolution(150, 150)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+                For my As Integer = 0 To 20
+                    For mx As Integer = 0 To 20
+                        Dim fx As Integer = If(mx < 7, mx, mx - 14), fy As Integer = If(my < 7, my, my - 14)
+                        Dim finder As Boolean = (mx < 7 OrElse mx > 13) AndAlso (my < 7 OrElse my > 13) AndAlso Not (mx > 13 AndAlso my > 13)
+                        Dim black As Boolean = If(finder, Not ((fx = 1 OrElse fx = 5 OrElse fy = 1 OrElse fy = 5) AndAlso fx >= 1 AndAlso fx <= 5 AndAlso fy >= 1 AndAlso fy <= 5), (mx * 7 + my * 13) Mod 3 = 0)
+                        If black Then g.FillRectangle(Brushes.Black, 60 + mx * 5, 60 + my * 5, 5, 5) : drawn += 25
+                    Next
+                Next
+            End Using
+            id = Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
+        End Using
+        Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo1BppAT(id, 10))
+        Assert.Equal(System.Drawing.Imaging.PixelFormat.Format1bppIndexed, m_Img.GetPixelFormat(id))
+        Dim kept As Integer = 0
+        For y As Integer = 50 To 174
+            For x As Integer = 50 To 174
+                If m_Img.PixelGetColor(id, x, y).R < 128 Then kept += 1
+            Next
+        Next
+        Assert.Equal(drawn, kept)
+        AssertColor(Color.White, m_Img.PixelGetColor(id, 600, 800))
+    End Sub
+
+    <Fact>
+    Public Sub ArgbPixels_AreReachedThroughGetBitsAndSetAlphaChannel()
+        Dim id As Integer = Track(m_Img.CreateNewGdPictureImage(40, 30, System.Drawing.Imaging.PixelFormat.Format32bppArgb, Color.Red))
+        Dim alpha(40 * 30 - 1) As Byte
+        For i As Integer = 0 To alpha.Length - 1 : alpha(i) = 77 : Next
+        Assert.Equal(GdPictureStatus.OK, m_Img.SetAlphaChannel(id, alpha, 0, 0, 40, 30))
+        Assert.Equal(77, CInt(m_Img.PixelGetColor(id, 5, 5).A))
+        Runtime.InteropServices.Marshal.WriteInt32(m_Img.GetBits(id), m_Img.GetStride(id) * 29 + 4 * 39, &HFF00FF00)
+        Assert.Equal(Color.Lime.ToArgb(), m_Img.PixelGetColor(id, 39, 29).ToArgb())
+        Assert.Equal(77, CInt(m_Img.PixelGetColor(id, 38, 29).A))
+    End Sub
+
     <Fact>
     Public Sub Drawing_ShapesTextAndImages_PaintTheImage()
         Dim id As Integer = NewImage("White", "White")
@@ -272,6 +423,83 @@ Public Class ImagingJobsTests
         Dim copyright As Integer = FindTag(id, TorreZo.Tags.TagCopyright)
         Assert.True(copyright > 0)
         Assert.StartsWith("ACME", m_Img.TagGetValueString(id, copyright))
+    End Sub
+
+    ''' <summary>
+    ''' A 64 x 48 baseline JPEG with four components and Adobe's marker (transform 0), as CMYK JPEGs
+    ''' are written; every block has a zero DC difference and ends at once (one bit each with the
+    ''' one-code tables), so each MCU of four blocks is one zero byte.
+    ''' </summary>
+    <Fact>
+    Public Sub IsCMYKFile_TellsACmykJpeg()
+        Dim b As New List(Of Byte) From {&HFF, &HD8, &HFF, &HEE, 0, 14}
+        b.AddRange(Text.Encoding.ASCII.GetBytes("Adobe"))
+        b.AddRange(New Byte() {0, 100, 0, 0, 0, 0, 0, &HFF, &HDB, 0, 67, 0})
+        b.AddRange(Enumerable.Repeat(CByte(1), 64))
+        b.AddRange(New Byte() {&HFF, &HC0, 0, 20, 8, 0, 48, 0, 64, 4, 1, &H11, 0, 2, &H11, 0, 3, &H11, 0, 4, &H11, 0})
+        For Each tc As Byte In New Byte() {0, &H10}
+            b.AddRange(New Byte() {&HFF, &HC4, 0, 20, tc, 1})
+            b.AddRange(New Byte(15) {})
+        Next
+        b.AddRange(New Byte() {&HFF, &HDA, 0, 14, 4, 1, 0, 2, 0, 3, 0, 4, 0, 0, 63, 0})
+        b.AddRange(New Byte(8 * 6 - 1) {})
+        b.AddRange(New Byte() {&HFF, &HD9})
+        Dim cmyk As String = Path.Combine(m_Dir, "cmyk.jpg"), rgb As String = Path.Combine(m_Dir, "rgb.jpg")
+        File.WriteAllBytes(cmyk, b.ToArray())
+        Assert.Equal(GdPictureStatus.OK, m_Img.SaveAsJPEG(NewImage(), rgb))
+        Assert.True(m_Img.IsCMYKFile(cmyk))
+        Assert.False(m_Img.IsCMYKFile(rgb))
+    End Sub
+
+    <Fact>
+    Public Sub TransformJPEG_TurnsAPlainJpeg()
+        Dim src As String = Path.Combine(m_Dir, "plain.jpg"), dst As String = Path.Combine(m_Dir, "turned.jpg")
+        Dim id As Integer = NewImage()
+        Assert.Equal(GdPictureStatus.OK, m_Img.Resize(id, 64, 48, Drawing2D.InterpolationMode.NearestNeighbor))
+        Assert.Equal(GdPictureStatus.OK, m_Img.SaveAsJPEG(id, src, 95))
+        Assert.Equal(GdPictureStatus.OK, m_Img.TransformJPEG(src, dst, JPEGTransformation.JPEGTransformationotate90))
+        Using img As New Bitmap(dst)
+            Assert.Equal(New System.Drawing.Size(48, 64), img.Size)
+            AssertColor(Color.Red, img.GetPixel(24, 8))
+            AssertColor(Color.Blue, img.GetPixel(24, 56))
+        End Using
+    End Sub
+
+    Private Shared Function Contains(ByVal data() As Byte, ByVal s As String) As Boolean
+        Return Text.Encoding.ASCII.GetString(data).Contains(s)
+    End Function
+
+    ''' <summary>
+    ''' Artist, an XMP packet and an ICC profile (a 132-byte profile without tags, written by the
+    ''' test) set on an image are in the JPEG, TIFF and PNG files saved from it.
+    ''' </summary>
+    <Theory>
+    <InlineData("jpg")>
+    <InlineData("tif")>
+    <InlineData("png")>
+    Public Sub TagsXmpAndIcc_ReachTheSavedFile(ByVal ext As String)
+        Dim icc(131) As Byte
+        icc(3) = 132 : icc(8) = 2 : icc(9) = &H10
+        Array.Copy(Text.Encoding.ASCII.GetBytes("mntrRGB XYZ "), 0, icc, 12, 12)
+        Array.Copy(Text.Encoding.ASCII.GetBytes("acspProfTest"), 0, icc, 36, 12)
+        Array.Copy(New Byte() {0, 0, &HF6, &HD6, 0, 1, 0, 0, 0, 0, &HD3, &H2D}, 0, icc, 68, 12)
+        Dim iccPath As String = Path.Combine(m_Dir, "p.icc"), p As String = Path.Combine(m_Dir, "tagged." & ext)
+        File.WriteAllBytes(iccPath, icc)
+        Dim id As Integer = NewImage()
+        Assert.Equal(GdPictureStatus.OK, m_Img.TagSetValueString(id, TorreZo.Tags.TagArtist, TorreZo.TagType.TagTypeASCII, "Jane Doe"))
+        Assert.Equal(GdPictureStatus.OK, m_Img.TagSetXMLPacket(id, "<x:xmpmeta xmlns:x='adobe:ns:meta/'><xmpTest/></x:xmpmeta>"))
+        Assert.Equal(GdPictureStatus.OK, m_Img.ICCAddFromFile(id, iccPath))
+        Select Case ext
+            Case "jpg" : Assert.Equal(GdPictureStatus.OK, m_Img.SaveAsJPEG(id, p))
+            Case "tif" : Assert.Equal(GdPictureStatus.OK, m_Img.SaveAsTIFF(id, p, TiffCompression.TiffCompressionLZW))
+            Case Else : Assert.Equal(GdPictureStatus.OK, m_Img.SaveAsPNG(id, p))
+        End Select
+        Dim data() As Byte = File.ReadAllBytes(p)
+        Assert.True(Contains(data, "Jane Doe"), "Artist")
+        Assert.True(Contains(data, "<xmpTest/>"), "XMP")
+        ' PNG keeps the profile compressed in its iCCP chunk.
+        Assert.True(Contains(data, If(ext = "png", "iCCP", "acspProfTest")), "ICC")
+        AssertColor(Color.Red, m_Img.PixelGetColor(Track(m_Img.CreateGdPictureImageFromFile(p)), 5, 5))
     End Sub
 
     <Fact>
@@ -347,7 +575,7 @@ Public Class ImagingJobsTests
             server.Start()
             Dim serve As Threading.Tasks.Task = Threading.Tasks.Task.Run(
                 Sub()
-                    For i As Integer = 1 To 2
+                    For i As Integer = 1 To 5
                         Dim ctx As HttpListenerContext = server.GetContext()
                         If ctx.Request.Url.AbsolutePath = "/img.png" Then
                             ctx.Response.ContentType = "image/png"
@@ -358,10 +586,13 @@ Public Class ImagingJobsTests
                         ctx.Response.Close()
                     Next
                 End Sub)
-            Dim id As Integer = m_Img.CreateGdPictureImageFromHTTP("127.0.0.1", "img.png", port)
-            Assert.Equal(GdPictureStatus.OK, m_Img.GetStat())
-            Track(id)
-            Assert.Equal(5, m_Img.GetWidth(id))
+            ' Four downloads in a row: each one hands its connection back.
+            For i As Integer = 1 To 4
+                Dim id As Integer = m_Img.CreateGdPictureImageFromHTTP("127.0.0.1", "img.png", port)
+                Assert.Equal(GdPictureStatus.OK, m_Img.GetStat())
+                Track(id)
+                Assert.Equal(5, m_Img.GetWidth(id))
+            Next
             Assert.Equal(0, m_Img.CreateGdPictureImageFromHTTP("127.0.0.1", "/none.png", port))
             Assert.NotEqual(GdPictureStatus.OK, m_Img.GetStat())
             Assert.True(serve.Wait(10000))
