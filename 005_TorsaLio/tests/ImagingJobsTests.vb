@@ -176,6 +176,24 @@ Public Class ImagingJobsTests
         End Using
     End Sub
 
+    ''' <summary>The histogram of an 11 px wide grey page (rows not a multiple of 4 bytes) counts every pixel once.</summary>
+    <Fact>
+    Public Sub Histogram_OfAnOddWidthGreyPage_IsExact()
+        Dim id As Integer
+        Using bmp As New Bitmap(11, 10, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+                g.FillRectangle(Brushes.Black, 0, 0, 4, 10)
+            End Using
+            id = Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
+        End Using
+        Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo8BppGrayScale(id))
+        Dim counts() As Integer = Nothing
+        Assert.Equal(GdPictureStatus.OK, m_Img.HistogramGet8Bpp(id, counts))
+        Assert.Equal(40, counts(0))
+        Assert.Equal(70, counts(255))
+    End Sub
+
     <Fact>
     Public Sub Crop_OutsideTheImage_IsInvalidParameter()
         Dim id As Integer = NewImage()

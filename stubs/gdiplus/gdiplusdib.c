@@ -1,6 +1,7 @@
 /*
  * STAND-IN for the flat GDI+ calls the libraries make that libgdiplus (Mono's GDI+) lacks or
  * narrows. GdipCreateBitmapFromScan0 gives bitmaps made in memory GDI+'s 96 dpi (libgdiplus: 0).
+ * GdipBitmapLockBits/UnlockBits keep the stride of a caller's buffer (see there).
  * GdipSetPropertyItem (at the end): libgdiplus keeps property items only on bitmaps read
  * from a file or stream, Windows GDI+ on memory bitmaps too.
  * GdipCreateBitmapFromGdiDib makes a GDI+ bitmap from a packed DIB (a BITMAPINFO header,
@@ -11,6 +12,7 @@
  * libgdiplus, so every other GDI+ call resolves there (the one libgdiplus System.Drawing uses too).
  */
 #include <dlfcn.h>
+#include <pthread.h>
 #include <stddef.h>
 #include <stdint.h>
 #include <stdlib.h>
@@ -127,6 +129,56 @@ EXPORT int GdipCreateBitmapFromGdiDib(const void *info, void *bits, void **bitma
     if (xppm > 0 && yppm > 0) setres(bmp, xppm * 0.0254f, yppm * 0.0254f);
     *bitmap = bmp;
     return Ok;
+}
+
+/* A lock into the caller's buffer (ImageLockModeUserInputBuf): GDI+ fills it at the caller's
+ * stride, libgdiplus at its own 4-byte aligned one (overrunning a buffer of packed rows). The lock
+ * is taken on a buffer of libgdiplus's own; its rows are copied into the caller's at the caller's
+ * stride, and back at the unlock of a write lock. */
+enum { ImageLockModeRead = 1, ImageLockModeUserInputBuf = 4 };
+static struct { void *bitmap; unsigned flags; BitmapData user; union { BitmapData data; char room[256]; } lib; } locks[64];
+static pthread_mutex_t locks_mutex = PTHREAD_MUTEX_INITIALIZER;
+
+static void copy_rows(const BitmapData *to, const BitmapData *from)
+{
+    size_t row = ((size_t)from->width * ((from->format >> 8) & 0xff) + 7) / 8;
+    for (uint32_t y = 0; y < from->height; y++)
+        memcpy((uint8_t *)to->scan0 + (ptrdiff_t)y * to->stride, (const uint8_t *)from->scan0 + (ptrdiff_t)y * from->stride, row);
+}
+
+EXPORT int GdipBitmapLockBits(void *bitmap, const Rect *rect, unsigned flags, int format, BitmapData *data)
+{
+    LockBits lock = (LockBits)gdip("GdipBitmapLockBits");
+    if (!lock) return NotImplemented;
+    if (!(flags & ImageLockModeUserInputBuf) || !data || !data->scan0) return lock(bitmap, rect, flags, format, data);
+    pthread_mutex_lock(&locks_mutex);
+    int i = 0;
+    while (i < 64 && locks[i].bitmap) i++;
+    if (i < 64) locks[i].bitmap = bitmap;
+    pthread_mutex_unlock(&locks_mutex);
+    if (i == 64) return OutOfMemory;
+    memset(&locks[i].lib, 0, sizeof locks[i].lib);
+    int st = lock(bitmap, rect, flags & ~ImageLockModeUserInputBuf, format, &locks[i].lib.data);
+    if (st != Ok) { locks[i].bitmap = NULL; return st; }
+    const BitmapData *lib = &locks[i].lib.data;
+    data->width = lib->width; data->height = lib->height; data->format = lib->format;
+    if (flags & ImageLockModeRead) copy_rows(data, lib);
+    locks[i].flags = flags;
+    locks[i].user = *data;
+    return Ok;
+}
+
+EXPORT int GdipBitmapUnlockBits(void *bitmap, BitmapData *data)
+{
+    UnlockBits unlock = (UnlockBits)gdip("GdipBitmapUnlockBits");
+    if (!unlock) return NotImplemented;
+    int i = 0;
+    while (i < 64 && (!bitmap || locks[i].bitmap != bitmap)) i++;
+    if (i == 64) return unlock(bitmap, data);
+    if (locks[i].flags & ImageLockModeWrite) copy_rows(&locks[i].lib.data, &locks[i].user);
+    int st = unlock(bitmap, &locks[i].lib.data);
+    locks[i].bitmap = NULL;
+    return st;
 }
 
 /* Property items on memory bitmaps (GdipCreateBitmapFromScan0), as Windows GDI+ keeps them: the
