@@ -78,7 +78,7 @@ Module modWinapi
     ByVal cchWideChar As Integer,
     ByVal lpMultiByteStr As String,
     ByVal cchMultiByte As Integer,
-    ByVal lpDefaultChar As String,
+    ByVal lpDefaultChar As IntPtr,
     ByVal lpUsedDefaultChar As Integer) As Integer
 
 #If NET6_0_OR_GREATER = True Then
@@ -133,9 +133,10 @@ Module modWinapi
 
                 Dim wLen As Int32 = Len(str)
                 Dim wStr As String
-                ' A null buffer with zero length makes the call return only the UTF-16 length it
-                ' needs, so the buffer can be sized before the real conversion.
-                Dim wLenW As Int32 = MultiByteToWideChar(CP_ACP, 0, str, wLen, Nothing, 0)
+                ' An empty buffer with zero length makes the call return only the UTF-16 length it
+                ' needs, so the buffer can be sized before the real conversion (a null String is
+                ' refused by Mono's marshalling of these in/out Strings).
+                Dim wLenW As Int32 = MultiByteToWideChar(CP_ACP, 0, str, wLen, "", 0)
 
                 wStr = Space(wLenW * 2)
 
@@ -143,7 +144,7 @@ Module modWinapi
 
                 ' Same two-pass pattern: this first call measures the UTF-8 byte count, and the
                 ' second call fills a buffer of exactly that size.
-                Dim wLenU As Int32 = WideCharToMultiByte(CP_UTF8, 0, wStr, wLenW, Nothing, 0, Nothing, 0)
+                Dim wLenU As Int32 = WideCharToMultiByte(CP_UTF8, 0, wStr, wLenW, "", 0, Nothing, 0)
                 Dim utfStr As String = Space(wLenU)
 
                 WideCharToMultiByte(CP_UTF8, 0, wStr, wLenW, utfStr, wLenU, Nothing, 0)

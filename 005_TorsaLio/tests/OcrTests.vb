@@ -79,6 +79,31 @@ Public Class OcrTests
         Assert.True(m_Ocr.TesseractOCRMeanTextConf() > 50)
     End Sub
 
+    ''' <summary>
+    ''' A digits-only character list is honoured, on a page whose rows are not a multiple of 4 bytes
+    ''' (827 px at 24 bpp): the OCR buffer is filled at its own stride, and the text still reads.
+    ''' </summary>
+    <Fact>
+    Public Sub OCR_WithADigitsList_OnAnOddWidthPage_GivesNoLetters()
+        Dim id As Integer
+        Using page As New Bitmap(827, 130, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            page.SetResolution(300, 300)
+            Using g As Graphics = Graphics.FromImage(page), f As New Font(FontFamily.GenericSansSerif, 48, FontStyle.Regular, GraphicsUnit.Pixel)
+                g.Clear(Color.White)
+                g.DrawString("Box 4217 6053", f, Brushes.Black, 40, 30)
+            End Using
+            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, page, False))
+            m_Images.Add(id)
+        End Using
+        Dim pChars As IntPtr, count As Integer
+        Assert.Equal(GdPictureStatus.OK, m_Ocr.TesseractOCR(id, 0, 0, 827, 130, "eng", DictionaryPath(), "0123456789", pChars, count, 1, 0))
+        Dim chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR = Nothing
+        m_Ocr.DerefTesseractChars(pChars, count, chars, New GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR_FILTERS(), 827)
+        Dim text As String = m_Ocr.GetFormatedText(chars, count)
+        Assert.Contains("6053", text)
+        Assert.False(text.Any(AddressOf Char.IsLetter), "letters in: " & text)
+    End Sub
+
     <Fact>
     Public Sub OCR_OfABlankPageGivesNoText()
         Dim id As Integer
@@ -99,7 +124,7 @@ Public Class OcrTests
     Public Sub OCR_WithAMissingDictionary_IsRefused()
         Dim id As Integer = TextPage()
         Dim pChars As IntPtr, count As Integer
-        Assert.Equal(GdPictureStatus.OCRDictionaryNotFound, m_Ocr.TesseractOCR(id, 0, 0, 900, 260, "xx_none", DictionaryPath(), "", pChars, count, 1, 0))
+        Assert.Equal(GdPictureStatus.OCRDictionaryNotFound, m_Ocr.TesseractOCR(id, 0, 0, 900, 260, "xx_none", DictionaryPath(), "0123456789", pChars, count, 1, 0))
     End Sub
 
     <Fact>

@@ -1,7 +1,7 @@
 /*
  * Stand-in for the few kernel32.dll calls on the job paths of 003 and 005 (moveable global memory
  * for packed DIBs and OCR results, memory moves, string length/copy for native strings, ticks and
- * sleep, and run-time library loading handed on to dlopen).
+ * sleep, run-time library loading handed on to dlopen, and the ANSI/wide/UTF-8 conversions).
  * On Linux a global memory handle is the malloc'd block itself: GlobalLock hands the handle back,
  * GlobalFree frees it (Mono's Marshal.AllocHGlobal is malloc too). Mono maps "kernel32" onto
  * libkernel32.so through <dllentry> lines of the <Assembly>.dll.config.
@@ -10,6 +10,7 @@
 #include <string.h>
 #include <malloc.h>
 #include <stdint.h>
+#include <stddef.h>
 #include <time.h>
 #include <unistd.h>
 #include <dlfcn.h>
@@ -43,3 +44,57 @@ EXPORT void Sleep(unsigned int ms) { usleep((useconds_t)ms * 1000); }
 EXPORT void *LoadLibrary(const char *name) { return name ? dlopen(name, RTLD_NOW) : NULL; }
 EXPORT void *GetProcAddress(void *module, const char *name) { return module && name ? dlsym(module, name) : NULL; }
 EXPORT int FreeLibrary(void *module) { return module && dlclose(module) == 0; }
+
+/* MultiByteToWideChar / WideCharToMultiByte as the libraries call them: both strings are VB Strings
+ * handed over as ANSI buffers (VBByRefStr), which Mono converts to and from UTF-8 and cuts at the
+ * first NUL. So the ANSI code page is UTF-8 here, the multibyte count (the string's Len) counts
+ * characters, and the wide string stays in its String as its own characters (UTF-8 in the buffer,
+ * which a UTF-16 NUL byte would cut), counted in UTF-16 units. A 0-sized output measures.
+ * (Mono reads such a String back by its length in characters: text beyond ASCII fails there.) */
+static uint32_t utf8_next(const unsigned char **p)
+{
+    const unsigned char *s = *p;
+    uint32_t c = *s++;
+    int more = c >= 0xf0 ? 3 : c >= 0xe0 ? 2 : c >= 0xc0 ? 1 : 0;
+    if (more) c &= 0x3f >> more;
+    while (more-- && (*s & 0xc0) == 0x80) c = c << 6 | (*s++ & 0x3f);
+    *p = s;
+    return c;
+}
+
+EXPORT int MultiByteToWideChar(unsigned cp, unsigned flags, const char *mb, int chars, char *wide, int units)
+{
+    (void)cp; (void)flags;
+    if (!mb) return 0;
+    const unsigned char *s = (const unsigned char *)mb;
+    int n = 0;
+    while (*s && (chars < 0 || chars-- > 0)) {
+        const unsigned char *start = s;
+        int u = utf8_next(&s) >= 0x10000 ? 2 : 1;
+        if (wide && units > 0) {
+            if (n + u > units || s - (const unsigned char *)mb > 2 * (ptrdiff_t)units) return 0;
+            memcpy(wide + (start - (const unsigned char *)mb), start, (size_t)(s - start));
+            wide[s - (const unsigned char *)mb] = 0;
+        }
+        n += u;
+    }
+    return n;
+}
+
+EXPORT int WideCharToMultiByte(unsigned cp, unsigned flags, const char *wide, int units, char *mb, int bytes,
+                               const char *defchar, int *used)
+{
+    (void)cp; (void)flags; (void)defchar; (void)used;
+    if (!wide) return 0;
+    const unsigned char *s = (const unsigned char *)wide;
+    while (*s && units != 0) {
+        uint32_t c = utf8_next(&s);
+        if (units > 0) units -= c >= 0x10000 ? 2 : 1;
+    }
+    int n = (int)(s - (const unsigned char *)wide);
+    if (mb && bytes > 0) {
+        if (n > bytes) return 0;
+        memcpy(mb, wide, (size_t)n);
+    }
+    return n;
+}

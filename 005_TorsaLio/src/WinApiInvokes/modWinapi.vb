@@ -65,7 +65,7 @@ Module modWinapi
     Private Const CP_UTF8 As Integer = 65001
 
     Private Declare Function MultiByteToWideChar Lib "kernel32" (ByVal CodePage As Integer, ByVal dwFlags As Integer, ByVal lpMultiByteStr As String, ByVal cchMultiByte As Integer, ByVal lpWideCharStr As String, ByVal cchWideChar As Integer) As Integer
-    Private Declare Function WideCharToMultiByte Lib "kernel32" (ByVal CodePage As Integer, ByVal dwFlags As Integer, ByVal lpWideCharStr As String, ByVal cchWideChar As Integer, ByVal lpMultiByteStr As String, ByVal cchMultiByte As Integer, ByVal lpDefaultChar As String, ByVal lpUsedDefaultChar As Integer) As Integer
+    Private Declare Function WideCharToMultiByte Lib "kernel32" (ByVal CodePage As Integer, ByVal dwFlags As Integer, ByVal lpWideCharStr As String, ByVal cchWideChar As Integer, ByVal lpMultiByteStr As String, ByVal cchMultiByte As Integer, ByVal lpDefaultChar As IntPtr, ByVal lpUsedDefaultChar As Integer) As Integer
     Private Declare Sub RtlMoveMemory Lib "kernel32" (ByVal pDst As IntPtr, ByVal pSrc As IntPtr, ByVal ByteLen As Integer)
     ''' <summary>
     ''' Returns nonzero on success. lpsi is filled only for the parts requested in fMask.
@@ -102,12 +102,12 @@ Module modWinapi
         If Len(str) > 0 Then
             Try
                 Dim iTCount As Integer = Len(str)
-                'Switch the source text to wideChar
-                Dim iTChars As Integer = MultiByteToWideChar(CP_ACP, 0, str, iTCount, Nothing, 0)
+                'Switch the source text to wideChar (an empty buffer with 0 measures: Mono refuses a null String here)
+                Dim iTChars As Integer = MultiByteToWideChar(CP_ACP, 0, str, iTCount, "", 0)
                 Dim wString As String = Space(iTChars * 2)
                 MultiByteToWideChar(CP_ACP, 0, str, iTCount, wString, iTChars)
                 'Switch the wideChar wString to UTF8
-                Dim iUChars As Integer = WideCharToMultiByte(CP_UTF8, 0, wString, iTChars, Nothing, 0, Nothing, 0)
+                Dim iUChars As Integer = WideCharToMultiByte(CP_UTF8, 0, wString, iTChars, "", 0, Nothing, 0)
                 Dim uString As String = Space(iUChars)
                 WideCharToMultiByte(CP_UTF8, 0, wString, iTChars, uString, iUChars, Nothing, 0)
                 Return uString
