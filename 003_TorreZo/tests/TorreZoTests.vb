@@ -77,6 +77,38 @@ Public Class TorreZoTests
     End Sub
 
     <Fact>
+    Public Sub RotationBy180AboutTheCentreKeepsTheContent()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        ' The graphics of the new image is taken behind the core licence check, answered like a user.
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(GdPictureStatus.OK, oImaging.RotateAnglePreserveDimensionsCenter(nImage, 180))
+        Assert.Equal(Color.Red.ToArgb, PixelOf(nImage, 39, 29).ToArgb)
+        Assert.Equal(Color.White.ToArgb, PixelOf(nImage, 0, 0).ToArgb)
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    ''' <summary>Text turned 90 degrees starts at the given point and runs down, its letters left of it.</summary>
+    <Fact>
+    Public Sub RotatedTextIsDrawnFromItsPoint()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(GdPictureStatus.OK, oImaging.DrawRotatedText(nImage, 90, "IIII", 30, 2, 12, FontStyle.Bold, Color.Black, "DejaVu Sans", False))
+        Dim nDark As Integer
+        For x As Integer = 0 To 39
+            For y As Integer = 0 To 29
+                If PixelOf(nImage, x, y).R < 100 AndAlso PixelOf(nImage, x, y).G < 100 Then
+                    nDark += 1
+                    Assert.InRange(x, 10, 31)
+                End If
+            Next
+        Next
+        Assert.True(nDark > 10, nDark & " dark pixels")
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    <Fact>
     Public Sub FilledEllipseIsDrawnIntoTheImage()
         Dim nImage As Integer = MarkedImage()
         Dim hGraphics, hBrush As IntPtr

@@ -2,6 +2,7 @@
  * STAND-IN for the flat GDI+ calls the libraries make that libgdiplus (Mono's GDI+) lacks or
  * narrows. GdipCreateBitmapFromScan0 gives bitmaps made in memory GDI+'s 96 dpi (libgdiplus: 0).
  * GdipBitmapLockBits/UnlockBits keep the stride of a caller's buffer (see there).
+ * GdipTransformPoints (libgdiplus: NotImplemented) is worked out from the graphics' transforms.
  * GdipSetPropertyItem (at the end): libgdiplus keeps property items only on bitmaps read
  * from a file or stream, Windows GDI+ on memory bitmaps too.
  * GdipCreateBitmapFromGdiDib makes a GDI+ bitmap from a packed DIB (a BITMAPINFO header,
@@ -178,6 +179,43 @@ EXPORT int GdipBitmapUnlockBits(void *bitmap, BitmapData *data)
     if (locks[i].flags & ImageLockModeWrite) copy_rows(&locks[i].lib.data, &locks[i].user);
     int st = unlock(bitmap, &locks[i].lib.data);
     locks[i].bitmap = NULL;
+    return st;
+}
+
+/* Points from one coordinate space of a graphics to another, as GDI+: world -> page through the
+ * world transform, page -> device by the page unit and scale at the graphics' resolution. */
+enum { CoordinateSpaceWorld = 0, CoordinateSpaceDevice = 2 };
+enum { UnitPoint = 3, UnitInch = 4, UnitDocument = 5, UnitMillimeter = 6 };
+typedef struct { float x, y; } PointF;
+EXPORT int GdipTransformPoints(void *graphics, int dest, int src, PointF *pts, int count)
+{
+    int (*getunit)(void *, int *) = (int (*)(void *, int *))gdip("GdipGetPageUnit");
+    int (*getfloat[3])(void *, float *) = { (int (*)(void *, float *))gdip("GdipGetPageScale"),
+        (int (*)(void *, float *))gdip("GdipGetDpiX"), (int (*)(void *, float *))gdip("GdipGetDpiY") };
+    int (*creatematrix)(void **) = (int (*)(void **))gdip("GdipCreateMatrix");
+    int (*getworld)(void *, void *) = (int (*)(void *, void *))gdip("GdipGetWorldTransform");
+    int (*invert)(void *) = (int (*)(void *))gdip("GdipInvertMatrix");
+    int (*apply)(void *, PointF *, int) = (int (*)(void *, PointF *, int))gdip("GdipTransformMatrixPoints");
+    int (*deletematrix)(void *) = (int (*)(void *))gdip("GdipDeleteMatrix");
+    if (!getunit || !getfloat[0] || !getfloat[1] || !getfloat[2] || !creatematrix || !getworld || !invert || !apply || !deletematrix)
+        return NotImplemented;
+    if (!graphics || !pts || count <= 0) return InvalidParameter;
+    int unit = 0;
+    float scale = 1, dpix = 96, dpiy = 96;
+    getunit(graphics, &unit); getfloat[0](graphics, &scale); getfloat[1](graphics, &dpix); getfloat[2](graphics, &dpiy);
+    float per = unit == UnitPoint ? 72 : unit == UnitInch ? 1 : unit == UnitDocument ? 300 : unit == UnitMillimeter ? 25.4f : 0;
+    float fx = scale * (per ? dpix / per : 1), fy = scale * (per ? dpiy / per : 1);
+    void *m = NULL;
+    int st = creatematrix(&m);
+    if (st == Ok) st = getworld(graphics, m);
+    if (st == Ok && src == CoordinateSpaceWorld && dest != CoordinateSpaceWorld) st = apply(m, pts, count);
+    for (int i = 0; st == Ok && src != dest && (src == CoordinateSpaceDevice || dest == CoordinateSpaceDevice) && i < count; i++) {
+        if (dest == CoordinateSpaceDevice) { pts[i].x *= fx; pts[i].y *= fy; }
+        else { pts[i].x /= fx; pts[i].y /= fy; }
+    }
+    if (st == Ok && dest == CoordinateSpaceWorld && src != CoordinateSpaceWorld) st = invert(m);
+    if (st == Ok && dest == CoordinateSpaceWorld && src != CoordinateSpaceWorld) st = apply(m, pts, count);
+    if (m) deletematrix(m);
     return st;
 }
 
