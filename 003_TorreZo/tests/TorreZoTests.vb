@@ -109,6 +109,32 @@ Public Class TorreZoTests
     End Sub
 
     <Fact>
+    Public Sub FloodFillPaintsTheWhiteAroundTheRedPixel()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(GdPictureStatus.OK, oImaging.FloodFill(nImage, 20, 15, Color.Blue))
+        Assert.Equal(Color.Blue.ToArgb, PixelOf(nImage, 39, 29).ToArgb)
+        Assert.Equal(Color.Blue.ToArgb, PixelOf(nImage, 1, 0).ToArgb)
+        Assert.Equal(Color.Red.ToArgb, PixelOf(nImage, 0, 0).ToArgb)
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    ''' <summary>A colour profile is applied: sRGB red turns into the profile's (Adobe RGB) red, white stays white.</summary>
+    <Fact>
+    Public Sub IccProfileTurnsTheColoursIntoIt()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(GdPictureStatus.OK, oImaging.ICCSetRGBProfile(nImage, "/usr/share/color/icc/ghostscript/a98.icc"))
+        Dim cRed As Color = PixelOf(nImage, 0, 0)
+        Assert.InRange(CInt(cRed.R), 200, 235)
+        Assert.InRange(CInt(cRed.G) + cRed.B, 0, 30)
+        Assert.Equal(Color.White.ToArgb, PixelOf(nImage, 20, 15).ToArgb)
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    <Fact>
     Public Sub FilledEllipseIsDrawnIntoTheImage()
         Dim nImage As Integer = MarkedImage()
         Dim hGraphics, hBrush As IntPtr

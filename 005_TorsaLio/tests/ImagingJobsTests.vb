@@ -194,6 +194,45 @@ Public Class ImagingJobsTests
         Assert.Equal(70, counts(255))
     End Sub
 
+    ''' <summary>FloodFill paints the white region joined to the start point; the white beyond a black wall stays.</summary>
+    <Fact>
+    Public Sub FloodFill_PaintsTheConnectedRegionOnly()
+        Dim id As Integer
+        Using bmp As New Bitmap(41, 30, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+                g.FillRectangle(Brushes.Black, 20, 0, 2, 30)
+            End Using
+            id = Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
+        End Using
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(GdPictureStatus.OK, m_Img.FloodFill(id, 5, 5, Color.Lime))
+        AssertColor(Color.Lime, m_Img.PixelGetColor(id, 0, 29))
+        AssertColor(Color.Lime, m_Img.PixelGetColor(id, 19, 0))
+        AssertColor(Color.Black, m_Img.PixelGetColor(id, 20, 5))
+        AssertColor(Color.White, m_Img.PixelGetColor(id, 30, 5))
+    End Sub
+
+    ''' <summary>A capture of a shown window has the window's size and its colour.</summary>
+    <Fact>
+    Public Sub ImageFromAWindow_HasItsSizeAndColour()
+        Using f As New System.Windows.Forms.Form With {.FormBorderStyle = System.Windows.Forms.FormBorderStyle.None, .BackColor = Color.Blue, .ClientSize = New System.Drawing.Size(121, 80),
+                                                  .StartPosition = System.Windows.Forms.FormStartPosition.Manual, .Location = New Point(500, 380)}
+            f.Show()
+            For i As Integer = 1 To 20
+                System.Windows.Forms.Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            Next
+            Dim id As Integer = Track(m_Img.CreateGdPictureImageFromHwnd(f.Handle))
+            Assert.Equal(121, m_Img.GetWidth(id))
+            Assert.Equal(80, m_Img.GetHeight(id))
+            AssertColor(Color.Blue, m_Img.PixelGetColor(id, 60, 40))
+            ' The window leaves the screen now, before tests that read the screen run.
+            f.Close()
+            System.Windows.Forms.Application.DoEvents()
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Crop_OutsideTheImage_IsInvalidParameter()
         Dim id As Integer = NewImage()

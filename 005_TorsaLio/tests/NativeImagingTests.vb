@@ -380,15 +380,45 @@ Public Class NativeImagingTests
                                                g.FillEllipse(Brushes.Black, 8, 150, 20, 20)
                                                g.FillRectangle(Brushes.Black, 100, 100, 200, 6)
                                            End Sub, 400, 400)
-        Dim hbmp As IntPtr
-        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.CreateHBITMAPFromBitmap(id, hbmp, 0))
-        Assert.Equal(0, modFiltersDll.GDPICTUREFILTERS_RemoveHolePunch(hbmp, 1))
-        Dim scan0 As IntPtr, stride As Integer
-        GdPictureBitmapManager.GetScan0(id, scan0, False)
-        GdPictureBitmapManager.GetImageStride(id, stride)
-        Assert.Equal(0, modFiltersDll.GDPICTUREFILTERS_HBitmapBitsToImg(hbmp, scan0, 400, 400, 1, stride))
+        ' The public call shows the core licence message first, answered like a user.
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(GdPictureStatus.OK, New GdPictureImaging().RemoveHolePunch(id, HolePunchMargins.MarginLeft))
         AssertNear(Color.White, Pixel(id, 18, 160), 0)
         AssertNear(Color.Black, Pixel(id, 200, 103), 0)
+    End Sub
+
+    ''' <summary>Blobs within the given sizes go; a larger one stays.</summary>
+    <Fact>
+    Public Sub RemoveBlob_TakesAwayTheSpecks_KeepsTheBlock()
+        Dim id As Integer = NewBitonalPage(Sub(g)
+                                               g.FillRectangle(Brushes.Black, 20, 20, 4, 4)
+                                               g.FillRectangle(Brushes.Black, 150, 70, 5, 3)
+                                               g.FillRectangle(Brushes.Black, 60, 30, 40, 40)
+                                           End Sub, 201, 100)
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(GdPictureStatus.OK, New GdPictureImaging().RemoveBlob(id, 1, 1, 10, 10, BlobRemoveMode.FavorQuality))
+        AssertNear(Color.White, Pixel(id, 21, 21), 0)
+        AssertNear(Color.White, Pixel(id, 152, 71), 0)
+        AssertNear(Color.Black, Pixel(id, 80, 50), 0)
+    End Sub
+
+    ''' <summary>The form's lines are dropped from a filled-in page; what was written on it stays.</summary>
+    <Fact>
+    Public Sub FormDropOut_TakesAwayTheForm_KeepsTheFilling()
+        Dim form As Action(Of Graphics) = Sub(g)
+                                              g.DrawRectangle(Pens.Black, 20, 20, 160, 50)
+                                              g.DrawLine(Pens.Black, 20, 45, 180, 45)
+                                          End Sub
+        Dim template As Integer = NewBitonalPage(form, 201, 100)
+        Dim page As Integer = NewBitonalPage(Sub(g)
+                                                 form(g)
+                                                 g.FillRectangle(Brushes.Black, 60, 28, 12, 12)
+                                             End Sub, 201, 100)
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(GdPictureStatus.OK, New GdPictureImaging().FormDropOut(page, template, False))
+        AssertNear(Color.White, Pixel(page, 100, 20), 0)
+        AssertNear(Color.White, Pixel(page, 120, 45), 0)
+        AssertNear(Color.Black, Pixel(page, 66, 34), 0)
     End Sub
 
     <Fact>
@@ -469,5 +499,7 @@ Public Class NativeImagingTests
         Assert.InRange(modOmrDll.GDPICTUROMR_GetItemConfidence(conf, 1), 50, 100)
         modOmrDll.GDPICTUROMR_DeleteMarks(marks)
         modOmrDll.GDPICTUROMR_DeleteConfidence(conf)
+        ' As OMRDetectMarks does past its plug-in licence check: the bitmap handle is given back.
+        Call New GdPictureImaging().ReleaseHBitmap(hbmp)
     End Sub
 End Class
