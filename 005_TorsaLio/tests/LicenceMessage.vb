@@ -11,6 +11,8 @@ Imports System.Windows.Forms
 ''' </summary>
 Friend Module LicenceMessage
     Private m_Watcher As Thread
+    ''' <summary>How many times a message was answered.</summary>
+    Friend Answered As Integer
 
     Friend Sub AnswerWhenShown()
         If m_Watcher IsNot Nothing Then Return
@@ -24,6 +26,7 @@ Friend Module LicenceMessage
                 For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
                     If f.GetType().FullName.StartsWith("System.Windows.Forms.MessageBox") AndAlso f.IsHandleCreated Then
                         f.BeginInvoke(New Action(AddressOf f.Close))
+                        Interlocked.Increment(Answered)
                     End If
                 Next
             Catch

@@ -1,6 +1,8 @@
 /*
  * STAND-IN for the flat GDI+ calls the libraries make that libgdiplus (Mono's GDI+) lacks or
  * narrows. GdipCreateBitmapFromScan0 gives bitmaps made in memory GDI+'s 96 dpi (libgdiplus: 0).
+ * GdipBitmapLockBits/UnlockBits keep the stride of a caller's buffer (see there).
+ * GdipTransformPoints (libgdiplus: NotImplemented) is worked out from the graphics' transforms.
  * GdipSetPropertyItem (at the end): libgdiplus keeps property items only on bitmaps read
  * from a file or stream, Windows GDI+ on memory bitmaps too.
  * GdipCreateBitmapFromGdiDib makes a GDI+ bitmap from a packed DIB (a BITMAPINFO header,
@@ -11,6 +13,7 @@
  * libgdiplus, so every other GDI+ call resolves there (the one libgdiplus System.Drawing uses too).
  */
 #include <dlfcn.h>
+#include <pthread.h>
 #include <stddef.h>
 #include <stdint.h>
 #include <stdlib.h>
@@ -127,6 +130,93 @@ EXPORT int GdipCreateBitmapFromGdiDib(const void *info, void *bits, void **bitma
     if (xppm > 0 && yppm > 0) setres(bmp, xppm * 0.0254f, yppm * 0.0254f);
     *bitmap = bmp;
     return Ok;
+}
+
+/* A lock into the caller's buffer (ImageLockModeUserInputBuf): GDI+ fills it at the caller's
+ * stride, libgdiplus at its own 4-byte aligned one (overrunning a buffer of packed rows). The lock
+ * is taken on a buffer of libgdiplus's own; its rows are copied into the caller's at the caller's
+ * stride, and back at the unlock of a write lock. */
+enum { ImageLockModeRead = 1, ImageLockModeUserInputBuf = 4 };
+static struct { void *bitmap; unsigned flags; BitmapData user; union { BitmapData data; char room[256]; } lib; } locks[64];
+static pthread_mutex_t locks_mutex = PTHREAD_MUTEX_INITIALIZER;
+
+static void copy_rows(const BitmapData *to, const BitmapData *from)
+{
+    size_t row = ((size_t)from->width * ((from->format >> 8) & 0xff) + 7) / 8;
+    for (uint32_t y = 0; y < from->height; y++)
+        memcpy((uint8_t *)to->scan0 + (ptrdiff_t)y * to->stride, (const uint8_t *)from->scan0 + (ptrdiff_t)y * from->stride, row);
+}
+
+EXPORT int GdipBitmapLockBits(void *bitmap, const Rect *rect, unsigned flags, int format, BitmapData *data)
+{
+    LockBits lock = (LockBits)gdip("GdipBitmapLockBits");
+    if (!lock) return NotImplemented;
+    if (!(flags & ImageLockModeUserInputBuf) || !data || !data->scan0) return lock(bitmap, rect, flags, format, data);
+    pthread_mutex_lock(&locks_mutex);
+    int i = 0;
+    while (i < 64 && locks[i].bitmap) i++;
+    if (i < 64) locks[i].bitmap = bitmap;
+    pthread_mutex_unlock(&locks_mutex);
+    if (i == 64) return OutOfMemory;
+    memset(&locks[i].lib, 0, sizeof locks[i].lib);
+    int st = lock(bitmap, rect, flags & ~ImageLockModeUserInputBuf, format, &locks[i].lib.data);
+    if (st != Ok) { locks[i].bitmap = NULL; return st; }
+    const BitmapData *lib = &locks[i].lib.data;
+    data->width = lib->width; data->height = lib->height; data->format = lib->format;
+    if (flags & ImageLockModeRead) copy_rows(data, lib);
+    locks[i].flags = flags;
+    locks[i].user = *data;
+    return Ok;
+}
+
+EXPORT int GdipBitmapUnlockBits(void *bitmap, BitmapData *data)
+{
+    UnlockBits unlock = (UnlockBits)gdip("GdipBitmapUnlockBits");
+    if (!unlock) return NotImplemented;
+    int i = 0;
+    while (i < 64 && (!bitmap || locks[i].bitmap != bitmap)) i++;
+    if (i == 64) return unlock(bitmap, data);
+    if (locks[i].flags & ImageLockModeWrite) copy_rows(&locks[i].lib.data, &locks[i].user);
+    int st = unlock(bitmap, &locks[i].lib.data);
+    locks[i].bitmap = NULL;
+    return st;
+}
+
+/* Points from one coordinate space of a graphics to another, as GDI+: world -> page through the
+ * world transform, page -> device by the page unit and scale at the graphics' resolution. */
+enum { CoordinateSpaceWorld = 0, CoordinateSpaceDevice = 2 };
+enum { UnitPoint = 3, UnitInch = 4, UnitDocument = 5, UnitMillimeter = 6 };
+typedef struct { float x, y; } PointF;
+EXPORT int GdipTransformPoints(void *graphics, int dest, int src, PointF *pts, int count)
+{
+    int (*getunit)(void *, int *) = (int (*)(void *, int *))gdip("GdipGetPageUnit");
+    int (*getfloat[3])(void *, float *) = { (int (*)(void *, float *))gdip("GdipGetPageScale"),
+        (int (*)(void *, float *))gdip("GdipGetDpiX"), (int (*)(void *, float *))gdip("GdipGetDpiY") };
+    int (*creatematrix)(void **) = (int (*)(void **))gdip("GdipCreateMatrix");
+    int (*getworld)(void *, void *) = (int (*)(void *, void *))gdip("GdipGetWorldTransform");
+    int (*invert)(void *) = (int (*)(void *))gdip("GdipInvertMatrix");
+    int (*apply)(void *, PointF *, int) = (int (*)(void *, PointF *, int))gdip("GdipTransformMatrixPoints");
+    int (*deletematrix)(void *) = (int (*)(void *))gdip("GdipDeleteMatrix");
+    if (!getunit || !getfloat[0] || !getfloat[1] || !getfloat[2] || !creatematrix || !getworld || !invert || !apply || !deletematrix)
+        return NotImplemented;
+    if (!graphics || !pts || count <= 0) return InvalidParameter;
+    int unit = 0;
+    float scale = 1, dpix = 96, dpiy = 96;
+    getunit(graphics, &unit); getfloat[0](graphics, &scale); getfloat[1](graphics, &dpix); getfloat[2](graphics, &dpiy);
+    float per = unit == UnitPoint ? 72 : unit == UnitInch ? 1 : unit == UnitDocument ? 300 : unit == UnitMillimeter ? 25.4f : 0;
+    float fx = scale * (per ? dpix / per : 1), fy = scale * (per ? dpiy / per : 1);
+    void *m = NULL;
+    int st = creatematrix(&m);
+    if (st == Ok) st = getworld(graphics, m);
+    if (st == Ok && src == CoordinateSpaceWorld && dest != CoordinateSpaceWorld) st = apply(m, pts, count);
+    for (int i = 0; st == Ok && src != dest && (src == CoordinateSpaceDevice || dest == CoordinateSpaceDevice) && i < count; i++) {
+        if (dest == CoordinateSpaceDevice) { pts[i].x *= fx; pts[i].y *= fy; }
+        else { pts[i].x /= fx; pts[i].y /= fy; }
+    }
+    if (st == Ok && dest == CoordinateSpaceWorld && src != CoordinateSpaceWorld) st = invert(m);
+    if (st == Ok && dest == CoordinateSpaceWorld && src != CoordinateSpaceWorld) st = apply(m, pts, count);
+    if (m) deletematrix(m);
+    return st;
 }
 
 /* Property items on memory bitmaps (GdipCreateBitmapFromScan0), as Windows GDI+ keeps them: the
