@@ -59,12 +59,20 @@ namespace eDoc.Organizer.OP.Migration.Utility.Tests
         {
             TestData.UseProgramResources();
             string file = Path.Combine(TestData.NewDirectory(), "letter.pdf");
-            TestData.WritePdf(file);
+            TestData.WritePdf(file, 90);
 
             byte[] thumbnail = Helpers.GetFileThumbnail(file);
 
+            // The page turned a quarter is 792 x 612, its rectangle at x 100-400, y 100-300: whole
+            // in the thumbnail, scaled by 500 / 792.
             Assert.True(TestData.IsJpeg(thumbnail));
-            Assert.Equal(new System.Drawing.Size(386, 500), TestData.ImageSize(thumbnail));
+            Assert.Equal(new System.Drawing.Size(500, 386), TestData.ImageSize(thumbnail));
+            using (var ms = new MemoryStream(thumbnail))
+            using (var img = new System.Drawing.Bitmap(ms))
+            {
+                Assert.True(img.GetPixel(240, 180).B > 200 && img.GetPixel(240, 180).R < 60);
+                Assert.True(img.GetPixel(300, 100).R > 200);
+            }
         }
 
         [Fact]

@@ -72,15 +72,16 @@ namespace eDoc.Organizer.OP.Migration.Utility.Tests
             }
         }
 
-        /// <summary>A one-page PDF (612 x 792 points) with a filled rectangle.</summary>
-        public static void WritePdf(string path)
+        /// <summary>A one-page PDF (612 x 792 points, turned by rotate degrees) with a blue rectangle
+        /// from (100, 100) to (300, 400).</summary>
+        public static void WritePdf(string path, int rotate = 0)
         {
             string content = "0 0 1 rg 100 100 200 300 re f";
             string[] objects =
             {
                 "<< /Type /Catalog /Pages 2 0 R >>",
                 "<< /Type /Pages /Kids [3 0 R] /Count 1 >>",
-                "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 612 792] /Contents 4 0 R /Resources << >> >>",
+                "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 612 792] /Rotate " + rotate + " /Contents 4 0 R /Resources << >> >>",
                 "<< /Length " + content.Length + " >>\nstream\n" + content + "\nendstream",
             };
             var pdf = new StringBuilder("%PDF-1.4\n");

@@ -180,6 +180,88 @@ Public Class PdfTests
         End Using
     End Sub
 
+    ''' <summary>A Letter page (612 x 792 points) with a blue rectangle from (100, 100) to (300, 400),
+    ''' written by hand as another tool would; pageKeys go into the page dictionary, info is the
+    ''' document information dictionary.</summary>
+    Private Function WriteLetterPdf(ByVal name As String, ByVal pageKeys As String, ByVal info As String) As String
+        Dim c As String = "0 0 1 rg 100 100 200 300 re f"
+        Dim objects As String() = {"<< /Type /Catalog /Pages 2 0 R >>", "<< /Type /Pages /Kids [3 0 R] /Count 1 >>",
+            "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 612 792] " & pageKeys & " /Contents 4 0 R /Resources << >> >>",
+            "<< /Length " & c.Length & " >>" & vbLf & "stream" & vbLf & c & vbLf & "endstream", info}
+        Dim sb As New System.Text.StringBuilder("%PDF-1.4" & vbLf)
+        Dim xref As New System.Text.StringBuilder()
+        For i As Integer = 0 To objects.Length - 1
+            xref.Append(sb.Length.ToString("D10") & " 00000 n " & vbLf)
+            sb.Append(i + 1 & " 0 obj" & vbLf & objects(i) & vbLf & "endobj" & vbLf)
+        Next
+        Dim at As Integer = sb.Length
+        sb.Append("xref" & vbLf & "0 6" & vbLf & "0000000000 65535 f " & vbLf & xref.ToString())
+        sb.Append("trailer" & vbLf & "<< /Size 6 /Root 1 0 R /Info 5 0 R >>" & vbLf & "startxref" & vbLf & at & vbLf & "%%EOF" & vbLf)
+        Dim file As String = TempFile(name)
+        IO.File.WriteAllText(file, sb.ToString())
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub RotatedPageIsRenderedWholeInItsTurnedSize()
+        Using pdf = Load(WriteLetterPdf("rotated.pdf", "/Rotate 90", "<< >>"))
+            Assert.Equal(90, pdf.GetPageRotation())
+            Dim id As Integer = pdf.RenderPageToGdPictureImage_Internal(72, False, Imaging.PixelFormat.Format32bppArgb, False)
+            Dim bmp As Bitmap = Globals.GdPictureBitmapManager.GetGdiplusBitmap(id)
+            ' Turned a quarter clockwise, the page is 792 x 612 and the rectangle lies at x 100-400, y 100-300.
+            Assert.Equal(New System.Drawing.Size(792, 612), bmp.Size)
+            Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(380, 280).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(500, 200).ToArgb())
+            Globals.GdPictureBitmapManager.DisposeImage(id)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ModificationDateIsTheFilesOwn()
+        Using pdf = Load(WriteLetterPdf("dated.pdf", "", "<< /CreationDate (D:20190101000000Z) /ModDate (D:20200102030405Z) >>"))
+            Assert.Equal("D:20190101000000Z", pdf.GetCreationDate())
+            Assert.Equal("D:20200102030405Z", pdf.GetModificationDate())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PieIsDrawn()
+        Using pdf = NewDoc()
+            pdf.NewPage(300, 400)
+            pdf.SetFillColor(255, 0, 0)
+            ' The quarter from 0 to 90 degrees (counter-clockwise, y up) of the circle around (150, 200).
+            Assert.Equal(GdPictureStatus.OK, pdf.DrawPie(150, 200, 100, 0, 90, True, False))
+            Dim id As Integer = pdf.RenderPageToGdPictureImage_Internal(72, False, Imaging.PixelFormat.Format32bppArgb, False)
+            Dim bmp As Bitmap = Globals.GdPictureBitmapManager.GetGdiplusBitmap(id)
+            Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(200, 150).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(100, 150).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(200, 250).ToArgb())
+            Globals.GdPictureBitmapManager.DisposeImage(id)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PdfADocumentIsDrawnOnAndSaved()
+        Dim file As String = TempFile("pdfa.pdf")
+        Using pdf As New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.OK, pdf.NewPDF_Internal(True, False))
+            pdf.NewPage(300, 400)
+            Dim font As String = pdf.AddStandardFont(Eng.PdfStandardFont.PdfStandardFontHelvetica)
+            Assert.Equal(GdPictureStatus.OK, pdf.DrawText(font, 30, 300, "Archived text"))
+            Assert.Equal(GdPictureStatus.OK, pdf.DrawRectangle(30, 30, 50, 50, True, False))
+            Using bmp As New Bitmap(40, 20)
+                Assert.Equal(GdPictureStatus.OK, pdf.DrawImage(pdf.AddImageFromBitmap(bmp, False, False), 100, 100, 80, 40))
+            End Using
+            Assert.Contains("Archived", pdf.GetPageText())
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(file, False, False))
+        End Using
+        Using pdf = Load(file)
+            Assert.Equal(1, pdf.GetPDFAConformance())
+            Assert.Contains("Archived text", pdf.GetPageText())
+            Assert.Equal(1, pdf.GetPageImageCount())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PageIsRenderedAtTheAskedResolution()
         Dim file As String = TempFile("shape.pdf")
@@ -282,10 +364,13 @@ Public Class PdfTests
             Assert.Equal(GdPictureStatus.OK, native.NewBookMark(top, "Section", child))
             Assert.Equal(GdPictureStatus.OK, native.SetBookMarkPageLink(child, Eng.DestinationType.Zero, 2, 0, 0, 0, 300, 0))
             Assert.Equal(GdPictureStatus.OK, native.SetBookMarkURI(top, "http://127.0.0.1/doc"))
+            Dim fit As String = ""
+            Assert.Equal(GdPictureStatus.OK, native.NewBookMark("", "Whole page", fit))
+            Assert.Equal(GdPictureStatus.OK, native.SetBookMarkPageLink(fit, Eng.DestinationType.One, 1, 0, 0, 0, 0, 0))
             pdf.SaveToFile_Internal(file, False, False)
         End Using
         Using pdf = Load(file)
-            Assert.Equal(2, pdf.GetBookMarkCount())
+            Assert.Equal(3, pdf.GetBookMarkCount())
             Dim root As Integer = pdf.GetBookMarkRootID_Internal()
             Assert.Equal("Chapter", pdf.GetBookMarkTitle(root))
             Assert.Equal(TorsaLio.PdfActionType.ActionTypeURI, pdf.GetActionType(pdf.GetBookMarkActionID(root)))
@@ -298,6 +383,42 @@ Public Class PdfTests
             Assert.Equal(TorsaLio.PdfDestinationType.DestinationTypeXYZ, dest)
             Assert.Equal(2, page)
             Assert.Equal(300.0F, t)
+            ' A /Fit destination has no coordinates.
+            Dim fit As Integer = pdf.GetBookMarkNextID(root)
+            Assert.Equal(GdPictureStatus.OK, pdf.GetActionPageDestination(pdf.GetBookMarkActionID(fit), dest, page, l, b, r, t, z))
+            Assert.Equal(TorsaLio.PdfDestinationType.DestinationTypeFit, dest)
+            Assert.Equal(1, page)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BookmarkIdsKeepNamingTheirBookmarks()
+        Dim file As String = TempFile("ids.pdf")
+        Using pdf = Load(MakeTextPdf(1))
+            Dim id As String = ""
+            For i As Integer = 1 To 4
+                Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().NewBookMark("", "Chapter " & i, id))
+            Next
+            Dim ch1 As Integer = pdf.GetBookMarkRootID_Internal()
+            Dim ch2 As Integer = pdf.GetBookMarkNextID(ch1), ch3 As Integer = pdf.GetBookMarkNextID(ch2), ch4 As Integer = pdf.GetBookMarkNextID(ch3)
+            Assert.Equal(GdPictureStatus.OK, CType(pdf.RemoveBookMark(ch1), GdPictureStatus))
+            Assert.Equal(GdPictureStatus.OK, pdf.MoveBookMarkUp(ch4))
+            ' Reading the text writes the changes and reopens the document; the IDs go on naming the same bookmarks.
+            Assert.Contains("Page 1", pdf.GetPageText())
+            Assert.Equal("Chapter 2", pdf.GetBookMarkTitle(ch2))
+            Assert.Equal(GdPictureStatus.OK, pdf.SetBookMarkTitle(ch2, "Renamed"))
+            Assert.Equal("Chapter 3", pdf.GetBookMarkTitle(ch3))
+            Assert.Equal("Chapter 3", pdf.GetBookMarkTitle(pdf.GetBookMarkNextID(ch4)))
+            pdf.SaveToFile_Internal(file, False, False)
+        End Using
+        Using pdf = Load(file)
+            Dim titles As New List(Of String)
+            Dim bm As Integer = pdf.GetBookMarkRootID_Internal()
+            While bm <> 0
+                titles.Add(pdf.GetBookMarkTitle(bm))
+                bm = pdf.GetBookMarkNextID(bm)
+            End While
+            Assert.Equal({"Renamed", "Chapter 4", "Chapter 3"}, titles)
         End Using
     End Sub
 
@@ -470,9 +591,7 @@ Public Class PdfTests
 
     <Fact>
     Public Sub DocumentIsSignedWithACertificateTheTestMakes()
-        Dim key As String = TempFile("k.pem"), cert As String = TempFile("c.pem"), pfx As String = TempFile("t.pfx")
-        RunOpenSsl("req -x509 -newkey rsa:2048 -keyout """ & key & """ -out """ & cert & """ -days 30 -nodes -subj /CN=PdfTestSigner")
-        RunOpenSsl("pkcs12 -export -inkey """ & key & """ -in """ & cert & """ -out """ & pfx & """ -passout pass:secret -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
+        Dim pfx As String = TestCertificate()
         Dim signed As String = TempFile("signed.pdf")
         Using pdf = Load(MakeTextPdf(1))
             Assert.Equal(GdPictureStatus.CertificateWrongPassword, pdf.GetNativePDF().SignAndCLoseToFile(signed, pfx, "bad", "", "", "", "", 0, 0, 0, 0, "", "", False, False))
@@ -486,12 +605,43 @@ Public Class PdfTests
             Dim l, t, w, h As Single, page, version As Integer, docValid, certValid As Boolean, nb, na, st As Date
             Dim kind As Eng.SignatureType
             Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().GetSignatureInfos(0, name, reason, loc, contact, sdate, l, t, w, h, page, kind, docValid, certValid, friendly, issuer, nb, na, subject, version, st))
+            Assert.Equal("Tester", name)
             Assert.Equal("Approved", reason)
             Assert.Equal("Lab", loc)
             Assert.True(docValid)
+            ' A self-signed certificate that no trusted authority issued.
+            Assert.False(certValid)
             Assert.Contains("PdfTestSigner", subject)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub DocumentIsSignedInvisibly()
+        Dim pfx As String = TestCertificate()
+        Dim signed As String = TempFile("invisible.pdf")
+        Using pdf = Load(MakeTextPdf(2))
+            pdf.SelectPage(2)
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().SignAndCLoseToFile(signed, pfx, "secret", "", "Approved", "Lab", "", 0, 0, 0, 0, "", "", False, False))
+        End Using
+        Using pdf = Load(signed)
+            Dim name = "", reason = "", loc = "", contact = "", sdate = "", friendly = "", issuer = "", subject = ""
+            Dim l, t, w, h As Single, page, version As Integer, docValid, certValid As Boolean, nb, na, st As Date
+            Dim kind As Eng.SignatureType
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().GetSignatureInfos(0, name, reason, loc, contact, sdate, l, t, w, h, page, kind, docValid, certValid, friendly, issuer, nb, na, subject, version, st))
+            Assert.True(docValid)
+            Assert.Equal(2, page)
+            Assert.Equal(0.0F, w)
+            Assert.Equal(0.0F, h)
+        End Using
+    End Sub
+
+    ''' <summary>A self-signed PKCS#12 certificate for CN=PdfTestSigner, password "secret".</summary>
+    Private Function TestCertificate() As String
+        Dim key As String = TempFile("k.pem"), cert As String = TempFile("c.pem"), pfx As String = TempFile("t.pfx")
+        RunOpenSsl("req -x509 -newkey rsa:2048 -keyout """ & key & """ -out """ & cert & """ -days 30 -nodes -subj /CN=PdfTestSigner")
+        RunOpenSsl("pkcs12 -export -inkey """ & key & """ -in """ & cert & """ -out """ & pfx & """ -passout pass:secret -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
+        Return pfx
+    End Function
 
     Private Shared Sub RunOpenSsl(ByVal args As String)
         Dim psi As New ProcessStartInfo("openssl", args) With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True}
@@ -520,8 +670,8 @@ End Class
 ''' <summary>
 ''' Pages printed on the printer stand-in (a CUPS queue recording each job as a PDF file), the way
 ''' cPrinter prints a PDF after its licence check: each page drawn into the printer's Graphics by
-''' GDPDFPLUGRenderPageToGraphics. The queue names its files itself, so the job is the file that
-''' appears; print jobs share one queue and run one at a time.
+''' GDPDFPLUGRenderPageToGraphics at the printer's resolution. The queue names its files itself and
+''' other worktrees print too, so the job is the new file of three pages.
 ''' </summary>
 <Collection("Print jobs")>
 Public Class PdfPrintTests
@@ -531,12 +681,13 @@ Public Class PdfPrintTests
         Dim outDir As String = If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_OUT"), "/tmp/torsalio-printer")
         Dim before As New HashSet(Of String)(If(Directory.Exists(outDir), Directory.GetFiles(outDir), New String() {}))
         Dim file As String = Path.Combine(Path.GetTempPath(), "pdfprint_" & Guid.NewGuid().ToString("N") & ".pdf")
+        Dim dpi As Single = 0
         Using pdf As New GdPicturePDF()
             Assert.Equal(GdPictureStatus.OK, pdf.NewPDF_Internal(False, False))
             Dim font As String = pdf.AddStandardFont(Eng.PdfStandardFont.PdfStandardFontHelvetica)
-            For i As Integer = 1 To 2
-                pdf.NewPage(300, 400)
-                pdf.DrawText(font, 30, 300, "Printed page " & i)
+            For i As Integer = 1 To 3
+                pdf.NewPage(288, 216)
+                pdf.DrawText(font, 30, 100, "Printed page " & i)
             Next
             Using job As New Printing.PrintDocument()
                 job.PrinterSettings.PrinterName = If(Environment.GetEnvironmentVariable("TORSALIO_PRINTER_QUEUE"), "TorsaLioPDF")
@@ -547,26 +698,31 @@ Public Class PdfPrintTests
                 AddHandler job.PrintPage, Sub(sender, e)
                                               page += 1
                                               pdf.SelectPage(page)
-                                              Dim st = pdf.GDPDFPLUGRenderPageToGraphics(e.Graphics, 1, 100, True, False, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDPrinter, 0, 0)
+                                              dpi = e.Graphics.DpiX
+                                              Dim st = pdf.GDPDFPLUGRenderPageToGraphics(e.Graphics, 1, dpi, True, False, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDPrinter, 0, 0)
                                               If st <> GdPictureStatus.OK Then stat = st
                                               e.HasMorePages = page < pdf.GetPageCount()
                                           End Sub
                 job.Print()
-                Assert.Equal(2, page)
+                Assert.Equal(3, page)
                 Assert.Equal(GdPictureStatus.OK, stat)
+                Assert.True(dpi > 100)
             End Using
         End Using
         ' The queue writes the job asynchronously.
         Dim printed As String = Nothing
         For i As Integer = 1 To 150
-            If Directory.Exists(outDir) Then printed = Directory.GetFiles(outDir, "*.pdf").FirstOrDefault(Function(f) Not before.Contains(f) AndAlso IO.File.ReadAllText(f).TrimEnd().EndsWith("%%EOF"))
+            If Directory.Exists(outDir) Then printed = Directory.GetFiles(outDir, "*.pdf").FirstOrDefault(Function(f) Not before.Contains(f) AndAlso IO.File.ReadAllText(f).TrimEnd().EndsWith("%%EOF") AndAlso System.Text.RegularExpressions.Regex.Matches(IO.File.ReadAllText(f), "/Type\s*/Page[^s]").Count = 3)
             If printed IsNot Nothing Then Exit For
             Threading.Thread.Sleep(200)
         Next
         Assert.NotNull(printed)
         Using copy As New GdPicturePDF()
             Assert.Equal(GdPictureStatus.OK, copy.LoadFromFile_internal(printed, False))
-            Assert.Equal(2, copy.GetPageCount())
+            ' Each page is one image at its own size: as many pixels an inch as the printer has dots.
+            Dim h, v As Single
+            Assert.Equal(GdPictureStatus.OK, copy.GetPageImageResolution(0, h, v))
+            Assert.Equal(CDbl(dpi), h, 0)
         End Using
     End Sub
 

@@ -277,7 +277,10 @@ Namespace Internal.PDF
             Dim sweep As Double = EndAngle - StartAngle
             Dim p As New XGraphicsPath()
             If Pie Then
-                p.AddPie(r, -StartAngle, -sweep)
+                ' AddPie adds nothing in PDFsharp: the pie is the centre, the arc, and back.
+                p.AddLine(r.X + r.Width / 2, r.Y + r.Height / 2, r.X + r.Width / 2, r.Y + r.Height / 2)
+                p.AddArc(r, -StartAngle, -sweep)
+                p.CloseFigure()
             Else
                 p.AddArc(r, -StartAngle, -sweep)
                 If Close Then p.CloseFigure()

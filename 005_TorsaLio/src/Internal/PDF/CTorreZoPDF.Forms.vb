@@ -619,7 +619,8 @@ Namespace Internal.PDF
             End Try
             If Not cert.HasPrivateKey Then Return GdPictureStatus.CertificateWrongPrivateKey
             Dim pageIndex As Integer = Math.Max(0, m_CurPage - 1)
-            Dim rect As XRect = XRect.Empty
+            ' An invisible signature has a rectangle of no size (PDFsharp refuses an empty one).
+            Dim rect As New XRect(0, 0, 0, 0)
             Dim stampImage As XImage = Nothing
             If ShowStamp AndAlso CurrentPage() IsNot Nothing Then
                 Dim page = CurrentPage()
@@ -631,12 +632,12 @@ Namespace Internal.PDF
                 Dim data As Byte() = CommittedBytes()
                 Dim doc As PdfDocument = PdfReader.Open(New MemoryStream(data), PdfDocumentOpenMode.Modify)
                 PdfFontResolver.Install()
-                Dim text As String = If(Not String.IsNullOrEmpty(TextInformation), TextInformation,
-                    "Signed by " & If(String.IsNullOrEmpty(SignerName), cert.GetNameInfo(X509NameType.SimpleName, False), SignerName) & vbLf & Date.Now.ToString("yyyy-MM-dd HH:mm"))
+                Dim who As String = If(String.IsNullOrEmpty(SignerName), cert.GetNameInfo(X509NameType.SimpleName, False), SignerName)
+                Dim text As String = If(Not String.IsNullOrEmpty(TextInformation), TextInformation, "Signed by " & who & vbLf & Date.Now.ToString("yyyy-MM-dd HH:mm"))
                 Dim opts As New PdfSharp.Pdf.Signatures.DigitalSignatureOptions() With {
                     .ContactInfo = If(ContactInfo, ""), .Location = If(Location, ""), .Reason = If(Reason, ""),
-                    .AppName = If(String.IsNullOrEmpty(SignerName), "TorsaLio", SignerName), .PageIndex = pageIndex,
-                    .Rectangle = rect, .AppearanceHandler = New StampAppearance(stampImage, text, ShowStamp AndAlso ValidationMark)}
+                    .AppName = "TorsaLio", .PageIndex = pageIndex,
+                    .Rectangle = rect, .AppearanceHandler = New StampAppearance(stampImage, text, ShowStamp AndAlso ValidationMark, doc, who)}
                 Dim signer As New PdfSharp.Pdf.Signatures.PdfSharpDefaultSigner(cert, PdfSharp.Pdf.Signatures.PdfMessageDigestType.SHA256, Nothing)
                 PdfSharp.Pdf.Signatures.DigitalSignatureHandler.ForDocument(doc, signer, opts)
                 Using ms As New MemoryStream()
@@ -661,21 +662,30 @@ Namespace Internal.PDF
             End Try
         End Function
 
-        ''' <summary>Draws the visible signature: the stamp image, the text, and a check mark.</summary>
+        ''' <summary>Draws the visible signature: the stamp image, the text, and a check mark. Called
+        ''' once the signature dictionary exists, it also gives that the signer's name (/Name), for
+        ''' which PDFsharp has no option; PDFsharp calls it for a visible signature only.</summary>
         Private NotInheritable Class StampAppearance
             Implements PdfSharp.Pdf.Annotations.IAnnotationAppearanceHandler
 
             Private ReadOnly m_Image As XImage
             Private ReadOnly m_Text As String
             Private ReadOnly m_Mark As Boolean
+            Private ReadOnly m_Doc As PdfDocument
+            Private ReadOnly m_Name As String
 
-            Friend Sub New(ByVal image As XImage, ByVal text As String, ByVal mark As Boolean)
+            Friend Sub New(ByVal image As XImage, ByVal text As String, ByVal mark As Boolean, ByVal doc As PdfDocument, ByVal name As String)
                 m_Image = image
                 m_Text = text
                 m_Mark = mark
+                m_Doc = doc
+                m_Name = name
             End Sub
 
             Public Sub DrawAppearance(ByVal gfx As XGraphics, ByVal rect As XRect) Implements PdfSharp.Pdf.Annotations.IAnnotationAppearanceHandler.DrawAppearance
+                For Each o In m_Doc.Internals.GetAllObjects()
+                    If TypeOf o Is PdfSharp.Pdf.Signatures.PdfSignature2 Then CType(o, PdfDictionary).Elements.SetString("/Name", m_Name)
+                Next
                 If m_Image IsNot Nothing Then gfx.DrawImage(m_Image, rect)
                 Dim font As New XFont("Helvetica", Math.Max(4, Math.Min(10, rect.Height / 4)))
                 Dim y As Double = rect.Y + font.GetHeight()
@@ -760,7 +770,6 @@ Namespace Internal.PDF
                     Version = cert.Version
                     Dim chain As New X509Chain()
                     chain.ChainPolicy.RevocationMode = X509RevocationMode.NoCheck
-                    chain.ChainPolicy.VerificationFlags = X509VerificationFlags.AllowUnknownCertificateAuthority
                     CertificateValid = chain.Build(cert) AndAlso Date.Now >= cert.NotBefore AndAlso Date.Now <= cert.NotAfter
                 End If
                 For Each attr In cms.SignerInfos(0).SignedAttributes

@@ -7,8 +7,9 @@ Imports PdfSharp.Pdf
 Namespace Internal.PDF
 
     ''' <summary>
-    ''' Bookmarks (the outline), actions and links. A bookmark ID is its path of 0-based indexes
-    ''' from the outline root ("" the root, "0" the first top-level item, "0/2" its third child).
+    ''' Bookmarks (the outline), actions and links. A bookmark ID names its outline item until the
+    ''' document closes, whatever is removed or moved around it: "" is the root, any other ID the
+    ''' item's place (from 1) in m_Marks, which Commit carries over to the reopened document.
     ''' Actions met while reading get integer IDs (from 1) that stay valid until the document closes.
     ''' </summary>
     Partial Friend Class CTorreZoPDF
@@ -27,6 +28,7 @@ Namespace Internal.PDF
         End Class
 
         Private m_Actions As New List(Of ActionInfo)
+        Private m_Marks As New List(Of PdfOutline)
 
 #Region "Bookmark lookup"
 
@@ -39,36 +41,37 @@ Namespace Internal.PDF
         End Function
 
         Private Function Outline(ByVal ID As String) As PdfOutline
-            If m_Doc Is Nothing OrElse String.IsNullOrEmpty(ID) Then Return Nothing
-            Dim list As PdfOutlineCollection = m_Doc.Outlines
-            Dim current As PdfOutline = Nothing
-            For Each part In ID.Split("/"c)
-                Dim i As Integer
-                If list Is Nothing OrElse Not Integer.TryParse(part, i) OrElse i < 0 OrElse i >= list.Count Then Return Nothing
-                current = list(i)
-                list = current.Outlines
+            Dim list As PdfOutlineCollection = Nothing, i As Integer
+            Return If(Locate(ID, list, i, Nothing), list(i), Nothing)
+        End Function
+
+        ''' <summary>Finds bookmark ID still in the outline: the list holding it, its index there and
+        ''' its parent (Nothing at the top level).</summary>
+        Private Function Locate(ByVal ID As String, ByRef list As PdfOutlineCollection, ByRef index As Integer, ByRef parent As PdfOutline) As Boolean
+            Dim k As Integer
+            If m_Doc Is Nothing OrElse Not Integer.TryParse(ID, k) OrElse k < 1 OrElse k > m_Marks.Count Then Return False
+            Return FindOutline(m_Doc.Outlines, Nothing, m_Marks(k - 1), list, index, parent)
+        End Function
+
+        Private Function MarkID(ByVal o As PdfOutline) As String
+            If Not m_Marks.Contains(o) Then m_Marks.Add(o)
+            Return (m_Marks.IndexOf(o) + 1).ToString()
+        End Function
+
+        ''' <summary>Points the IDs at the items of the reopened document, which has the same outline.</summary>
+        Private Sub RebindBookmarks(ByVal before As PdfOutlineCollection, ByVal after As PdfOutlineCollection)
+            For i As Integer = 0 To Math.Min(before.Count, after.Count) - 1
+                Dim k As Integer = m_Marks.IndexOf(before(i))
+                If k >= 0 Then m_Marks(k) = after(i)
+                RebindBookmarks(before(i).Outlines, after(i).Outlines)
             Next
-            Return current
-        End Function
-
-        Private Shared Function ParentID(ByVal ID As String) As String
-            Dim k As Integer = ID.LastIndexOf("/"c)
-            Return If(k < 0, "", ID.Substring(0, k))
-        End Function
-
-        Private Shared Function LastIndex(ByVal ID As String) As Integer
-            Return CInt(ID.Substring(ID.LastIndexOf("/"c) + 1))
-        End Function
-
-        Private Shared Function ChildID(ByVal parent As String, ByVal index As Integer) As String
-            Return If(String.IsNullOrEmpty(parent), "", parent & "/") & index.ToString()
-        End Function
+        End Sub
 
         Private Sub AllBookmarks(ByVal parent As String, ByVal into As List(Of String))
             Dim list = ChildList(parent)
             If list Is Nothing Then Exit Sub
             For i As Integer = 0 To list.Count - 1
-                Dim id As String = ChildID(parent, i)
+                Dim id As String = MarkID(list(i))
                 into.Add(id)
                 AllBookmarks(id, into)
             Next
@@ -89,7 +92,7 @@ Namespace Internal.PDF
             ID = ""
             If m_Doc Is Nothing Then Return GdPictureStatus.GenericError
             If m_Doc.Outlines.Count = 0 Then Return GdPictureStatus.PropertyNotFound
-            ID = "0"
+            ID = MarkID(m_Doc.Outlines(0))
             Return GdPictureStatus.OK
         End Function
 
@@ -113,31 +116,31 @@ Namespace Internal.PDF
             Dim list = ChildList(ID)
             If list Is Nothing Then Return GdPictureStatus.InvalidParameter
             If list.Count = 0 Then Return GdPictureStatus.PropertyNotFound
-            ChildID = CTorreZoPDF.ChildID(ID, 0)
+            ChildID = MarkID(list(0))
             Return GdPictureStatus.OK
         End Function
 
         Friend Function GetBookMarkNext(ByVal ID As String, ByRef NextID As String) As GdPictureStatus
-            If Outline(ID) Is Nothing Then Return GdPictureStatus.InvalidParameter
-            Dim p As String = ParentID(ID), i As Integer = LastIndex(ID)
-            If i + 1 >= ChildList(p).Count Then Return GdPictureStatus.PropertyNotFound
-            NextID = ChildID(p, i + 1)
+            Dim list As PdfOutlineCollection = Nothing, i As Integer
+            If Not Locate(ID, list, i, Nothing) Then Return GdPictureStatus.InvalidParameter
+            If i + 1 >= list.Count Then Return GdPictureStatus.PropertyNotFound
+            NextID = MarkID(list(i + 1))
             Return GdPictureStatus.OK
         End Function
 
         Friend Function GetBookMarkPrev(ByVal ID As String, ByRef PrevID As String) As GdPictureStatus
-            If Outline(ID) Is Nothing Then Return GdPictureStatus.InvalidParameter
-            Dim i As Integer = LastIndex(ID)
+            Dim list As PdfOutlineCollection = Nothing, i As Integer
+            If Not Locate(ID, list, i, Nothing) Then Return GdPictureStatus.InvalidParameter
             If i = 0 Then Return GdPictureStatus.PropertyNotFound
-            PrevID = ChildID(ParentID(ID), i - 1)
+            PrevID = MarkID(list(i - 1))
             Return GdPictureStatus.OK
         End Function
 
         Friend Function GetBookMarkParent(ByVal ID As String, ByRef ParentBookmark As String) As GdPictureStatus
-            If Outline(ID) Is Nothing Then Return GdPictureStatus.InvalidParameter
-            Dim p As String = ParentID(ID)
-            If p = "" Then Return GdPictureStatus.PropertyNotFound
-            ParentBookmark = p
+            Dim list As PdfOutlineCollection = Nothing, i As Integer, p As PdfOutline = Nothing
+            If Not Locate(ID, list, i, p) Then Return GdPictureStatus.InvalidParameter
+            If p Is Nothing Then Return GdPictureStatus.PropertyNotFound
+            ParentBookmark = MarkID(p)
             Return GdPictureStatus.OK
         End Function
 
@@ -202,15 +205,15 @@ Namespace Internal.PDF
             Dim o As New PdfOutline()
             o.Title = If(Title, "")
             list.Add(o)
-            NewID = ChildID(ParentID, list.Count - 1)
+            NewID = MarkID(o)
             Touch()
             Return GdPictureStatus.OK
         End Function
 
         Friend Function RemoveBookMark(ByVal ID As String) As GdPictureStatus
-            Dim o = Outline(ID)
-            If o Is Nothing Then Return GdPictureStatus.InvalidParameter
-            ChildList(ParentID(ID)).RemoveAt(LastIndex(ID))
+            Dim list As PdfOutlineCollection = Nothing, i As Integer
+            If Not Locate(ID, list, i, Nothing) Then Return GdPictureStatus.InvalidParameter
+            list.RemoveAt(i)
             Touch()
             Return GdPictureStatus.OK
         End Function
@@ -223,10 +226,9 @@ Namespace Internal.PDF
         End Function
 
         Private Function MoveSibling(ByVal ID As String, ByVal delta As Integer) As GdPictureStatus
-            Dim o = Outline(ID)
-            If o Is Nothing Then Return GdPictureStatus.InvalidParameter
-            Dim list = ChildList(ParentID(ID))
-            Dim i As Integer = LastIndex(ID), j As Integer = LastIndex(ID) + delta
+            Dim list As PdfOutlineCollection = Nothing, i As Integer
+            If Not Locate(ID, list, i, Nothing) Then Return GdPictureStatus.InvalidParameter
+            Dim o = list(i), j As Integer = i + delta
             If j < 0 OrElse j >= list.Count Then Return GdPictureStatus.InvalidParameter
             list.RemoveAt(i)
             list.Insert(j, o)
@@ -246,25 +248,27 @@ Namespace Internal.PDF
         Private Function MoveNextTo(ByVal ID As String, ByVal DestID As String, ByVal after As Boolean) As GdPictureStatus
             Dim o = Outline(ID), d = Outline(DestID)
             If o Is Nothing OrElse d Is Nothing OrElse ID = DestID Then Return GdPictureStatus.InvalidParameter
-            If DestID.StartsWith(ID & "/") Then Return GdPictureStatus.InvalidParameter
-            ChildList(ParentID(ID)).RemoveAt(LastIndex(ID))
-            ' The destination may have moved up by one when it followed ID among the same siblings.
             Dim destList As PdfOutlineCollection = Nothing
             Dim destIndex As Integer = -1
-            FindOutline(m_Doc.Outlines, d, destList, destIndex)
+            If FindOutline(o.Outlines, o, d, destList, destIndex, Nothing) Then Return GdPictureStatus.InvalidParameter
+            Locate(ID, destList, destIndex, Nothing)
+            destList.RemoveAt(destIndex)
+            ' The destination may have moved up by one when it followed ID among the same siblings.
+            FindOutline(m_Doc.Outlines, Nothing, d, destList, destIndex, Nothing)
             destList.Insert(If(after, destIndex + 1, destIndex), o)
             Touch()
             Return GdPictureStatus.OK
         End Function
 
-        Private Shared Function FindOutline(ByVal list As PdfOutlineCollection, ByVal target As PdfOutline, ByRef foundList As PdfOutlineCollection, ByRef foundIndex As Integer) As Boolean
+        Private Shared Function FindOutline(ByVal list As PdfOutlineCollection, ByVal owner As PdfOutline, ByVal target As PdfOutline, ByRef foundList As PdfOutlineCollection, ByRef foundIndex As Integer, ByRef foundParent As PdfOutline) As Boolean
             For i As Integer = 0 To list.Count - 1
                 If list(i) Is target Then
                     foundList = list
                     foundIndex = i
+                    foundParent = owner
                     Return True
                 End If
-                If FindOutline(list(i).Outlines, target, foundList, foundIndex) Then Return True
+                If FindOutline(list(i).Outlines, list(i), target, foundList, foundIndex, foundParent) Then Return True
             Next
             Return False
         End Function
@@ -321,7 +325,7 @@ Namespace Internal.PDF
                 Dim pg = o.DestinationPage
                 info.Page = PageIndexOf(pg)
                 info.Dest = CType(CInt(o.PageDestinationType), DestinationType)
-                info.Left = CSng(o.Left) : info.Top = CSng(o.Top)
+                info.Left = CSng(If(o.Left, 0.0)) : info.Top = CSng(If(o.Top, 0.0))
                 info.Right = CSng(o.Right) : info.Bottom = CSng(o.Bottom)
                 info.Zoom = CSng(If(o.Zoom, 0.0))
                 info.PageHeight = CSng(pg.MediaBox.Height)

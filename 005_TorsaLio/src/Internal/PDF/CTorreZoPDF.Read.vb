@@ -37,6 +37,19 @@ Namespace Internal.PDF
             End SyncLock
         End Function
 
+        ''' <summary>An entry of the document information as the committed file holds it; PDFsharp's
+        ''' own copy of /ModDate is the time it opened the file.</summary>
+        Private Function MetaText(ByVal tag As String) As String
+            Dim pd = Pdfium()
+            If pd Is Nothing Then Return ""
+            SyncLock PdfiumNative.SyncRoot
+                Dim n As Integer = CInt(PdfiumNative.FPDF_GetMetaText(pd.Handle, tag, Nothing, 0))
+                Dim buf(Math.Max(n, 1) - 1) As Byte
+                PdfiumNative.FPDF_GetMetaText(pd.Handle, tag, buf, CULng(buf.Length))
+                Return PdfiumNative.FromWide(buf, n \ 2)
+            End SyncLock
+        End Function
+
 #End Region
 
 #Region "Rendering"
@@ -139,8 +152,11 @@ Namespace Internal.PDF
             Using bmp As New Bitmap(w, h, Imaging.PixelFormat.Format32bppArgb)
                 Dim st = RasterizeToBitmap(Resolution, bmp, w, h, Rotation, RenderFormFields, False)
                 If st <> GdPictureStatus.OK Then Return st
-                bmp.SetResolution(Resolution, Resolution)
-                Graphics.DrawImage(bmp, 0, 0)
+                ' Sized in inches: libgdiplus draws an image a pixel a page unit, whatever its dpi.
+                Dim unit As GraphicsUnit = Graphics.PageUnit
+                Graphics.PageUnit = GraphicsUnit.Inch
+                Graphics.DrawImage(bmp, New RectangleF(0, 0, w / Resolution, h / Resolution))
+                Graphics.PageUnit = unit
             End Using
             Return GdPictureStatus.OK
         End Function

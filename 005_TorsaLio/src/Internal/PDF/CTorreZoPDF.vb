@@ -164,7 +164,6 @@ Namespace Internal.PDF
 
         Friend Function NewPDFA() As GdPictureStatus
             NewPDF()
-            m_Doc.SetPdfA()
             m_PdfA = 1
             Return GdPictureStatus.OK
         End Function
@@ -182,6 +181,7 @@ Namespace Internal.PDF
             m_Bytes = Nothing
             m_OriginalBytes = Nothing
             m_Actions.Clear()
+            m_Marks.Clear()
             m_Dirty = False
             m_Locked = False
             m_CurPage = 0
@@ -222,11 +222,19 @@ Namespace Internal.PDF
             If Not m_Dirty AndAlso m_Bytes IsNot Nothing Then Exit Sub
             EndDraw()
             ApplyCompression(m_Doc)
+            ' PDFsharp writes the PDF/A marks (output intent, pdfaid) of a document it is told is PDF/A,
+            ' but refuses drawing on one; so a document made here is told so only when written.
+            If m_PdfA > 0 AndAlso m_OriginalBytes Is Nothing Then
+                m_Doc.Internals.Catalog.Elements.Remove("/OutputIntents")
+                m_Doc.SetPdfA()
+            End If
+            Dim outlines As PdfOutlineCollection = If(m_Marks.Count > 0, m_Doc.Outlines, Nothing)
             Using ms As New MemoryStream()
                 m_Doc.Save(ms, False)
                 m_Bytes = ms.ToArray()
             End Using
             m_Doc = PdfReader.Open(New MemoryStream(m_Bytes), PdfDocumentOpenMode.Modify)
+            If outlines IsNot Nothing Then RebindBookmarks(outlines, m_Doc.Outlines)
             m_Dirty = False
             ResetPdfium()
         End Sub
@@ -434,7 +442,7 @@ Namespace Internal.PDF
                 Case 5 : Return info.GetString("/Creator")
                 Case 6 : Return info.GetString("/Producer")
                 Case 7 : Return info.GetString("/CreationDate")
-                Case 8 : Return info.GetString("/ModDate")
+                Case 8 : Return MetaText("ModDate")
             End Select
             Return ""
         End Function
@@ -657,21 +665,18 @@ Namespace Internal.PDF
             Return r
         End Function
 
-        ''' <summary>Width of the current page as displayed (the rotation applied), in the current unit.</summary>
+        ''' <summary>Width of the current page before its /Rotate is applied (callers turn it with
+        ''' PageRotation), in the current unit.</summary>
         Friend Function PageWidth() As Single
             Dim page = CurrentPage()
             If page Is Nothing Then Return 0
-            Dim b = VisibleBox(page)
-            Dim w As Double = If(NormalRotation(page) Mod 180 = 0, b.Width, b.Height)
-            Return CSng(w / UnitFactor())
+            Return CSng(VisibleBox(page).Width / UnitFactor())
         End Function
 
         Friend Function PageHeight() As Single
             Dim page = CurrentPage()
             If page Is Nothing Then Return 0
-            Dim b = VisibleBox(page)
-            Dim h As Double = If(NormalRotation(page) Mod 180 = 0, b.Height, b.Width)
-            Return CSng(h / UnitFactor())
+            Return CSng(VisibleBox(page).Height / UnitFactor())
         End Function
 
         Friend Function PageRotation() As Integer

@@ -62,6 +62,8 @@ Namespace Internal.PDF
         End Function
         <DllImport("pdfium")> Friend Function FPDF_GetSecurityHandlerRevision(ByVal doc As IntPtr) As Integer
         End Function
+        <DllImport("pdfium", CharSet:=CharSet.Ansi)> Friend Function FPDF_GetMetaText(ByVal doc As IntPtr, ByVal tag As String, ByVal buffer As Byte(), ByVal buflen As ULong) As ULong
+        End Function
 
         Friend Const FPDF_INCREMENTAL As Integer = 1
         Friend Const FPDF_NO_INCREMENTAL As Integer = 2
