@@ -223,11 +223,8 @@ Namespace Internal.PDF
             EndDraw()
             ApplyCompression(m_Doc)
             ' PDFsharp writes the PDF/A marks (output intent, pdfaid) of a document it is told is PDF/A,
-            ' but refuses drawing on one; so a document made here is told so only when written.
-            If m_PdfA > 0 AndAlso m_OriginalBytes Is Nothing Then
-                m_Doc.Internals.Catalog.Elements.Remove("/OutputIntents")
-                m_Doc.SetPdfA()
-            End If
+            ' but refuses drawing on one; so a document made here is told so when first written.
+            If m_PdfA > 0 AndAlso m_Bytes Is Nothing Then m_Doc.SetPdfA()
             Dim outlines As PdfOutlineCollection = If(m_Marks.Count > 0, m_Doc.Outlines, Nothing)
             Using ms As New MemoryStream()
                 m_Doc.Save(ms, False)
