@@ -401,10 +401,10 @@ Public Class PdfTests
             Next
             Dim ch1 As Integer = pdf.GetBookMarkRootID_Internal()
             Dim ch2 As Integer = pdf.GetBookMarkNextID(ch1), ch3 As Integer = pdf.GetBookMarkNextID(ch2), ch4 As Integer = pdf.GetBookMarkNextID(ch3)
+            ' Reading the text writes the document and reopens it; the IDs go on naming the same bookmarks.
+            Assert.Contains("Page 1", pdf.GetPageText())
             Assert.Equal(GdPictureStatus.OK, CType(pdf.RemoveBookMark(ch1), GdPictureStatus))
             Assert.Equal(GdPictureStatus.OK, pdf.MoveBookMarkUp(ch4))
-            ' Reading the text writes the changes and reopens the document; the IDs go on naming the same bookmarks.
-            Assert.Contains("Page 1", pdf.GetPageText())
             Assert.Equal("Chapter 2", pdf.GetBookMarkTitle(ch2))
             Assert.Equal(GdPictureStatus.OK, pdf.SetBookMarkTitle(ch2, "Renamed"))
             Assert.Equal("Chapter 3", pdf.GetBookMarkTitle(ch3))

@@ -211,27 +211,44 @@ Namespace Internal.PDF
         End Function
 
         Friend Function RemoveBookMark(ByVal ID As String) As GdPictureStatus
-            Dim list As PdfOutlineCollection = Nothing, i As Integer
-            If Not Locate(ID, list, i, Nothing) Then Return GdPictureStatus.InvalidParameter
+            Dim list As PdfOutlineCollection = Nothing, i As Integer, p As PdfOutline = Nothing
+            If Not Locate(ID, list, i, p) Then Return GdPictureStatus.InvalidParameter
             list.RemoveAt(i)
+            DropLinks(list, p)
             Touch()
             Return GdPictureStatus.OK
         End Function
 
+        ''' <summary>PDFsharp writes an item's /Prev, /Next, /First and /Last only where there is one, so
+        ''' those read from the file go stale when items go or move (a cycle, or a removed item back):
+        ''' they are dropped from the list's items and its owner (the parent, or the outline root).</summary>
+        Private Sub DropLinks(ByVal list As PdfOutlineCollection, ByVal owner As PdfOutline)
+            Dim d As PdfDictionary = If(owner, Catalog().Elements.GetDictionary("/Outlines"))
+            If d IsNot Nothing Then
+                d.Elements.Remove("/First") : d.Elements.Remove("/Last") : d.Elements.Remove("/Count")
+            End If
+            For Each o As PdfOutline In list
+                o.Elements.Remove("/Prev") : o.Elements.Remove("/Next")
+            Next
+        End Sub
+
         Friend Function RemoveBookMarks() As GdPictureStatus
             If m_Doc Is Nothing Then Return GdPictureStatus.GenericError
             m_Doc.Outlines.Clear()
+            DropLinks(m_Doc.Outlines, Nothing)
             Touch()
             Return GdPictureStatus.OK
         End Function
 
         Private Function MoveSibling(ByVal ID As String, ByVal delta As Integer) As GdPictureStatus
-            Dim list As PdfOutlineCollection = Nothing, i As Integer
-            If Not Locate(ID, list, i, Nothing) Then Return GdPictureStatus.InvalidParameter
+            Dim list As PdfOutlineCollection = Nothing, i As Integer, p As PdfOutline = Nothing
+            If Not Locate(ID, list, i, p) Then Return GdPictureStatus.InvalidParameter
             Dim o = list(i), j As Integer = i + delta
             If j < 0 OrElse j >= list.Count Then Return GdPictureStatus.InvalidParameter
             list.RemoveAt(i)
-            list.Insert(j, o)
+            ' PDFsharp's Insert takes no index past the last item.
+            If j = list.Count Then list.Add(o) Else list.Insert(j, o)
+            DropLinks(list, p)
             Touch()
             Return GdPictureStatus.OK
         End Function
@@ -249,13 +266,16 @@ Namespace Internal.PDF
             Dim o = Outline(ID), d = Outline(DestID)
             If o Is Nothing OrElse d Is Nothing OrElse ID = DestID Then Return GdPictureStatus.InvalidParameter
             Dim destList As PdfOutlineCollection = Nothing
-            Dim destIndex As Integer = -1
+            Dim destIndex As Integer = -1, owner As PdfOutline = Nothing
             If FindOutline(o.Outlines, o, d, destList, destIndex, Nothing) Then Return GdPictureStatus.InvalidParameter
-            Locate(ID, destList, destIndex, Nothing)
+            Locate(ID, destList, destIndex, owner)
             destList.RemoveAt(destIndex)
+            DropLinks(destList, owner)
             ' The destination may have moved up by one when it followed ID among the same siblings.
-            FindOutline(m_Doc.Outlines, Nothing, d, destList, destIndex, Nothing)
-            destList.Insert(If(after, destIndex + 1, destIndex), o)
+            FindOutline(m_Doc.Outlines, Nothing, d, destList, destIndex, owner)
+            If after Then destIndex += 1
+            If destIndex = destList.Count Then destList.Add(o) Else destList.Insert(destIndex, o)
+            DropLinks(destList, owner)
             Touch()
             Return GdPictureStatus.OK
         End Function
