@@ -288,7 +288,7 @@ Public Class BookmarksTree
         ' Children load only while the placeholder is still the first child, so expanding again
         ' does not add duplicates.
         If CStr(NodCurrent.Tag) <> "*|0" Then Exit Sub
-        m_TreeView.Nodes.Remove(NodCurrent)
+        NodCurrent.Remove()
 
         ' The second tag field holds the bookmark ID, not the action ID.
         childId = m_PDF.GetBookMarkFirstChildID(parentId)

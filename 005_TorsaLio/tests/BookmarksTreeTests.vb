@@ -25,17 +25,20 @@ Public Class BookmarksTreeTests
     End Sub
 
     <Fact>
-    Public Sub OutlineIsListedAndItsEntriesTurnThePage()
-        m_Host.Open(m_Host.MakePdf("outline.pdf", 3))
+    Public Sub OutlineIsListedAndEachOfItsEntriesTurnsToItsPage()
+        m_Host.Open(m_Host.MakePdf("outline.pdf", 3, True))
         m_Tree.LoadFromGdViewer_Internal(m_Host.Viewer)
         Dim tv As TreeView = m_Tree.Controls.OfType(Of TreeView)().First()
         Assert.Equal(New String() {"Chapter 1", "Chapter 2", "Chapter 3"}, tv.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).ToArray())
-        tv.SelectedNode = tv.Nodes(2)
+        ' Expanding a chapter swaps its placeholder for the sections.
+        tv.Nodes(0).Expand()
         Application.DoEvents()
-        Assert.Equal(3, m_Host.Viewer.CurrentPage)
-        tv.SelectedNode = tv.Nodes(0)
-        Application.DoEvents()
-        Assert.Equal(1, m_Host.Viewer.CurrentPage)
+        Assert.Equal(New String() {"Section 1.1", "Section 1.2"}, tv.Nodes(0).Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).ToArray())
+        For Each nodePage In {Tuple.Create(tv.Nodes(2), 3), Tuple.Create(tv.Nodes(0).Nodes(0), 2), Tuple.Create(tv.Nodes(0), 1), Tuple.Create(tv.Nodes(0).Nodes(1), 3)}
+            tv.SelectedNode = nodePage.Item1
+            Application.DoEvents()
+            Assert.Equal(nodePage.Item2, m_Host.Viewer.CurrentPage)
+        Next
     End Sub
 
     <Fact>

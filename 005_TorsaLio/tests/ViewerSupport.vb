@@ -85,9 +85,10 @@ Friend NotInheritable Class ViewerHost
 
     ''' <summary>
     ''' Writes a PDF of the given pages (612 x 792 pt), page i with a blue bar of i * 100 pt and an
-    ''' outline entry "Chapter i" that goes to it.
+    ''' outline entry "Chapter i" that goes to it; with sections, "Chapter 1" holds "Section 1.k"
+    ''' going to page k + 1.
     ''' </summary>
-    Friend Function MakePdf(ByVal name As String, ByVal pages As Integer) As String
+    Friend Function MakePdf(ByVal name As String, ByVal pages As Integer, Optional ByVal sections As Boolean = False) As String
         Dim objs As New List(Of String)
         Dim add = Function(s As String) As Integer
                       objs.Add(s)
@@ -101,10 +102,15 @@ Friend NotInheritable Class ViewerHost
             Dim c = add("<< /Length " & text.Length & " >>" & vbLf & "stream" & vbLf & text & vbLf & "endstream")
             pageIds.Add(add("<< /Type /Page /Parent " & pagesObj & " 0 R /MediaBox [0 0 612 792] /Resources << /Font << /F1 " & font & " 0 R >> >> /Contents " & c & " 0 R >>"))
         Next
-        Dim first = objs.Count + 1
+        Dim first = objs.Count + 1, subs = If(sections, pages - 1, 0)
         For i As Integer = 0 To pages - 1
-            Dim links = If(i > 0, " /Prev " & (first + i - 1) & " 0 R", "") & If(i < pages - 1, " /Next " & (first + i + 1) & " 0 R", "")
+            Dim links = If(i > 0, " /Prev " & (first + i - 1) & " 0 R", "") & If(i < pages - 1, " /Next " & (first + i + 1) & " 0 R", "") &
+                        If(i = 0 AndAlso subs > 0, " /First " & (first + pages) & " 0 R /Last " & (first + pages + subs - 1) & " 0 R /Count " & subs, "")
             add("<< /Title (Chapter " & (i + 1) & ") /Parent " & outlines & " 0 R" & links & " /Dest [" & pageIds(i) & " 0 R /XYZ 0 792 0] >>")
+        Next
+        For k As Integer = 1 To subs
+            Dim links = If(k > 1, " /Prev " & (first + pages + k - 2) & " 0 R", "") & If(k < subs, " /Next " & (first + pages + k) & " 0 R", "")
+            add("<< /Title (Section 1." & k & ") /Parent " & first & " 0 R" & links & " /Dest [" & pageIds(k) & " 0 R /XYZ 0 792 0] >>")
         Next
         objs(outlines - 1) = "<< /Type /Outlines /First " & first & " 0 R /Last " & (first + pages - 1) & " 0 R /Count " & pages & " >>"
         objs(pagesObj - 1) = "<< /Type /Pages /Kids [" & String.Join(" ", pageIds.ConvertAll(Function(id) id & " 0 R")) & "] /Count " & pages & " >>"
