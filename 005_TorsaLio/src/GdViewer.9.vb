@@ -605,11 +605,21 @@ Partial Public Class GdViewer
         End Property
 
         Protected Sub Recalc()
-            ' Maximum is the content maximum plus one small step, and LargeChange holds the
+            ' Maximum is the content maximum plus the visible extent, and LargeChange holds the
             ' visible extent so the thumb reflects it. For example, MaximumEx 900 and
-            ' SmallChangeEx 10 give Maximum 910.
-            Me.Maximum = MaximumEx + m_SmallChangeEx
+            ' ViewableEx 300 give Maximum 1200.
+            Me.Maximum = MaximumEx + m_ViewableEx
             Me.LargeChange = Me.ViewableEx
+        End Sub
+
+        ''' <summary>
+        ''' Mono pages the bar itself by LargeChange (the visible extent) and never hands the page
+        ''' codes to WndProc, so a track click takes the LargeChangeEx step, clamped as there.
+        ''' </summary>
+        Protected Overrides Sub OnScroll(se As ScrollEventArgs)
+            If se.Type = ScrollEventType.LargeIncrement Then se.NewValue = Math.Min(Me.Value + LargeChangeEx, Me.Maximum - Me.LargeChange)
+            If se.Type = ScrollEventType.LargeDecrement Then se.NewValue = Math.Max(Me.Value - LargeChangeEx, 0)
+            MyBase.OnScroll(se)
         End Sub
 
         Public Property ValueEx As Integer
@@ -755,8 +765,14 @@ Partial Public Class GdViewer
         End Property
 
         Protected Sub Recalc()
-            Me.Maximum = MaximumEx + m_SmallChangeEx
+            Me.Maximum = MaximumEx + m_ViewableEx
             Me.LargeChange = Me.ViewableEx
+        End Sub
+
+        Protected Overrides Sub OnScroll(se As ScrollEventArgs)
+            If se.Type = ScrollEventType.LargeIncrement Then se.NewValue = Math.Min(Me.Value + LargeChangeEx, Me.Maximum - Me.LargeChange)
+            If se.Type = ScrollEventType.LargeDecrement Then se.NewValue = Math.Max(Me.Value - LargeChangeEx, 0)
+            MyBase.OnScroll(se)
         End Sub
 
         Public Property ValueEx As Integer

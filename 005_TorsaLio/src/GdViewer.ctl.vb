@@ -57,6 +57,9 @@ Partial Public Class GdViewer
             nHScrollMax = nWMax
         End If
 
+        ' The visible part (the page less its scroll range) sizes each thumb.
+        m_VScroll.ViewableEx = CInt(m_DisplayHeight) - nVScrollMax
+        m_HScroll.ViewableEx = CInt(m_DisplayWidth) - nHScrollMax
         ' sets viewer current scroll max value
         m_VScroll.MaximumEx = nVScrollMax
         ' verify if Scrollbar max value has successfully been taken in account

@@ -324,10 +324,7 @@ Partial Public Class GdViewer
                 Exit Property
             End If
             m_ScrollSmallChange = Value
-            ' The viewable size of both bars follows the small change as well.
-            m_HScroll.ViewableEx = m_ScrollSmallChange
             m_HScroll.SmallChangeEx = m_ScrollSmallChange
-            m_VScroll.ViewableEx = m_ScrollSmallChange
             m_VScroll.SmallChangeEx = m_ScrollSmallChange
         End Set
     End Property

@@ -106,6 +106,26 @@ Public Class ViewerTests
     End Sub
 
     <Fact>
+    Public Sub TrackClickScrollsByAPageAndTheThumbShowsTheVisiblePart()
+        m_Host.Open(m_Host.MakePdf("track.pdf", 1))
+        Dim bar As VScrollBar = V.Controls.OfType(Of VScrollBar)().First()
+        Dim visible As Integer = V.ClientSize.Height - V.Controls.OfType(Of HScrollBar)().First().Height
+        ' The thumb covers the part of the 1056 px high page that the viewer shows.
+        Assert.Equal(visible / 1056, bar.LargeChange / (bar.Maximum - bar.Minimum + 1), 2)
+        ' From the top, a press in the track below the thumb, at the bottom of the bar, pages down.
+        V.SetVScrollBarPosition(0)
+        Dim press As Reflection.MethodInfo = GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim release As Reflection.MethodInfo = GetType(Control).GetMethod("OnMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        For i As Integer = 1 To 2
+            Dim e As New MouseEventArgs(MouseButtons.Left, 1, bar.Width \ 2, bar.Height - 25, 0)
+            press.Invoke(bar, {e})
+            release.Invoke(bar, {e})
+            Application.DoEvents()
+            Assert.Equal(i * V.ScrollLargeChange, V.GetVScrollBarPosition())
+        Next
+    End Sub
+
+    <Fact>
     Public Sub AreaSelectionDrawsTheRectangle()
         m_Host.Open(m_Host.MakeImageFile("rect.png", Color.White, ImageFormat.Png))
         V.Zoom = 0.5
@@ -187,6 +207,30 @@ Public Class ViewerTests
         Assert.Equal(1056, V.PageWidth)
         Assert.Equal(816, V.PageHeight)
         Assert.Equal(RotateFlipType.Rotate90FlipNone, rotated)
+    End Sub
+
+    <Fact>
+    Public Sub MultipageTiffPageTurnsAndTurnsBack()
+        m_Host.Open(m_Host.MakeTiff("turn.tif", Color.Red, Color.Lime, Color.Blue))
+        V.DisplayPage(2)
+        ' Turned from the menu 90 then 270 (back) and 270 then 90 (back), then once more by the call.
+        For Each item In {V.mn90, V.mn270, V.mn270, V.mn90}
+            item.PerformClick()
+            Application.DoEvents()
+        Next
+        Assert.Equal(GdPictureStatus.OK, V.Rotate(RotateFlipType.Rotate90FlipNone))
+        V.Refresh()
+        Application.DoEvents()
+        ' Turned once, the 300 x 400 page lies on its side (400 x 300, centred at zoom 1 from
+        ' (50, 50)) with its black corner at the top right.
+        Assert.Equal({400, 300}, {V.PageWidth, V.PageHeight})
+        Using shot As New Bitmap(V.Width, V.Height)
+            Using g As Graphics = Graphics.FromImage(shot)
+                g.CopyFromScreen(V.PointToScreen(Point.Empty), Point.Empty, V.Size)
+            End Using
+            Assert.Equal(Color.Black.ToArgb(), shot.GetPixel(50 + 390, 50 + 10).ToArgb())
+            Assert.Equal(Color.Lime.ToArgb(), shot.GetPixel(50 + 10, 50 + 10).ToArgb())
+        End Using
     End Sub
 
     <Fact>

@@ -182,6 +182,7 @@ Partial Module GdPictureBitmapManager
             End If
         End If
         PixSource = GetPixelSource(ImageID)
+        lDestID = 0
         If (eSt = TorreZoStatus.OK) Then
             ' A 1bpp 180 degree turn is done as two 90 degree turns (RotateFlipType value 1 is
             ' Rotate90FlipNone), so 90 + 90 gives 180. The second turn runs only if the first
@@ -192,7 +193,11 @@ Partial Module GdPictureBitmapManager
                     eSt = GdipImageRotateFlip(oImgManager.GetGdipImageFromGdPictureImage(ImageID), 1)
                 End If
             Else
-                eSt = GdipImageRotateFlip(oImgManager.GetGdipImageFromGdPictureImage(ImageID), Rotation)
+                ' A non-indexed image is turned as a clone that then replaces it: libgdiplus frees
+                ' the pixels of a bitmap it has drawn a second time when turning it in place. If
+                ' cloning fails, the image itself is turned.
+                If IsPixelFormatIndexed(ePixelFormat) = False AndAlso CreateClonedGdPictureImageI(ImageID, lDestID, False) <> TorreZoStatus.OK Then lDestID = 0
+                eSt = GdipImageRotateFlip(oImgManager.GetGdipImageFromGdPictureImage(If(lDestID = 0, ImageID, lDestID)), Rotation)
             End If
         End If
 
@@ -202,11 +207,9 @@ Partial Module GdPictureBitmapManager
             If bNoUpdateWrappedImage = False Then
                 MarkAsEdited(ImageID)
             End If
-            ' After a successful rotation, non-indexed images are replaced by a clone. If cloning
-            ' fails, the rotated image is kept and the status stays OK.
-            If IsPixelFormatIndexed(ePixelFormat) = False Then
-                If (CreateClonedGdPictureImageI(ImageID, lDestID, False) = TorreZoStatus.OK) Then UpdateGdPictureImage(ImageID, lDestID)
-            End If
+            If lDestID <> 0 Then UpdateGdPictureImage(ImageID, lDestID)
+        ElseIf lDestID <> 0 Then
+            DisposeImage(lDestID)
         End If
 
         Return eSt
