@@ -190,6 +190,16 @@ Partial Public Class GdViewer
         End If
     End Sub
 
+    ''' <summary>
+    ''' Prints every page of the shown document (a PDF through its plug-in handle) on the printer
+    ''' at its own size; each page raises BeforePrintPage and AfterPrintPage.
+    ''' </summary>
+    Public Sub Print()
+        m_Printer.PDFMode = (m_DocumentType = DocumentType.DocumentTypePDF)
+        m_Printer.SetFromToPage(1, m_PageCount)
+        m_Printer.PrintImage(GetNativePdfOrImage(), False)
+    End Sub
+
     Private Sub m_Printer_BeforePrintPage(ByRef PageNo As Integer, ByRef PageLeft As Integer) Handles m_Printer.BeforePrintPage
         RaiseEvent BeforePrintPage(PageNo, PageLeft)
     End Sub

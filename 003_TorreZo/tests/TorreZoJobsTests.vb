@@ -91,13 +91,22 @@ Public Class TorreZoJobsTests
     End Sub
 
     <Fact>
-    Public Sub ViewerPrintRaisesItsPageEvents()
-        Dim sFile As String = Path.Combine(m_Dir, "viewer.png")
-        Using bmp As New Bitmap(64, 48)
-            Using g = Graphics.FromImage(bmp)
-                g.Clear(Color.Navy)
-            End Using
-            bmp.Save(sFile, Imaging.ImageFormat.Png)
+    Public Sub ViewerPrintsEachPageOfTheShownDocument()
+        ' A 2-page TIFF (libgdiplus writes no multipage file): 40 x 30 pixels of 8-bit grey, one
+        ' strip each, shaded from left to right.
+        Dim sFile As String = Path.Combine(m_Dir, "viewer.tif")
+        Using oWriter As New BinaryWriter(File.Create(sFile))
+            oWriter.Write(New Byte() {73, 73, 42, 0})
+            oWriter.Write(8)
+            For nPage As Integer = 0 To 1
+                Dim nPixels As Integer = CInt(oWriter.BaseStream.Position) + 2 + 8 * 12 + 4
+                oWriter.Write(CShort(8))
+                For Each arEntry As Integer() In {({256, 3, 40}), ({257, 3, 30}), ({258, 3, 8}), ({259, 3, 1}), ({262, 3, 1}), ({273, 4, nPixels}), ({278, 3, 30}), ({279, 4, 1200})}
+                    oWriter.Write(CShort(arEntry(0))) : oWriter.Write(CShort(arEntry(1))) : oWriter.Write(1) : oWriter.Write(arEntry(2))
+                Next
+                oWriter.Write(If(nPage = 0, nPixels + 1200, 0))
+                oWriter.Write(Enumerable.Range(0, 1200).Select(Function(i) CByte(i Mod 40 * 6 + nPage)).ToArray())
+            Next
         End Using
         Dim arEvents As New List(Of String)
         Using oForm As New System.Windows.Forms.Form With {.ClientSize = New System.Drawing.Size(200, 150)}
@@ -109,18 +118,17 @@ Public Class TorreZoJobsTests
             Dim nFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
             ' DisplayFromFile runs the viewer licence check, then this routine.
             GetType(GdViewer).GetMethod("DisplayFromImageFile", nFlags).Invoke(oViewer, New Object() {sFile, False})
-            ' The viewer has no print call of its own: its printer prints what it shows.
+            Assert.Equal(2, oViewer.PageCount)
+            ' The viewer prints on the default printer, the stand-in queue, here on paper of a size
+            ' no other job uses and without a progress window.
             Dim oPrinter As cPrinter = CType(GetType(GdViewer).GetProperty("m_Printer", nFlags).GetValue(oViewer), cPrinter)
-            Dim nDocument As Integer = CInt(GetType(GdViewer).GetMethod("GetNativePdfOrImage", nFlags).Invoke(oViewer, Nothing))
             oPrinter.HidePrintProgress = True
-            Assert.True(oPrinter.SelectPrinter(PrinterQueue))
-            oPrinter.SetUserPaperSize(4.1, 2.1)
-            oPrinter.PrintImage(nDocument, True)
-            Assert.Equal(TorreZoStatus.OK, oPrinter.GetPrinterStat())
+            oPrinter.SetUserPaperSize(4.4, 3.3)
+            oViewer.Print()
             oViewer.CloseDocument()
         End Using
-        Assert.Equal(1, PageCount(PrintedJob(295, 151)))
-        Assert.Equal({"before, left 1", "after 1/0"}, arEvents)
+        Assert.Equal(2, PageCount(PrintedJob(316, 237)))
+        Assert.Equal({"before, left 2", "after 1/1", "before, left 1", "after 2/0"}, arEvents)
     End Sub
 
     ''' <summary>The tags of an image by ID, their values as the library gives them as text.</summary>
