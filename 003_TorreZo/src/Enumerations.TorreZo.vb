@@ -1,4 +1,4 @@
-' Enumerations that only this edition uses and that no file declared.
+' Enumerations that only this edition uses.
 
 ''' <summary>
 ''' Specifies scan mode.

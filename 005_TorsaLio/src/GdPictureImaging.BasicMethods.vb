@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports TorsaLio.Tesseract3
 
-' Members of GdPictureImaging that its other files call and no file declared.
+' Pixel access, OCR of an image, quarter turns, a TWAIN capability's value and text in a box.
 Partial Public NotInheritable Class GdPictureImaging
 
     ''' <summary>

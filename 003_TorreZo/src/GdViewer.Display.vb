@@ -1,9 +1,9 @@
 Imports System.IO
 
 ''' <summary>
-''' The parts of the viewer that its other files call and that no file held: construction, the
-''' background buffer and painting, resizing, scroll bars, timers, mouse handling, the zoom,
-''' mouse-mode and quality settings, coordinate conversion and the remaining display calls.
+''' The viewer's construction, the background buffer and painting, resizing, scroll bars, timers,
+''' mouse handling, the zoom, mouse-mode and quality settings, coordinate conversion and the
+''' remaining display calls.
 ''' </summary>
 Partial Public Class GdViewer
 

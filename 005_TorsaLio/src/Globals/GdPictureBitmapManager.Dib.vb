@@ -2,7 +2,7 @@ Imports System.Drawing.Imaging
 Imports System.Runtime.InteropServices
 
 Namespace Globals
-    ' Members of GdPictureBitmapManager that its callers use and no file declared.
+    ' Packed DIBs, scan lines and palette conversions of GdPictureBitmapManager.
     Partial Friend Module GdPictureBitmapManager
 
         ''' <summary>

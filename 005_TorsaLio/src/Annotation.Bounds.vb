@@ -1,7 +1,7 @@
 Imports System.Drawing.Drawing2D
 
-' The members of Annotation that its other files call and no file declared: the constructor the
-' kinds call, and the rebuilding of the bounding box, the edit handles and the bounding path.
+' The constructor that the kinds of Annotation call, and the rebuilding of the bounding box, the
+' edit handles and the bounding path.
 Partial Public MustInherit Class Annotation
 
   ''' <summary>

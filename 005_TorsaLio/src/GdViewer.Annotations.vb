@@ -1,4 +1,4 @@
-' The member of GdViewer that its other files call and no file declared.
+' The reloading of the shown page's annotations.
 Partial Public Class GdViewer
     ''' <summary>
     ''' Reloads the annotations of the page now shown from the document (image or PDF) into the

@@ -1,4 +1,4 @@
-' The member of the Annotations module that it uses and no file declared.
+' The screen resolution that the Annotations module converts with.
 Partial Module Annotations
     ''' <summary>
     ''' The resolution of the screen in dots per inch: Axis 1 horizontal, otherwise vertical.
