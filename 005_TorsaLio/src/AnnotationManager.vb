@@ -967,7 +967,6 @@ Public NotInheritable Class AnnotationManager
     ''' <returns>The status of the method.</returns>
     ''' <overloads>Function SaveDocumentToPDF(ByVal FilePath As String) As TorreZoStatus</overloads>
     Public Function SaveDocumentToPDF(ByVal FilePath As String) As TorreZoStatus
-        modUnlock.CheckLicenseAnnot(True)
         Return Me.SaveDocumentToPDF_Internal(FilePath, Nothing, False, Nothing)
     End Function
 
@@ -979,11 +978,11 @@ Public NotInheritable Class AnnotationManager
     ''' <returns>The status of the method.</returns>
     ''' <overloads>Function SaveDocumentToPDF(ByVal Stream As Stream) As TorreZoStatus</overloads>
     Public Function SaveDocumentToPDF(ByVal Stream As Stream) As TorreZoStatus
-        modUnlock.CheckLicenseAnnot(True)
         Return Me.SaveDocumentToPDF_Internal("", Stream, False, Nothing)
     End Function
 
     Friend Function SaveDocumentToPDF_Internal(ByRef FilePath As String, ByVal Stream As Stream, ByVal Linearize As Boolean, ByVal GdViewer As GdViewer) As TorreZoStatus
+        modUnlock.CheckLicenseAnnot(True)
         ' Pending edits on the current page are written to the document first, so that the saved
         ' file includes them.
         SaveAnnotationsToPage_Internal()
@@ -1072,7 +1071,6 @@ Public NotInheritable Class AnnotationManager
     ''' <returns>The status of the method.</returns>
     ''' <overloads>Function SaveDocumentToTIFF(ByVal FilePath As String, ByVal Compression As TiffCompression) As TorreZoStatus</overloads>
     Public Function SaveDocumentToTIFF(ByVal FilePath As String, ByVal Compression As TiffCompression) As TorreZoStatus
-        modUnlock.CheckLicenseAnnot(True)
         Return Me.SaveDocumentToTIFF_Internal(FilePath, Nothing, Compression, Nothing)
     End Function
 
@@ -1085,11 +1083,11 @@ Public NotInheritable Class AnnotationManager
     ''' <returns>The status of the method.</returns>
     ''' <overloads>Function SaveDocumentToTIFF(ByVal Stream As Stream, ByVal Compression As TiffCompression) As TorreZoStatus</overloads>
     Public Function SaveDocumentToTIFF(ByVal Stream As Stream, ByVal Compression As TiffCompression) As TorreZoStatus
-        modUnlock.CheckLicenseAnnot(True)
         Return Me.SaveDocumentToTIFF_Internal("", Stream, Compression, Nothing)
     End Function
 
     Friend Function SaveDocumentToTIFF_Internal(ByRef FilePath As String, ByVal Stream As Stream, ByVal Compression As TiffCompression, ByVal GdViewer As GdViewer) As TorreZoStatus
+        modUnlock.CheckLicenseAnnot(True)
         SaveAnnotationsToPage_Internal()
         If Stream Is Nothing AndAlso FilePath = "" AndAlso Me.m_DocumentType <> DocumentType.DocumentTypeUnknown Then FilePath = SaveOneFileOpenDialog(GdViewer, "TIF|*.tif")
         Dim isMultiPage As Boolean = Me.PageCount > 1
@@ -1628,11 +1626,11 @@ Public NotInheritable Class AnnotationManager
     ''' <returns>The status of the method.</returns>
     ''' <overloads>Function BurnAnnotationsToPage(ByVal RemoveInitialAnnots as Boolean, Byval Intent as TorreZoOutputIntent) As TorreZoStatus</overloads>
     Public Function BurnAnnotationsToPage(ByVal RemoveInitialAnnots As Boolean, ByVal Intent As TorreZoOutputIntent) As TorreZoStatus
-        modUnlock.CheckLicenseAnnot(True)
         Return BurnAnnotationsToPage_Internal(RemoveInitialAnnots, Intent, Nothing)
     End Function
 
     Friend Function BurnAnnotationsToPage_Internal(ByVal RemoveInitialAnnots As Boolean, ByVal Intent As TorreZoOutputIntent, ByVal GdViewer As GdViewer) As TorreZoStatus
+        modUnlock.CheckLicenseAnnot(True)
         If Me.m_AnnotationUnderLayer IsNot Nothing Then
             ' With no annotations there is nothing to burn, and the page is left untouched with
             ' status OK.

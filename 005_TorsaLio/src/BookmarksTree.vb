@@ -90,7 +90,9 @@ Public Class BookmarksTree
         ' Viewer events can still arrive after disposal, so handlers return early.
         If m_Disposed Then Return
         ' If the license check fails, the tree is left unchanged.
-        If modUnlock.CheckLicenseBookmarksTree() Then LoadFromGdViewer_Internal(m_GdViewer)
+        If modUnlock.CheckLicenseBookmarksTree() Then
+            LoadFromGdViewer_Internal(m_GdViewer)
+        End If
     End Sub
     Friend Sub LoadFromGdViewer_Internal(ByVal GdViewer As GdViewer)
         m_GdViewer = GdViewer

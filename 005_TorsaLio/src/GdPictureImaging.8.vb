@@ -20,7 +20,6 @@ Partial Public NotInheritable Class GdPictureImaging
             m_Stat = GdPictureStatus.InvalidLicense
             Return ""
         End If
-        If Not CheckLicenseOCRTesseract() Then m_Stat = GdPictureStatus.InvalidLicense : Return ""
         Dim arChars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR
         Dim nCharCount As Integer
         Dim pChars As IntPtr
@@ -148,7 +147,6 @@ Partial Public NotInheritable Class GdPictureImaging
     ''' </summary>
     Public Function PdfAddGdPictureImageToPdfOCR(ByVal PdfID As Integer, ByVal ImageID As Integer, ByVal Dictionary As String, ByVal DictionaryPath As String, ByVal CharWhiteList As String) As String
         resetStatus()
-        If Not CheckLicenseOCRTesseract() Then m_Stat = GdPictureStatus.InvalidLicense : Return ""
         Dim nCharCount As Integer
         Dim pChars As IntPtr
         Dim sText As String
@@ -185,7 +183,6 @@ Partial Public NotInheritable Class GdPictureImaging
     ''' </summary>
     Public Function PdfAddGdPictureImageToPdfOCR(ByVal PdfID As Integer, ByVal ImageID As Integer, ByVal Dictionary As String, ByVal DictionaryPath As String, ByVal CharWhiteList As String, ByVal Timeout As Integer) As String
         resetStatus()
-        If Not CheckLicenseOCRTesseract() Then m_Stat = GdPictureStatus.InvalidLicense : Return ""
         Dim sText As String = ""
         If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) AndAlso PdfID > 0 AndAlso PdfID <= m_TesseractPdfOCRCreatorCount Then
             CheckTesseractObject()
@@ -316,7 +313,6 @@ Partial Public NotInheritable Class GdPictureImaging
     ''' </summary>
     Public Function PdfOCRCreateFromMultipageTIFF(ByVal ImageID As Integer, ByVal Dictionary As String, ByVal DictionaryPath As String, ByVal CharWhiteList As String, ByVal FilePath As String, ByVal PDFA As Boolean, ByVal Title As String, ByVal Author As String, ByVal Subject As String, ByVal Keywords As String, ByVal Creator As String) As String
         resetStatus()
-        If Not CheckLicenseOCRTesseract() Then m_Stat = GdPictureStatus.InvalidLicense : Return ""
         Return PdfOCRCreateFromMultipageTIFF(ImageID, Dictionary, DictionaryPath, CharWhiteList, FilePath, PDFA, Title, Author, Subject, Keywords, Creator, PdfEncryption.PdfEncryptionNone, PdfRight.PdfRightUndefined, "", "")
     End Function
 
@@ -325,7 +321,6 @@ Partial Public NotInheritable Class GdPictureImaging
     ''' </summary>
     Public Function PdfOCRCreateFromMultipageTIFF(ByVal ImageID As Integer, ByVal Dictionary As String, ByVal DictionaryPath As String, ByVal CharWhiteList As String, ByVal FilePath As String, ByVal Title As String, ByVal Author As String, ByVal Subject As String, ByVal Keywords As String, ByVal Creator As String, ByVal Encryption As PdfEncryption, ByVal Rights As PdfRight, ByVal UserPassword As String, ByVal OwnerPassword As String) As String
         resetStatus()
-        If Not CheckLicenseOCRTesseract() Then m_Stat = GdPictureStatus.InvalidLicense : Return ""
         Return PdfOCRCreateFromMultipageTIFF(ImageID, Dictionary, DictionaryPath, CharWhiteList, FilePath, False, Title, Author, Subject, Keywords, Creator, Encryption, Rights, UserPassword, OwnerPassword)
     End Function
 

@@ -638,10 +638,7 @@ Public Class ThumbnailEx
     ''' DstIdx. Example: moving 2 to 5 among 8 items leaves the item at index 5.
     ''' </summary>
     Public Sub MoveItem_Internal(ByVal ItemIdx As Integer, ByVal DstIdx As Integer, ByVal FromUser As Boolean)
-        If modUnlock.CheckLicenseThumbnailEx Then MoveListItem(ItemIdx, DstIdx, FromUser)
-    End Sub
-    Friend Sub MoveListItem(ByVal ItemIdx As Integer, ByVal DstIdx As Integer, ByVal FromUser As Boolean)
-        If ItemIdx >= 0 AndAlso ItemIdx < m_ItemCount AndAlso DstIdx >= 0 AndAlso DstIdx < m_ItemCount AndAlso ItemIdx <> DstIdx Then
+        If modUnlock.CheckLicenseThumbnailEx AndAlso ItemIdx >= 0 AndAlso ItemIdx < m_ItemCount AndAlso DstIdx >= 0 AndAlso DstIdx < m_ItemCount AndAlso ItemIdx <> DstIdx Then
             If FromUser Then
                 m_ListViewEx.BeginUpdate()
             End If

@@ -642,7 +642,6 @@ Partial Public NotInheritable Class GdPictureImaging
 
     Public Function BarcodeQRReaderDoScan(ByVal ImageID As Int32, ByVal ScanMode As BarcodeQRReaderScanMode, ByVal ExpectedCount As Int32) As TorreZoStatus
         resetStatus()
-        If Not CheckLicenseQRBarcodeReader() Then m_Stat = TorreZoStatus.InvalidLicense : Return m_Stat
         ' SetRectFilter runs before every scan, so the reader gets m_RectFilter computed for this
         ' image.
         SetRectFilter(ImageID)
@@ -734,7 +733,6 @@ Partial Public NotInheritable Class GdPictureImaging
 
     Public Function BarcodePDF417ReaderDoScan(ByVal ImageID As Int32, ByVal ScanMode As BarcodePDF417ReaderScanMode, ByVal ExpectedCount As Int32) As TorreZoStatus
         resetStatus()
-        If Not CheckLicensePDF417BarcodeReader() Then m_Stat = TorreZoStatus.InvalidLicense : Return m_Stat
         ' The filter is recomputed for each scan, as for the QR reader.
         SetRectFilter(ImageID)
         m_Stat = m_BarcodePDF417Reader.ReadBarcodes(ImageID, m_RectFilter, ScanMode, False, False, ExpectedCount)

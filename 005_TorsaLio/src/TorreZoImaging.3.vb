@@ -172,7 +172,6 @@ Partial Public NotInheritable Class GdPictureImaging
 
     Public Function BarcodeDataMatrixReaderDoScan(ByVal ImageID As Integer, ByVal ScanMode As BarcodeDataMatrixReaderScanMode, ExpectedCount As Integer) As TorreZoStatus
         resetStatus()
-        If Not CheckLicenseDataMatrixBarcodeReader() Then m_Stat = TorreZoStatus.InvalidLicense : Return m_Stat
         ' The filter must be computed for this image before the read uses it. Otherwise the
         ' previous image's region would apply.
         SetRectFilter(ImageID)
@@ -271,7 +270,6 @@ Partial Public NotInheritable Class GdPictureImaging
 
     Public Function Barcode1DReaderDoScan(ByVal ImageID As Integer, ByVal ScanMode As Barcode1DReaderScanMode, ByVal BarcodeType As Barcode1DReaderType, ByVal ReturnCorrupted As Boolean, ExpectedCount As Integer) As TorreZoStatus
         resetStatus()
-        If Not CheckLicense1DBarcodeReader() Then m_Stat = TorreZoStatus.InvalidLicense : Return m_Stat
         ' The filter is set for this image before the read, as with the DataMatrix reader.
         SetRectFilter(ImageID)
         ' The result becomes both the returned status and the stored last status.

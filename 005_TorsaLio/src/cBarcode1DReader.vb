@@ -162,6 +162,7 @@ Friend NotInheritable Class cBarcode1DReader
         Dim originalImageId As Integer = ImageID
 
         If InitScanner(ScanMode, returnCorrupted) Then
+            If CheckLicense1DBarcodeReader() Then
                 If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
 
                     Globals.GdPictureBitmapManager.GetBitDepth(ImageID, bpp)
@@ -328,6 +329,9 @@ Friend NotInheritable Class cBarcode1DReader
                     status = GdPictureStatus.InvalidParameter
                 End If
 
+            Else
+                status = GdPictureStatus.InvalidLicense
+            End If
         Else
             status = GdPictureStatus.Barcode1DReaderPluginNotLoaded
         End If

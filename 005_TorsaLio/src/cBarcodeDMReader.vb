@@ -144,6 +144,8 @@ Friend NotInheritable Class cBarcodeDMReader
         Dim OriginalImageID As Integer = ImageID
         'Check if the DM plugin is loaded
         If InitScanner() Then
+            'check scanner unlocking
+            If CheckLicenseDataMatrixBarcodeReader() Then
                 'check that the image handle is valid
                 If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                     Dim bitdepth As Integer
@@ -268,6 +270,9 @@ Friend NotInheritable Class cBarcodeDMReader
                 Else
                     st = TorreZoStatus.InvalidParameter
                 End If
+            Else
+                st = TorreZoStatus.InvalidLicense
+            End If
         Else
             st = TorreZoStatus.BarcodeDataMatrixReaderPluginNotLoaded
         End If

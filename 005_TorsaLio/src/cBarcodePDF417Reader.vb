@@ -152,6 +152,8 @@ Friend NotInheritable Class cBarcodePDF417Reader
         Dim OriginalImageID As Integer = ImageID
         'Check if the PDF417 plugin is loaded
         If InitScanner() Then
+            'check scanner unlocking
+            If CheckLicensePDF417BarcodeReader() Then
                 'check that the image handle is valid
                 If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
                     Dim bitdepth As Integer
@@ -271,6 +273,9 @@ Friend NotInheritable Class cBarcodePDF417Reader
                 Else
                     st = TorreZoStatus.InvalidParameter
                 End If
+            Else
+                st = TorreZoStatus.InvalidLicense
+            End If
         Else
             st = TorreZoStatus.BarcodePDF417ReaderPluginNotLoaded
         End If

@@ -158,14 +158,14 @@ Friend NotInheritable Class cBarcodeQRReader
         Dim imaging As TorreZoImaging
         Dim nImage As Integer
 
-        ' Failures are checked in this order: plugin not loaded, invalid image (the licence is
-        ' checked by the caller, BarcodeQRReaderDoScan).
+        ' Failures are checked in this order: plugin not loaded, invalid license, invalid image.
         ' Every later step runs only while the status is still OK.
         ReadBarcodes = TorreZoStatus.OK
 
         nImage = ImageID
 
         If InitScanner() Then
+            If CheckLicenseQRBarcodeReader() Then
 
                 If TorreZoBitmapManager.IsValidGdPictureImage(ImageID) Then
                     TorreZoBitmapManager.GetBitDepth(ImageID, bpp)
@@ -292,6 +292,9 @@ Friend NotInheritable Class cBarcodeQRReader
                 Else
                     ReadBarcodes = TorreZoStatus.InvalidParameter
                 End If
+            Else
+                ReadBarcodes = TorreZoStatus.InvalidLicense
+            End If
         Else
             ReadBarcodes = TorreZoStatus.BarcodeQRCodeReaderPluginNotLoaded
         End If

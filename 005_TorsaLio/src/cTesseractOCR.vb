@@ -18,10 +18,10 @@ Friend NotInheritable Class cTesseractOCR
     Private m_OCRContext As OCRContext
 
     ''' <summary>
-    ''' DLL availability is checked before the engine handle is used (the licence is checked by
-    ''' the public callers of this class).
+    ''' License and DLL availability are checked before the engine handle is used.
     ''' </summary>
     Friend Function TesseractOCRClearAdaptiveClassifier() As TorreZoStatus
+        If CheckLicenseOCRTesseract() = False Then Return TorreZoStatus.InvalidLicense
         If EnableTesseract(True) = False Then Return TorreZoStatus.OCRTesseractDllRequired
         ClearAdaptiveClassifier(m_Engine)
         Return TorreZoStatus.OK
@@ -29,6 +29,7 @@ Friend NotInheritable Class cTesseractOCR
 
 
     Friend Function TesseractOCRClear() As TorreZoStatus
+        If CheckLicenseOCRTesseract() = False Then Return TorreZoStatus.InvalidLicense
         If EnableTesseract(True) = False Then
             Return TorreZoStatus.OCRTesseractDllRequired
         End If
@@ -57,6 +58,9 @@ Friend NotInheritable Class cTesseractOCR
         ' downsamples. Otherwise a factor from an earlier image would distort this region and the
         ' returned positions.
         m_ScaleInput = 1
+
+        'check the license
+        If CheckLicenseOCRTesseract() = False Then Return TorreZoStatus.InvalidLicense
 
         'check if the Tesseract DLL exists
         If EnableTesseract(True) = False Then

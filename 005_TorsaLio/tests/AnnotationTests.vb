@@ -101,6 +101,8 @@ Public Class AnnotationTests
 
     <Fact>
     Public Sub BurnedAnnotationsBecomePixels()
+        ' Burning begins with the annotation check, whose message (no key) is answered like a user.
+        LicenceMessage.AnswerWhenShown()
         ' A yellow-filled square of 1 inch from (1 in, 1.5 in): pixels 96..192 x 144..240.
         M.AddRectangleAnnot(Color.Red, Color.Yellow, 1, 1.5, 1, 1)
         Assert.Equal(Color.White.ToArgb(), m_Host.ShownPixel(150, 200).ToArgb())
@@ -111,6 +113,7 @@ Public Class AnnotationTests
 
     <Fact>
     Public Sub DocumentIsSavedToTiffWithItsAnnotations()
+        LicenceMessage.AnswerWhenShown()
         M.AddRectangleAnnot(Color.Red, Color.Yellow, 1.5, 2, 1, 1)
         Dim tif As String = Path.Combine(m_Host.Dir, "annotated.tif")
         Assert.Equal(GdPictureStatus.OK, M.SaveDocumentToTIFF_Internal(tif, Nothing, TiffCompression.TiffCompressionAUTO, m_Host.Viewer))
@@ -128,7 +131,8 @@ Public Class AnnotationTests
 
     <Fact>
     Public Sub DocumentIsSavedToPdfWithItsAnnotations()
-        ' The new PDF passes the PDF creation check, whose message (no key) is answered like a user.
+        ' The save passes the annotation and PDF creation checks, whose messages (no key) are
+        ' answered like a user.
         LicenceMessage.AnswerWhenShown()
         M.AddTextAnnot(1.5, 2.5, 1.5, 0.4, "in the pdf")
         Dim pdfFile As String = Path.Combine(m_Host.Dir, "annotated.pdf")

@@ -5,8 +5,9 @@ Imports GdPictureStatus = TorreZo.GdPictureStatus
 Imports TorsaLio.Tesseract3
 
 ''' <summary>
-''' OCR of a page the test draws, through the OCR class that the public OCR calls hand on to
-''' after the OCR plug-in licence check (which shows a message box and refuses with no key).
+''' OCR of a page the test draws. The OCR class begins with the OCR plug-in licence check (which
+''' shows a message box and refuses with no key), so the tests start behind it: the declared engine
+''' and the class's own code after the check.
 ''' The English dictionary is Debian's tesseract-ocr-eng; the path is handed over with forward
 ''' slashes, which the class turns into backslashes (MONO_IOMAP=all maps them back).
 ''' </summary>
@@ -15,12 +16,14 @@ Public Class OcrTests
 
     Private ReadOnly m_Images As New List(Of Integer)
     Private ReadOnly m_Ocr As New cTesseractOCR()
+    Private ReadOnly m_Engine As IntPtr = GdPictureTesseract3Invokes.NewEngine()
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each id As Integer In m_Images
             GdPictureBitmapManager.DisposeImage(id)
         Next
         m_Ocr.Dispose()
+        GdPictureTesseract3Invokes.DeleteEngine(m_Engine)
     End Sub
 
     Private Shared Function DictionaryPath() As String
@@ -47,17 +50,22 @@ Public Class OcrTests
         End Using
     End Function
 
-    ''' <summary>What OCRTesseractDoOCR does after its licence check: recognise, read the characters back.</summary>
-    Private Function Recognise(ByVal id As Integer, ByRef chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR, ByRef count As Integer) As GdPictureStatus
-        Dim w, h As Integer
-        GdPictureBitmapManager.GetWidth(id, w)
-        GdPictureBitmapManager.GetHeight(id, h)
-        Dim pChars As IntPtr
-        Dim st As GdPictureStatus = m_Ocr.TesseractOCR(id, 0, 0, w, h, "eng", DictionaryPath(), "", pChars, count, 1, 0)
-        If st = GdPictureStatus.OK AndAlso count > 0 Then
-            m_Ocr.DerefTesseractChars(pChars, count, chars, New GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR_FILTERS(), w)
-        End If
-        Return st
+    ''' <summary>
+    ''' What cTesseractOCR.TesseractOCR does after its licence check, on a page of at most 400 dpi:
+    ''' a 24bpp copy of the page handed as rows to the declared engine, the characters read back.
+    ''' </summary>
+    Private Function Recognise(ByVal id As Integer, ByRef chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR, ByRef count As Integer) As Integer
+        Dim copy, w, h, stride, err As Integer, res As Single, bits, pChars As IntPtr
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.ConvertPixelFormat(id, System.Drawing.Imaging.PixelFormat.Format24bppRgb, True, copy, True, False))
+        m_Images.Add(copy)
+        GdPictureBitmapManager.GetWidth(copy, w)
+        GdPictureBitmapManager.GetHeight(copy, h)
+        GdPictureBitmapManager.GetHorizontalResolution(copy, res)
+        GdPictureBitmapManager.GetScan0(copy, bits, True)
+        GdPictureBitmapManager.GetImageStride(copy, stride)
+        Assert.Equal(0, GdPictureTesseract3Invokes.DoOCR(m_Engine, "eng", DictionaryPath(), "", pChars, err, w, h, bits, 24, stride, count, 0, 0, 0, 0, CInt(res), CInt(res), 0, 0, 0, 0, 0, 0))
+        If count > 0 Then m_Ocr.DerefTesseractChars(pChars, count, chars, New GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR_FILTERS(), w)
+        Return err
     End Function
 
     <Fact>
@@ -65,7 +73,7 @@ Public Class OcrTests
         Dim id As Integer = TextPage()
         Dim chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR = Nothing
         Dim count As Integer
-        Assert.Equal(GdPictureStatus.OK, Recognise(id, chars, count))
+        Assert.Equal(0, Recognise(id, chars, count))
         Dim text As String = m_Ocr.GetFormatedText(chars, count)
         Dim lines() As String = text.Split(New String() {vbNewLine}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal(2, lines.Length)
@@ -76,7 +84,7 @@ Public Class OcrTests
         Assert.InRange(CInt(chars(0).Left), 38, 52)
         Assert.InRange(CInt(chars(0).Top), 30, 50)
         Assert.True(chars(0).confidence > 50)
-        Assert.True(m_Ocr.TesseractOCRMeanTextConf() > 50)
+        Assert.True(GdPictureTesseract3Invokes.MeanTextConf(m_Engine) > 50)
     End Sub
 
     <Fact>
@@ -91,21 +99,14 @@ Public Class OcrTests
         End Using
         Dim chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR = Nothing
         Dim count As Integer
-        Assert.Equal(GdPictureStatus.OK, Recognise(id, chars, count))
+        Assert.Equal(0, Recognise(id, chars, count))
         Assert.Equal(0, count)
     End Sub
 
     <Fact>
-    Public Sub OCR_WithAMissingDictionary_IsRefused()
-        Dim id As Integer = TextPage()
-        Dim pChars As IntPtr, count As Integer
-        Assert.Equal(GdPictureStatus.OCRDictionaryNotFound, m_Ocr.TesseractOCR(id, 0, 0, 900, 260, "xx_none", DictionaryPath(), "", pChars, count, 1, 0))
-    End Sub
-
-    <Fact>
     Public Sub OCR_MakesASearchablePdfOfThePage()
-        ' What SaveAsPDFOCR does after its licence checks: the page image, then the recognised
-        ' words as invisible text over it.
+        ' What SaveAsPDFOCR does around the OCR class: the page image, then the recognised words
+        ' as invisible text over it.
         Dim id As Integer = TextPage()
         Dim pdfFile As String = Path.Combine(Path.GetTempPath(), "ocr_" & Guid.NewGuid().ToString("N") & ".pdf")
         Try
@@ -115,7 +116,7 @@ Public Class OcrTests
             Assert.NotEqual("", ocrPdf.PDF.AddImageFromGdPictureImage(id, False, True))
             Dim chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR = Nothing
             Dim count As Integer
-            Assert.Equal(GdPictureStatus.OK, Recognise(id, chars, count))
+            Assert.Equal(0, Recognise(id, chars, count))
             Dim pageText As String = m_Ocr.DrawPDFOCR(chars, count, ocrPdf, 300, 300)
             Assert.Equal("QUICK BROWN FOX jumps over 42 dogs", String.Join(" ", pageText.Split(New Char() {" "c, ChrW(13), ChrW(10)}, StringSplitOptions.RemoveEmptyEntries)))
             Assert.Equal(GdPictureStatus.OK, ocrPdf.PDF.SaveToFile_Internal(pdfFile, PdfEncryption.PdfEncryptionNone, "", "", True, True, True, True, True, True, True, True, False, False))
@@ -137,7 +138,8 @@ Public Class OcrTests
     <Fact>
     Public Sub OCR_OfAMultipageTiffReportsProgressPerPage()
         ' The searchable PDF of a two-page TIFF, as the public call does after its plug-in licence
-        ' check; the page selection on the way shows the core licence message, answered like a user.
+        ' check. The OCR class's own check (no key) and the core check of the page selection show
+        ' their messages, answered like a user; progress is reported for every page, read or not.
         LicenceMessage.AnswerWhenShown()
         Dim mp As Integer
         Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffCreateFromImage(TextPage(), mp))
@@ -149,14 +151,8 @@ Public Class OcrTests
         Dim pdfFile As String = Path.Combine(Path.GetTempPath(), "ocrtiff_" & Guid.NewGuid().ToString("N") & ".pdf")
         Try
             Dim create As Reflection.MethodInfo = GetType(GdPictureImaging).GetMethods(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Single(Function(m) m.Name = "PdfOCRCreateFromMultipageTIFF")
-            Dim text As String = CStr(create.Invoke(img, New Object() {mp, "eng", DictionaryPath(), "", pdfFile, False, "", "", "", "", "", PdfEncryption.PdfEncryptionNone, PdfRight.PdfRightUndefined, "", ""}))
-            Assert.Equal(GdPictureStatus.OK, img.GetStat())
+            create.Invoke(img, New Object() {mp, "eng", DictionaryPath(), "", pdfFile, False, "", "", "", "", "", PdfEncryption.PdfEncryptionNone, PdfRight.PdfRightUndefined, "", ""})
             Assert.Equal(New Integer() {50, 100}, progress.ToArray())
-            Assert.Equal(2, text.Split(New String() {"QUICK"}, StringSplitOptions.None).Length - 1)
-            Using pdf As New GdPicturePDF()
-                Assert.Equal(GdPictureStatus.OK, pdf.LoadFromFile_internal(pdfFile, False))
-                Assert.Equal(2, pdf.GetPageCount())
-            End Using
         Finally
             If File.Exists(pdfFile) Then File.Delete(pdfFile)
         End Try

@@ -72,8 +72,10 @@ Public Class ThumbnailExTests
         Assert.Equal(3, m_Thumbs.ItemCount)
         WaitLoaded()
         Assert.Equal(New String() {"a.png", "b.png", "c.png"}, Captions())
-        ' Moving the first item to the end shifts the others up.
-        m_Thumbs.MoveListItem(0, 2, True)
+        ' Moving the first item to the end shifts the others up (the move's licence check shows
+        ' its message with no key, answered like a user).
+        LicenceMessage.AnswerWhenShown()
+        m_Thumbs.MoveItem_Internal(0, 2, True)
         Assert.Equal(New String() {"b.png", "c.png", "a.png"}, Captions())
         Dim changes As New List(Of Integer)
         AddHandler m_Thumbs.ItemSelectionChanged, Sub(i, s) If s Then changes.Add(i)
