@@ -289,4 +289,27 @@ Public Class BarcodeTests
         Next
     End Sub
 
+    ''' <summary>A letter page at 100 dpi (850 x 1100) with three Code 128 symbols down its middle.</summary>
+    Private Function ThreeCodePage(ByVal bitonal As Boolean) As Integer
+        Using page As New Bitmap(850, 1100, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(page)
+                g.Clear(Color.White)
+                For i As Integer = 0 To 2
+                    Using symbol As Bitmap = Code128("CODE-" & (i + 1))
+                        g.DrawImageUnscaled(symbol, 250, 150 + i * 350)
+                    End Using
+                Next
+            End Using
+            Return PageWith(page, 0, 0, 850, 1100, bitonal)
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Barcode1D_EveryScanModeFindsTheThreeCodesOfAPage()
+        Dim id As Integer = ThreeCodePage(True)
+        For Each mode As TorsaLio.Barcode1DReaderScanMode In {TorsaLio.Barcode1DReaderScanMode.BestSpeed, TorsaLio.Barcode1DReaderScanMode.BestQuality}
+            Assert.Equal({"CODE-1", "CODE-2", "CODE-3"}, Values(Reader.Linear, Scan1D(id, mode)).OrderBy(Function(v) v).ToArray())
+        Next
+    End Sub
+
 End Class

@@ -17,8 +17,8 @@
  *   EAN13 2048, UPCA 4096, EAN8 8192, UPCE 16384 (the other 2 of 5 variants and BcdMatrix are not
  *   read by the served library); 0 (None) in the mask means every 1D type, and a corrupted
  *   (undecodable) candidate has type 0.
- * - SetPerformance mode: bit 0 = best quality (try harder, rotations); any higher bit = also return
- *   corrupted candidates.
+ * - SetPerformance mode: bit 0 = best quality (rotations too); any higher bit = also return
+ *   corrupted candidates. Every mode reads the whole picture.
  * - GetSkewAngle: counter-clockwise angle in degrees, 0..360.
  * - The licence keys the callers pass are not checked here (the managed licence checks stay).
  */
@@ -319,8 +319,11 @@ int Scan(Scanner *s)
     bool best = s->family != F1D || (s->mode & 1);
     bool keepCorrupted = s->family == F1D && (s->mode & ~1);
     hints.setFormats(formats);
-    hints.setTryHarder(best);
-    hints.setTryRotate(true);
+    // Without try-harder the served 1D reader looks only at lines near the middle of the picture;
+    // with it, its downscaled passes trip an assertion (lineCount() == 1), so 1D reads full size.
+    hints.setTryHarder(true);
+    hints.setTryRotate(best);
+    hints.setTryDownscale(s->family != F1D);
     hints.setReturnErrors(true);
     hints.setBinarizer(s->family == F1D ? Binarizer::GlobalHistogram : Binarizer::LocalAverage);
     ImageView view(s->lum.data(), s->w, s->h, ImageFormat::Lum);
