@@ -5,8 +5,8 @@ using System.Runtime.InteropServices;
 namespace TorsaLio.Internal.WIA
 {
 	// The WIA automation types the library uses (names and members as in the WIA Automation Layer).
-	// There is no COM here: the objects behind these interfaces are the stand-in device of
-	// WiaStandInDevice.cs, created through WiaStandIn.CreateInstance (see that file).
+	// The objects behind them come from the classes of the WIA class IDs (modWIA.GetTypeFromCLSID
+	// in 005 finds them where there is no COM).
 
 	public enum WiaDeviceType
 	{

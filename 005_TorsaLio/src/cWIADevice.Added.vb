@@ -10,7 +10,7 @@ Partial Friend NotInheritable Class cWIADevice
     Friend Function OpenSourceByID(ByVal SourceID As String) As Boolean
         CloseSource()
         Try
-            Dim objDevMng As TorsaLio.Internal.WIA.DeviceManager = CType(TorsaLio.Internal.WIA.WiaStandIn.CreateInstance(New Guid("E1C5D730-7E97-4D8A-9E42-BBAE87C2059F")), TorsaLio.Internal.WIA.DeviceManager)
+            Dim objDevMng As TorsaLio.Internal.WIA.DeviceManager = CType(Activator.CreateInstance(GetTypeFromCLSID(New Guid("E1C5D730-7E97-4D8A-9E42-BBAE87C2059F"))), TorsaLio.Internal.WIA.DeviceManager)
             For i As Integer = 1 To objDevMng.DeviceInfos.Count
                 Dim info As TorsaLio.Internal.WIA.DeviceInfo = objDevMng.DeviceInfos(i)
                 If info.DeviceID = SourceID Then

@@ -33,7 +33,7 @@ Partial Friend NotInheritable Class cWIADevice
     ''' </summary>
     Friend Sub New()
         Dim wiaid As New Guid("850D1D11-70F3-4BE5-9A11-77AA6B2BB201")
-        m_CommonDialog = CType(WiaStandIn.CreateInstance(wiaid), TorsaLio.Internal.WIA.CommonDialog)
+        m_CommonDialog = CType(Activator.CreateInstance(GetTypeFromCLSID(wiaid)), TorsaLio.Internal.WIA.CommonDialog)
         m_ShowProgressIndicator = False
     End Sub
 
@@ -69,7 +69,7 @@ Partial Friend NotInheritable Class cWIADevice
         Dim wiaDialog As TorsaLio.Internal.WIA.CommonDialog
         Dim CurrentSource As TorsaLio.Internal.WIA.Device
         Dim wiaid As New Guid("850D1D11-70F3-4BE5-9A11-77AA6B2BB201")
-        wiaDialog = CType(WiaStandIn.CreateInstance(wiaid), TorsaLio.Internal.WIA.CommonDialog)
+        wiaDialog = CType(Activator.CreateInstance(GetTypeFromCLSID(wiaid)), TorsaLio.Internal.WIA.CommonDialog)
         Try
             ' SrcType is cast straight to WiaDeviceType, so both enums must share the same numeric
             ' values.

@@ -1,5 +1,6 @@
 ' The members of modWIA that its callers use and no file declared: the WIA property IDs of the
-' scanner items and documents, and the per-source look-ups by source number.
+' scanner items and documents, the class of a WIA class ID, and the per-source look-ups by source
+' number.
 Partial Module modWIA
     ' Item properties (WIA_IPA_*, WIA_IPS_*), numbered as the WIA property IDs.
     Friend Const WIA_IPA_DEPTH As Integer = WIA_BitsPerPixel
@@ -25,11 +26,30 @@ Partial Module modWIA
     Friend Const DUPLEX As Integer = WIA_DHSEL_DUPLEX
 
     ''' <summary>
+    ''' The class of a WIA class ID, as COM registers it. Mono has no COM: there it is the class of a
+    ''' loaded assembly whose Guid is that class ID, the way CreateObject finds a class by its ProgId
+    ''' (Nothing when no loaded assembly holds one).
+    ''' </summary>
+    Friend Function GetTypeFromCLSID(ByVal clsid As Guid) As Type
+        If Type.GetType("Mono.Runtime") Is Nothing Then Return System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(clsid)
+        For Each asm As Reflection.Assembly In AppDomain.CurrentDomain.GetAssemblies()
+            Try
+                For Each t As Type In asm.GetExportedTypes()
+                    If t.IsClass AndAlso Attribute.IsDefined(t, GetType(System.Runtime.InteropServices.GuidAttribute), False) AndAlso t.GUID = clsid Then Return t
+                Next
+            Catch ex As Exception
+                ' A dynamic assembly, or one whose types cannot all be loaded, is passed over.
+            End Try
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
     ''' The device of a source number (1 to WIAGetSourceCount), or Nothing.
     ''' </summary>
     Private Function GetDeviceInfo(ByVal SrcNo As Integer) As Internal.WIA.DeviceInfo
         Try
-            Dim objDevMng As Internal.WIA.DeviceManager = CType(Internal.WIA.WiaStandIn.CreateInstance(New Guid("E1C5D730-7E97-4D8A-9E42-BBAE87C2059F")), Internal.WIA.DeviceManager)
+            Dim objDevMng As Internal.WIA.DeviceManager = CType(Activator.CreateInstance(GetTypeFromCLSID(New Guid("E1C5D730-7E97-4D8A-9E42-BBAE87C2059F"))), Internal.WIA.DeviceManager)
             If SrcNo < 1 OrElse SrcNo > objDevMng.DeviceInfos.Count Then Return Nothing
             Return objDevMng.DeviceInfos(SrcNo)
         Catch

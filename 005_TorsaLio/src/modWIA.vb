@@ -184,7 +184,7 @@ Module modWIA
     Friend Function WIAGetSourceCount() As Integer
         Dim objDevMng As Internal.WIA.DeviceManager
         Dim WIADevMng As Guid = New Guid("E1C5D730-7E97-4D8A-9E42-BBAE87C2059F")
-        objDevMng = CType(Internal.WIA.WiaStandIn.CreateInstance(WIADevMng), Internal.WIA.DeviceManager)
+        objDevMng = CType(Activator.CreateInstance(GetTypeFromCLSID(WIADevMng)), Internal.WIA.DeviceManager)
         WIAGetSourceCount = objDevMng.DeviceInfos.Count
         objDevMng = Nothing
     End Function

@@ -3,14 +3,15 @@ Imports Xunit
 Imports TorsaLio
 
 ''' <summary>
-''' WIA acquisition on the stand-in WIA devices of 004 (TorsaLio.Internal.WIA: a flatbed and
-''' feeder scanner, a camera). The imaging class checks the WIA licence on every WIA call, so the
+''' WIA acquisition on the stand-in WIA devices of stubs/wia (WiaStandIn.dll, loaded here in place
+''' of the WIA service: a flatbed and feeder scanner, a camera). The imaging class checks the WIA licence on every WIA call, so the
 ''' tests work behind it, on the Friend device class and module those calls hand on to.
 ''' </summary>
 <Collection("Scan devices")>
 Public Class ScanWiaTests
     Implements IDisposable
 
+    Private Shared ReadOnly s_WiaService As Reflection.Assembly = Reflection.Assembly.Load("WiaStandIn")
     Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "wia-tests-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly m_Img As New TorsaLio.GdPictureImaging()
     Private ReadOnly m_Dev As New TorsaLio.cWIADevice()

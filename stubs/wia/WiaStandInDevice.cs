@@ -1,4 +1,5 @@
-// STAND-IN: a WIA device manager, devices and common dialog with no hardware behind them.
+// STAND-IN: a WIA device manager, devices and common dialog with no hardware behind them (created
+// through the classes of WiaStandIn.cs). The interfaces are those of TorsaLio.Internal.WIA (004).
 // Devices (setting WIA_STANDIN_DEVICES, a comma list of "scanner" and "camera"; unset = both,
 // "none" = no device):
 //  - scanner: flatbed + document feeder (+ duplex); the feeder is loaded with WIA_STANDIN_FEEDER_PAGES
@@ -19,7 +20,9 @@ using System.IO;
 using System.Linq;
 using System.Runtime.InteropServices;
 
-namespace TorsaLio.Internal.WIA
+using TorsaLio.Internal.WIA;
+
+namespace WiaStandIn
 {
 	internal static class WiaErrors
 	{

@@ -1,38 +1,45 @@
-// STAND-IN: there is no WIA service and no COM here. This file stands in for creating the WIA
-// automation classes by their CLSID (Marshal.GetTypeFromCLSID + Activator.CreateInstance aborts
-// Mono): CreateInstance hands back the stand-in class of WiaStandInDevice.cs, wrapped the way a COM
-// object behaves, i.e. it answers a cast to any interface whose IID (Guid attribute) it implements,
-// also an interface another assembly declares under the same IID (embedded interop types).
+// STAND-IN: there is no WIA service and no COM here. WiaStandIn.dll stands for the WIA service: a
+// program loads it, and where there is no COM the library creates the loaded class that carries the
+// class ID it asks for (WiaDeviceManager, WiaCommonDialog below). Creating one hands back the
+// stand-in object of WiaStandInDevice.cs wrapped the way a COM object behaves, i.e. it answers a
+// cast to any interface whose IID (Guid attribute) it implements, also an interface another
+// assembly declares under the same IID (embedded interop types).
 using System;
 using System.Linq;
 using System.Reflection;
 using System.Runtime.InteropServices;
 using System.Runtime.Remoting;
 using System.Runtime.Remoting.Messaging;
+using System.Runtime.Remoting.Activation;
 using System.Runtime.Remoting.Proxies;
+using System.Runtime.Remoting.Services;
 
-namespace TorsaLio.Internal.WIA
+namespace WiaStandIn
 {
-	public static class WiaStandIn
-	{
-		public static readonly Guid CLSID_DeviceManager = new Guid("E1C5D730-7E97-4D8A-9E42-BBAE87C2059F");
-		public static readonly Guid CLSID_CommonDialog = new Guid("850D1D11-70F3-4BE5-9A11-77AA6B2BB201");
+	[Guid("E1C5D730-7E97-4D8A-9E42-BBAE87C2059F"), ComObject(typeof(DeviceManagerClass))]
+	public sealed class WiaDeviceManager : ContextBoundObject { }
 
-		/// <summary>Creates the stand-in object registered under a WIA class ID.</summary>
-		public static object CreateInstance(Guid clsid)
+	[Guid("850D1D11-70F3-4BE5-9A11-77AA6B2BB201"), ComObject(typeof(CommonDialogClass))]
+	public sealed class WiaCommonDialog : ContextBoundObject { }
+
+	/// <summary>Creating a class marked with it gives a new object of the named class, wrapped.</summary>
+	[AttributeUsage(AttributeTargets.Class)]
+	internal sealed class ComObjectAttribute : ProxyAttribute
+	{
+		private readonly Type m_Class;
+
+		internal ComObjectAttribute(Type cls) { m_Class = cls; }
+
+		public override MarshalByRefObject CreateInstance(Type serverType)
 		{
-			object target;
-			if (clsid == CLSID_DeviceManager) target = new DeviceManagerClass();
-			else if (clsid == CLSID_CommonDialog) target = new CommonDialogClass();
-			else throw new COMException("Class not registered", unchecked((int)0x80040154));
-			return new InterfaceProxy(target).GetTransparentProxy();
+			return (MarshalByRefObject)new InterfaceProxy(serverType, Activator.CreateInstance(m_Class, true)).GetTransparentProxy();
 		}
 
 		private sealed class InterfaceProxy : RealProxy, IRemotingTypeInfo
 		{
 			private readonly object m_Target;
 
-			internal InterfaceProxy(object target) : base(target.GetType().GetInterfaces()[0])
+			internal InterfaceProxy(Type serverType, object target) : base(serverType)
 			{
 				m_Target = target;
 			}
@@ -62,6 +69,9 @@ namespace TorsaLio.Internal.WIA
 
 			public override IMessage Invoke(IMessage msg)
 			{
+				// The created class's own constructor: the wrapped object is already made.
+				var construct = msg as IConstructionCallMessage;
+				if (construct != null) return EnterpriseServicesHelper.CreateConstructionReturnMessage(construct, (MarshalByRefObject)GetTransparentProxy());
 				var call = (IMethodCallMessage)msg;
 				var method = (MethodInfo)call.MethodBase;
 				object[] args = call.Args;
