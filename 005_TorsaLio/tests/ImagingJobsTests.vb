@@ -154,6 +154,28 @@ Public Class ImagingJobsTests
         AssertColor(Color.Red, m_Img.PixelGetColor(framed, 7, 7))
     End Sub
 
+    ''' <summary>
+    ''' An image made in memory has GDI+'s 96 dpi: one axis is set alone, and a thumbnail and a PDF page
+    ''' are made of it at its proportions (827 x 1169 px at 200 x 96 dpi is 297.72 x 876.75 points).
+    ''' </summary>
+    <Fact>
+    Public Sub ImageMadeInMemory_Has96Dpi_ForThumbnailAndPdf()
+        Dim id As Integer = Track(m_Img.CreateNewGdPictureImage(827, 1169, System.Drawing.Imaging.PixelFormat.Format24bppRgb, Color.Red))
+        Assert.Equal(96.0F, m_Img.GetVerticalResolution(id))
+        Assert.Equal(GdPictureStatus.OK, m_Img.SetHorizontalResolution(id, 200))
+        Assert.Equal(200.0F, m_Img.GetHorizontalResolution(id))
+        Assert.Equal(96.0F, m_Img.GetVerticalResolution(id))
+        Dim thumb As Integer = Track(m_Img.CreateThumbnailHQ(id, 100, 100, Color.White))
+        AssertColor(Color.Red, m_Img.PixelGetColor(thumb, 50, 50))
+        AssertColor(Color.White, m_Img.PixelGetColor(thumb, 20, 50))
+        Using pdf As New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.OK, pdf.NewPDF_Internal(False, False))
+            Assert.NotEqual("", pdf.AddImageFromGdPictureImage(id, False, True))
+            Assert.Equal(297.72F, pdf.GetPageWidth(), 1)
+            Assert.Equal(876.75F, pdf.GetPageHeight(), 1)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Crop_OutsideTheImage_IsInvalidParameter()
         Dim id As Integer = NewImage()

@@ -1,6 +1,7 @@
 /*
  * STAND-IN for the flat GDI+ calls the libraries make that libgdiplus (Mono's GDI+) lacks or
- * narrows. GdipSetPropertyItem (at the end): libgdiplus keeps property items only on bitmaps read
+ * narrows. GdipCreateBitmapFromScan0 gives bitmaps made in memory GDI+'s 96 dpi (libgdiplus: 0).
+ * GdipSetPropertyItem (at the end): libgdiplus keeps property items only on bitmaps read
  * from a file or stream, Windows GDI+ on memory bitmaps too.
  * GdipCreateBitmapFromGdiDib makes a GDI+ bitmap from a packed DIB (a BITMAPINFO header,
  * its colour table, and the bits) - the form scanners (TWAIN), the clipboard and GDI hand images
@@ -41,12 +42,23 @@ static void *gdip(const char *name)
     return lib ? dlsym(lib, name) : NULL;
 }
 
+/* Bitmaps made in memory: libgdiplus leaves them at 0 dpi, Windows GDI+ gives the screen's 96. */
+EXPORT int GdipCreateBitmapFromScan0(int width, int height, int stride, int format, void *scan0, void **bitmap)
+{
+    CreateFromScan0 create = (CreateFromScan0)gdip("GdipCreateBitmapFromScan0");
+    SetResolution setres = (SetResolution)gdip("GdipBitmapSetResolution");
+    if (!create || !setres) return NotImplemented;
+    int st = create(width, height, stride, format, scan0, bitmap);
+    if (st == Ok) setres(*bitmap, 96.0f, 96.0f);
+    return st;
+}
+
 static int32_t rd32(const uint8_t *p) { return (int32_t)(p[0] | p[1] << 8 | p[2] << 16 | (uint32_t)p[3] << 24); }
 static uint16_t rd16(const uint8_t *p) { return (uint16_t)(p[0] | p[1] << 8); }
 
 EXPORT int GdipCreateBitmapFromGdiDib(const void *info, void *bits, void **bitmap)
 {
-    CreateFromScan0 create = (CreateFromScan0)gdip("GdipCreateBitmapFromScan0");
+    CreateFromScan0 create = GdipCreateBitmapFromScan0;
     LockBits lock = (LockBits)gdip("GdipBitmapLockBits");
     UnlockBits unlock = (UnlockBits)gdip("GdipBitmapUnlockBits");
     SetPalette setpal = (SetPalette)gdip("GdipSetImagePalette");
