@@ -58,6 +58,9 @@ Public Class ScanWiaTests
             Assert.Equal(WiaStatus.WIA_OK, m_Dev.GetLastStatus())
             Assert.Equal(637, m_Img.GetWidth(imageID))     ' 8.5 in at 75 dpi
             Assert.Equal(876, m_Img.GetHeight(imageID))    ' 11.69 in at 75 dpi
+            ' The page carries the item's resolution (a BMP holds it in pixels a metre: 75.006).
+            Assert.Equal(75.0, CDbl(m_Img.GetHorizontalResolution(imageID)), 1)
+            Assert.Equal(75.0, CDbl(m_Img.GetVerticalResolution(imageID)), 1)
         Finally
             m_Img.ReleaseGdPictureImage(imageID)
         End Try

@@ -1,6 +1,7 @@
 /*
  * STAND-IN for the flat GDI+ calls the libraries make that libgdiplus (Mono's GDI+) lacks or
  * narrows. GdipCreateBitmapFromScan0 gives bitmaps made in memory GDI+'s 96 dpi (libgdiplus: 0).
+ * GdipCreateBitmapFromFile gives a bitmap read from a BMP file the file's resolution (libgdiplus: 0).
  * GdipSetPropertyItem (at the end): libgdiplus keeps property items only on bitmaps read
  * from a file or stream, Windows GDI+ on memory bitmaps too.
  * GdipCreateBitmapFromGdiDib makes a GDI+ bitmap from a packed DIB (a BITMAPINFO header,
@@ -13,6 +14,7 @@
 #include <dlfcn.h>
 #include <stddef.h>
 #include <stdint.h>
+#include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
 
@@ -55,6 +57,39 @@ EXPORT int GdipCreateBitmapFromScan0(int width, int height, int stride, int form
 
 static int32_t rd32(const uint8_t *p) { return (int32_t)(p[0] | p[1] << 8 | p[2] << 16 | (uint32_t)p[3] << 24); }
 static uint16_t rd16(const uint8_t *p) { return (uint16_t)(p[0] | p[1] << 8); }
+
+/* Bitmaps read from a BMP file: libgdiplus leaves them at 0 dpi, Windows GDI+ takes the file's
+ * pixels a metre (96 dpi where the file gives none). The path comes as UTF-16. */
+typedef int (*CreateFromFile)(const uint16_t *, void **);
+EXPORT int GdipCreateBitmapFromFile(const uint16_t *filename, void **bitmap)
+{
+    CreateFromFile create = (CreateFromFile)gdip("GdipCreateBitmapFromFile");
+    SetResolution setres = (SetResolution)gdip("GdipBitmapSetResolution");
+    if (!create || !setres) return NotImplemented;
+    int st = create(filename, bitmap);
+    if (st != Ok || !filename) return st;
+    char path[4096];
+    size_t n = 0;
+    for (const uint16_t *w = filename; *w && n + 4 < sizeof path; w++) {
+        uint32_t c = *w;
+        if (c >= 0xD800 && c < 0xDC00 && w[1] >= 0xDC00 && w[1] < 0xE000) c = 0x10000 + ((c - 0xD800) << 10) + (*++w - 0xDC00);
+        if (c < 0x80) path[n++] = (char)c;
+        else if (c < 0x800) { path[n++] = (char)(0xC0 | c >> 6); path[n++] = (char)(0x80 | (c & 63)); }
+        else if (c < 0x10000) { path[n++] = (char)(0xE0 | c >> 12); path[n++] = (char)(0x80 | (c >> 6 & 63)); path[n++] = (char)(0x80 | (c & 63)); }
+        else { path[n++] = (char)(0xF0 | c >> 18); path[n++] = (char)(0x80 | (c >> 12 & 63)); path[n++] = (char)(0x80 | (c >> 6 & 63)); path[n++] = (char)(0x80 | (c & 63)); }
+    }
+    path[n] = 0;
+    uint8_t h[46];
+    FILE *f = fopen(path, "rb");
+    if (f) {
+        if (fread(h, 1, sizeof h, f) == sizeof h && h[0] == 'B' && h[1] == 'M' && rd32(h + 14) >= 40) {
+            int32_t x = rd32(h + 38), y = rd32(h + 42);
+            setres(*bitmap, x > 0 ? x * 0.0254f : 96.0f, y > 0 ? y * 0.0254f : 96.0f);
+        }
+        fclose(f);
+    }
+    return st;
+}
 
 EXPORT int GdipCreateBitmapFromGdiDib(const void *info, void *bits, void **bitmap)
 {

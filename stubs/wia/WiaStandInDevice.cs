@@ -444,7 +444,14 @@ namespace WiaStandIn
 			using (var ms = new MemoryStream())
 			{
 				page.Save(ms, codec);
-				return new ImageFileClass(ms.ToArray(), fmt);
+				byte[] data = ms.ToArray();
+				// libgdiplus writes every BMP at 96 dpi: the page's resolution goes in (pixels a metre).
+				if (fmt == WiaFormats.BMP)
+				{
+					BitConverter.GetBytes((int)Math.Round(Int(XRes) / 0.0254)).CopyTo(data, 38);
+					BitConverter.GetBytes((int)Math.Round(Int(YRes) / 0.0254)).CopyTo(data, 42);
+				}
+				return new ImageFileClass(data, fmt);
 			}
 		}
 	}
