@@ -203,6 +203,40 @@ Public Class ImagingJobsTests
         AssertColor(Color.Black, m_Img.PixelGetColor(grey, 30, 2))
     End Sub
 
+    ''' <summary>
+    ''' A 21 x 21 module symbol (5 px modules, three finder squares) near the top-left of a white
+    ''' letter page at 150 dpi: the adaptive threshold keeps every black module and the white paper.
+    ''' </summary>
+    <Fact>
+    Public Sub ConvertTo1BppAT_KeepsASymbolOnAWhitePage()
+        Dim drawn As Integer = 0, id As Integer
+        Using bmp As New Bitmap(1275, 1650, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            bmp.SetResolution(150, 150)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+                For my As Integer = 0 To 20
+                    For mx As Integer = 0 To 20
+                        Dim fx As Integer = If(mx < 7, mx, mx - 14), fy As Integer = If(my < 7, my, my - 14)
+                        Dim finder As Boolean = (mx < 7 OrElse mx > 13) AndAlso (my < 7 OrElse my > 13) AndAlso Not (mx > 13 AndAlso my > 13)
+                        Dim black As Boolean = If(finder, Not ((fx = 1 OrElse fx = 5 OrElse fy = 1 OrElse fy = 5) AndAlso fx >= 1 AndAlso fx <= 5 AndAlso fy >= 1 AndAlso fy <= 5), (mx * 7 + my * 13) Mod 3 = 0)
+                        If black Then g.FillRectangle(Brushes.Black, 60 + mx * 5, 60 + my * 5, 5, 5) : drawn += 25
+                    Next
+                Next
+            End Using
+            id = Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
+        End Using
+        Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo1BppAT(id, 10))
+        Assert.Equal(System.Drawing.Imaging.PixelFormat.Format1bppIndexed, m_Img.GetPixelFormat(id))
+        Dim kept As Integer = 0
+        For y As Integer = 50 To 174
+            For x As Integer = 50 To 174
+                If m_Img.PixelGetColor(id, x, y).R < 128 Then kept += 1
+            Next
+        Next
+        Assert.Equal(drawn, kept)
+        AssertColor(Color.White, m_Img.PixelGetColor(id, 600, 800))
+    End Sub
+
     <Fact>
     Public Sub Drawing_ShapesTextAndImages_PaintTheImage()
         Dim id As Integer = NewImage("White", "White")

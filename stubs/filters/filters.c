@@ -845,10 +845,17 @@ API int GDPICTUREFILTERS_ThresholdOtsu(void *src, int sbpp, int sstride, uint8_t
 {
     return otsu(src, sbpp, sstride, dst, dstride, w, h, 0, 0, 0.1);
 }
-/* Adaptive (tiled Otsu) threshold: smooth = smoothing half-width, scorefract as in Leptonica. */
+/* Adaptive threshold: Leptonica's Otsu threshold on a background-normalised copy (its usual
+ * 10x15 tiles), with the caller's smoothing half-width and scorefract. */
 API int GDPICTUREFILTERS_ThresholdAT(void *src, int sbpp, int sstride, uint8_t *dst, int dstride, int w, int h, int smooth, double frac)
 {
-    return otsu(src, sbpp, sstride, dst, dstride, w, h, 64, smooth < 0 ? 0 : smooth, frac > 0 ? frac : 0.1);
+    SRC(s);
+    PIX *g = to_pix8(&s), *bin = NULL;
+    if (g) bin = pixOtsuThreshOnBackgroundNorm(g, NULL, 10, 15, 100, 50, 255, smooth < 0 ? 0 : smooth, smooth < 0 ? 0 : smooth, (l_float32)(frac > 0 ? frac : 0.1), NULL);
+    if (!bin) { pixDestroy(&g); return 1; }
+    to_bits(&s, dst, dstride, bin, 0);
+    pixDestroy(&g); pixDestroy(&bin);
+    return OK;
 }
 /* 8 bpp grey copies: luminance (ITU-R 601), plain average, and the green-weighted fast form. */
 static int grey(void *src, int sbpp, int sstride, uint8_t *dst, int dstride, int w, int h, int how)
