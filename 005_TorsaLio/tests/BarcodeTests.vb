@@ -312,4 +312,33 @@ Public Class BarcodeTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub ColourPage_GivesTheCodesOfItsBitonalCopy()
+        ' A letter page at 150 dpi with a QR code at its top left, a DataMatrix and three Code 128
+        ' symbols: the 24bpp page goes through the readers' threshold, its bitonal copy as it is.
+        Dim pages(1) As Integer
+        For p As Integer = 0 To 1
+            Using page As New Bitmap(1275, 1650, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+                Using g As Graphics = Graphics.FromImage(page)
+                    g.Clear(Color.White)
+                    For i As Integer = 0 To 2
+                        Using symbol As Bitmap = Code128("CODE-" & (i + 1))
+                            g.DrawImageUnscaled(symbol, 400, 500 + i * 350)
+                        End Using
+                    Next
+                    Using dm As Bitmap = DrawSymbol(BarcodeFormat.DATA_MATRIX, "DM on the page", 8), qr As Bitmap = DrawSymbol(BarcodeFormat.QR_CODE, "QR on the page", 8)
+                        g.DrawImageUnscaled(qr, 40, 40)
+                        g.DrawImageUnscaled(dm, 900, 1300)
+                    End Using
+                End Using
+                pages(p) = PageWith(page, 0, 0, 1275, 1650, p = 1)
+            End Using
+        Next
+        For Each id As Integer In pages
+            Assert.Equal({"CODE-1", "CODE-2", "CODE-3"}, Values(Reader.Linear, Scan1D(id, TorsaLio.Barcode1DReaderScanMode.BestSpeed)).OrderBy(Function(v) v).ToArray())
+            Assert.Equal({"DM on the page"}, Values(Reader.DataMatrix, Scan2D(Reader.DataMatrix, id)))
+            Assert.Equal({"QR on the page"}, Values(Reader.QR, Scan2D(Reader.QR, id)))
+        Next
+    End Sub
+
 End Class
