@@ -3,14 +3,15 @@ Imports Xunit
 Imports TorsaLio
 
 ''' <summary>
-''' WIA acquisition on the stand-in WIA devices of 004 (TorsaLio.Internal.WIA: a flatbed and
-''' feeder scanner, a camera). The imaging class checks the WIA licence on every WIA call, so the
+''' WIA acquisition on the stand-in WIA devices of stubs/wia (WiaStandIn.dll, loaded here in place
+''' of the WIA service: a flatbed and feeder scanner, a camera). The imaging class checks the WIA licence on every WIA call, so the
 ''' tests work behind it, on the Friend device class and module those calls hand on to.
 ''' </summary>
 <Collection("Scan devices")>
 Public Class ScanWiaTests
     Implements IDisposable
 
+    Private Shared ReadOnly s_WiaService As Reflection.Assembly = Reflection.Assembly.Load("WiaStandIn")
     Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "wia-tests-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly m_Img As New TorsaLio.GdPictureImaging()
     Private ReadOnly m_Dev As New TorsaLio.cWIADevice()
@@ -57,6 +58,9 @@ Public Class ScanWiaTests
             Assert.Equal(WiaStatus.WIA_OK, m_Dev.GetLastStatus())
             Assert.Equal(637, m_Img.GetWidth(imageID))     ' 8.5 in at 75 dpi
             Assert.Equal(876, m_Img.GetHeight(imageID))    ' 11.69 in at 75 dpi
+            ' The page carries the item's resolution (a BMP holds it in pixels a metre: 75.006).
+            Assert.Equal(75.0, CDbl(m_Img.GetHorizontalResolution(imageID)), 1)
+            Assert.Equal(75.0, CDbl(m_Img.GetVerticalResolution(imageID)), 1)
         Finally
             m_Img.ReleaseGdPictureImage(imageID)
         End Try

@@ -1,4 +1,5 @@
-// STAND-IN: a WIA device manager, devices and common dialog with no hardware behind them.
+// STAND-IN: a WIA device manager, devices and common dialog with no hardware behind them (created
+// through the classes of WiaStandIn.cs). The interfaces are those of TorsaLio.Internal.WIA (004).
 // Devices (setting WIA_STANDIN_DEVICES, a comma list of "scanner" and "camera"; unset = both,
 // "none" = no device):
 //  - scanner: flatbed + document feeder (+ duplex); the feeder is loaded with WIA_STANDIN_FEEDER_PAGES
@@ -19,7 +20,9 @@ using System.IO;
 using System.Linq;
 using System.Runtime.InteropServices;
 
-namespace TorsaLio.Internal.WIA
+using TorsaLio.Internal.WIA;
+
+namespace WiaStandIn
 {
 	internal static class WiaErrors
 	{
@@ -441,7 +444,14 @@ namespace TorsaLio.Internal.WIA
 			using (var ms = new MemoryStream())
 			{
 				page.Save(ms, codec);
-				return new ImageFileClass(ms.ToArray(), fmt);
+				byte[] data = ms.ToArray();
+				// libgdiplus writes every BMP at 96 dpi: the page's resolution goes in (pixels a metre).
+				if (fmt == WiaFormats.BMP)
+				{
+					BitConverter.GetBytes((int)Math.Round(Int(XRes) / 0.0254)).CopyTo(data, 38);
+					BitConverter.GetBytes((int)Math.Round(Int(YRes) / 0.0254)).CopyTo(data, 42);
+				}
+				return new ImageFileClass(data, fmt);
 			}
 		}
 	}
