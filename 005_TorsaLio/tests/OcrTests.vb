@@ -54,7 +54,7 @@ Public Class OcrTests
     ''' What cTesseractOCR.TesseractOCR does after its licence check, on a page of at most 400 dpi:
     ''' a 24bpp copy of the page handed as rows to the declared engine, the characters read back.
     ''' </summary>
-    Private Function Recognise(ByVal id As Integer, ByRef chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR, ByRef count As Integer) As Integer
+    Private Function Recognise(ByVal id As Integer, ByRef chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR, ByRef count As Integer, Optional ByVal charlist As String = "") As Integer
         Dim copy, w, h, stride, err As Integer, res As Single, bits, pChars As IntPtr
         Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.ConvertPixelFormat(id, System.Drawing.Imaging.PixelFormat.Format24bppRgb, True, copy, True, False))
         m_Images.Add(copy)
@@ -63,7 +63,7 @@ Public Class OcrTests
         GdPictureBitmapManager.GetHorizontalResolution(copy, res)
         GdPictureBitmapManager.GetScan0(copy, bits, True)
         GdPictureBitmapManager.GetImageStride(copy, stride)
-        Assert.Equal(0, GdPictureTesseract3Invokes.DoOCR(m_Engine, "eng", DictionaryPath(), "", pChars, err, w, h, bits, 24, stride, count, 0, 0, 0, 0, CInt(res), CInt(res), 0, 0, 0, 0, 0, 0))
+        Assert.Equal(0, GdPictureTesseract3Invokes.DoOCR(m_Engine, "eng", DictionaryPath(), WinApiInvokes.modWinapi.UTF8Encode(charlist), pChars, err, w, h, bits, 24, stride, count, 0, 0, 0, 0, CInt(res), CInt(res), 0, 0, 0, 0, 0, 0))
         If count > 0 Then m_Ocr.DerefTesseractChars(pChars, count, chars, New GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR_FILTERS(), w)
         Return err
     End Function
@@ -88,8 +88,8 @@ Public Class OcrTests
     End Sub
 
     ''' <summary>
-    ''' A digits-only character list is honoured, on a page whose rows are not a multiple of 4 bytes
-    ''' (827 px at 24 bpp): the OCR buffer is filled at its own stride, and the text still reads.
+    ''' A digits-only character list, UTF-8 encoded as the OCR class hands it on, is honoured on a
+    ''' page whose rows are not a multiple of 4 bytes (827 px at 24 bpp).
     ''' </summary>
     <Fact>
     Public Sub OCR_WithADigitsList_OnAnOddWidthPage_GivesNoLetters()
@@ -103,10 +103,9 @@ Public Class OcrTests
             Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, page, False))
             m_Images.Add(id)
         End Using
-        Dim pChars As IntPtr, count As Integer
-        Assert.Equal(GdPictureStatus.OK, m_Ocr.TesseractOCR(id, 0, 0, 827, 130, "eng", DictionaryPath(), "0123456789", pChars, count, 1, 0))
         Dim chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR = Nothing
-        m_Ocr.DerefTesseractChars(pChars, count, chars, New GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR_FILTERS(), 827)
+        Dim count As Integer
+        Assert.Equal(0, Recognise(id, chars, count, "0123456789"))
         Dim text As String = m_Ocr.GetFormatedText(chars, count)
         Assert.Contains("6053", text)
         Assert.False(text.Any(AddressOf Char.IsLetter), "letters in: " & text)
