@@ -1,6 +1,5 @@
-' The members of cWIADevice that its callers use and no file declared: opening a source by its
-' ID, writing device and item properties, the list of values an item property accepts, and the
-' acquisition to a file in a chosen format.
+' Opening a WIA source by its ID, writing device and item properties, the list of values an item
+' property accepts, and the acquisition to a file in a chosen format.
 Partial Friend NotInheritable Class cWIADevice
 
     ''' <summary>

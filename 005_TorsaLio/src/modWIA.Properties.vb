@@ -1,6 +1,5 @@
-' The members of modWIA that its callers use and no file declared: the WIA property IDs of the
-' scanner items and documents, the class of a WIA class ID, and the per-source look-ups by source
-' number.
+' The WIA property IDs of the scanner items and documents, the class of a WIA class ID, and the
+' per-source look-ups by source number.
 Partial Module modWIA
     ' Item properties (WIA_IPA_*, WIA_IPS_*), numbered as the WIA property IDs.
     Friend Const WIA_IPA_DEPTH As Integer = WIA_BitsPerPixel
