@@ -192,14 +192,7 @@ Public Class ImagingJobsTests
     ''' <summary>The histogram of an 11 px wide grey page (rows not a multiple of 4 bytes) counts every pixel once.</summary>
     <Fact>
     Public Sub Histogram_OfAnOddWidthGreyPage_IsExact()
-        Dim id As Integer
-        Using bmp As New Bitmap(11, 10, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-            Using g As Graphics = Graphics.FromImage(bmp)
-                g.Clear(Color.White)
-                g.FillRectangle(Brushes.Black, 0, 0, 4, 10)
-            End Using
-            id = Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
-        End Using
+        Dim id As Integer = Solid(Color.White, 11, 10, Sub(g) g.FillRectangle(Brushes.Black, 0, 0, 4, 10))
         Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo8BppGrayScale(id))
         Dim counts() As Integer = Nothing
         Assert.Equal(GdPictureStatus.OK, m_Img.HistogramGet8Bpp(id, counts))
@@ -210,14 +203,7 @@ Public Class ImagingJobsTests
     ''' <summary>FloodFill paints the white region joined to the start point; the white beyond a black wall stays.</summary>
     <Fact>
     Public Sub FloodFill_PaintsTheConnectedRegionOnly()
-        Dim id As Integer
-        Using bmp As New Bitmap(41, 30, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-            Using g As Graphics = Graphics.FromImage(bmp)
-                g.Clear(Color.White)
-                g.FillRectangle(Brushes.Black, 20, 0, 2, 30)
-            End Using
-            id = Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
-        End Using
+        Dim id As Integer = Solid(Color.White, 41, 30, Sub(g) g.FillRectangle(Brushes.Black, 20, 0, 2, 30))
         LicenceMessage.AnswerWhenShown()
         Assert.Equal(GdPictureStatus.OK, m_Img.FloodFill(id, 5, 5, Color.Lime))
         AssertColor(Color.Lime, m_Img.PixelGetColor(id, 0, 29))
@@ -273,10 +259,12 @@ Public Class ImagingJobsTests
         AssertColor(Color.Black, m_Img.PixelGetColor(grey, 30, 2))
     End Sub
 
-    Private Function Solid(ByVal c As Color, Optional ByVal w As Integer = 41, Optional ByVal h As Integer = 27) As Integer
+    ''' <summary>A 24 bpp image of colour c, with what draw paints over it.</summary>
+    Private Function Solid(ByVal c As Color, Optional ByVal w As Integer = 41, Optional ByVal h As Integer = 27, Optional ByVal draw As Action(Of Graphics) = Nothing) As Integer
         Using bmp As New Bitmap(w, h, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
             Using g As Graphics = Graphics.FromImage(bmp)
                 g.Clear(c)
+                If draw IsNot Nothing Then draw(g)
             End Using
             Return Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
         End Using
@@ -319,16 +307,11 @@ Public Class ImagingJobsTests
 
     <Fact>
     Public Sub FxPixelize_KeepsEachQuarterItsColour()
-        Dim id As Integer
-        Using bmp As New Bitmap(41, 31, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-            Using g As Graphics = Graphics.FromImage(bmp)
-                g.Clear(Color.Red)
-                g.FillRectangle(Brushes.Lime, 21, 0, 20, 15)
-                g.FillRectangle(Brushes.Blue, 0, 15, 21, 16)
-                g.FillRectangle(Brushes.Yellow, 21, 15, 20, 16)
-            End Using
-            id = Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
-        End Using
+        Dim id As Integer = Solid(Color.Red, 41, 31, Sub(g)
+                                                         g.FillRectangle(Brushes.Lime, 21, 0, 20, 15)
+                                                         g.FillRectangle(Brushes.Blue, 0, 15, 21, 16)
+                                                         g.FillRectangle(Brushes.Yellow, 21, 15, 20, 16)
+                                                     End Sub)
         Assert.Equal(GdPictureStatus.OK, m_Img.FxPixelize(id))
         AssertColor(Color.Red, m_Img.PixelGetColor(id, 5, 5))
         AssertColor(Color.Lime, m_Img.PixelGetColor(id, 35, 5))

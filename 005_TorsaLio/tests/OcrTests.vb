@@ -33,15 +33,17 @@ Public Class OcrTests
         Return "/usr/share/tesseract-ocr/tessdata"
     End Function
 
-    ''' <summary>A white 300 dpi page with two lines of black text, the first at (40, 30).</summary>
-    Private Function TextPage() As Integer
-        Using page As New Bitmap(900, 260, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+    ''' <summary>A white 300 dpi page with lines of black text (by default two), the first at (40, 30).</summary>
+    Private Function TextPage(Optional ByVal width As Integer = 900, Optional ByVal height As Integer = 260, Optional ByVal lines() As String = Nothing) As Integer
+        If lines Is Nothing Then lines = {"QUICK BROWN FOX", "jumps over 42 dogs"}
+        Using page As New Bitmap(width, height, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
             page.SetResolution(300, 300)
             Using g As Graphics = Graphics.FromImage(page), f As New Font(FontFamily.GenericSansSerif, 48, FontStyle.Regular, GraphicsUnit.Pixel)
                 g.Clear(Color.White)
                 g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
-                g.DrawString("QUICK BROWN FOX", f, Brushes.Black, 40, 30)
-                g.DrawString("jumps over 42 dogs", f, Brushes.Black, 40, 140)
+                For i As Integer = 0 To lines.Length - 1
+                    g.DrawString(lines(i), f, Brushes.Black, 40, 30 + 110 * i)
+                Next
             End Using
             Dim id As Integer
             Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, page, False))
@@ -93,16 +95,7 @@ Public Class OcrTests
     ''' </summary>
     <Fact>
     Public Sub OCR_WithADigitsList_OnAnOddWidthPage_GivesNoLetters()
-        Dim id As Integer
-        Using page As New Bitmap(827, 130, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-            page.SetResolution(300, 300)
-            Using g As Graphics = Graphics.FromImage(page), f As New Font(FontFamily.GenericSansSerif, 48, FontStyle.Regular, GraphicsUnit.Pixel)
-                g.Clear(Color.White)
-                g.DrawString("Box 4217 6053", f, Brushes.Black, 40, 30)
-            End Using
-            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, page, False))
-            m_Images.Add(id)
-        End Using
+        Dim id As Integer = TextPage(827, 130, {"Box 4217 6053"})
         Dim chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR = Nothing
         Dim count As Integer
         Assert.Equal(0, Recognise(id, chars, count, "0123456789"))
