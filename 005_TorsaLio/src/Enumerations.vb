@@ -1,4 +1,4 @@
-' The enumerations that only this edition (TorsaLio) uses and that no other file declared.
+' Enumerations of TorsaLio's public calls: text alignment, OCR context, 1D barcode writer types, WIA sources, intents, page sizes, formats and statuses, and menu ids.
 
 ''' <summary>
 ''' Text alignment inside a box. The values are those of System.Drawing.StringAlignment, to which

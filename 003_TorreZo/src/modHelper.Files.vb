@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Runtime.InteropServices
 
-' Newer helpers that the current edition (TorsaLio) calls on this module.
+' Helpers that TorsaLio calls on this module: statuses, mouse buttons, file dialogs, paths, file access, streams and temporary files.
 Partial Friend Module modHelper
 
     ''' <summary>

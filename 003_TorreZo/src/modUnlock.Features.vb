@@ -1,6 +1,6 @@
-' Newer licence checks that the current edition (TorsaLio) calls. They follow the checks above:
+' Licence checks of the features that TorsaLio calls (imaging, PDF, annotations, viewers, WIA, JBIG2, OMR, barcodes). They follow the checks above:
 ' a core feature shows the message when it is not unlocked and goes on (True); a plug-in shows it
-' and answers whether it is unlocked. The newer features are unlocked by the same keys as the
+' and answers whether it is unlocked. These features are unlocked by the same keys as the
 ' older ones they belong to.
 Partial Friend Module modUnlock
 

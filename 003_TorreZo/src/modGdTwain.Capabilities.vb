@@ -1,4 +1,4 @@
-' Newer TWAIN plug-in entry points and helpers that the current edition (TorsaLio) calls.
+' TWAIN plug-in entry points and helpers that TorsaLio calls: memory, internal behaviour, feeder, pending transfers, capability values and source identity.
 Partial Friend Module modGdTwain
 
     Public Declare Sub GDTWAIN_Free Lib "GdPicture.NET.twain.gdtwain.dll" (ByVal hMem As IntPtr)

@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 
-' Newer members of the image plug-in module that the current edition (TorsaLio) calls: the stream
-' I/O through callbacks (TorsaLio's GdImgPlugImports.GdimgplugStreamIO supplies the procedures).
+' Image plug-in members that TorsaLio calls: file types, loading and saving through files and streams
+' (stream I/O through callbacks; TorsaLio's GdImgPlugImports.GdimgplugStreamIO supplies the procedures).
 Partial Friend Module modgdimgplug
 
     ''' <summary>
