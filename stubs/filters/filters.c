@@ -952,14 +952,20 @@ static int hlock(void *h, img_t *m, GpBitmapData *bd)
     return e;
 }
 
-/* Copies the handle's pixels into the image buffer (same size and bit depth). */
+/* Copies the handle's pixels into the image buffer (same size; a 1 bpp handle may go into an 8,
+ * 24 or 32 bpp buffer, as 0 black and 1 white, opaque). */
 API int GDPICTUREFILTERS_HBitmapBitsToImg(void *hbmp, uint8_t *data, int w, int h, int bpp, int stride)
 {
-    img_t m; GpBitmapData bd;
+    img_t m, o; GpBitmapData bd;
     int e = hlock(hbmp, &m, &bd);
     if (e) return e;
-    if (m.w != w || m.h != h || m.bpp != bpp || !data) e = INVALIDPARAM;
-    else for (int y = 0; y < h; y++) memcpy(data + (size_t)y * stride, m.d + (size_t)y * m.stride, ((size_t)w * bpp + 7) / 8);
+    if (m.w != w || m.h != h || (m.bpp != bpp && m.bpp != 1) || !data) e = INVALIDPARAM;
+    else if (m.bpp != bpp) {
+        if (!(e = mkimg(&o, data, w, h, bpp, stride, 0, 0, 0, 0))) FOR_ROI(&o) {
+            set_bw(&o, x, y, bit1(&m, x, y));
+            if (bpp == 32) px(&o, x, y)[3] = 255;
+        }
+    } else for (int y = 0; y < h; y++) memcpy(data + (size_t)y * stride, m.d + (size_t)y * m.stride, ((size_t)w * bpp + 7) / 8);
     GdipBitmapUnlockBits(hbmp, &bd);
     return e;
 }
