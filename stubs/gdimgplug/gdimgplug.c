@@ -336,7 +336,7 @@ static void save_meta(int fif, FIBITMAP *d)
 {
     FITAG *t = NULL;
     if (fif == FIF_PNG) {
-        FIMETADATA *m = FreeImage_FindFirstMetadata(FIMD_EXIF_MAIN, d, &t);
+        FIMETADATA *m = FreeImage_GetMetadataCount(FIMD_EXIF_MAIN, d) ? FreeImage_FindFirstMetadata(FIMD_EXIF_MAIN, d, &t) : NULL;
         if (m) {
             do if (FreeImage_GetTagType(t) == FIDT_ASCII && FreeImage_GetTagKey(t)) FreeImage_SetMetadata(FIMD_COMMENTS, d, FreeImage_GetTagKey(t), t);
             while (FreeImage_FindNextMetadata(m, &t));
@@ -369,7 +369,7 @@ static void save_meta(int fif, FIBITMAP *d)
 static void tiff_text_tags(const char *path, FIBITMAP *d)
 {
     FITAG *t = NULL;
-    FIMETADATA *m = FreeImage_FindFirstMetadata(FIMD_EXIF_MAIN, d, &t);
+    FIMETADATA *m = FreeImage_GetMetadataCount(FIMD_EXIF_MAIN, d) ? FreeImage_FindFirstMetadata(FIMD_EXIF_MAIN, d, &t) : NULL;
     TIFF *tif = m ? TIFFOpen(path, "r+") : NULL;
     if (tif) {
         int n = 0;
