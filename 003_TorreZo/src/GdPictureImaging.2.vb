@@ -400,7 +400,7 @@ Partial Public Class GdPictureImaging
         If m_Stat = GdPictureStatus.OK Then
             ' GDI+ cannot make a graphics context on an indexed format. For 1, 4 and 8 bpp images
             ' BackColor is therefore not applied.
-            If IsPixelFormatIndexed(PixelFormat) = False Then
+            If modMain.IsPixelFormatIndexed(PixelFormat) = False Then
                 If GetImageGraphicsContext(CreateNewGdPictureImage, graph, Drawing.Imaging.PixelFormat.Undefined, False) = GdPictureStatus.OK Then
                     GraphicsClear(graph, BackColor.ToArgb)
                     ' The graphics context is deleted only when it was obtained, and only after

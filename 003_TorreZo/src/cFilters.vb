@@ -863,7 +863,7 @@ Friend Class cFilters
                                             ' average of about 127 per channel. The buffer starts
                                             ' all zero from ReDim and each bit is added at most
                                             ' once, so the addition acts as a bitwise Or.
-                                            If (LoadData(Current_Index).Blue + LoadData(Current_Index).Red + LoadData(Current_Index).Green > 380) Then
+                                            If (CInt(LoadData(Current_Index).Blue) + LoadData(Current_Index).Red + LoadData(Current_Index).Green > 380) Then
                                                 ' Int(-(j / 8)) rounds toward minus infinity, so its
                                                 ' negation is j / 8 rounded up. Columns 1 to 8 go to
                                                 ' byte 0 of the row and 9 to 16 to byte 1. Example
@@ -1092,7 +1092,7 @@ Friend Class cFilters
         Else
             For z = 0 To m_Width * m_Height - 1
                 With iDATA(z)
-                    sValue = (Math.Abs(.Blue - Col_B) + Math.Abs(.Green - Col_A) + Math.Abs(.Red - Col_R))
+                    sValue = (Math.Abs(CInt(.Blue) - Col_B) + Math.Abs(CInt(.Green) - Col_A) + Math.Abs(CInt(.Red) - Col_R))
                     If (sValue <= nTolerance) Then .Alpha = 0
                 End With
             Next
@@ -1186,7 +1186,7 @@ Friend Class cFilters
         Else
             For z = 0 To m_Width * m_Height - 1
                 With iDATA(z)
-                    sValue = (Math.Abs(.Blue - colSrc_B) + Math.Abs(.Green - colSrc_A) + Math.Abs(.Red - colSrc_R) + Math.Abs(.Alpha - colSrc_Al))
+                    sValue = (Math.Abs(CInt(.Blue) - colSrc_B) + Math.Abs(CInt(.Green) - colSrc_A) + Math.Abs(CInt(.Red) - colSrc_R) + Math.Abs(CInt(.Alpha) - colSrc_Al))
                     If (sValue <= nTolerance) Then
                         .Blue = colDest_B : .Green = colDest_A : .Red = colDest_R
                         .Alpha = colDest_Al
@@ -1453,7 +1453,7 @@ Friend Class cFilters
         If Threshold = 0 Then
             Do While z < (m_Width * m_Height)
                 With iDATA(z)
-                    Res = .Red + .Green + .Blue
+                    Res = CInt(.Red) + .Green + .Blue
                     If (Res <> 0) And (Res <> 765) Then
                         IsBitonal = False : z = m_Width * m_Height
                     End If
@@ -1464,7 +1464,7 @@ Friend Class cFilters
             nbPixels = 0
             Do While z < (m_Width * m_Height)
                 With iDATA(z)
-                    Res = .Red + .Green + .Blue
+                    Res = CInt(.Red) + .Green + .Blue
                     Dist = Math.Abs(765 - Res)
                     Med = Res
                     ' A pixel counts when its channel sum lies within Threshold of 0 or of 765.
@@ -1643,7 +1643,7 @@ Friend Class cFilters
 
         For Y As Integer = 1 To m_Height
             For X As Integer = 1 To m_Width
-                GrayB = CSng((bDATA(lLng).Red + bDATA(lLng).Green + bDATA(lLng).Blue) / 765)
+                GrayB = CSng((CInt(bDATA(lLng).Red) + bDATA(lLng).Green + bDATA(lLng).Blue) / 765)
                 HSLtoRGB(Hue, Saturation, GrayB * Luminosity, R, G, b)
 
                 With iDATA(lLng)
@@ -1717,9 +1717,9 @@ Friend Class cFilters
             For X = 1 To m_Width - 1
 
                 z = ((Y - 1) * m_Width) + (X - 1)
-                Blue = Math.Abs(iDATA(z + 1 + m_Width).Red - iDATA(z).Red + iZ)
-                Green = Math.Abs(iDATA(z + 1 + m_Width).Green - iDATA(z).Green + iY)
-                Red = Math.Abs(iDATA(z + 1 + m_Width).Blue - iDATA(z).Blue + iX)
+                Blue = Math.Abs(CInt(iDATA(z + 1 + m_Width).Red) - iDATA(z).Red + iZ)
+                Green = Math.Abs(CInt(iDATA(z + 1 + m_Width).Green) - iDATA(z).Green + iY)
+                Red = Math.Abs(CInt(iDATA(z + 1 + m_Width).Blue) - iDATA(z).Blue + iX)
 
                 If Blue > 255 Then Blue = 255
                 If Blue < 0 Then Blue = 0
@@ -1792,13 +1792,13 @@ Friend Class cFilters
             For X = 2 To m_Width - 1
 
                 z = ((Y - 1) * m_Width) + (X - 1)
-                Red = iDATA(z).Red + iDATA(z - 1).Red + iDATA(z - m_Width).Red +
+                Red = CInt(iDATA(z).Red) + iDATA(z - 1).Red + iDATA(z - m_Width).Red +
                       iDATA(z + m_Width).Red + iDATA(z + 1).Red
 
-                Green = iDATA(z).Green + iDATA(z - 1).Green + iDATA(z - m_Width).Green +
+                Green = CInt(iDATA(z).Green) + iDATA(z - 1).Green + iDATA(z - m_Width).Green +
                         iDATA(z + m_Width).Green + iDATA(z + 1).Green
 
-                Blue = iDATA(z).Blue + iDATA(z - 1).Blue + iDATA(z - m_Width).Blue +
+                Blue = CInt(iDATA(z).Blue) + iDATA(z - 1).Blue + iDATA(z - m_Width).Blue +
                        iDATA(z + m_Width).Blue + iDATA(z + 1).Blue
 
                 iDATA(z).Red = CByte((Red \ 5))
@@ -1876,7 +1876,7 @@ Friend Class cFilters
         For X = 1 To m_Height
             For YY As Integer = 1 To m_Width
                 With iDATA(Z)
-                    ImgVal = iLut(.Blue + .Green + .Red)
+                    ImgVal = iLut(CInt(.Blue) + .Green + .Red)
                 End With
                 Avg = Avg + ImgVal
                 Z = Z + 1
@@ -1889,7 +1889,7 @@ Friend Class cFilters
         For X = 1 To m_Height       ' one pass for each row
             For XX As Integer = 1 To m_Width    ' Process for each col
                 With iDATA(Z)
-                    ImgVal = iLut(.Blue + .Green + .Red)
+                    ImgVal = iLut(CInt(.Blue) + .Green + .Red)
                 End With
                 ' PalWeight scales the carried error by 10 / PalWeight: 10 passes it in full, 20
                 ' halves it, and 0 raises DivideByZeroException.
@@ -1969,7 +1969,7 @@ Friend Class cFilters
         For YL As Integer = 1 To m_Height
             For XL As Integer = 1 To m_Width
                 With iDATA(Z)
-                    ImgVal = iLut(.Blue + .Green + .Red)
+                    ImgVal = iLut(CInt(.Blue) + .Green + .Red)
                 End With
                 Avg = Avg + ImgVal
                 Z = Z + 1
@@ -1982,7 +1982,7 @@ Friend Class cFilters
         For YL As Integer = 1 To m_Height       ' one pass for each row
             For XL As Integer = 1 To m_Width   ' Process for each col
                 With iDATA(Z)
-                    ImgVal = iLut(.Blue + .Green + .Red)
+                    ImgVal = iLut(CInt(.Blue) + .Green + .Red)
                 End With
                 ' If the pixel becomes < 0 make it 0 if > 255 Make it 255
                 ImgVal = ImgVal + (bLine(0, XL) * 10) \ PalWeight      ' multiply the error with fraction and add to pixel
@@ -2054,7 +2054,7 @@ Friend Class cFilters
         For YL As Integer = 1 To m_Height
             For XL As Integer = 1 To m_Width
                 With iDATA(Z)
-                    ImgVal = iLut(.Blue + .Green + .Red)
+                    ImgVal = iLut(CInt(.Blue) + .Green + .Red)
                 End With
                 Avg = Avg + ImgVal
                 Z = Z + 1
@@ -2065,7 +2065,7 @@ Friend Class cFilters
         For YL As Integer = 1 To m_Height       ' one pass for each row
             For XL As Integer = 1 To m_Width   ' Process for each col
                 With iDATA(Z)
-                    ImgVal = iLut(.Blue + .Green + .Red)
+                    ImgVal = iLut(CInt(.Blue) + .Green + .Red)
                 End With
                 ' If the pixel becomes < 0 make it 0 if > 255 Make it 255
                 ImgVal = ImgVal + (bLine(1, XL) * 10) \ PalWeight      ' multiply the error with fraction and add to pixel
@@ -3260,9 +3260,9 @@ Friend Class cFilters
             For X = 1 To m_Width - 1
 
                 z = ((Y - 1) * m_Width) + (X - 1)
-                Blue = Math.Abs(iDATA(z).Red - iDATA(z + 1 + m_Width).Red + iZ)
-                Green = Math.Abs(iDATA(z).Green - iDATA(z + 1 + m_Width).Green + iY)
-                Red = Math.Abs(iDATA(z).Blue - iDATA(z + 1 + m_Width).Blue + iX)
+                Blue = Math.Abs(CInt(iDATA(z).Red) - iDATA(z + 1 + m_Width).Red + iZ)
+                Green = Math.Abs(CInt(iDATA(z).Green) - iDATA(z + 1 + m_Width).Green + iY)
+                Red = Math.Abs(CInt(iDATA(z).Blue) - iDATA(z + 1 + m_Width).Blue + iX)
 
                 If Blue > 255 Then Blue = 255
                 If Blue < 0 Then Blue = 0
@@ -3298,7 +3298,7 @@ Friend Class cFilters
             For X = 2 To m_Width - 1
 
                 z = ((Y - 1) * m_Width) + (X - 1)
-                Red = iDATA(z - m_Width).Red + iDATA(z - 1).Red + iDATA(z + 1).Red +
+                Red = CInt(iDATA(z - m_Width).Red) + iDATA(z - 1).Red + iDATA(z + 1).Red +
                       iDATA(z + m_Width).Red + iDATA(z + 1 + m_Width).Red +
                       iDATA(z - 1 + m_Width).Red + iDATA(z + 1 - m_Width).Red +
                       iDATA(z - m_Width - 1).Red
@@ -3306,14 +3306,14 @@ Friend Class cFilters
                 Red = ((iCoeff * (iDATA(z).Red)) - (2 * Red)) \ iHours
 
 
-                Green = iDATA(z - m_Width).Green + iDATA(z - 1).Green + iDATA(z + 1).Green +
+                Green = CInt(iDATA(z - m_Width).Green) + iDATA(z - 1).Green + iDATA(z + 1).Green +
                         iDATA(z + m_Width).Green + iDATA(z + 1 + m_Width).Green +
                         iDATA(z - 1 + m_Width).Green + iDATA(z + 1 - m_Width).Green +
                         iDATA(z - m_Width - 1).Green
 
                 Green = ((iCoeff * (iDATA(z).Green)) - (2 * Green)) \ iHours
 
-                Blue = iDATA(z - m_Width).Blue + iDATA(z - 1).Blue + iDATA(z + 1).Blue +
+                Blue = CInt(iDATA(z - m_Width).Blue) + iDATA(z - 1).Blue + iDATA(z + 1).Blue +
                        iDATA(z + m_Width).Blue + iDATA(z + 1 + m_Width).Blue +
                        iDATA(z - 1 + m_Width).Blue + iDATA(z + 1 - m_Width).Blue +
                        iDATA(z - m_Width - 1).Blue
@@ -3350,9 +3350,9 @@ Friend Class cFilters
             For X = 2 To m_Width - 1
 
                 z = ((Y - 1) * m_Width) + (X - 1)
-                Blue = bDATA(z + 1 - m_Width).Red - bDATA(z - 1 - m_Width).Red + bDATA(z + 1).Red - bDATA(z - 1).Red + bDATA(z + 1 + m_Width).Red - bDATA(z - 1 + m_Width).Red + iZ
-                Green = bDATA(z + 1 - m_Width).Green - bDATA(z - 1 - m_Width).Green + bDATA(z + 1).Green - bDATA(z - 1).Green + bDATA(z + 1 + m_Width).Green - bDATA(z - 1 + m_Width).Green + iY
-                Red = bDATA(z + 1 - m_Width).Blue - bDATA(z - 1 - m_Width).Blue + bDATA(z + 1).Blue - bDATA(z - 1).Blue + bDATA(z + 1 + m_Width).Blue - bDATA(z - 1 + m_Width).Blue + iX
+                Blue = CInt(bDATA(z + 1 - m_Width).Red) - bDATA(z - 1 - m_Width).Red + bDATA(z + 1).Red - bDATA(z - 1).Red + bDATA(z + 1 + m_Width).Red - bDATA(z - 1 + m_Width).Red + iZ
+                Green = CInt(bDATA(z + 1 - m_Width).Green) - bDATA(z - 1 - m_Width).Green + bDATA(z + 1).Green - bDATA(z - 1).Green + bDATA(z + 1 + m_Width).Green - bDATA(z - 1 + m_Width).Green + iY
+                Red = CInt(bDATA(z + 1 - m_Width).Blue) - bDATA(z - 1 - m_Width).Blue + bDATA(z + 1).Blue - bDATA(z - 1).Blue + bDATA(z + 1 + m_Width).Blue - bDATA(z - 1 + m_Width).Blue + iX
 
                 If Red > 255 Then Red = 255
                 If Red < 0 Then Red = 0
@@ -3383,9 +3383,9 @@ Friend Class cFilters
             For X = 2 To m_Width - 1
 
                 z = ((Y - 1) * m_Width) + (X - 1)
-                Blue = bDATA(z - 1 - m_Width).Red - bDATA(z + 1 - m_Width).Red + bDATA(z - 1).Red - bDATA(z + 1).Red + bDATA(z - 1 + m_Width).Red - bDATA(z + 1 + m_Width).Red + iZ
-                Green = bDATA(z - 1 - m_Width).Green - bDATA(z + 1 - m_Width).Green + bDATA(z - 1).Green - bDATA(z + 1).Green + bDATA(z - 1 + m_Width).Green - bDATA(z + 1 + m_Width).Green + iY
-                Red = bDATA(z - 1 - m_Width).Blue - bDATA(z + 1 - m_Width).Blue + bDATA(z - 1).Blue - bDATA(z + 1).Blue + bDATA(z - 1 + m_Width).Blue - bDATA(z + 1 + m_Width).Blue + iX
+                Blue = CInt(bDATA(z - 1 - m_Width).Red) - bDATA(z + 1 - m_Width).Red + bDATA(z - 1).Red - bDATA(z + 1).Red + bDATA(z - 1 + m_Width).Red - bDATA(z + 1 + m_Width).Red + iZ
+                Green = CInt(bDATA(z - 1 - m_Width).Green) - bDATA(z + 1 - m_Width).Green + bDATA(z - 1).Green - bDATA(z + 1).Green + bDATA(z - 1 + m_Width).Green - bDATA(z + 1 + m_Width).Green + iY
+                Red = CInt(bDATA(z - 1 - m_Width).Blue) - bDATA(z + 1 - m_Width).Blue + bDATA(z - 1).Blue - bDATA(z + 1).Blue + bDATA(z - 1 + m_Width).Blue - bDATA(z + 1 + m_Width).Blue + iX
 
                 If Red > 255 Then Red = 255
                 If Red < 0 Then Red = 0
@@ -3462,9 +3462,9 @@ Friend Class cFilters
             For X = 2 To m_Width - 1
 
                 z = ((Y - 1) * m_Width) + (X - 1)
-                Blue = bDATA(z - 1 - m_Width).Red + bDATA(z - 1).Red + bDATA(z - 1 + m_Width).Red + bDATA(z - m_Width).Red + bDATA(z + m_Width).Red + bDATA(z + 1 - m_Width).Red + bDATA(z + 1).Red + bDATA(z + 1 + m_Width).Red
-                Green = bDATA(z - 1 - m_Width).Green + bDATA(z - 1).Green + bDATA(z - 1 + m_Width).Green + bDATA(z - m_Width).Green + bDATA(z + m_Width).Green + bDATA(z + 1 - m_Width).Green + bDATA(z + 1).Green + bDATA(z + 1 + m_Width).Green
-                Red = bDATA(z - 1 - m_Width).Blue + bDATA(z - 1).Blue + bDATA(z - 1 + m_Width).Blue + bDATA(z - m_Width).Blue + bDATA(z + m_Width).Blue + bDATA(z + 1 - m_Width).Blue + bDATA(z + 1).Blue + bDATA(z + 1 + m_Width).Blue
+                Blue = CInt(bDATA(z - 1 - m_Width).Red) + bDATA(z - 1).Red + bDATA(z - 1 + m_Width).Red + bDATA(z - m_Width).Red + bDATA(z + m_Width).Red + bDATA(z + 1 - m_Width).Red + bDATA(z + 1).Red + bDATA(z + 1 + m_Width).Red
+                Green = CInt(bDATA(z - 1 - m_Width).Green) + bDATA(z - 1).Green + bDATA(z - 1 + m_Width).Green + bDATA(z - m_Width).Green + bDATA(z + m_Width).Green + bDATA(z + 1 - m_Width).Green + bDATA(z + 1).Green + bDATA(z + 1 + m_Width).Green
+                Red = CInt(bDATA(z - 1 - m_Width).Blue) + bDATA(z - 1).Blue + bDATA(z - 1 + m_Width).Blue + bDATA(z - m_Width).Blue + bDATA(z + m_Width).Blue + bDATA(z + 1 - m_Width).Blue + bDATA(z + 1).Blue + bDATA(z + 1 + m_Width).Blue
 
                 Blue = (8 * bDATA(z).Red) - Blue + iZ
                 Green = (8 * bDATA(z).Green) - Green + iY
@@ -3499,13 +3499,13 @@ Friend Class cFilters
             For X = 2 To m_Width - 1
 
                 z = ((Y - 1) * m_Width) + (X - 1)
-                Blue = iDATA(z - 1 - m_Width).Red + iDATA(z - 1).Red + iDATA(z - 1 + m_Width).Red + iDATA(z - m_Width).Red + iDATA(z + m_Width).Red + iDATA(z + 1 - m_Width).Red + iDATA(z + 1).Red + iDATA(z + 1 + m_Width).Red
+                Blue = CInt(iDATA(z - 1 - m_Width).Red) + iDATA(z - 1).Red + iDATA(z - 1 + m_Width).Red + iDATA(z - m_Width).Red + iDATA(z + m_Width).Red + iDATA(z + 1 - m_Width).Red + iDATA(z + 1).Red + iDATA(z + 1 + m_Width).Red
                 Blue = Blue \ 8
 
-                Green = iDATA(z - 1 - m_Width).Green + iDATA(z - 1).Green + iDATA(z - 1 + m_Width).Green + iDATA(z - m_Width).Green + iDATA(z + m_Width).Green + iDATA(z + 1 - m_Width).Green + iDATA(z + 1).Green + iDATA(z + 1 + m_Width).Green
+                Green = CInt(iDATA(z - 1 - m_Width).Green) + iDATA(z - 1).Green + iDATA(z - 1 + m_Width).Green + iDATA(z - m_Width).Green + iDATA(z + m_Width).Green + iDATA(z + 1 - m_Width).Green + iDATA(z + 1).Green + iDATA(z + 1 + m_Width).Green
                 Green = Green \ 8
 
-                Red = iDATA(z - 1 - m_Width).Blue + iDATA(z - 1).Blue + iDATA(z - 1 + m_Width).Blue + iDATA(z - m_Width).Blue + iDATA(z + m_Width).Blue + iDATA(z + 1 - m_Width).Blue + iDATA(z + 1).Blue + iDATA(z + 1 + m_Width).Blue
+                Red = CInt(iDATA(z - 1 - m_Width).Blue) + iDATA(z - 1).Blue + iDATA(z - 1 + m_Width).Blue + iDATA(z - m_Width).Blue + iDATA(z + m_Width).Blue + iDATA(z + 1 - m_Width).Blue + iDATA(z + 1).Blue + iDATA(z + 1 + m_Width).Blue
                 Red = Red \ 8
 
                 iDATA(z).Red = CByte(Blue)
@@ -3733,7 +3733,7 @@ Friend Class cFilters
 
         For Y As Integer = 0 To (m_Width * m_Height - 1)
             With iDATA(Y)
-                LUTX = LUTZ(.Blue + .Green + .Red)
+                LUTX = LUTZ(CInt(.Blue) + .Green + .Red)
                 .Blue = LUTX
                 .Green = LUTX
                 .Red = LUTX
@@ -3758,19 +3758,19 @@ Friend Class cFilters
             For X = 2 To m_Width - 1
 
                 z = ((Y - 1) * m_Width) + (X - 1)
-                Red = iDATA(z - 1 - m_Width).Red + iDATA(z - 1).Red + iDATA(z - 1 + m_Width).Red +
+                Red = CInt(iDATA(z - 1 - m_Width).Red) + iDATA(z - 1).Red + iDATA(z - 1 + m_Width).Red +
                       iDATA(z - m_Width).Red + iDATA(z + m_Width).Red + iDATA(z + 1 - m_Width).Red +
                       iDATA(z + 1).Red + iDATA(z + 1 + m_Width).Red
 
                 Red = ((iCoeff * (iDATA(z).Red)) - Red) \ iHours
 
-                Green = iDATA(z - 1 - m_Width).Green + iDATA(z - 1).Green + iDATA(z - 1 + m_Width).Green +
+                Green = CInt(iDATA(z - 1 - m_Width).Green) + iDATA(z - 1).Green + iDATA(z - 1 + m_Width).Green +
                         iDATA(z - m_Width).Green + iDATA(z + m_Width).Green + iDATA(z + 1 - m_Width).Green +
                         iDATA(z + 1).Green + iDATA(z + 1 + m_Width).Green
 
                 Green = ((iCoeff * (iDATA(z).Green)) - Green) \ iHours
 
-                Blue = iDATA(z - 1 - m_Width).Blue + iDATA(z - 1).Blue + iDATA(z - 1 + m_Width).Blue +
+                Blue = CInt(iDATA(z - 1 - m_Width).Blue) + iDATA(z - 1).Blue + iDATA(z - 1 + m_Width).Blue +
                        iDATA(z - m_Width).Blue + iDATA(z + m_Width).Blue + iDATA(z + 1 - m_Width).Blue +
                        iDATA(z + 1).Blue + iDATA(z + 1 + m_Width).Blue
 
@@ -3807,10 +3807,10 @@ Friend Class cFilters
         For Y = 3 To (m_Height - 2)
             For X = 3 To (m_Width - 2)
                 z = ((Y - 1) * m_Width) + (X - 1)
-                tmpList(1) = bDATA(z - 2 - (2 * m_Width)).Red + bDATA(z - 1 - (2 * m_Width)).Red + bDATA(z - (2 * m_Width)).Red + bDATA(z - 2 - m_Width).Red + bDATA(z - 1 - m_Width).Red + bDATA(z - m_Width).Red + bDATA(z - 2).Red + bDATA(z - 1).Red + bDATA(z).Red
-                tmpList(2) = bDATA(z + 2 - m_Width * 2).Red + bDATA(z + 1 - m_Width * 2).Red + bDATA(z - m_Width * 2).Red + bDATA(z + 2 - m_Width).Red + bDATA(z + 1 - m_Width).Red + bDATA(z - m_Width).Red + bDATA(z + 2).Red + bDATA(z + 1).Red + bDATA(z).Red
-                tmpList(3) = bDATA(z - 2 + m_Width * 2).Red + bDATA(z - 1 + m_Width * 2).Red + bDATA(z + m_Width * 2).Red + bDATA(z - 2 + m_Width).Red + bDATA(z - 1 + m_Width).Red + bDATA(z + m_Width).Red + bDATA(z - 2).Red + bDATA(z - 1).Red + bDATA(z).Red
-                tmpList(4) = bDATA(z + 2 + m_Width * 2).Red + bDATA(z + 1 + m_Width * 2).Red + bDATA(z + m_Width * 2).Red + bDATA(z + 2 + m_Width).Red + bDATA(z + 1 + m_Width).Red + bDATA(z + m_Width).Red + bDATA(z + 2).Red + bDATA(z + 1).Red + bDATA(z).Red
+                tmpList(1) = CInt(bDATA(z - 2 - (2 * m_Width)).Red) + bDATA(z - 1 - (2 * m_Width)).Red + bDATA(z - (2 * m_Width)).Red + bDATA(z - 2 - m_Width).Red + bDATA(z - 1 - m_Width).Red + bDATA(z - m_Width).Red + bDATA(z - 2).Red + bDATA(z - 1).Red + bDATA(z).Red
+                tmpList(2) = CInt(bDATA(z + 2 - m_Width * 2).Red) + bDATA(z + 1 - m_Width * 2).Red + bDATA(z - m_Width * 2).Red + bDATA(z + 2 - m_Width).Red + bDATA(z + 1 - m_Width).Red + bDATA(z - m_Width).Red + bDATA(z + 2).Red + bDATA(z + 1).Red + bDATA(z).Red
+                tmpList(3) = CInt(bDATA(z - 2 + m_Width * 2).Red) + bDATA(z - 1 + m_Width * 2).Red + bDATA(z + m_Width * 2).Red + bDATA(z - 2 + m_Width).Red + bDATA(z - 1 + m_Width).Red + bDATA(z + m_Width).Red + bDATA(z - 2).Red + bDATA(z - 1).Red + bDATA(z).Red
+                tmpList(4) = CInt(bDATA(z + 2 + m_Width * 2).Red) + bDATA(z + 1 + m_Width * 2).Red + bDATA(z + m_Width * 2).Red + bDATA(z + 2 + m_Width).Red + bDATA(z + 1 + m_Width).Red + bDATA(z + m_Width).Red + bDATA(z + 2).Red + bDATA(z + 1).Red + bDATA(z).Red
                 tmpList(1) = tmpList(1) \ 9
                 tmpList(2) = tmpList(2) \ 9
                 tmpList(3) = tmpList(3) \ 9
@@ -3829,10 +3829,10 @@ Friend Class cFilters
                 Next K
                 iDATA(z).Red = CByte(tmpList(Col_B))
 
-                tmpList(1) = bDATA(z - 2 - (2 * m_Width)).Blue + bDATA(z - 1 - (2 * m_Width)).Blue + bDATA(z - (2 * m_Width)).Blue + bDATA(z - 2 - m_Width).Blue + bDATA(z - 1 - m_Width).Blue + bDATA(z - m_Width).Blue + bDATA(z - 2).Blue + bDATA(z - 1).Blue + bDATA(z).Blue
-                tmpList(2) = bDATA(z + 2 - m_Width * 2).Blue + bDATA(z + 1 - m_Width * 2).Blue + bDATA(z - m_Width * 2).Blue + bDATA(z + 2 - m_Width).Blue + bDATA(z + 1 - m_Width).Blue + bDATA(z - m_Width).Blue + bDATA(z + 2).Blue + bDATA(z + 1).Blue + bDATA(z).Blue
-                tmpList(3) = bDATA(z - 2 + m_Width * 2).Blue + bDATA(z - 1 + m_Width * 2).Blue + bDATA(z + m_Width * 2).Blue + bDATA(z - 2 + m_Width).Blue + bDATA(z - 1 + m_Width).Blue + bDATA(z + m_Width).Blue + bDATA(z - 2).Blue + bDATA(z - 1).Blue + bDATA(z).Blue
-                tmpList(4) = bDATA(z + 2 + m_Width * 2).Blue + bDATA(z + 1 + m_Width * 2).Blue + bDATA(z + m_Width * 2).Blue + bDATA(z + 2 + m_Width).Blue + bDATA(z + 1 + m_Width).Blue + bDATA(z + m_Width).Blue + bDATA(z + 2).Blue + bDATA(z + 1).Blue + bDATA(z).Blue
+                tmpList(1) = CInt(bDATA(z - 2 - (2 * m_Width)).Blue) + bDATA(z - 1 - (2 * m_Width)).Blue + bDATA(z - (2 * m_Width)).Blue + bDATA(z - 2 - m_Width).Blue + bDATA(z - 1 - m_Width).Blue + bDATA(z - m_Width).Blue + bDATA(z - 2).Blue + bDATA(z - 1).Blue + bDATA(z).Blue
+                tmpList(2) = CInt(bDATA(z + 2 - m_Width * 2).Blue) + bDATA(z + 1 - m_Width * 2).Blue + bDATA(z - m_Width * 2).Blue + bDATA(z + 2 - m_Width).Blue + bDATA(z + 1 - m_Width).Blue + bDATA(z - m_Width).Blue + bDATA(z + 2).Blue + bDATA(z + 1).Blue + bDATA(z).Blue
+                tmpList(3) = CInt(bDATA(z - 2 + m_Width * 2).Blue) + bDATA(z - 1 + m_Width * 2).Blue + bDATA(z + m_Width * 2).Blue + bDATA(z - 2 + m_Width).Blue + bDATA(z - 1 + m_Width).Blue + bDATA(z + m_Width).Blue + bDATA(z - 2).Blue + bDATA(z - 1).Blue + bDATA(z).Blue
+                tmpList(4) = CInt(bDATA(z + 2 + m_Width * 2).Blue) + bDATA(z + 1 + m_Width * 2).Blue + bDATA(z + m_Width * 2).Blue + bDATA(z + 2 + m_Width).Blue + bDATA(z + 1 + m_Width).Blue + bDATA(z + m_Width).Blue + bDATA(z + 2).Blue + bDATA(z + 1).Blue + bDATA(z).Blue
                 tmpList(1) = tmpList(1) \ 9
                 tmpList(2) = tmpList(2) \ 9
                 tmpList(3) = tmpList(3) \ 9
@@ -3851,10 +3851,10 @@ Friend Class cFilters
                 Next K
                 iDATA(z).Blue = CByte(tmpList(Col_B))
 
-                tmpList(1) = bDATA(z - 2 - (2 * m_Width)).Green + bDATA(z - 1 - (2 * m_Width)).Green + bDATA(z - (2 * m_Width)).Green + bDATA(z - 2 - m_Width).Green + bDATA(z - 1 - m_Width).Green + bDATA(z - m_Width).Green + bDATA(z - 2).Green + bDATA(z - 1).Green + bDATA(z).Green
-                tmpList(2) = bDATA(z + 2 - m_Width * 2).Green + bDATA(z + 1 - m_Width * 2).Green + bDATA(z - m_Width * 2).Green + bDATA(z + 2 - m_Width).Green + bDATA(z + 1 - m_Width).Green + bDATA(z - m_Width).Green + bDATA(z + 2).Green + bDATA(z + 1).Green + bDATA(z).Green
-                tmpList(3) = bDATA(z - 2 + m_Width * 2).Green + bDATA(z - 1 + m_Width * 2).Green + bDATA(z + m_Width * 2).Green + bDATA(z - 2 + m_Width).Green + bDATA(z - 1 + m_Width).Green + bDATA(z + m_Width).Green + bDATA(z - 2).Green + bDATA(z - 1).Green + bDATA(z).Green
-                tmpList(4) = bDATA(z + 2 + m_Width * 2).Green + bDATA(z + 1 + m_Width * 2).Green + bDATA(z + m_Width * 2).Green + bDATA(z + 2 + m_Width).Green + bDATA(z + 1 + m_Width).Green + bDATA(z + m_Width).Green + bDATA(z + 2).Green + bDATA(z + 1).Green + bDATA(z).Green
+                tmpList(1) = CInt(bDATA(z - 2 - (2 * m_Width)).Green) + bDATA(z - 1 - (2 * m_Width)).Green + bDATA(z - (2 * m_Width)).Green + bDATA(z - 2 - m_Width).Green + bDATA(z - 1 - m_Width).Green + bDATA(z - m_Width).Green + bDATA(z - 2).Green + bDATA(z - 1).Green + bDATA(z).Green
+                tmpList(2) = CInt(bDATA(z + 2 - m_Width * 2).Green) + bDATA(z + 1 - m_Width * 2).Green + bDATA(z - m_Width * 2).Green + bDATA(z + 2 - m_Width).Green + bDATA(z + 1 - m_Width).Green + bDATA(z - m_Width).Green + bDATA(z + 2).Green + bDATA(z + 1).Green + bDATA(z).Green
+                tmpList(3) = CInt(bDATA(z - 2 + m_Width * 2).Green) + bDATA(z - 1 + m_Width * 2).Green + bDATA(z + m_Width * 2).Green + bDATA(z - 2 + m_Width).Green + bDATA(z - 1 + m_Width).Green + bDATA(z + m_Width).Green + bDATA(z - 2).Green + bDATA(z - 1).Green + bDATA(z).Green
+                tmpList(4) = CInt(bDATA(z + 2 + m_Width * 2).Green) + bDATA(z + 1 + m_Width * 2).Green + bDATA(z + m_Width * 2).Green + bDATA(z + 2 + m_Width).Green + bDATA(z + 1 + m_Width).Green + bDATA(z + m_Width).Green + bDATA(z + 2).Green + bDATA(z + 1).Green + bDATA(z).Green
                 tmpList(1) = tmpList(1) \ 9
                 tmpList(2) = tmpList(2) \ 9
                 tmpList(3) = tmpList(3) \ 9
@@ -4215,7 +4215,7 @@ Friend Class cFilters
         Dim z, p As Integer
         z = 0
         For z = 0 To (m_Width * m_Height) - 1
-            p = CInt((iDATA(z).Red + iDATA(z).Green + iDATA(z).Blue) / 3)
+            p = CInt((CInt(iDATA(z).Red) + iDATA(z).Green + iDATA(z).Blue) / 3)
             abHisto(p) = abHisto(p) + 1
         Next
         Return z

@@ -1,0 +1,150 @@
+Option Strict Off
+Option Explicit On
+
+Imports System.Drawing.Imaging
+Imports TorreZo
+
+''' <summary>
+''' The filters add and subtract channel values as whole numbers (sums of three channels against
+''' 380 or 765, sums of neighbours divided by their count), and a new indexed image keeps the depth
+''' it was asked for. Pages are 641 x 480, an odd row width.
+''' </summary>
+Public Class FilterArithmeticTests
+    Implements IDisposable
+
+    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "torrezo_filters_" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(m_Dir)
+        LicenceMessage.AnswerWhenShown()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(m_Dir, True)
+        Catch
+        End Try
+    End Sub
+
+    Private Shared Function PixelOf(ByVal nImage As Integer, ByVal x As Integer, ByVal y As Integer) As Color
+        Dim c As Color
+        Assert.Equal(GdPictureStatus.OK, modMain.GetPixelColor(nImage, x, y, c))
+        Return c
+    End Function
+
+    Private Shared Function PixelFormatOf(ByVal nImage As Integer) As PixelFormat
+        Dim nFormat As PixelFormat
+        Assert.Equal(GdPictureStatus.OK, modMain.GetImagePixelFormat(nImage, nFormat))
+        Return nFormat
+    End Function
+
+    ''' <summary>The dark pixels (red below 128) of the image, read back from its PNG file.</summary>
+    Private Function DarkPixels(ByVal nImage As Integer) As List(Of Point)
+        Dim sFile As String = Path.Combine(m_Dir, Guid.NewGuid().ToString("N") & ".png")
+        Assert.Equal(GdPictureStatus.OK, modMain.SaveAsPNG(nImage, sFile))
+        Dim arDark As New List(Of Point)
+        Using bmp As New Bitmap(sFile), argb As New Bitmap(bmp.Width, bmp.Height, PixelFormat.Format32bppArgb)
+            Using g = Graphics.FromImage(argb)
+                g.DrawImage(bmp, 0, 0, bmp.Width, bmp.Height)
+            End Using
+            Dim bd As System.Drawing.Imaging.BitmapData = argb.LockBits(New Rectangle(0, 0, argb.Width, argb.Height), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
+            Dim arPixels(bd.Stride * bd.Height - 1) As Byte
+            Runtime.InteropServices.Marshal.Copy(bd.Scan0, arPixels, 0, arPixels.Length)
+            argb.UnlockBits(bd)
+            For y As Integer = 0 To argb.Height - 1
+                For x As Integer = 0 To argb.Width - 1
+                    If arPixels(y * bd.Stride + x * 4 + 2) < 128 Then arDark.Add(New Point(x, y))
+                Next
+            Next
+        End Using
+        Return arDark
+    End Function
+
+    ''' <summary>
+    ''' A white 641 x 480 bitonal page with a 20 x 20 black square at (300, 200) and, if asked, one
+    ''' isolated black dot at (100, 100) and a one-pixel horizontal line from (50, 400) to (589, 400).
+    ''' </summary>
+    Private Function BitonalPage(ByVal oImaging As TorreZoImaging, ByVal bMarks As Boolean) As Integer
+        Dim nImage As Integer = oImaging.CreateNewGdPictureImage(641, 480, CShort(24), Color.White)
+        If bMarks Then
+            Dim oFill As Action(Of Integer, Integer, Integer, Integer) =
+                Sub(x0, y0, w, h)
+                    For y As Integer = y0 To y0 + h - 1
+                        For x As Integer = x0 To x0 + w - 1
+                            Assert.Equal(GdPictureStatus.OK, modMain.SetPixelColor(nImage, x, y, Color.Black))
+                        Next
+                    Next
+                End Sub
+            oFill(300, 200, 20, 20)
+            oFill(100, 100, 1, 1)
+            oFill(50, 400, 540, 1)
+        End If
+        Assert.Equal(GdPictureStatus.OK, oImaging.ConvertTo1Bpp(nImage))
+        Assert.Equal(PixelFormat.Format1bppIndexed, PixelFormatOf(nImage))
+        Return nImage
+    End Function
+
+    <Fact>
+    Public Sub FlatGreyKeepsItsValueThroughGrayscaleAndBlur()
+        Dim oImaging As New TorreZoImaging
+        Dim cGrey As Color = Color.FromArgb(128, 128, 128)
+        Dim nGrey As Integer = oImaging.CreateNewGdPictureImage(641, 480, CShort(24), cGrey)
+        Assert.Equal(GdPictureStatus.OK, oImaging.FxGrayscale(nGrey))
+        Assert.Equal(cGrey.ToArgb, PixelOf(nGrey, 320, 240).ToArgb)
+        Assert.Equal(cGrey.ToArgb, PixelOf(nGrey, 640, 479).ToArgb)
+        ' Each channel of a bluish grey becomes the mean of the three: (90 + 120 + 210) / 3 = 140.
+        Dim nBluish As Integer = oImaging.CreateNewGdPictureImage(641, 480, CShort(24), Color.FromArgb(90, 120, 210))
+        Assert.Equal(GdPictureStatus.OK, oImaging.FxGrayscale(nBluish))
+        Assert.Equal(Color.FromArgb(140, 140, 140).ToArgb, PixelOf(nBluish, 320, 240).ToArgb)
+
+        Dim nBlurred As Integer = oImaging.CreateNewGdPictureImage(641, 480, CShort(24), Color.FromArgb(200, 160, 100))
+        Assert.Equal(GdPictureStatus.OK, oImaging.FxBlur(nBlurred))
+        Assert.Equal(Color.FromArgb(200, 160, 100).ToArgb, PixelOf(nBlurred, 320, 240).ToArgb)
+        Assert.Equal(Color.FromArgb(200, 160, 100).ToArgb, PixelOf(nBlurred, 639, 478).ToArgb)
+        modMain.DisposeImage(nGrey)
+        modMain.DisposeImage(nBluish)
+        modMain.DisposeImage(nBlurred)
+    End Sub
+
+    <Fact>
+    Public Sub BitonalPageIsBitonalAndItsFiltersKeepTheWhite()
+        Dim oImaging As New TorreZoImaging
+        Dim nBlank As Integer = BitonalPage(oImaging, False)
+        Assert.True(oImaging.IsBitonal(nBlank))
+        Assert.Equal(GdPictureStatus.OK, oImaging.FxBitonaRemoveLinesH(nBlank))
+        Assert.Equal(GdPictureStatus.OK, oImaging.FxBitonalRemoveIsolatedDots8(nBlank))
+        Assert.Equal(PixelFormat.Format1bppIndexed, PixelFormatOf(nBlank))
+        Assert.Empty(DarkPixels(nBlank))
+        modMain.DisposeImage(nBlank)
+    End Sub
+
+    <Fact>
+    Public Sub BitonalFiltersRemoveTheDotAndTheLineOnly()
+        Dim oImaging As New TorreZoImaging
+        Dim nPage As Integer = BitonalPage(oImaging, True)
+        Assert.True(oImaging.IsBitonal(nPage))
+        Assert.Equal(400 + 1 + 540, DarkPixels(nPage).Count)
+        Assert.Equal(GdPictureStatus.OK, oImaging.FxBitonalRemoveIsolatedDots8(nPage))
+        Assert.Equal(GdPictureStatus.OK, oImaging.FxBitonaRemoveLinesH(nPage))
+        Assert.Equal(PixelFormat.Format1bppIndexed, PixelFormatOf(nPage))
+        Dim arDark As List(Of Point) = DarkPixels(nPage)
+        Assert.Equal(400, arDark.Count)
+        Assert.All(arDark, Sub(p) Assert.True(p.X >= 300 AndAlso p.X < 320 AndAlso p.Y >= 200 AndAlso p.Y < 220, p.ToString()))
+        modMain.DisposeImage(nPage)
+    End Sub
+
+    <Fact>
+    Public Sub NewIndexedImageHasTheAskedDepth()
+        Dim oImaging As New TorreZoImaging
+        For Each nFormat As PixelFormat In {PixelFormat.Format1bppIndexed, PixelFormat.Format4bppIndexed, PixelFormat.Format8bppIndexed}
+            Dim nImage As Integer = oImaging.CreateNewGdPictureImage(641, 480, CShort(Image.GetPixelFormatSize(nFormat)), Color.White)
+            Assert.Equal(GdPictureStatus.OK, oImaging.GetStat())
+            Assert.Equal(nFormat, PixelFormatOf(nImage))
+            Dim nWidth As Integer
+            modMain.GetWidth(nImage, nWidth)
+            Assert.Equal(641, nWidth)
+            modMain.DisposeImage(nImage)
+        Next
+    End Sub
+
+End Class
