@@ -512,7 +512,7 @@ Partial Public Class GdPictureImaging
             If TopixelFormat = dr.Imaging.PixelFormat.Undefined Then
 
                 nPixelFormat = GetIntPixelFormat2(PixelFormat)
-                bIsIndexed = IsPixelFormatIndexed(PixelFormat)
+                bIsIndexed = modMain.IsPixelFormatIndexed(PixelFormat)
 
                 ' GDI+ cannot give a Graphics object for indexed formats, so indexed sources are
                 ' drawn into 24bpp. After the resize they are reduced back to their original

@@ -147,4 +147,16 @@ Public Class FilterArithmeticTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub ResizedIndexedImageKeepsItsDepth()
+        Dim oImaging As New TorreZoImaging
+        Dim nImage As Integer = oImaging.CreateNewGdPictureImage(641, 480, CShort(8), Color.White)
+        Assert.Equal(GdPictureStatus.OK, oImaging.Resize(nImage, 321, 240, Drawing2D.InterpolationMode.Bilinear))
+        Assert.Equal(PixelFormat.Format8bppIndexed, PixelFormatOf(nImage))
+        Dim nWidth As Integer
+        modMain.GetWidth(nImage, nWidth)
+        Assert.Equal(321, nWidth)
+        modMain.DisposeImage(nImage)
+    End Sub
+
 End Class
