@@ -809,6 +809,7 @@ Public Class PdfTests
             Assert.Equal(2, page)
             Assert.Equal(0.0F, w)
             Assert.Equal(0.0F, h)
+            Assert.Equal("PdfTestSigner", name)
         End Using
     End Sub
 

@@ -637,8 +637,8 @@ Namespace Internal.PDF
                 Dim opts As New PdfSharp.Pdf.Signatures.DigitalSignatureOptions() With {
                     .ContactInfo = If(ContactInfo, ""), .Location = If(Location, ""), .Reason = If(Reason, ""),
                     .AppName = "TorsaLio", .PageIndex = pageIndex,
-                    .Rectangle = rect, .AppearanceHandler = New StampAppearance(stampImage, text, ShowStamp AndAlso ValidationMark, doc, who)}
-                Dim signer As New PdfSharp.Pdf.Signatures.PdfSharpDefaultSigner(cert, PdfSharp.Pdf.Signatures.PdfMessageDigestType.SHA256, Nothing)
+                    .Rectangle = rect, .AppearanceHandler = If(ShowStamp, New StampAppearance(stampImage, text, ValidationMark, doc, who), Nothing)}
+                Dim signer As New NamedSigner(New PdfSharp.Pdf.Signatures.PdfSharpDefaultSigner(cert, PdfSharp.Pdf.Signatures.PdfMessageDigestType.SHA256, Nothing), doc, who)
                 PdfSharp.Pdf.Signatures.DigitalSignatureHandler.ForDocument(doc, signer, opts)
                 Using ms As New MemoryStream()
                     doc.Save(ms, False)
@@ -664,7 +664,8 @@ Namespace Internal.PDF
 
         ''' <summary>Draws the visible signature: the stamp image, the text, and a check mark. Called
         ''' once the signature dictionary exists, it also gives that the signer's name (/Name), for
-        ''' which PDFsharp has no option; PDFsharp calls it for a visible signature only.</summary>
+        ''' which PDFsharp has no option; PDFsharp calls it for a visible signature only (an
+        ''' invisible one gets its /Name from NamedSigner).</summary>
         Private NotInheritable Class StampAppearance
             Implements PdfSharp.Pdf.Annotations.IAnnotationAppearanceHandler
 
@@ -699,6 +700,39 @@ Namespace Internal.PDF
                         New XPoint(rect.Right - rect.Height * 0.35, rect.Y + rect.Height * 0.7), New XPoint(rect.Right - rect.Height * 0.1, rect.Y + rect.Height * 0.2)})
                 End If
             End Sub
+        End Class
+
+        ''' <summary>The signer PDFsharp is given. With no appearance handler PDFsharp asks it for the
+        ''' certificate name once the signature dictionary exists: it then gives that the signer's name (/Name).</summary>
+        Private NotInheritable Class NamedSigner
+            Implements PdfSharp.Pdf.Signatures.IDigitalSigner
+
+            Private ReadOnly m_Signer As PdfSharp.Pdf.Signatures.IDigitalSigner
+            Private ReadOnly m_Doc As PdfDocument
+            Private ReadOnly m_Name As String
+
+            Friend Sub New(ByVal signer As PdfSharp.Pdf.Signatures.IDigitalSigner, ByVal doc As PdfDocument, ByVal name As String)
+                m_Signer = signer
+                m_Doc = doc
+                m_Name = name
+            End Sub
+
+            Public ReadOnly Property CertificateName As String Implements PdfSharp.Pdf.Signatures.IDigitalSigner.CertificateName
+                Get
+                    For Each o In m_Doc.Internals.GetAllObjects()
+                        If TypeOf o Is PdfSharp.Pdf.Signatures.PdfSignature2 Then CType(o, PdfDictionary).Elements.SetString("/Name", m_Name)
+                    Next
+                    Return m_Signer.CertificateName
+                End Get
+            End Property
+
+            Public Function GetSignatureSizeAsync() As Threading.Tasks.Task(Of Integer) Implements PdfSharp.Pdf.Signatures.IDigitalSigner.GetSignatureSizeAsync
+                Return m_Signer.GetSignatureSizeAsync()
+            End Function
+
+            Public Function GetSignatureAsync(ByVal stream As Stream) As Threading.Tasks.Task(Of Byte()) Implements PdfSharp.Pdf.Signatures.IDigitalSigner.GetSignatureAsync
+                Return m_Signer.GetSignatureAsync(stream)
+            End Function
         End Class
 
         ''' <summary>The signature fields that hold a signature value.</summary>
