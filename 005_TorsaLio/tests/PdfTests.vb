@@ -253,14 +253,51 @@ Public Class PdfTests
                 Assert.Equal(GdPictureStatus.OK, pdf.DrawImage(pdf.AddImageFromBitmap(bmp, False, False), 100, 100, 80, 40))
             End Using
             Assert.Contains("Archived", pdf.GetPageText())
+            ' Drawn after the read: the document is written a second time.
+            Assert.Equal(GdPictureStatus.OK, pdf.DrawText(font, 30, 200, "Second write"))
             Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(file, False, False))
         End Using
+        Dim xmp As String = LastXmp(file)
+        Assert.Contains("<pdfaid:part>1</pdfaid:part>", xmp)
+        Assert.Contains("<pdfaid:conformance>A</pdfaid:conformance>", xmp)
         Using pdf = Load(file)
             Assert.Equal(1, pdf.GetPDFAConformance())
             Assert.Contains("Archived text", pdf.GetPageText())
+            Assert.Contains("Second write", pdf.GetPageText())
             Assert.Equal(1, pdf.GetPageImageCount())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub LoadedPdfAEditedAndSavedKeepsItsPdfAId()
+        Dim source As String = TempFile("pdfa2b.pdf"), file As String = TempFile("pdfa2b_edited.pdf")
+        Using pdf As New GdPicturePDF()
+            Assert.Equal(GdPictureStatus.OK, pdf.NewPDF_Internal(True, False))
+            pdf.NewPage(612, 792)
+            Assert.Equal(GdPictureStatus.OK, pdf.SetMetadata("<x:xmpmeta xmlns:x=""adobe:ns:meta/""><rdf:RDF xmlns:rdf=""http://www.w3.org/1999/02/22-rdf-syntax-ns#""><rdf:Description rdf:about="""" xmlns:pdfaid=""http://www.aiim.org/pdfa/ns/id/"" pdfaid:part=""2"" pdfaid:conformance=""B""/></rdf:RDF></x:xmpmeta>"))
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(source, False, False))
+        End Using
+        Using pdf = Load(source)
+            Assert.Equal(2, pdf.GetPDFAConformance())
+            pdf.SetTitle("Edited archive")
+            Assert.Equal(GdPictureStatus.OK, pdf.SaveToFile_Internal(file, False, False))
+        End Using
+        Dim xmp As String = LastXmp(file)
+        Assert.Contains("<pdfaid:part>2</pdfaid:part>", xmp)
+        Assert.Contains("<pdfaid:conformance>B</pdfaid:conformance>", xmp)
+        Assert.Contains("Edited archive", xmp)
+        Using pdf = Load(file)
+            Assert.Equal(2, pdf.GetPDFAConformance())
+        End Using
+    End Sub
+
+    ''' <summary>The XMP packet written last in a file: the one its catalog names after an update.</summary>
+    Private Shared Function LastXmp(ByVal file As String) As String
+        Dim text As String = System.Text.Encoding.UTF8.GetString(IO.File.ReadAllBytes(file))
+        Dim at As Integer = text.LastIndexOf("<x:xmpmeta")
+        Assert.True(at >= 0)
+        Return text.Substring(at, text.IndexOf("</x:xmpmeta>", at) - at)
+    End Function
 
     <Fact>
     Public Sub PageIsRenderedAtTheAskedResolution()

@@ -250,10 +250,11 @@ Namespace Internal.PDF
             ' PDFsharp writes the PDF/A marks (output intent, pdfaid) of a document it is told is PDF/A,
             ' but refuses drawing on one; so a document made here is told so when first written.
             If m_PdfA > 0 AndAlso m_Bytes Is Nothing Then m_Doc.SetPdfA()
+            Dim pdfaId As String = PdfAIdDescription()
             Dim outlines As PdfOutlineCollection = If(m_Marks.Count > 0, m_Doc.Outlines, Nothing)
             Using ms As New MemoryStream()
                 m_Doc.Save(ms, False)
-                m_Bytes = WithOwnXmp(ms.ToArray())
+                m_Bytes = WithOwnXmp(ms.ToArray(), pdfaId)
             End Using
             m_Doc = PdfReader.Open(New MemoryStream(m_Bytes), PdfDocumentOpenMode.Modify)
             If outlines IsNot Nothing Then RebindBookmarks(outlines, m_Doc.Outlines)
@@ -262,9 +263,12 @@ Namespace Internal.PDF
         End Sub
 
         ''' <summary>Puts the XMP of SetMetadata back over the one PDFsharp wrote, by an incremental
-        ''' update that gives the catalog's metadata stream object new contents.</summary>
-        Private Function WithOwnXmp(ByVal data As Byte()) As Byte()
-            If m_Xmp Is Nothing Then Return data
+        ''' update that gives the catalog's metadata stream object new contents. Without one, a PDF/A
+        ''' document's pdfaid description (pdfaId), which PDFsharp writes only when it makes the
+        ''' document PDF/A, goes into the XMP PDFsharp wrote.</summary>
+        Private Function WithOwnXmp(ByVal data As Byte(), ByVal pdfaId As String) As Byte()
+            Dim own As String = If(m_Xmp Is Nothing AndAlso pdfaId <> "", GetMetadata().Replace("</rdf:RDF>", pdfaId & "</rdf:RDF>"), m_Xmp)
+            If own Is Nothing Then Return data
             Dim latin As System.Text.Encoding = System.Text.Encoding.GetEncoding(28591)
             Dim pdf As String = latin.GetString(data)
             Dim tr = System.Text.RegularExpressions.Regex.Match(pdf.Substring(Math.Max(0, pdf.LastIndexOf("trailer"))), "^trailer\s*<<(.*)>>[^\n]*\s*startxref\s*(\d+)", System.Text.RegularExpressions.RegexOptions.Singleline)
@@ -273,7 +277,7 @@ Namespace Internal.PDF
             Dim cat = System.Text.RegularExpressions.Regex.Match(pdf, "(?<!\d)" & root.Groups(1).Value & "\s+" & root.Groups(2).Value & "\s+obj(.*?)endobj", System.Text.RegularExpressions.RegexOptions.Singleline)
             Dim md = System.Text.RegularExpressions.Regex.Match(cat.Groups(1).Value, "/Metadata\s+(\d+)\s+(\d+)\s+R")
             If Not root.Success OrElse Not md.Success Then Return data
-            Dim xmp As Byte() = System.Text.Encoding.UTF8.GetBytes(m_Xmp)
+            Dim xmp As Byte() = System.Text.Encoding.UTF8.GetBytes(own)
             Dim head As String = vbLf & md.Groups(1).Value & " " & md.Groups(2).Value & " obj" & vbLf & "<</Type/Metadata/Subtype/XML/Length " & xmp.Length & ">>" & vbLf & "stream" & vbLf
             Dim tail As String = vbLf & "endstream" & vbLf & "endobj" & vbLf
             Dim xrefAt As Long = data.Length + head.Length + xmp.Length + tail.Length
@@ -286,6 +290,16 @@ Namespace Internal.PDF
                 Next
                 Return ms.ToArray()
             End Using
+        End Function
+
+        ''' <summary>The pdfaid properties (part, conformance, ...) of the document's XMP as one XMP
+        ''' description; "" when it has none.</summary>
+        Private Function PdfAIdDescription() As String
+            Dim props As String = ""
+            For Each p As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(GetMetadata(), "(?<![/\w])pdfaid:(\w+)\s*(?:=\s*[""']([^""']*)|>([^<]*))")
+                props &= "<pdfaid:" & p.Groups(1).Value & ">" & p.Groups(2).Value & p.Groups(3).Value & "</pdfaid:" & p.Groups(1).Value & ">"
+            Next
+            Return If(props = "", "", "<rdf:Description rdf:about="""" xmlns:pdfaid=""http://www.aiim.org/pdfa/ns/id/"">" & props & "</rdf:Description>")
         End Function
 
         Private Sub ApplyCompression(ByVal doc As PdfDocument)
