@@ -91,17 +91,19 @@ Public Class OcrTests
 
     ''' <summary>
     ''' A digits-only character list, UTF-8 encoded as the OCR class hands it on, is honoured on a
-    ''' page whose rows are not a multiple of 4 bytes (827 px at 24 bpp).
+    ''' page whose rows are not a multiple of 4 bytes (827 px at 24 bpp): the words of letters go,
+    ''' every digit stays (the first after the letters too), each in its own box.
     ''' </summary>
     <Fact>
-    Public Sub OCR_WithADigitsList_OnAnOddWidthPage_GivesNoLetters()
-        Dim id As Integer = TextPage(827, 130, {"Box 4217 6053"})
+    Public Sub OCR_WithADigitsList_OnAnOddWidthPage_GivesOnlyTheNumbers()
+        Dim id As Integer = TextPage(827, 130, {"Invoice 4217 total 6053"})
         Dim chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR = Nothing
         Dim count As Integer
         Assert.Equal(0, Recognise(id, chars, count, "0123456789"))
-        Dim text As String = m_Ocr.GetFormatedText(chars, count)
-        Assert.Contains("6053", text)
-        Assert.False(text.Any(AddressOf Char.IsLetter), "letters in: " & text)
+        Assert.Equal("4217 6053", m_Ocr.GetFormatedText(chars, count))
+        For i As Integer = 1 To count - 1
+            Assert.True(chars(i).Left >= chars(i - 1).Right, "boxes overlap at " & i)
+        Next
     End Sub
 
     <Fact>

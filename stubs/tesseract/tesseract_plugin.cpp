@@ -8,8 +8,11 @@
  *
  * Contract worked out from the callers (cTesseractOCR in 003 and 005):
  * - DoOCR gets the picture as rows (bits, stride, width, height, bpp 1/8/24/32, 1bpp: 0 = black),
- *   the language ("eng"), the traineddata folder (backslashes accepted) and a character white list;
- *   res1/res2 are the resolutions, res3 a timeout in milliseconds (0 = none). It returns 0 on
+ *   the language ("eng"), the traineddata folder (backslashes accepted) and a character white list
+ *   (UTF-8, empty = all). The picture is read without the list and only the listed characters are
+ *   handed back, each with its own box and confidence, a blank before the first of a word (given
+ *   the list, Tesseract's LSTM folds left-out letters and the next listed character into one symbol
+ *   of confidence 0). res1/res2 are the resolutions, res3 a timeout in milliseconds (0 = none). It returns 0 on
  *   success and hands back a pointer to an array of characters plus their count; the array stays
  *   owned by the engine until the next DoOCR, Clear or DeleteEngine.
  * - 005's record (32 bytes): char_code, line (1-based), spaces (blanks before the character),
@@ -24,6 +27,7 @@
 #include <tesseract/ocrclass.h>
 #include <tesseract/resultiterator.h>
 
+#include <algorithm>
 #include <cstdint>
 #include <cstdlib>
 #include <cstring>
@@ -130,7 +134,6 @@ int Recognize(Engine *e, const char *lang, const char *datapath, const char *cha
         e->datapath = dp;
     }
     tesseract::TessBaseAPI *api = e->api.get();
-    api->SetVariable("tessedit_char_whitelist", charlist ? charlist : "");
     api->SetPageSegMode(e->psm);
     std::vector<uint8_t> grey = ToGrey((const uint8_t *)bits, w, h, bpp, stride);
     api->SetImage(grey.data(), w, h, 1, w);
@@ -143,13 +146,14 @@ int Recognize(Engine *e, const char *lang, const char *datapath, const char *cha
     }
     e->meanConf = api->MeanTextConf();
     std::unique_ptr<tesseract::ResultIterator> it(api->GetIterator());
+    std::vector<int> listed = CodePoints(charlist);
     int line = 0;
+    bool lineStart = true, wordStart = false;  // until the next listed character
     if (it) {
         do {
+            lineStart |= it->IsAtBeginningOf(tesseract::RIL_TEXTLINE);
+            wordStart |= it->IsAtBeginningOf(tesseract::RIL_WORD);
             if (it->Empty(tesseract::RIL_SYMBOL)) continue;
-            bool lineStart = it->IsAtBeginningOf(tesseract::RIL_TEXTLINE);
-            bool wordStart = it->IsAtBeginningOf(tesseract::RIL_WORD);
-            if (lineStart || line == 0) line++;
             std::unique_ptr<char[]> text(it->GetUTF8Text(tesseract::RIL_SYMBOL));
             int x0, y0, x1, y1;
             it->BoundingBox(tesseract::RIL_SYMBOL, &x0, &y0, &x1, &y1);
@@ -158,10 +162,11 @@ int Recognize(Engine *e, const char *lang, const char *datapath, const char *cha
             int pointSize = 0, fontId = 0;
             it->WordFontAttributes(&bold, &italic, &underlined, &mono, &serif, &smallcaps, &pointSize, &fontId);
             if (pointSize <= 0 && resX > 0) pointSize = (y1 - y0) * 72 / resX;
-            bool first = true;
             for (int cp : CodePoints(text.get())) {
-                glyphs.push_back({cp, line, first && wordStart && !lineStart ? 1 : 0, conf, x0, y0, x1, y1, pointSize});
-                first = false;
+                if (!listed.empty() && std::find(listed.begin(), listed.end(), cp) == listed.end()) continue;
+                if (lineStart) line++;
+                glyphs.push_back({cp, line, wordStart && !lineStart ? 1 : 0, conf, x0, y0, x1, y1, pointSize});
+                lineStart = wordStart = false;
             }
         } while (it->Next(tesseract::RIL_SYMBOL));
     }
