@@ -139,7 +139,7 @@ Partial Module GdPictureBitmapManager
                                 status = GetBitmapInMultiBitmapDA(ImageID, nBmpCount, nImage, bMustBeDisposed)
                                 If status = GdPictureStatus.OK Then
                                     WriteImagePropertiesTags(nImage)
-                                    status = GdPictureImageToGdImgPlugDib(iDib, nImage, True)
+                                    status = GdPictureImageToGdImgPlugDib(iDib, nImage, False)
                                     If status = GdPictureStatus.OK Then
                                         modgdimgplug.GDIMGPLUG_AppendPage(dib, iDib)
                                         modgdimgplug.GDIMGPLUG_Unload(iDib)
@@ -275,7 +275,7 @@ Partial Module GdPictureBitmapManager
                 Dim dib As IntPtr = modgdimgplug.GDIMGPLUG_OpenMultiBitmapU(modgdimgplug.GDIMGPLUG_FORMAT.FIF_TIFF, filePath, 1, 1, 1, 0)
                 If dib <> IntPtr.Zero Then
                     Dim iDib As IntPtr
-                    status = GdPictureImageToGdImgPlugDib(iDib, ImageID, True)
+                    status = GdPictureImageToGdImgPlugDib(iDib, ImageID, False)
                     If status = GdPictureStatus.OK Then
                         modgdimgplug.GDIMGPLUG_AppendPage(dib, iDib)
                         modgdimgplug.GDIMGPLUG_Unload(iDib)
@@ -325,7 +325,7 @@ Partial Module GdPictureBitmapManager
         If BitmapDescriptor Is Nothing Then Return GdPictureStatus.InvalidParameter
 
         Dim iDib As IntPtr
-        status = GdPictureImageToGdImgPlugDib(iDib, nImageAdded, True)
+        status = GdPictureImageToGdImgPlugDib(iDib, nImageAdded, False)
         If status = GdPictureStatus.OK Then
             ' This appends to the dib stored by SaveAsMultiPageTiffGdimgplug. Only the converted
             ' copy is unloaded, and the added image is left to the caller.

@@ -442,7 +442,7 @@ Partial Module GdPictureBitmapManager
         Dim i As Integer, sTEmp(1) As Integer, nTagID As Integer, bCanSetValue As Boolean
         For i = 0 To UBound(Tag)
             bCanSetValue = True
-            nTagID = Tag(i).ID
+            nTagID = modHelper.ShortToUshort(Tag(i).ID)
             ' Strip offsets and byte counts are copied only when stored as TIFF_LONG.
             If nTagID = Tags.TagStripOffsets Or nTagID = Tags.TagStripBytesCount Then
                 If Tag(i).type <> TagType.TagTypeLong Then bCanSetValue = False
