@@ -85,10 +85,9 @@ Partial Public MustInherit Class Annotation
       minY = Math.Min(minY, pts(i).Y) : maxY = Math.Max(maxY, pts(i).Y)
     Next
     m_BBox = New RectangleF(minX, minY, maxX - minX, maxY - minY)
-    ' The area the annotation may cover with its handles shown: the box and the rotation handle.
-    Dim avail As RectangleF = m_BBox
-    If m_CanRotate Then avail = RectangleF.Union(avail, New RectangleF(pts(8).X, pts(8).Y, 0, 0))
-    m_BBoxAvailable = avail
+    ' The annotation's own box before rotation, which the kinds drawing text or a picture fill
+    ' (their transform turns it about the centre).
+    m_BBoxAvailable = New RectangleF(m_Left - hw, m_Top - hh, m_Width, m_Height)
   End Sub
 
   ''' <summary>

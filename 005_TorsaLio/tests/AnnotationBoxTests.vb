@@ -1,0 +1,199 @@
+Option Strict Off
+Option Explicit On
+
+Imports System.Runtime.InteropServices
+Imports System.Windows.Forms
+Imports GdPictureStatus = TorreZo.GdPictureStatus
+
+''' <summary>
+''' The kinds that draw text or a picture (text, sticky note, rubber stamp, link, embedded image)
+''' draw it inside their own box, not into the box joined with the rotation handle above it:
+''' burnt into a letter page (850 x 1100 px at 96 dpi: one inch is 96 px) and saved as PNG, and
+''' shown in the viewer. The public init and burn calls begin with the annotation licence check,
+''' whose message (no key) is answered like a user.
+''' </summary>
+<Collection("Viewer")>
+Public Class AnnotationBoxTests
+    Implements IDisposable
+
+    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "annotbox_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly m_Img As New GdPictureImaging()
+
+    Public Sub New()
+        Directory.CreateDirectory(m_Dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(m_Dir, True)
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>The pixels of a picture, row after row, as ARGB values.</summary>
+    Private Shared Function PixelsOf(ByVal bmp As Bitmap) As Integer()
+        Dim data As Drawing.Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), Drawing.Imaging.ImageLockMode.ReadOnly, Drawing.Imaging.PixelFormat.Format32bppArgb)
+        Try
+            Dim px(bmp.Width * bmp.Height - 1) As Integer
+            For y As Integer = 0 To bmp.Height - 1
+                Marshal.Copy(data.Scan0 + y * data.Stride, px, y * bmp.Width, bmp.Width)
+            Next
+            Return px
+        Finally
+            bmp.UnlockBits(data)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' How many pixels of the area differ from white (inside: within r; outside: not within r).
+    ''' </summary>
+    Private Shared Function Ink(ByVal px As Integer(), ByVal width As Integer, ByVal r As Rectangle, ByVal inside As Boolean) As Integer
+        Dim n As Integer
+        For i As Integer = 0 To px.Length - 1
+            If r.Contains(i Mod width, i \ width) = inside AndAlso (px(i) And &HFFFFFF) <> &HFFFFFF Then n += 1
+        Next
+        Return n
+    End Function
+
+    ''' <summary>
+    ''' Burns one annotation into a white 850 x 1100 page, saves the page as PNG and gives back the
+    ''' file's pixels.
+    ''' </summary>
+    Private Function Burnt(ByVal add As Func(Of AnnotationManager, Annotation)) As Integer()
+        LicenceMessage.AnswerWhenShown()
+        Dim id As Integer = m_Img.CreateNewGdPictureImage(850, 1100, Drawing.Imaging.PixelFormat.Format24bppRgb, Color.White)
+        Assert.NotEqual(0, id)
+        Try
+            Dim m As New AnnotationManager()
+            Assert.Equal(GdPictureStatus.OK, m.InitFromGdPictureImage(id))
+            Assert.NotNull(add(m))
+            Assert.Equal(GdPictureStatus.OK, m.BurnAnnotationsToPage(True))
+            Dim p As String = Path.Combine(m_Dir, "burnt.png")
+            Assert.Equal(GdPictureStatus.OK, m_Img.SaveAsPNG(id, p))
+            Using bmp As New Bitmap(p)
+                Assert.Equal(New Drawing.Size(850, 1100), bmp.Size)
+                Return PixelsOf(bmp)
+            End Using
+        Finally
+            GdPictureBitmapManager.DisposeImage(id)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Each kind put mid-page in a 3 x 1.5 inch box from (3 in, 5 in), pixels 288..576 x 480..624,
+    ''' inks no row above or below that box beyond its edge strokes (the sticky note's 6 px
+    ''' shadow below, the stamp's 10 pt border on its edge), and its text is there: dark pixels
+    ''' inside the box (the stamp's text blue within its red border).
+    ''' </summary>
+    <Theory>
+    <InlineData("text")>
+    <InlineData("sticky note")>
+    <InlineData("rubber stamp")>
+    <InlineData("link")>
+    Public Sub BurntTextLandsInsideItsBox(ByVal kind As String)
+        Dim px As Integer() = Burnt(Function(m)
+                                        Select Case kind
+                                            Case "text" : Return m.AddTextAnnot(3, 5, 3, 1.5, "Burnt text")
+                                            Case "sticky note" : Return m.AddStickyNoteAnnot(3, 5, 3, 1.5, "Burnt note")
+                                            Case "rubber stamp"
+                                                Dim a = m.AddRubberStampAnnot(Color.Red, 3, 5, 3, 1.5, "PAID")
+                                                a.ForeColor = Color.Blue
+                                                Return a
+                                            Case Else : Return m.AddLinkAnnot(3, 5, 3, 1.5, "HOME", "http://127.0.0.1/")
+                                        End Select
+                                    End Function)
+        Dim box As New Rectangle(288, 480, 288, 144)
+        Assert.Equal(0, Ink(px, 850, New Rectangle(0, box.Top - 8, 850, box.Height + 16), False))
+        ' Within 3 px of the edge lie the sticky note's black outline and the stamp's border.
+        Dim dark As Integer = 0
+        For y As Integer = box.Top + 3 To box.Bottom - 4
+            For x As Integer = box.Left + 3 To box.Right - 4
+                Dim c As Color = Color.FromArgb(px(y * 850 + x))
+                If c.R < 160 AndAlso c.G < 160 Then dark += 1
+            Next
+        Next
+        Assert.True(dark > 100, kind & ": " & dark & " dark pixels in the box")
+    End Sub
+
+    ''' <summary>
+    ''' A picture red above and blue below, embedded in the 3 x 1.5 inch box, is stretched over
+    ''' that box only: red in its upper half, blue in its lower half, nothing outside.
+    ''' </summary>
+    <Fact>
+    Public Sub BurntEmbeddedImageFillsItsBox()
+        Using pic As New Bitmap(60, 20, Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(pic)
+                g.Clear(Color.Red)
+                g.FillRectangle(Brushes.Blue, 0, 10, 60, 10)
+            End Using
+            Dim px As Integer() = Burnt(Function(m) m.AddEmbeddedImageAnnot(pic, 3, 5, 3, 1.5))
+            Dim box As New Rectangle(288, 480, 288, 144)
+            Assert.Equal(0, Ink(px, 850, Rectangle.Inflate(box, 2, 2), False))
+            For Each x As Integer In {box.Left + 4, box.Left + 144, box.Right - 5}
+                Assert.Equal(Color.Red.ToArgb(), px((box.Top + 4) * 850 + x))
+                Assert.Equal(Color.Red.ToArgb(), px((box.Top + 64) * 850 + x))
+                Assert.Equal(Color.Blue.ToArgb(), px((box.Top + 80) * 850 + x))
+                Assert.Equal(Color.Blue.ToArgb(), px((box.Bottom - 5) * 850 + x))
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Turned by 90 degrees about its centre (4.5 in, 5.75 in), the 4 x 1.5 inch text box stands
+    ''' 1.5 x 4 inches, pixels 360..504 x 360..744, and the text stays in it (drawn into the
+    ''' upright box around the turned one and turned again, it would lie across the page).
+    ''' </summary>
+    <Fact>
+    Public Sub BurntTurnedTextLandsInsideItsTurnedBox()
+        Dim px As Integer() = Burnt(Function(m)
+                                        Dim a = m.AddTextAnnot(2.5, 5, 4, 1.5, "Burnt text")
+                                        a.Rotation = 90
+                                        Return a
+                                    End Function)
+        Dim box As New Rectangle(360, 360, 144, 384)
+        Assert.Equal(0, Ink(px, 850, Rectangle.Inflate(box, 2, 2), False))
+        Assert.True(Ink(px, 850, box, True) > 100)
+    End Sub
+
+    ''' <summary>The viewer's window as its pixels, row after row.</summary>
+    Private Shared Function Shown(ByVal v As TestViewer) As Integer()
+        v.Refresh()
+        Application.DoEvents()
+        Using shot As New Bitmap(v.Width, v.Height)
+            Using g As Graphics = Graphics.FromImage(shot)
+                g.CopyFromScreen(v.PointToScreen(Point.Empty), Point.Empty, v.Size)
+            End Using
+            Return PixelsOf(shot)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' In the viewer (the 300 x 400 px page at zoom 1: a page pixel is a screen pixel) a text
+    ''' annotation 2 x 1.5 inch from (0.5 in, 1.5 in), page pixels 48..240 x 144..288, shows its
+    ''' text inside that box, nothing in the 40 px above or below it, and where burning the
+    ''' annotation into the page then puts it.
+    ''' </summary>
+    <Fact>
+    Public Sub ShownTextLiesInsideItsBoxWhereItIsBurnt()
+        Using host As New ViewerHost()
+            host.Open(host.MakeImageFile("page.png", Color.White, ImageFormat.Png))
+            Dim v As TestViewer = host.Viewer
+            v.AnnotationManager.AddTextAnnot(0.5, 1.5, 2, 1.5, "Shown text")
+            Dim x1, y1, x2, y2 As Integer
+            v.CoordDocumentToViewer(48, 144, x1, y1)
+            v.CoordDocumentToViewer(240, 288, x2, y2)
+            Assert.Equal(New Drawing.Size(192, 144), New Drawing.Size(x2 - x1, y2 - y1))
+            Dim box As New Rectangle(x1, y1, x2 - x1, y2 - y1)
+            Dim px As Integer() = Shown(v)
+            Assert.Equal(0, Ink(px, v.Width, New Rectangle(x1, y1 - 40, box.Width, 40), True))
+            Assert.Equal(0, Ink(px, v.Width, New Rectangle(x1, y2, box.Width, 40), True))
+            Dim inkRows = Function(p As Integer()) Enumerable.Range(y1 - 40, box.Height + 80).Where(Function(y) Ink(p, v.Width, New Rectangle(x1, y, box.Width, 1), True) > 0).ToArray()
+            Dim rows As Integer() = inkRows(px)
+            Assert.True(rows.Length > 5)
+            LicenceMessage.AnswerWhenShown()
+            Assert.Equal(GdPictureStatus.OK, v.AnnotationManager.BurnAnnotationsToPage_Internal(True, GdPictureOutputIntent.IntentColor, v))
+            Assert.Equal(0, v.AnnotationManager.GetAnnotationCount_Internal())
+            Assert.Equal(rows, inkRows(Shown(v)))
+        End Using
+    End Sub
+End Class
