@@ -275,6 +275,7 @@ Partial Module modMain
                     If .FileHandle <> Nothing Then modgdimgplug.GDIMGPLUG_CloseFileHandle(.FileHandle)
                     If Not .KeepGdipFlateImageOnRelease Then
                         If .GdiPlusFlatImage <> Nothing Then
+                            Gdiplus.GdiplusScan0Shadow.Drop(.GdiPlusFlatImage)
                             Try
                                 .GdiPlusBitmap.Dispose()
                             Finally

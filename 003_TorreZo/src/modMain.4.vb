@@ -567,7 +567,7 @@ Partial Module modMain
 
     Public Function Rotate(ByVal nImage As Integer, ByVal Rotation As RotateFlipType, Optional ByVal bNoUpdateWrappedImage As Boolean = False) As TorreZoStatus
         Dim Scan0 As IntPtr
-        Dim lNewImage As Integer
+        Dim lNewImage As Integer, nTurned As Integer
         Dim index As Integer
         Dim PF As PixelFormat
         Dim nImageSource As PixelSource
@@ -591,11 +591,17 @@ Partial Module modMain
                     End If
                 End If
             End If
+            ' A non-indexed image is turned as a clone that then takes its place: libgdiplus frees
+            ' the pixels of a bitmap it has drawn a second time when turning it in place. If
+            ' cloning fails, the image itself is turned.
+            lNewImage = 0
+            If Rotate = TorreZoStatus.OK AndAlso Not IsPixelFormatIndexed(PF) AndAlso CreateClonedGdPictureImageI(nImage, lNewImage, False) <> TorreZoStatus.OK Then lNewImage = 0
+            nTurned = If(lNewImage = 0, nImage, lNewImage)
             ' Re-read because the clone above may have changed the pixel source.
-            nImageSource = GetPixelSource(nImage)
+            nImageSource = GetPixelSource(nTurned)
             If nImageSource = PixelSource.GdipMemoryAllocation Then
                 ' The pre-rotation buffer is captured so it can be freed if GDI+ moves the pixels.
-                GetScan0(nImage, Scan0)
+                GetScan0(nTurned, Scan0)
             End If
             If Rotate = TorreZoStatus.OK Then
                 ' A 1bpp 180° rotation is done as two 90° steps.
@@ -605,7 +611,7 @@ Partial Module modMain
                         Rotate = GdipImageRotateFlip(GetGdipImageFromTorreZoImage(nImage), RotateFlipType.Rotate90FlipNone)
                     End If
                 Else
-                    Rotate = GdipImageRotateFlip(GetGdipImageFromTorreZoImage(nImage), Rotation)
+                    Rotate = GdipImageRotateFlip(GetGdipImageFromTorreZoImage(nTurned), Rotation)
                 End If
             End If
         Else
@@ -618,20 +624,19 @@ Partial Module modMain
             End If
             ' If the handle was invalid, nImageSource was never read, so this branch is skipped.
             If nImageSource = PixelSource.GdipMemoryAllocation Then
-                GetScan0(nImage, sScan0)
-                ' GDI+ moved the pixels to a new buffer, so the old allocation is freed and the
-                ' image recorded as MemorySource.
+                GetScan0(nTurned, sScan0)
+                ' GDI+ moved the pixels to a new buffer, so the allocation the image owns (not a
+                ' lock's copy) is freed and the image recorded as MemorySource.
                 If Not sScan0 = Nothing And Not sScan0 = Scan0 Then
-                    GdipFree(Scan0)
-                    UpdatePixelSource(nImage, PixelSource.MemorySource)
+                    With m_arTorreZoBitmap(GetImageIDX(nTurned, False))
+                        If .RemoveMemorySource And .MemoryHandle = Scan0 Then GdipFree(Scan0)
+                    End With
+                    UpdatePixelSource(nTurned, PixelSource.MemorySource)
                 End If
             End If
-            ' Non-indexed images are replaced by a clone after every successful rotation.
-            If Not IsPixelFormatIndexed(PF) Then
-                If CreateClonedGdPictureImageI(nImage, lNewImage, False) = TorreZoStatus.OK Then
-                    UpdateGdPictureImage(nImage, lNewImage)
-                End If
-            End If
+            If lNewImage <> 0 Then UpdateGdPictureImage(nImage, lNewImage)
+        ElseIf lNewImage <> 0 Then
+            DisposeImage(lNewImage)
         End If
     End Function
 

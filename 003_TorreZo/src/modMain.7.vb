@@ -599,6 +599,11 @@ Partial Module modMain
         Dim ipf As PixelFormat
 
         ipf = modMain.GetImagePixelFormat2(nImage)
+        ' libgdiplus: a 24 bpp or ARGB lock gives a copy freed at unlock, so the pointer is a kept buffer.
+        If Gdiplus.GdiplusScan0Shadow.NeedsShadow(ipf) Then
+            nScan0 = Gdiplus.GdiplusScan0Shadow.Scan0Of(GetGdipImageFromTorreZoImage(nImage))
+            Return If(nScan0 = IntPtr.Zero, GdPictureStatus.GenericError, GdPictureStatus.OK)
+        End If
 
         Dim hResult As GdPictureStatus
         Dim lRect As RECT

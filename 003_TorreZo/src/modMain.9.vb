@@ -150,6 +150,7 @@ Partial Module modMain
                 GdipImagePtr = m_arTorreZoBitmap(nIdx).GdiPlusFlatImage
             End If
         End If
+        Gdiplus.GdiplusScan0Shadow.Sync(GdipImagePtr)
 
         Return GdipImagePtr
     End Function
@@ -163,6 +164,7 @@ Partial Module modMain
                 If m_arTorreZoBitmap(nIdx).MultiBitmap.BitmapCount > 0 Then
                     If m_arTorreZoBitmap(nIdx).MultiBitmap.IsReadOnly And m_arTorreZoBitmap(nIdx).PixelSource = PixelSource.FileSource Then
                         GdipBitmap = m_arTorreZoBitmap(nIdx).GdiPlusBitmap
+                        Gdiplus.GdiplusScan0Shadow.Sync(m_arTorreZoBitmap(nIdx).GdiPlusFlatImage)
                     Else
                         ' With no pages or no page selected the result stays Nothing.
                         If m_arTorreZoBitmap(nIdx).MultiBitmap.IdxSelectedBitmap >= 0 Then
@@ -172,6 +174,7 @@ Partial Module modMain
                 End If
             Else
                 GdipBitmap = m_arTorreZoBitmap(nIdx).GdiPlusBitmap
+                Gdiplus.GdiplusScan0Shadow.Sync(m_arTorreZoBitmap(nIdx).GdiPlusFlatImage)
             End If
         End If
 

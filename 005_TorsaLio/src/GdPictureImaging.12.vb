@@ -202,7 +202,7 @@ Partial Public NotInheritable Class GdPictureImaging
 
             ' libgdiplus writes no tags: there an image that carries tags goes through the plug-in.
             Dim Dib As IntPtr
-            If Gdiplus.GdiplusScan0Shadow.IsLibgdiplus AndAlso GdPictureBitmapManager.PropertyCount(ImageID) > 0 AndAlso GdPictureBitmapManager.GdPictureImageToGdImgPlugDib(Dib, ImageID) = GdPictureStatus.OK Then
+            If TorreZo.Gdiplus.GdiplusScan0Shadow.IsLibgdiplus AndAlso GdPictureBitmapManager.PropertyCount(ImageID) > 0 AndAlso GdPictureBitmapManager.GdPictureImageToGdImgPlugDib(Dib, ImageID) = GdPictureStatus.OK Then
                 m_Stat = If(GDIMGPLUG_Save(GDIMGPLUG_FORMAT.FIF_PNG, Dib, FilePath, 0), GdPictureStatus.OK, GdPictureStatus.GenericError)
                 GDIMGPLUG_Unload(Dib)
             Else

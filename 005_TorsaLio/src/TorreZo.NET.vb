@@ -757,7 +757,7 @@ Partial Public NotInheritable Class GdPictureImaging
             m_Stat = GdPictureStatus.InvalidLicense
             Return m_Stat
         End If
-        If Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
+        If TorreZo.Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
             ' libgdiplus's JPEG encoder ignores the transformation: under Mono the plug-in turns
             ' the file as the JPEGLossless calls do (its codes: rotations 5 to 7, flips 1 and 2).
             Dim Code As Integer = If(Transformation >= JPEGTransformation.JPEGTransformationFlipHorizontal, Transformation - 15, Transformation - 8)

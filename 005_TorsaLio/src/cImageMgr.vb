@@ -161,7 +161,7 @@ Friend NotInheritable Class cImageMgr
                     End If
 
                     If .GdiPlusFlateImage <> Nothing Then
-                        GdiplusScan0Shadow.Drop(.GdiPlusFlateImage)
+                        TorreZo.Gdiplus.GdiplusScan0Shadow.Drop(.GdiPlusFlateImage)
                         Try
                             .GdiPlusBitmap.Dispose()
                         Catch
@@ -376,7 +376,7 @@ Friend NotInheritable Class cImageMgr
                 End If
             Else
                 GetGdipImageFromGdPictureImage = tmpScan.GdiPlusFlateImage
-                GdiplusScan0Shadow.Sync(tmpScan.GdiPlusFlateImage)
+                TorreZo.Gdiplus.GdiplusScan0Shadow.Sync(tmpScan.GdiPlusFlateImage)
             End If
         End If
     End Function
@@ -400,7 +400,7 @@ Friend NotInheritable Class cImageMgr
                 End If
             Else
                 GetBitmapFromGdPictureImage = tempImg.GdiPlusBitmap
-                GdiplusScan0Shadow.Sync(tempImg.GdiPlusFlateImage)
+                TorreZo.Gdiplus.GdiplusScan0Shadow.Sync(tempImg.GdiPlusFlateImage)
             End If
         End If
     End Function

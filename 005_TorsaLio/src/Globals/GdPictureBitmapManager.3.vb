@@ -649,7 +649,7 @@ Partial Friend Module GdPictureBitmapManager
         ' libgdiplus hands a 24 bpp or ARGB lock out as a converted copy: a write-only lock would start from
         ' undefined bytes where Windows GDI+ exposes the bitmap's own pixels, so the copy is filled
         ' from the pixels first.
-        If GdiplusScan0Shadow.NeedsShadow(nLockPixelFormat) AndAlso nLockFlag = CInt(ImageLockMode.WriteOnly) Then nLockFlag = CInt(ImageLockMode.ReadWrite)
+        If TorreZo.Gdiplus.GdiplusScan0Shadow.NeedsShadow(nLockPixelFormat) AndAlso nLockFlag = CInt(ImageLockMode.WriteOnly) Then nLockFlag = CInt(ImageLockMode.ReadWrite)
         If sta = GdPictureStatus.OK Then
             sta = CType(GdiPlusImports.GdipBitmapLockBits(oImgManager.GetGdipImageFromGdPictureImage(ImageID), FilterRect, nLockFlag, CInt(nLockPixelFormat), bd), GdPictureStatus)
             If sta = GdPictureStatus.OK And forcewrite = False And nLockFlag = CInt(ImageLockMode.WriteOnly Or ImageLockMode.UserInputBuffer) Then

@@ -73,7 +73,7 @@ Partial Module GdPictureBitmapManager
         ' This uses the same split between GDI+ and the plugin as SaveAsMultiPageTiffFile. The
         ' choice made here is the one AddImageToMultiTiff later follows. libgdiplus (Mono) cannot
         ' add frames to a file (no GdipSaveAddImage), so there the plugin writes every multipage file.
-        If HasGdipTiffCompressionSupport(compression) AndAlso Not Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
+        If HasGdipTiffCompressionSupport(compression) AndAlso Not TorreZo.Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
             status = BeginMultiPageTIFF(ImageID, sFilename, ToGdipTiffCompression(compression))
         Else
             status = SaveAsMultiPageTiffGdimgplug(ImageID, sFilename, compression, JpegQuality)
@@ -240,7 +240,7 @@ Partial Module GdPictureBitmapManager
                 ' GDI+ writes the file when it supports the compression. Otherwise the plugin
                 ' writes it, which also needs the plugin library (always under libgdiplus, see
                 ' SaveAsMultiPageTiff).
-                If HasGdipTiffCompressionSupport(compression) AndAlso Not Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
+                If HasGdipTiffCompressionSupport(compression) AndAlso Not TorreZo.Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
                     Return SaveMultiPageTIFFToFileGdiplus(ImageID, sFilename, ToGdipTiffCompression(compression))
                 Else
                     Return SaveMultiPageTIFFToFileGdimgPlug(ImageID, sFilename, compression, JpegQuality)

@@ -184,8 +184,8 @@ Partial Module GdPictureBitmapManager
     Friend Function GetScan0(ImageID As Integer, ByRef nScan0 As IntPtr, bReadOnly As Boolean) As GdPictureStatus
         Dim p As PixelFormat = GetGdPictureImagePixelFormat(ImageID)
         ' libgdiplus: a 24 bpp or ARGB lock gives a copy freed at unlock, so the pointer is a kept buffer.
-        If Gdiplus.GdiplusScan0Shadow.NeedsShadow(p) Then
-            nScan0 = Gdiplus.GdiplusScan0Shadow.Scan0Of(oImgManager.GetGdipImageFromGdPictureImage(ImageID))
+        If TorreZo.Gdiplus.GdiplusScan0Shadow.NeedsShadow(p) Then
+            nScan0 = TorreZo.Gdiplus.GdiplusScan0Shadow.Scan0Of(oImgManager.GetGdipImageFromGdPictureImage(ImageID))
             Return If(nScan0 = IntPtr.Zero, GdPictureStatus.GenericError, GdPictureStatus.OK)
         End If
         Dim r As New RECT

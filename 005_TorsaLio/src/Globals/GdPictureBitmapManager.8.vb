@@ -510,7 +510,7 @@ Namespace Globals
                         ' images take the second encoding branch.
                         bSupportColor = HasGrayPalette(ImageID, False)
                     End If
-                    If Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
+                    If TorreZo.Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
                         ' libgdiplus has no CCITT encoder: under Mono the plug-in writes the page
                         ' with the same compression, as it writes every multipage TIFF there.
                         CreateMultiBitmapFromImage = SaveAsTiffGdImgPlug(ImageID, myStream, If(bSupportColor, TiffCompression.TiffCompressionCCITT4, TiffCompression.TiffCompressionLZW), 75, False)

@@ -511,7 +511,7 @@ Partial Module GdPictureBitmapManager
             ' Everything else goes to the plugin. An invalid image returns GenericError.
             ' libgdiplus writes no tags into a TIFF, so there an image that carries tags goes to
             ' the plugin as well.
-            If CMYKMode = False AndAlso HasGdipTiffCompressionSupport(compression) AndAlso Not (GdiplusScan0Shadow.IsLibgdiplus AndAlso PropertyCount(ImageID) > 0) Then
+            If CMYKMode = False AndAlso HasGdipTiffCompressionSupport(compression) AndAlso Not (TorreZo.Gdiplus.GdiplusScan0Shadow.IsLibgdiplus AndAlso PropertyCount(ImageID) > 0) Then
                 eSt = GdiplusGlobals.SaveAsTIFF(ImageID, FilePath, ToGdipTiffCompression(compression))
             Else
                 eSt = SaveAsTiffGdImgPlug(ImageID, FilePath, compression, JpegQuality, CMYKMode)
@@ -527,7 +527,7 @@ Partial Module GdPictureBitmapManager
         If IsValidGdPictureImage(ImageID) Then
             ' Same choice between GDI+ and the plugin as the file overload, writing to Stream
             ' instead.
-            If CMYKMode = False AndAlso HasGdipTiffCompressionSupport(compression) AndAlso Not (GdiplusScan0Shadow.IsLibgdiplus AndAlso PropertyCount(ImageID) > 0) Then
+            If CMYKMode = False AndAlso HasGdipTiffCompressionSupport(compression) AndAlso Not (TorreZo.Gdiplus.GdiplusScan0Shadow.IsLibgdiplus AndAlso PropertyCount(ImageID) > 0) Then
                 eSt = GdiplusGlobals.SaveAsTIFF(ImageID, Stream, ToGdipTiffCompression(compression))
             Else
                 eSt = SaveAsTiffGdImgPlug(ImageID, Stream, compression, JpegQuality, CMYKMode)
@@ -703,7 +703,7 @@ Partial Module GdPictureBitmapManager
             ' The plugin is used only for 8bpp grey-palette images, and only when it is not
             ' disabled; under libgdiplus, which writes no tags, also for an image that carries tags.
             If (BitDepthFromGdPictureImage(ImageID) = 8 AndAlso modgdimgplug.EnableGdImgPlug(True) = True AndAlso HasGrayPalette(ImageID, True) = True) OrElse
-               (GdiplusScan0Shadow.IsLibgdiplus AndAlso PropertyCount(ImageID) > 0 AndAlso modgdimgplug.EnableGdImgPlug(True) = True) Then
+               (TorreZo.Gdiplus.GdiplusScan0Shadow.IsLibgdiplus AndAlso PropertyCount(ImageID) > 0 AndAlso modgdimgplug.EnableGdImgPlug(True) = True) Then
                 WriteImagePropertiesTags(ImageID)
                 Dim nGdImgPlugDIB As IntPtr
                 If GdPictureImageToGdImgPlugDib(nGdImgPlugDIB, ImageID, False) = TorreZoStatus.OK Then

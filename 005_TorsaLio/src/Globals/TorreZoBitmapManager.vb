@@ -528,11 +528,11 @@ Partial Friend Module GdPictureBitmapManager
         If nWidth > 0 And nHeight > 0 Then
             ivptr = Nothing
             If Not scan0 = Nothing Then ivptr = GlobalLock(scan0)
-            If Gdiplus.GdiplusScan0Shadow.NeedsShadow(nPixelFormat) AndAlso ivptr <> IntPtr.Zero Then
+            If TorreZo.Gdiplus.GdiplusScan0Shadow.NeedsShadow(nPixelFormat) AndAlso ivptr <> IntPtr.Zero Then
                 ' libgdiplus keeps 24 bpp pixels four bytes apiece (ARGB premultiplied) and cannot work on the caller's
                 ' buffer: the bitmap gets pixels of its own and the buffer is kept beside it.
                 CreateBitmapFromScan0 = GdipCreateBitmapFromScan0(nWidth, nHeight, 0, nPixelFormat, IntPtr.Zero, ghbmp)
-                If CreateBitmapFromScan0 = TorreZoStatus.OK Then Gdiplus.GdiplusScan0Shadow.Adopt(ghbmp, ivptr)
+                If CreateBitmapFromScan0 = TorreZoStatus.OK Then TorreZo.Gdiplus.GdiplusScan0Shadow.Adopt(ghbmp, ivptr)
             Else
                 CreateBitmapFromScan0 = GdipCreateBitmapFromScan0(nWidth, nHeight, nStride, nPixelFormat, ivptr, ghbmp)
             End If

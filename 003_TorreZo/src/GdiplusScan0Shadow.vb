@@ -50,8 +50,8 @@ Friend Module GdiplusScan0Shadow
         bd.PixelFormat = s.Format
         bd.scan0 = s.Buffer
         Dim mode As Integer = Imaging.ImageLockMode.UserInputBuffer Or If(Read, Imaging.ImageLockMode.ReadOnly, Imaging.ImageLockMode.WriteOnly)
-        If GdiPlusImports.GdipBitmapLockBits(hImg, r, mode, s.Format, bd) <> 0 Then Return False
-        Return GdiPlusImports.GdipBitmapUnlockBits(hImg, bd) = 0
+        If modGdiPlus.GdipBitmapLockBits(hImg, r, mode, s.Format, bd) <> 0 Then Return False
+        Return modGdiPlus.GdipBitmapUnlockBits(hImg, bd) = 0
     End Function
 
     ''' <summary>
@@ -60,9 +60,9 @@ Friend Module GdiplusScan0Shadow
     Friend Function Scan0Of(ByVal hImg As IntPtr) As IntPtr
         If hImg = IntPtr.Zero Then Return IntPtr.Zero
         Dim w, h As Integer, f As Imaging.PixelFormat
-        GdiPlusImports.GdipGetImageWidth(hImg, w)
-        GdiPlusImports.GdipGetImageHeight(hImg, h)
-        GdiPlusImports.GdipGetImagePixelFormat(hImg, f)
+        modGdiPlus.GdipGetImageWidth(hImg, w)
+        modGdiPlus.GdipGetImageHeight(hImg, h)
+        modGdiPlus.GdipGetImagePixelFormat(hImg, f)
         If w <= 0 Or h <= 0 Then Return IntPtr.Zero
         SyncLock m_Lock
             Dim s As Shadow = Nothing
@@ -95,8 +95,8 @@ Friend Module GdiplusScan0Shadow
             If Not m_Shadows.TryGetValue(hImg, s) Then Return
             If memcmp(s.Buffer, s.Synced, New UIntPtr(CULng(s.Synced.Length))) = 0 Then Return
             Dim w, h As Integer
-            GdiPlusImports.GdipGetImageWidth(hImg, w)
-            GdiPlusImports.GdipGetImageHeight(hImg, h)
+            modGdiPlus.GdipGetImageWidth(hImg, w)
+            modGdiPlus.GdipGetImageHeight(hImg, h)
             If w <> s.Width Or h <> s.Height Then
                 Drop(hImg)
             ElseIf LockIO(hImg, s, False) Then
@@ -111,9 +111,9 @@ Friend Module GdiplusScan0Shadow
     ''' </summary>
     Friend Sub Adopt(ByVal hImg As IntPtr, ByVal Buffer As IntPtr)
         Dim w, h As Integer, f As Imaging.PixelFormat
-        GdiPlusImports.GdipGetImageWidth(hImg, w)
-        GdiPlusImports.GdipGetImageHeight(hImg, h)
-        GdiPlusImports.GdipGetImagePixelFormat(hImg, f)
+        modGdiPlus.GdipGetImageWidth(hImg, w)
+        modGdiPlus.GdipGetImageHeight(hImg, h)
+        modGdiPlus.GdipGetImagePixelFormat(hImg, f)
         Dim s As New Shadow With {.Width = w, .Height = h, .Format = f, .Stride = ((w * Image.GetPixelFormatSize(f) + 31) \ 32) * 4, .Buffer = Buffer, .Owned = False}
         ReDim s.Synced(s.Stride * h - 1)
         SyncLock m_Lock
