@@ -128,4 +128,25 @@ Public Class RotateScan0Tests
         End Using
     End Sub
 
+    ''' <summary>A 641 x 480 24 bpp bitmap's pixels, copied in through the image's pointer, are in the saved file.</summary>
+    <Fact>
+    Public Sub ImageMadeFromABitmapIsSavedWithItsPixels()
+        Dim nImage As Integer
+        Using bmp As New Bitmap(641, 480, Imaging.PixelFormat.Format24bppRgb)
+            Using g = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+            End Using
+            bmp.SetPixel(640, 479, Color.Blue)
+            nImage = m_Imaging.CreateGdPictureImageFromBitmap(bmp)
+        End Using
+        Assert.NotEqual(0, nImage)
+        Dim sFile As String = Path.Combine(m_Dir, "frombitmap.png")
+        Assert.Equal(GdPictureStatus.OK, m_Imaging.SaveAsPNG(nImage, sFile))
+        m_Imaging.ReleaseGdPictureImage(nImage)
+        Using bmp As New Bitmap(sFile)
+            Assert.Equal(Color.Blue.ToArgb, bmp.GetPixel(640, 479).ToArgb)
+            Assert.Equal(Color.White.ToArgb, bmp.GetPixel(0, 0).ToArgb)
+        End Using
+    End Sub
+
 End Class
