@@ -43,7 +43,7 @@ Partial Friend Module GdPictureBitmapManager
                     ' The gray palette is tested only if the pixel format can be read; otherwise
                     ' the page is treated as not gray.
                     If GetGdPictureImagePixelFormat(nImageAdd, PxfAdd) = GdPictureStatus.OK Then isGrayPalette = HasGrayPalette(nImageAdd, False)
-                    If Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
+                    If TorreZo.Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
                         ' libgdiplus has no CCITT encoder: under Mono the plug-in writes the page,
                         ' as CreateMultiBitmapFromImage does.
                         gpStat = SaveAsTiffGdImgPlug(nImageAdd, OutputStream, If(isGrayPalette, TiffCompression.TiffCompressionCCITT4, TiffCompression.TiffCompressionLZW), 75, False)
