@@ -10,27 +10,7 @@ Imports TorreZo
 ''' it was asked for. Pages are 641 x 480, an odd row width.
 ''' </summary>
 Public Class FilterArithmeticTests
-    Implements IDisposable
-
-    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "torrezo_filters_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(m_Dir)
-        LicenceMessage.AnswerWhenShown()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Try
-            Directory.Delete(m_Dir, True)
-        Catch
-        End Try
-    End Sub
-
-    Private Shared Function PixelOf(ByVal nImage As Integer, ByVal x As Integer, ByVal y As Integer) As Color
-        Dim c As Color
-        Assert.Equal(GdPictureStatus.OK, modMain.GetPixelColor(nImage, x, y, c))
-        Return c
-    End Function
+    Inherits StoreTest
 
     Private Shared Function PixelFormatOf(ByVal nImage As Integer) As PixelFormat
         Dim nFormat As PixelFormat

@@ -9,22 +9,9 @@ Imports TorreZo
 ''' answered as a user would.
 ''' </summary>
 Public Class RotateScan0Tests
-    Implements IDisposable
+    Inherits StoreTest
 
-    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "torrezo_rotate_" & Guid.NewGuid().ToString("N"))
     Private ReadOnly m_Imaging As New TorreZoImaging
-
-    Public Sub New()
-        Directory.CreateDirectory(m_Dir)
-        LicenceMessage.AnswerWhenShown()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Try
-            Directory.Delete(m_Dir, True)
-        Catch
-        End Try
-    End Sub
 
     ''' <summary>
     ''' Turns the image 90, 270, 180 and 180 degrees; after each turn its top-left red mark (of a

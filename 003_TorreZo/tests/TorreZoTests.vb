@@ -9,21 +9,7 @@ Imports TorreZo
 ''' message as a user would.
 ''' </summary>
 Public Class TorreZoTests
-    Implements IDisposable
-
-    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "torrezo_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(m_Dir)
-        LicenceMessage.AnswerWhenShown()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Try
-            Directory.Delete(m_Dir, True)
-        Catch
-        End Try
-    End Sub
+    Inherits StoreTest
 
     ''' <summary>A 40 x 30 white image of the store with one red pixel at (0, 0), loaded from a file.</summary>
     Private Function MarkedImage() As Integer
@@ -38,12 +24,6 @@ Public Class TorreZoTests
         Dim nImage As Integer
         Assert.Equal(GdPictureStatus.OK, modMain.LoadFromFile(nImage, sFile, False, False, True, Nothing, True))
         Return nImage
-    End Function
-
-    Private Shared Function PixelOf(ByVal nImage As Integer, ByVal x As Integer, ByVal y As Integer) As Color
-        Dim c As Color
-        Assert.Equal(GdPictureStatus.OK, modMain.GetPixelColor(nImage, x, y, c))
-        Return c
     End Function
 
     <Fact>

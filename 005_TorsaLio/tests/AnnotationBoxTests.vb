@@ -14,21 +14,7 @@ Imports GdPictureStatus = TorreZo.GdPictureStatus
 ''' </summary>
 <Collection("Viewer")>
 Public Class AnnotationBoxTests
-    Implements IDisposable
-
-    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "annotbox_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly m_Img As New GdPictureImaging()
-
-    Public Sub New()
-        Directory.CreateDirectory(m_Dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Try
-            Directory.Delete(m_Dir, True)
-        Catch
-        End Try
-    End Sub
+    Inherits ImageStoreTest
 
     ''' <summary>The pixels of a picture, row after row, as ARGB values.</summary>
     Private Shared Function PixelsOf(ByVal bmp As Bitmap) As Integer()

@@ -12,31 +12,7 @@ Imports TiffCompression = TorreZo.TiffCompression
 ''' check the licence without a message.
 ''' </summary>
 Public Class DropOutIccTests
-    Implements IDisposable
-
-    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "dropicc_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly m_Img As New GdPictureImaging()
-    Private ReadOnly m_Ids As New List(Of Integer)
-
-    Public Sub New()
-        Directory.CreateDirectory(m_Dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each id As Integer In m_Ids
-            If GdPictureBitmapManager.IsValidGdPictureImage(id) Then GdPictureBitmapManager.DisposeImage(id)
-        Next
-        Try
-            Directory.Delete(m_Dir, True)
-        Catch
-        End Try
-    End Sub
-
-    Private Function Track(ByVal id As Integer) As Integer
-        Assert.NotEqual(0, id)
-        m_Ids.Add(id)
-        Return id
-    End Function
+    Inherits ImageStoreTest
 
     ''' <summary>An 850 x 1100 white 24 bpp page with what draw puts on it, in black.</summary>
     Private Shared Function Page(ByVal draw As Action(Of Graphics)) As Bitmap
@@ -106,13 +82,7 @@ Public Class DropOutIccTests
     ''' </summary>
     <Fact>
     Public Sub IccRemoveProfileOfFile_TiffSavedByTheLibrary_LosesItsProfile()
-        Dim icc(131) As Byte
-        icc(3) = 132 : icc(8) = 2 : icc(9) = &H10
-        Array.Copy(Text.Encoding.ASCII.GetBytes("mntrRGB XYZ "), 0, icc, 12, 12)
-        Array.Copy(Text.Encoding.ASCII.GetBytes("acspProfTest"), 0, icc, 36, 12)
-        Array.Copy(New Byte() {0, 0, &HF6, &HD6, 0, 1, 0, 0, 0, 0, &HD3, &H2D}, 0, icc, 68, 12)
-        Dim iccPath As String = Path.Combine(m_Dir, "p.icc"), jpg As String = Path.Combine(m_Dir, "p.jpg"), tif As String = Path.Combine(m_Dir, "p.tif")
-        File.WriteAllBytes(iccPath, icc)
+        Dim iccPath As String = WriteTestProfile(), jpg As String = Path.Combine(m_Dir, "p.jpg"), tif As String = Path.Combine(m_Dir, "p.tif")
         Dim id As Integer
         Using bmp As New Bitmap(64, 48, PixelFormat.Format24bppRgb)
             Using g As Graphics = Graphics.FromImage(bmp)

@@ -14,25 +14,7 @@ Imports TiffCompression = TorreZo.TiffCompression
 ''' ADR matching shows it inside its only path, and the test answers it like a user.
 ''' </summary>
 Public Class ImagingJobsTests
-    Implements IDisposable
-
-    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "imgjobs_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly m_Img As New GdPictureImaging()
-    Private ReadOnly m_Ids As New List(Of Integer)
-
-    Public Sub New()
-        Directory.CreateDirectory(m_Dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each id As Integer In m_Ids
-            If GdPictureBitmapManager.IsValidGdPictureImage(id) Then GdPictureBitmapManager.DisposeImage(id)
-        Next
-        Try
-            Directory.Delete(m_Dir, True)
-        Catch
-        End Try
-    End Sub
+    Inherits ImageStoreTest
 
     ''' <summary>
     ''' A 40 x 30 picture, red left half and blue right half (or one colour), as an image id.
@@ -47,12 +29,6 @@ Public Class ImagingJobsTests
             End Using
             Return Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
         End Using
-    End Function
-
-    Private Function Track(ByVal id As Integer) As Integer
-        Assert.NotEqual(0, id)
-        m_Ids.Add(id)
-        Return id
     End Function
 
     Private Shared Sub AssertColor(ByVal expected As Color, ByVal actual As Color)
@@ -518,13 +494,7 @@ Public Class ImagingJobsTests
     <InlineData("tif")>
     <InlineData("png")>
     Public Sub TagsXmpAndIcc_ReachTheSavedFile(ByVal ext As String)
-        Dim icc(131) As Byte
-        icc(3) = 132 : icc(8) = 2 : icc(9) = &H10
-        Array.Copy(Text.Encoding.ASCII.GetBytes("mntrRGB XYZ "), 0, icc, 12, 12)
-        Array.Copy(Text.Encoding.ASCII.GetBytes("acspProfTest"), 0, icc, 36, 12)
-        Array.Copy(New Byte() {0, 0, &HF6, &HD6, 0, 1, 0, 0, 0, 0, &HD3, &H2D}, 0, icc, 68, 12)
-        Dim iccPath As String = Path.Combine(m_Dir, "p.icc"), p As String = Path.Combine(m_Dir, "tagged." & ext)
-        File.WriteAllBytes(iccPath, icc)
+        Dim iccPath As String = WriteTestProfile(), p As String = Path.Combine(m_Dir, "tagged." & ext)
         Dim id As Integer = NewImage()
         Assert.Equal(GdPictureStatus.OK, m_Img.TagSetValueString(id, TorreZo.Tags.TagArtist, TorreZo.TagType.TagTypeASCII, "Jane Doe"))
         Assert.Equal(GdPictureStatus.OK, m_Img.TagSetXMLPacket(id, "<x:xmpmeta xmlns:x='adobe:ns:meta/'><xmpTest/></x:xmpmeta>"))

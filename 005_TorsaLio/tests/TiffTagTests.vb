@@ -10,31 +10,7 @@ Imports TiffCompression = TorreZo.TiffCompression
 ''' image store, as ImagingJobsTests does.
 ''' </summary>
 Public Class TiffTagTests
-    Implements IDisposable
-
-    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "tifftag_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly m_Img As New GdPictureImaging()
-    Private ReadOnly m_Ids As New List(Of Integer)
-
-    Public Sub New()
-        Directory.CreateDirectory(m_Dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each id As Integer In m_Ids
-            If GdPictureBitmapManager.IsValidGdPictureImage(id) Then GdPictureBitmapManager.DisposeImage(id)
-        Next
-        Try
-            Directory.Delete(m_Dir, True)
-        Catch
-        End Try
-    End Sub
-
-    Private Function Track(ByVal id As Integer) As Integer
-        Assert.NotEqual(0, id)
-        m_Ids.Add(id)
-        Return id
-    End Function
+    Inherits ImageStoreTest
 
     ''' <summary>
     ''' A 641 x 850 page of one colour with a black box at x, y (100 x 100), as an image id; 1 bpp
