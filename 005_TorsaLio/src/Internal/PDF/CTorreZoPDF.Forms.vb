@@ -684,9 +684,7 @@ Namespace Internal.PDF
             End Sub
 
             Public Sub DrawAppearance(ByVal gfx As XGraphics, ByVal rect As XRect) Implements PdfSharp.Pdf.Annotations.IAnnotationAppearanceHandler.DrawAppearance
-                For Each o In m_Doc.Internals.GetAllObjects()
-                    If TypeOf o Is PdfSharp.Pdf.Signatures.PdfSignature2 Then CType(o, PdfDictionary).Elements.SetString("/Name", m_Name)
-                Next
+                NameSignature(m_Doc, m_Name)
                 If m_Image IsNot Nothing Then gfx.DrawImage(m_Image, rect)
                 Dim font As New XFont("Helvetica", Math.Max(4, Math.Min(10, rect.Height / 4)))
                 Dim y As Double = rect.Y + font.GetHeight()
@@ -701,6 +699,14 @@ Namespace Internal.PDF
                 End If
             End Sub
         End Class
+
+        ''' <summary>Gives the signature dictionary PDFsharp is building the signer's name (/Name), for
+        ''' which PDFsharp has no option.</summary>
+        Private Shared Sub NameSignature(ByVal doc As PdfDocument, ByVal name As String)
+            For Each o In doc.Internals.GetAllObjects()
+                If TypeOf o Is PdfSharp.Pdf.Signatures.PdfSignature2 Then CType(o, PdfDictionary).Elements.SetString("/Name", name)
+            Next
+        End Sub
 
         ''' <summary>The signer PDFsharp is given. With no appearance handler PDFsharp asks it for the
         ''' certificate name once the signature dictionary exists: it then gives that the signer's name (/Name).</summary>
@@ -719,9 +725,7 @@ Namespace Internal.PDF
 
             Public ReadOnly Property CertificateName As String Implements PdfSharp.Pdf.Signatures.IDigitalSigner.CertificateName
                 Get
-                    For Each o In m_Doc.Internals.GetAllObjects()
-                        If TypeOf o Is PdfSharp.Pdf.Signatures.PdfSignature2 Then CType(o, PdfDictionary).Elements.SetString("/Name", m_Name)
-                    Next
+                    NameSignature(m_Doc, m_Name)
                     Return m_Signer.CertificateName
                 End Get
             End Property
