@@ -661,7 +661,8 @@ Partial Public Class GdPictureImaging
         If CheckLicenseImageProc() = False Then m_Stat = GdPictureStatus.InvalidLicense : Return m_Stat
         If TiffIsEditableMultiBitmapTiff(ImageID) = True Then
             ' Both JPEG compressions go through a separate saver that takes the quality value.
-            ' Every other compression is saved through GDI+, and JpegQuality is ignored.
+            ' Every other compression is saved through GDI+ (under Mono through the plug-in), and
+            ' JpegQuality is ignored.
             If Compression = TiffCompression.TiffCompressionOJPEG Or Compression = TiffCompression.TiffCompressionJPEG Then
                 m_Stat = TiffSaveJpegGdimgplug(ImageID, FilePath, JpegQuality)
             Else

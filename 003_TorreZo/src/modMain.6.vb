@@ -348,16 +348,22 @@ Partial Module modMain
                             nPageCount += 1
                             If nPageCount = 1 Then
                                 nFirstImage = nPageImage
-                                nStatus = SaveAsMultiPageTiffGdiplus(nFirstImage, sFilePath, nModeCompression)
+                                If Type.GetType("Mono.Runtime") IsNot Nothing Then
+                                    ' libgdiplus adds no pages to a file: the plug-in writes it, with the first
+                                    ' TiffCompression (in value order) that maps to the one asked for (LZW to LZW).
+                                    nStatus = SaveAsMultiPageTiffGdimgplug(nFirstImage, sFilePath, Array.Find(CType([Enum].GetValues(GetType(TiffCompression)), TiffCompression()), Function(c) ToGdipTiffCompression(c) = nModeCompression), 75)
+                                Else
+                                    nStatus = SaveAsMultiPageTiffGdiplus(nFirstImage, sFilePath, nModeCompression)
+                                End If
                             Else
-                                nStatus = AddImageToMultiTiffgdiplus(nFirstImage, nPageImage)
+                                nStatus = AddImageToMultiTiff(nFirstImage, nPageImage)
                                 DisposeImage(nPageImage)
                             End If
                         End If
                     End If
                 Next
-                ' The file is completed by this flush after the last page.
-                AddFlushToMultiTiffgdiplus(nFirstImage)
+                ' The file is completed by this close (a GDI+ flush, or the plug-in's close) after the last page.
+                CloseMultiTiff(nFirstImage)
                 If nFirstImage <> 0 Then
                     DisposeImage(nFirstImage)
                 End If

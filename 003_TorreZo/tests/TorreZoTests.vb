@@ -266,6 +266,40 @@ Public Class TorreZoTests
         modMain.DisposeImage(nSecond)
     End Sub
 
+    ''' <summary>A 3-page TIFF opened for editing, page 2 marked and turned, is saved with all its pages.</summary>
+    <Fact>
+    Public Sub EditedMultipageTiffIsSavedWithEveryPage()
+        Dim oImaging As New TorreZoImaging
+        Dim arColours() As Color = {Color.Red, Color.Lime, Color.Blue}, arPages(2) As Integer
+        For i As Integer = 0 To 2
+            arPages(i) = oImaging.CreateNewGdPictureImage(641, 480, CShort(24), arColours(i))
+        Next
+        Dim sFile As String = Path.Combine(m_Dir, "pages.tif"), sSaved As String = Path.Combine(m_Dir, "saved.tif")
+        Assert.Equal(GdPictureStatus.OK, oImaging.TiffSaveAsMultiPageFile(arPages(0), sFile, TiffCompression.TiffCompressionNONE))
+        Assert.Equal(GdPictureStatus.OK, oImaging.TiffAddToMultiPageFile(arPages(0), arPages(1)))
+        Assert.Equal(GdPictureStatus.OK, oImaging.TiffAddToMultiPageFile(arPages(0), arPages(2)))
+        Assert.Equal(GdPictureStatus.OK, oImaging.TiffCloseMultiPageFile(arPages(0)))
+        Dim nImage As Integer = oImaging.TiffCreateMultiPageFromFile(sFile)
+        Assert.Equal(GdPictureStatus.OK, oImaging.TiffSelectPage(nImage, 2))
+        Assert.Equal(GdPictureStatus.OK, oImaging.DrawFilledRectangle(nImage, 0, 0, 10, 10, Color.White, False))
+        Assert.Equal(GdPictureStatus.OK, oImaging.Rotate(nImage, RotateFlipType.Rotate90FlipNone))
+        Assert.Equal(GdPictureStatus.OK, oImaging.TiffSaveMultiPageToFile(nImage, sSaved, TiffCompression.TiffCompressionLZW))
+        Assert.Equal({5, 5, 5}, TiffPageCompressions(sSaved))
+        Using bmp As New Bitmap(sSaved)
+            Assert.Equal(3, bmp.GetFrameCount(Imaging.FrameDimension.Page))
+            For i As Integer = 0 To 2
+                bmp.SelectActiveFrame(Imaging.FrameDimension.Page, i)
+                Assert.Equal(If(i = 1, 480, 641), bmp.Width)
+                Assert.Equal(arColours(i).ToArgb, bmp.GetPixel(0, bmp.Height - 1).ToArgb)
+                ' The white mark drawn at page 2's top left stands at its top right after the turn.
+                Assert.Equal(If(i = 1, Color.White, arColours(i)).ToArgb, bmp.GetPixel(bmp.Width - 1, 0).ToArgb)
+            Next
+        End Using
+        For Each n As Integer In arPages.Concat({nImage})
+            modMain.DisposeImage(n)
+        Next
+    End Sub
+
     <Fact>
     Public Sub RegionCopiedToTheClipboardOutlivesTheImage()
         Dim nImage As Integer = MarkedImage()
