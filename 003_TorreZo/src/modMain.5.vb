@@ -577,6 +577,27 @@ Partial Module modMain
         Return Status
     End Function
 
+    Private Function AddFlushToMultiTiffgdiplus(ByVal nImage As Integer) As TorreZoStatus
+
+        Dim Status As TorreZoStatus = TorreZoStatus.OK
+
+        Dim nIndex As Integer = GetImageIDX(nImage, False)
+
+        If nIndex <> -1 Then
+            Try
+                Dim myEncoderParameters As New System.Drawing.Imaging.EncoderParameters(1)
+                myEncoderParameters.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(EncoderValue.Flush))
+                m_arTorreZoBitmap(nIndex).GdiPlusBitmap.SaveAdd(myEncoderParameters)
+            Catch
+                Status = TorreZoStatus.GenericError
+            End Try
+
+        Else
+            Status = TorreZoStatus.InvalidParameter
+        End If
+        Return Status
+    End Function
+
     Private Function AddImageToMultiTiffgdimgplug(ByVal nImage As Integer, ByVal nImageAdded As Integer) As TorreZoStatus
         Dim Status As TorreZoStatus = TorreZoStatus.OK
         Dim nIndex As Integer = GetImageIDX(nImage, False)
