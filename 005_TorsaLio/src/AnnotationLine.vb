@@ -1,8 +1,8 @@
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
 ''' <summary>
-''' Straight segment between two picked points. Its direction is kept in the Orientation bits,
-''' not in the bounds. Arrows and rulers share this Render.
+''' Straight segment between two picked points. Its direction is kept in the Orientation bits
+''' and FlipX/FlipY, not in the bounds. Arrows and rulers share this Render.
 ''' </summary>
 Public Class AnnotationLine
 	Inherits Annotation
@@ -155,11 +155,10 @@ Public Class AnnotationLine
 		Dim loBottom As Single
 		Dim loLeft As Single
 		Dim loTop As Single
-		' Bit 1 means the source lies left of the destination. Bit 2 means the left end has
-		' the larger Y. Source (10,50) and destination (60,20) give orientation 3.
-		Dim orientation As Integer = 0
+		' The left point starts the path and the right point ends it (an arrow's head, a ruler's
+		' length), whichever was the source. FlipY marks a left point lower than the right one:
+		' source (10,50) and destination (60,20) give FlipY.
 		If iSrcLeft < iDstLeft Then
-			orientation += 1
 			loLeft = iSrcLeft
 			loTop = iSrcTop
 			loRight = iDstLeft
@@ -171,11 +170,9 @@ Public Class AnnotationLine
 			loTop = iDstTop
 		End If
 
-		If loTop > loBottom Then
-			orientation += 2
-		End If
-		' Height is negative when bit 2 is set: -30 for the points above.
-		SetBounds(loLeft, loTop, loRight - loLeft, loBottom - loTop)
+		FlipY = loTop > loBottom
+		' Kept as the box's centre and positive size, as GetLineRect reads them.
+		SetBounds((loLeft + loRight) / 2, (loTop + loBottom) / 2, loRight - loLeft, Math.Abs(loBottom - loTop))
 	End Sub
 #End Region
 

@@ -614,7 +614,7 @@ Public NotInheritable Class AnnotationManager
     ''' <overloads>Function InsertEllipseAddAnnot(ByVal Page As Integer, ByVal BorderColor As Integer, ByVal Left As Single, ByVal Top As Single, ByVal Width As Single, ByVal Height As Single) As AnnotationEllipse</overloads>
     Public Function AddEllipseAnnot(ByVal BorderColor As Color, ByVal Left As Single, ByVal Top As Single, ByVal Width As Single, ByVal Height As Single) As AnnotationEllipse
         If Me.m_AnnotationUnderLayer Is Nothing Then Return Nothing
-        Return Me.m_AnnotationUnderLayer.AddEllipseAnnot(True, True, BorderColor, Left, Top, Width, Height)
+        Return Me.m_AnnotationUnderLayer.AddEllipseAnnot(True, True, BorderColor, Left + Width / 2, Top + Height / 2, Width, Height)
     End Function
 
     ''' <summary>

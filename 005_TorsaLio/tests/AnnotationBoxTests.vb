@@ -141,6 +141,60 @@ Public Class AnnotationBoxTests
         Assert.True(Ink(px, 850, box, True) > 100)
     End Sub
 
+    ''' <summary>
+    ''' An ellipse asked 3 x 1.5 inch from (4.4 in, 3.8 in) fills that box, pixels 422..710 x
+    ''' 365..509: ink at the middle of each edge, none outside (centred on (4.4 in, 3.8 in), it
+    ''' reached up to pixel row 293).
+    ''' </summary>
+    <Fact>
+    Public Sub BurntEllipseFillsItsBox()
+        Dim px As Integer() = Burnt(Function(m) m.AddEllipseAnnot(Color.Blue, 4.4, 3.8, 3, 1.5))
+        Dim box As New Rectangle(422, 365, 288, 144)
+        Assert.Equal(0, Ink(px, 850, Rectangle.Inflate(box, 3, 3), False))
+        For Each p As Point In {New Point(box.Left, 437), New Point(box.Right, 437), New Point(566, box.Top), New Point(566, box.Bottom)}
+            Assert.True(Ink(px, 850, New Rectangle(p.X - 3, p.Y - 3, 7, 7), True) > 0, p.ToString())
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A line from (1 in, 6.5 in) down to (7 in, 8 in) and one from (1 in, 9.5 in) up to it,
+    ''' pixels (96, 624), (96, 912) and (672, 768), each run between their points: ink at both
+    ''' ends and midway, none on the first one's run before its start (drawn from its centre, it
+    ''' ran from (-2 in, 5.75 in)) nor along y = 9.5 in (flat). The arrow heads stay at the
+    ''' right-hand end, where the path ends: around (7 in, 8 in) the heads ink far more than the
+    ''' starts.
+    ''' </summary>
+    <Theory>
+    <InlineData("line")>
+    <InlineData("arrow")>
+    <InlineData("ruler")>
+    Public Sub BurntLineRunsBetweenItsPoints(ByVal kind As String)
+        Dim add = Function(m As AnnotationManager, y As Single) As Annotation
+                      Select Case kind
+                          Case "line" : Return m.AddLineAnnot(Color.Black, 1, y, 7, 8)
+                          Case "arrow"
+                              ' libgdiplus draws heads far larger than GDI+ (the default one covers most
+                              ' of the page); these come out about 0.4 inch long.
+                              Dim a = m.AddLineArrowAnnot(Color.Black, 1, y, 7, 8)
+                              a.ArrowWidth = 0.1
+                              a.ArrowHeight = 0.2
+                              Return a
+                          Case Else : Return m.AddRulerAnnot(Color.Black, 1, y, 7, 8, Annotation.UnitMode.Inch)
+                      End Select
+                  End Function
+        Dim px As Integer() = Burnt(Function(m) If(add(m, 6.5F) Is Nothing, Nothing, add(m, 9.5F)))
+        Dim near = Function(x As Integer, y As Integer) Ink(px, 850, New Rectangle(x - 4, y - 4, 9, 9), True)
+        For Each p As Point In {New Point(96, 624), New Point(384, 696), New Point(672, 768), New Point(96, 912), New Point(384, 840)}
+            Assert.True(near(p.X, p.Y) > 0, kind & " " & p.ToString())
+        Next
+        Assert.Equal(0, near(48, 612))
+        Assert.Equal(0, near(300, 912))
+        If kind = "arrow" Then
+            Dim around = Function(x As Integer, y As Integer) Ink(px, 850, New Rectangle(x - 20, y - 20, 41, 41), True)
+            Assert.True(around(672, 768) > 4 * Math.Max(around(96, 624), around(96, 912)))
+        End If
+    End Sub
+
     ''' <summary>The viewer's window as its pixels, row after row.</summary>
     Private Shared Function Shown(ByVal v As TestViewer) As Integer()
         v.Refresh()

@@ -49,7 +49,7 @@ Public Class AnnotationEditorTests
         LicenceMessage.AnswerWhenShown()
         Dim v = m_Host.Viewer
         ' An ellipse at the middle of the page, which the viewer shows at 100 %.
-        Dim a = v.AnnotationManager.AddEllipseAnnot(Color.Blue, 4.25, 5.5, 1, 1)
+        Dim a = v.AnnotationManager.AddEllipseAnnot(Color.Blue, 3.75, 5, 1, 1)
         ' A click on its centre selects it, and the editor shows it.
         Dim vx, vy As Integer
         v.CoordDocumentToViewer(CInt(a.Left * v.HorizontalResolution), CInt(a.Top * v.VerticalResolution), vx, vy)
