@@ -822,6 +822,7 @@ Public Class PdfTests
             Assert.Equal("Tester", name)
             Assert.Equal("Approved", reason)
             Assert.Equal("Lab", loc)
+            Assert.Equal("t@127.0.0.1", contact)
             Assert.True(docValid)
             ' A self-signed certificate that no trusted authority issued.
             Assert.False(certValid)
@@ -847,6 +848,54 @@ Public Class PdfTests
             Assert.Equal(0.0F, w)
             Assert.Equal(0.0F, h)
             Assert.Equal("PdfTestSigner", name)
+        End Using
+    End Sub
+
+    ''' <summary>A stamp without signer information (as DigiSignWithStamp passes ShowInformation False)
+    ''' is still visible: its red image fills the 220 x 70 box at (60, 60) and nothing red is outside it.</summary>
+    <Fact>
+    Public Sub StampWithoutInformationFillsItsBox()
+        Dim pfx As String = TestCertificate()
+        Dim signed As String = TempFile("stamp.pdf")
+        Using pdf = Load(MakeTextPdf(1))
+            Dim img As String
+            Using bmp As New Bitmap(221, 71)
+                Using g = Graphics.FromImage(bmp)
+                    g.Clear(Color.Red)
+                End Using
+                img = pdf.AddImageFromBitmap(bmp, False, False)
+            End Using
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().SignAndCLoseToFile(signed, pfx, "secret", "Tester", "", "", "", 60, 60, 220, 70, img, "", False, False))
+        End Using
+        Using pdf = Load(signed)
+            Dim name = "", reason = "", loc = "", contact = "", sdate = "", friendly = "", issuer = "", subject = ""
+            Dim l, t, w, h As Single, page, version As Integer, docValid, certValid As Boolean, nb, na, st As Date
+            Dim kind As Eng.SignatureType
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().GetSignatureInfos(0, name, reason, loc, contact, sdate, l, t, w, h, page, kind, docValid, certValid, friendly, issuer, nb, na, subject, version, st))
+            Assert.True(docValid)
+            Assert.Equal(220.0F, w, 1)
+            Assert.Equal(70.0F, h, 1)
+        End Using
+        ' PDFium draws a widget only through a form handle, which the render call does not open; as a
+        ' stamp annotation (same length, same offsets) the appearance is drawn where a viewer puts it.
+        Dim enc = System.Text.Encoding.GetEncoding(28591)
+        File.WriteAllBytes(signed, enc.GetBytes(enc.GetString(File.ReadAllBytes(signed)).Replace("/Subtype/Widget", "/Subtype/Stamp ")))
+        Using pdf = Load(signed)
+            ' The page is 300 x 400 points: at 72 dpi the box is pixels x 60..280, y 270..340.
+            Dim id As Integer = pdf.RenderPageToGdPictureImage_Internal(72, True, Imaging.PixelFormat.Format32bppArgb, False)
+            Dim bmp As Bitmap = Globals.GdPictureBitmapManager.GetGdiplusBitmap(id)
+            Dim inside As Integer = 0, outside As Integer = 0
+            For y As Integer = 0 To bmp.Height - 1
+                For x As Integer = 0 To bmp.Width - 1
+                    Dim px = bmp.GetPixel(x, y)
+                    If px.R > 200 AndAlso px.G < 60 AndAlso px.B < 60 Then
+                        If x >= 60 AndAlso x < 280 AndAlso y >= 270 AndAlso y < 340 Then inside += 1 Else outside += 1
+                    End If
+                Next
+            Next
+            Globals.GdPictureBitmapManager.DisposeImage(id)
+            Assert.Equal(0, outside)
+            Assert.True(inside > 220 * 70 * 95 \ 100, inside & " red pixels in the box")
         End Using
     End Sub
 

@@ -598,11 +598,12 @@ Namespace Internal.PDF
 
         ''' <summary>
         ''' Signs the document with the certificate of a PKCS#12 file and writes it to DstPath
-        ''' (PDFsharp's signature handler, SHA-256, PKCS#7 detached). With ShowStamp the signature
-        ''' gets a visible box at (DstX, DstY, Width, Height) on the current page, drawn with the
-        ''' image resource ImageResName when one is given, and TextInformation in it.
+        ''' (PDFsharp's signature handler, SHA-256, PKCS#7 detached). A Width and Height of some size
+        ''' give the signature a visible box at (DstX, DstY, Width, Height) on the current page, drawn
+        ''' with the image resource ImageResName when one is given, and with ShowInformation (always
+        ''' for a validation mark) the signer information or TextInformation in it.
         ''' </summary>
-        Friend Function SignAndCLoseToFile(ByVal DstPath As String, ByVal CertPath As String, ByVal Password As String, ByVal SignerName As String, ByVal Reason As String, ByVal Location As String, ByVal ContactInfo As String, ByVal DstX As Single, ByVal DstY As Single, ByVal Width As Single, ByVal Height As Single, ByVal ImageResName As String, ByVal TextInformation As String, ByVal ShowStamp As Boolean, ByVal ValidationMark As Boolean) As GdPictureStatus
+        Friend Function SignAndCLoseToFile(ByVal DstPath As String, ByVal CertPath As String, ByVal Password As String, ByVal SignerName As String, ByVal Reason As String, ByVal Location As String, ByVal ContactInfo As String, ByVal DstX As Single, ByVal DstY As Single, ByVal Width As Single, ByVal Height As Single, ByVal ImageResName As String, ByVal TextInformation As String, ByVal ShowInformation As Boolean, ByVal ValidationMark As Boolean) As GdPictureStatus
             If m_Doc Is Nothing Then Return GdPictureStatus.GenericError
             If String.IsNullOrEmpty(CertPath) OrElse Not File.Exists(CertPath) Then Return GdPictureStatus.FileNotFound
             Dim cert As X509Certificate2
@@ -622,7 +623,7 @@ Namespace Internal.PDF
             ' An invisible signature has a rectangle of no size (PDFsharp refuses an empty one).
             Dim rect As New XRect(0, 0, 0, 0)
             Dim stampImage As XImage = Nothing
-            If ShowStamp AndAlso CurrentPage() IsNot Nothing Then
+            If Width > 0 AndAlso Height > 0 AndAlso CurrentPage() IsNot Nothing Then
                 Dim page = CurrentPage()
                 Dim r = PdfRect(DstX, DstY, DstX + Width, DstY + Height, page)
                 rect = New XRect(r.X1, r.Y1, r.Width, r.Height)
@@ -633,12 +634,12 @@ Namespace Internal.PDF
                 Dim doc As PdfDocument = PdfReader.Open(New MemoryStream(data), PdfDocumentOpenMode.Modify)
                 PdfFontResolver.Install()
                 Dim who As String = If(String.IsNullOrEmpty(SignerName), cert.GetNameInfo(X509NameType.SimpleName, False), SignerName)
-                Dim text As String = If(Not String.IsNullOrEmpty(TextInformation), TextInformation, "Signed by " & who & vbLf & Date.Now.ToString("yyyy-MM-dd HH:mm"))
+                Dim text As String = If(Not (ShowInformation OrElse ValidationMark), "", If(Not ValidationMark AndAlso Not String.IsNullOrEmpty(TextInformation), TextInformation, "Signed by " & who & vbLf & Date.Now.ToString("yyyy-MM-dd HH:mm")))
                 Dim opts As New PdfSharp.Pdf.Signatures.DigitalSignatureOptions() With {
                     .ContactInfo = If(ContactInfo, ""), .Location = If(Location, ""), .Reason = If(Reason, ""),
                     .AppName = "TorsaLio", .PageIndex = pageIndex,
-                    .Rectangle = rect, .AppearanceHandler = If(ShowStamp, New StampAppearance(stampImage, text, ValidationMark, doc, who), Nothing)}
-                Dim signer As New NamedSigner(New PdfSharp.Pdf.Signatures.PdfSharpDefaultSigner(cert, PdfSharp.Pdf.Signatures.PdfMessageDigestType.SHA256, Nothing), doc, who)
+                    .Rectangle = rect, .AppearanceHandler = If(rect.Width > 0, New StampAppearance(stampImage, text, ValidationMark, doc, who, ContactInfo), Nothing)}
+                Dim signer As New NamedSigner(New PdfSharp.Pdf.Signatures.PdfSharpDefaultSigner(cert, PdfSharp.Pdf.Signatures.PdfMessageDigestType.SHA256, Nothing), doc, who, ContactInfo)
                 PdfSharp.Pdf.Signatures.DigitalSignatureHandler.ForDocument(doc, signer, opts)
                 Using ms As New MemoryStream()
                     doc.Save(ms, False)
@@ -662,10 +663,10 @@ Namespace Internal.PDF
             End Try
         End Function
 
-        ''' <summary>Draws the visible signature: the stamp image, the text, and a check mark. Called
-        ''' once the signature dictionary exists, it also gives that the signer's name (/Name), for
-        ''' which PDFsharp has no option; PDFsharp calls it for a visible signature only (an
-        ''' invisible one gets its /Name from NamedSigner).</summary>
+        ''' <summary>Draws the visible signature: the stamp image, the text (when there is one), and a
+        ''' check mark. Called once the signature dictionary exists, it also gives that the signer's
+        ''' name (/Name) and contact information (/ContactInfo), which PDFsharp does not write;
+        ''' PDFsharp calls it for a visible signature only (an invisible one gets them from NamedSigner).</summary>
         Private NotInheritable Class StampAppearance
             Implements PdfSharp.Pdf.Annotations.IAnnotationAppearanceHandler
 
@@ -674,21 +675,25 @@ Namespace Internal.PDF
             Private ReadOnly m_Mark As Boolean
             Private ReadOnly m_Doc As PdfDocument
             Private ReadOnly m_Name As String
+            Private ReadOnly m_Contact As String
 
-            Friend Sub New(ByVal image As XImage, ByVal text As String, ByVal mark As Boolean, ByVal doc As PdfDocument, ByVal name As String)
+            Friend Sub New(ByVal image As XImage, ByVal text As String, ByVal mark As Boolean, ByVal doc As PdfDocument, ByVal name As String, ByVal contact As String)
                 m_Image = image
                 m_Text = text
                 m_Mark = mark
                 m_Doc = doc
                 m_Name = name
+                m_Contact = contact
             End Sub
 
-            Public Sub DrawAppearance(ByVal gfx As XGraphics, ByVal rect As XRect) Implements PdfSharp.Pdf.Annotations.IAnnotationAppearanceHandler.DrawAppearance
-                NameSignature(m_Doc, m_Name)
+            Public Sub DrawAppearance(ByVal gfx As XGraphics, ByVal box As XRect) Implements PdfSharp.Pdf.Annotations.IAnnotationAppearanceHandler.DrawAppearance
+                NameSignature(m_Doc, m_Name, m_Contact)
+                ' box is the stamp's place on the page; the appearance's own space starts at (0, 0).
+                Dim rect As New XRect(0, 0, box.Width, box.Height)
                 If m_Image IsNot Nothing Then gfx.DrawImage(m_Image, rect)
                 Dim font As New XFont("Helvetica", Math.Max(4, Math.Min(10, rect.Height / 4)))
                 Dim y As Double = rect.Y + font.GetHeight()
-                For Each line In m_Text.Split(ChrW(10))
+                For Each line In If(m_Text = "", New String() {}, m_Text.Split(ChrW(10)))
                     gfx.DrawString(line, font, XBrushes.Black, rect.X + 2, y)
                     y += font.GetHeight()
                 Next
@@ -701,31 +706,38 @@ Namespace Internal.PDF
         End Class
 
         ''' <summary>Gives the signature dictionary PDFsharp is building the signer's name (/Name), for
-        ''' which PDFsharp has no option.</summary>
-        Private Shared Sub NameSignature(ByVal doc As PdfDocument, ByVal name As String)
+        ''' which PDFsharp has no option, and the contact information (/ContactInfo), which PDFsharp
+        ''' takes as an option but does not write.</summary>
+        Private Shared Sub NameSignature(ByVal doc As PdfDocument, ByVal name As String, ByVal contact As String)
             For Each o In doc.Internals.GetAllObjects()
-                If TypeOf o Is PdfSharp.Pdf.Signatures.PdfSignature2 Then CType(o, PdfDictionary).Elements.SetString("/Name", name)
+                If TypeOf o Is PdfSharp.Pdf.Signatures.PdfSignature2 Then
+                    CType(o, PdfDictionary).Elements.SetString("/Name", name)
+                    If Not String.IsNullOrEmpty(contact) Then CType(o, PdfDictionary).Elements.SetString("/ContactInfo", contact)
+                End If
             Next
         End Sub
 
         ''' <summary>The signer PDFsharp is given. With no appearance handler PDFsharp asks it for the
-        ''' certificate name once the signature dictionary exists: it then gives that the signer's name (/Name).</summary>
+        ''' certificate name once the signature dictionary exists: it then gives that the signer's name (/Name)
+        ''' and contact information (/ContactInfo).</summary>
         Private NotInheritable Class NamedSigner
             Implements PdfSharp.Pdf.Signatures.IDigitalSigner
 
             Private ReadOnly m_Signer As PdfSharp.Pdf.Signatures.IDigitalSigner
             Private ReadOnly m_Doc As PdfDocument
             Private ReadOnly m_Name As String
+            Private ReadOnly m_Contact As String
 
-            Friend Sub New(ByVal signer As PdfSharp.Pdf.Signatures.IDigitalSigner, ByVal doc As PdfDocument, ByVal name As String)
+            Friend Sub New(ByVal signer As PdfSharp.Pdf.Signatures.IDigitalSigner, ByVal doc As PdfDocument, ByVal name As String, ByVal contact As String)
                 m_Signer = signer
                 m_Doc = doc
                 m_Name = name
+                m_Contact = contact
             End Sub
 
             Public ReadOnly Property CertificateName As String Implements PdfSharp.Pdf.Signatures.IDigitalSigner.CertificateName
                 Get
-                    NameSignature(m_Doc, m_Name)
+                    NameSignature(m_Doc, m_Name, m_Contact)
                     Return m_Signer.CertificateName
                 End Get
             End Property
