@@ -105,6 +105,27 @@ Public Class TiffTagTests
         End Using
     End Sub
 
+    ''' <summary>An image id that was never created is refused by append, insert and create alike.</summary>
+    <Fact>
+    Public Sub MultipageTiff_PageOfAnUnknownId_IsRefused()
+        Dim mp As Integer, p As String = Path.Combine(m_Dir, "three.tif")
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffCreateFromImage(NewPage(Color.White, 10, 10, True), mp))
+        Track(mp)
+        Append(mp, NewPage(Color.Red, 300, 400, False))
+        Append(mp, NewPage(Color.White, 530, 740, True))
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.SaveAsMultiPageTiffFile(mp, p, TiffCompression.TiffCompressionLZW, 90))
+        GdPictureBitmapManager.DisposeImage(mp)
+        Dim before As Byte() = File.ReadAllBytes(p)
+        LicenceMessage.AnswerWhenShown()
+        Dim opened As Integer = Track(m_Img.TiffCreateMultiPageFromFile(p, True)), unknown As Integer = 999999
+        Assert.Equal(GdPictureStatus.InvalidParameter, m_Img.TiffAppendPageFromGdPictureImage(opened, unknown))
+        Assert.Equal(GdPictureStatus.InvalidParameter, m_Img.TiffInsertPageFromGdPictureImage(opened, 2, unknown))
+        Assert.Equal(0, m_Img.TiffCreateMultiPageFromGdPictureImage(unknown))
+        Assert.Equal(GdPictureStatus.InvalidParameter, m_Img.GetStat())
+        Assert.Equal(3, m_Img.TiffGetPageCount(opened))
+        Assert.Equal(before, File.ReadAllBytes(p))
+    End Sub
+
     Private Function FindTag(ByVal id As Integer, ByVal tag As TorreZo.Tags) As Integer
         For i As Integer = 1 To m_Img.TagCount(id)
             If m_Img.TagGetID(id, i) = tag Then Return i

@@ -584,6 +584,7 @@ Partial Module GdPictureBitmapManager
 
     Friend Function SaveAsTiffGdImgPlug(ByVal ImageID As Integer, ByVal Stream As Stream, ByVal compression As TiffCompression, ByVal nQuality As Integer, ByVal cmyk As Boolean) As TorreZoStatus
         Dim eSt As TorreZoStatus
+        If Not IsValidGdPictureImage(ImageID) Then Return TorreZoStatus.InvalidParameter
         If modgdimgplug.EnableGdImgPlug(True) = True Then
             ' Same clamp as the file overload: 0-100, JPEG and OJPEG only, and set before the
             ' save.
