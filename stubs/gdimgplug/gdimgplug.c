@@ -474,6 +474,14 @@ static int mp_flags(FIMULTIBITMAP *mb) { mpent *e = mp_get(mb); return e ? e->fl
 
 API FIMULTIBITMAP *_GDIMGPLUG_OpenMultiBitmap$24(int fif, const char *name, int create_new, int read_only, int keep_cache, int flags)
 {
+    if (create_new) {
+        /* FreeImage writes a new file only at the close, and then closes a file it could not create: refuse here */
+        int existed = access(name, F_OK) == 0;
+        FILE *t = fopen(name, "ab");
+        if (!t) return NULL;
+        fclose(t);
+        if (!existed) remove(name);
+    }
     FIMULTIBITMAP *mb = FreeImage_OpenMultiBitmap((FREE_IMAGE_FORMAT)fif, name, create_new, read_only, keep_cache, flags & ~LOAD_TOPDOWN);
     if (mb) { mpent *e = mp_add(mb, NULL, flags); if (fif == FIF_TIFF && !create_new) e->tiffpath = strdup(name); }
     return mb;
