@@ -362,8 +362,10 @@ Partial Module modMain
                         End If
                     End If
                 Next
-                ' The file is completed by this close (a GDI+ flush, or the plug-in's close) after the last page.
-                CloseMultiTiff(nFirstImage)
+                ' The file is completed by this close (a GDI+ flush, or the plug-in's close) after the last page;
+                ' when the pages went in, its status is the call's (the plug-in writes the file only here).
+                Dim nCloseStatus As GdPictureStatus = CloseMultiTiff(nFirstImage)
+                If nStatus = GdPictureStatus.OK Then nStatus = nCloseStatus
                 If nFirstImage <> 0 Then
                     DisposeImage(nFirstImage)
                 End If
