@@ -126,6 +126,32 @@ Public Class TiffTagTests
         Assert.Equal(before, File.ReadAllBytes(p))
     End Sub
 
+    ''' <summary>
+    ''' A three-page TIFF or GIF saved into a folder that does not exist gives CanNotCreateFile and no
+    ''' file, and the process goes on: the same TIFF then saves where the folder exists.
+    ''' </summary>
+    <Fact>
+    Public Sub MultipageSave_IntoAMissingFolder_ReturnsCanNotCreateFile()
+        LicenceMessage.AnswerWhenShown()
+        Dim tif As Integer = Track(m_Img.TiffCreateMultiPageFromGdPictureImage(NewPage(Color.White, 10, 10, True)))
+        Dim gif As Integer = Track(m_Img.GifCreateMultiFrameFromGdPictureImage(NewPage(Color.Red, 10, 10, False)))
+        For Each back As Color In {Color.Lime, Color.Blue}
+            Assert.Equal(GdPictureStatus.OK, m_Img.TiffAppendPageFromGdPictureImage(tif, NewPage(back, 530, 740, False)))
+            Assert.Equal(GdPictureStatus.OK, m_Img.GifAppendFrameFromGdPictureImage(gif, NewPage(back, 530, 740, False)))
+        Next
+        Dim missing As String = Path.Combine(m_Dir, "no_such_folder"), p As String = Path.Combine(m_Dir, "s3.tif")
+        Assert.Equal(GdPictureStatus.CanNotCreateFile, m_Img.TiffSaveMultiPageToFile(tif, Path.Combine(missing, "s3.tif"), TiffCompression.TiffCompressionLZW))
+        Assert.Equal(GdPictureStatus.CanNotCreateFile, m_Img.GetStat())
+        Assert.Equal(GdPictureStatus.CanNotCreateFile, m_Img.GifSaveMultiFrameToFile(gif, Path.Combine(missing, "s3.gif")))
+        Assert.Equal(GdPictureStatus.CanNotCreateFile, m_Img.GetStat())
+        Assert.False(Directory.Exists(missing))
+        Assert.Equal(GdPictureStatus.OK, m_Img.TiffSaveMultiPageToFile(tif, p, TiffCompression.TiffCompressionLZW))
+        Using img As Image = Image.FromFile(p)
+            Assert.Equal(3, img.GetFrameCount(FrameDimension.Page))
+            AssertPage(img, 2, Color.Blue, 530, 740)
+        End Using
+    End Sub
+
     Private Function FindTag(ByVal id As Integer, ByVal tag As TorreZo.Tags) As Integer
         For i As Integer = 1 To m_Img.TagCount(id)
             If m_Img.TagGetID(id, i) = tag Then Return i

@@ -135,6 +135,8 @@ Partial Friend Module GdPictureBitmapManager
                             ' is kept.
                             GDIMGPLUG_CloseMultiBitmap(mBmP, 0)
                         End If
+                    Else
+                        sta = GdPictureStatus.CanNotCreateFile
                     End If
                 Else
                     sta = GdPictureStatus.CanNotCreateFile
