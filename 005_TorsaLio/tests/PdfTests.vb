@@ -640,6 +640,31 @@ Public Class PdfTests
         End Using
     End Sub
 
+    ''' <summary>The filled text field "name" (box 20,300 - 200,320 on the 300 x 400 page) is drawn
+    ''' when form fields are rendered, and the box stays white when they are not.</summary>
+    <Fact>
+    Public Sub FilledTextFieldIsDrawnOnlyWithFormFields()
+        Using pdf = Load(MakeFormPdf())
+            Dim dark As New List(Of Integer)
+            For Each fields In {True, False}
+                ' At 100 dpi the page is 417 x 556 pixels and the box x 28..277, y 112..138.
+                Dim id As Integer = pdf.RenderPageToGdPictureImage_Internal(100, fields, Imaging.PixelFormat.Format32bppArgb, False)
+                Dim bmp As Bitmap = Globals.GdPictureBitmapManager.GetGdiplusBitmap(id)
+                Assert.Equal(417, bmp.Width)
+                Dim n As Integer = 0
+                For y As Integer = 112 To 138
+                    For x As Integer = 28 To 277
+                        If bmp.GetPixel(x, y).GetBrightness() < 0.5F Then n += 1
+                    Next
+                Next
+                Globals.GdPictureBitmapManager.DisposeImage(id)
+                dark.Add(n)
+            Next
+            Assert.True(dark(0) > 50, dark(0) & " dark pixels in the field with form fields")
+            Assert.Equal(0, dark(1))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ChoiceFieldFilledSelectsTheNewOption()
         Dim saved As String = TempFile("choice.pdf")
@@ -876,10 +901,6 @@ Public Class PdfTests
             Assert.Equal(220.0F, w, 1)
             Assert.Equal(70.0F, h, 1)
         End Using
-        ' PDFium draws a widget only through a form handle, which the render call does not open; as a
-        ' stamp annotation (same length, same offsets) the appearance is drawn where a viewer puts it.
-        Dim enc = System.Text.Encoding.GetEncoding(28591)
-        File.WriteAllBytes(signed, enc.GetBytes(enc.GetString(File.ReadAllBytes(signed)).Replace("/Subtype/Widget", "/Subtype/Stamp ")))
         Using pdf = Load(signed)
             ' The page is 300 x 400 points: at 72 dpi the box is pixels x 60..280, y 270..340.
             Dim id As Integer = pdf.RenderPageToGdPictureImage_Internal(72, True, Imaging.PixelFormat.Format32bppArgb, False)

@@ -114,6 +114,7 @@ Namespace Internal.PDF
                                 If fb = IntPtr.Zero Then Return False
                                 PdfiumNative.FPDFBitmap_FillRect(fb, 0, 0, w, h, If(transparent, 0UI, &HFFFFFFFFUI))
                                 PdfiumNative.FPDF_RenderPageBitmap(fb, pg, -m_OffsetX, -m_OffsetY, pw, ph, extra, flags)
+                                If formFields Then PdfiumNative.DrawFormFields(m_Pdfium.Handle, pg, fb, -m_OffsetX, -m_OffsetY, pw, ph, extra, flags)
                                 PdfiumNative.FPDFBitmap_Destroy(fb)
                                 Return True
                             End Function, False)

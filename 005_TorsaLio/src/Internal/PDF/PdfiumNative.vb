@@ -113,6 +113,42 @@ Namespace Internal.PDF
         <DllImport("pdfium")> Friend Sub FPDF_RenderPageBitmap(ByVal bitmap As IntPtr, ByVal page As IntPtr, ByVal startX As Integer, ByVal startY As Integer, ByVal sizeX As Integer, ByVal sizeY As Integer, ByVal rotate As Integer, ByVal flags As Integer)
         End Sub
 
+        ''' <summary>FPDF_FORMFILLINFO of version 1: the version, then 15 callbacks and m_pJsPlatform,
+        ''' all left null (PDFium calls no null callback and runs no JavaScript without a platform).</summary>
+        <StructLayout(LayoutKind.Sequential)>
+        Friend Structure FPDF_FORMFILLINFO
+            Friend version As Integer
+            <MarshalAs(UnmanagedType.ByValArray, SizeConst:=16)> Friend callbacks As IntPtr()
+        End Structure
+
+        <DllImport("pdfium")> Friend Function FPDFDOC_InitFormFillEnvironment(ByVal doc As IntPtr, ByVal formInfo As IntPtr) As IntPtr
+        End Function
+        <DllImport("pdfium")> Friend Sub FPDFDOC_ExitFormFillEnvironment(ByVal form As IntPtr)
+        End Sub
+        <DllImport("pdfium")> Friend Sub FORM_OnAfterLoadPage(ByVal page As IntPtr, ByVal form As IntPtr)
+        End Sub
+        <DllImport("pdfium")> Friend Sub FORM_OnBeforeClosePage(ByVal page As IntPtr, ByVal form As IntPtr)
+        End Sub
+        <DllImport("pdfium")> Friend Sub FPDF_FFLDraw(ByVal form As IntPtr, ByVal bitmap As IntPtr, ByVal page As IntPtr, ByVal startX As Integer, ByVal startY As Integer, ByVal sizeX As Integer, ByVal sizeY As Integer, ByVal rotate As Integer, ByVal flags As Integer)
+        End Sub
+
+        ''' <summary>Draws the form fields (widgets) of a page over its rendering in bitmap, which
+        ''' FPDF_RenderPageBitmap leaves out: through a form-fill environment opened for this draw, its
+        ''' FPDF_FORMFILLINFO held in unmanaged memory until the environment is closed.</summary>
+        Friend Sub DrawFormFields(ByVal doc As IntPtr, ByVal page As IntPtr, ByVal bitmap As IntPtr, ByVal startX As Integer, ByVal startY As Integer, ByVal sizeX As Integer, ByVal sizeY As Integer, ByVal rotate As Integer, ByVal flags As Integer)
+            Dim info As New FPDF_FORMFILLINFO With {.version = 1, .callbacks = New IntPtr(15) {}}
+            Dim mem As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(info))
+            Marshal.StructureToPtr(info, mem, False)
+            Dim form As IntPtr = FPDFDOC_InitFormFillEnvironment(doc, mem)
+            If form <> IntPtr.Zero Then
+                FORM_OnAfterLoadPage(page, form)
+                FPDF_FFLDraw(form, bitmap, page, startX, startY, sizeX, sizeY, rotate, flags)
+                FORM_OnBeforeClosePage(page, form)
+                FPDFDOC_ExitFormFillEnvironment(form)
+            End If
+            Marshal.FreeHGlobal(mem)
+        End Sub
+
         <DllImport("pdfium")> Friend Function FPDFText_LoadPage(ByVal page As IntPtr) As IntPtr
         End Function
         <DllImport("pdfium")> Friend Sub FPDFText_ClosePage(ByVal textPage As IntPtr)
