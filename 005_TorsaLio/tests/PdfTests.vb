@@ -809,7 +809,7 @@ Public Class PdfTests
         Dim signed As String = TempFile("signed.pdf")
         Using pdf = Load(MakeTextPdf(1))
             Assert.Equal(GdPictureStatus.CertificateWrongPassword, pdf.GetNativePDF().SignAndCLoseToFile(signed, pfx, "bad", "", "", "", "", 0, 0, 0, 0, "", "", False, False))
-            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().SignAndCLoseToFile(signed, pfx, "secret", "Tester", "Approved", "Lab", "t@127.0.0.1", 20, 20, 120, 40, "", "", True, True))
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().SignAndCLoseToFile(signed, pfx, "secret", "Tester", "Approved", "Lab", "t@127.0.0.1", 20, 100, 120, 40, "", "", True, True))
         End Using
         Using pdf = Load(signed)
             Dim count As Integer
@@ -827,7 +827,13 @@ Public Class PdfTests
             ' A self-signed certificate that no trusted authority issued.
             Assert.False(certValid)
             Assert.Contains("PdfTestSigner", subject)
+            ' In the bottom-left origin (20, 100) is the upper left corner: the box runs down to y 60.
+            Assert.Equal(20.0F, l, 1)
+            Assert.Equal(100.0F, t, 1)
+            Assert.Equal(40.0F, h, 1)
+            Assert.InRange(st.ToUniversalTime(), Date.UtcNow.AddMinutes(-5), Date.UtcNow.AddMinutes(5))
         End Using
+        Assert.Matches("/Rect\s*\[\s*20(\.0+)?\s+60(\.0+)?\s+140(\.0+)?\s+100(\.0+)?\s*\]", System.Text.Encoding.GetEncoding(28591).GetString(File.ReadAllBytes(signed)))
     End Sub
 
     <Fact>
@@ -852,7 +858,7 @@ Public Class PdfTests
     End Sub
 
     ''' <summary>A stamp without signer information (as DigiSignWithStamp passes ShowInformation False)
-    ''' is still visible: its red image fills the 220 x 70 box at (60, 60) and nothing red is outside it.</summary>
+    ''' is still visible: its red image fills the 220 x 70 box from (60, 130) down and nothing red is outside it.</summary>
     <Fact>
     Public Sub StampWithoutInformationFillsItsBox()
         Dim pfx As String = TestCertificate()
@@ -865,7 +871,7 @@ Public Class PdfTests
                 End Using
                 img = pdf.AddImageFromBitmap(bmp, False, False)
             End Using
-            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().SignAndCLoseToFile(signed, pfx, "secret", "Tester", "", "", "", 60, 60, 220, 70, img, "", False, False))
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().SignAndCLoseToFile(signed, pfx, "secret", "Tester", "", "", "", 60, 130, 220, 70, img, "", False, False))
         End Using
         Using pdf = Load(signed)
             Dim name = "", reason = "", loc = "", contact = "", sdate = "", friendly = "", issuer = "", subject = ""

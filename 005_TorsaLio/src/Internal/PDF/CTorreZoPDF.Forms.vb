@@ -625,7 +625,8 @@ Namespace Internal.PDF
             Dim stampImage As XImage = Nothing
             If Width > 0 AndAlso Height > 0 AndAlso CurrentPage() IsNot Nothing Then
                 Dim page = CurrentPage()
-                Dim r = PdfRect(DstX, DstY, DstX + Width, DstY + Height, page)
+                ' (DstX, DstY) is the upper left corner: the box goes down by Height in either origin.
+                Dim r = PdfRect(DstX, DstY, DstX + Width, If(OriginTop(), DstY + Height, DstY - Height), page)
                 rect = New XRect(r.X1, r.Y1, r.Width, r.Height)
                 If ImageResName IsNot Nothing Then m_Images.TryGetValue(ImageResName, stampImage)
             End If
@@ -781,6 +782,8 @@ Namespace Internal.PDF
             Location = v.Elements.GetString("/Location")
             ContactInfo = v.Elements.GetString("/ContactInfo")
             SignDate = v.Elements.GetString("/M")
+            ' The time is the dictionary's /M unless the CMS data has a signing-time attribute (PDFsharp writes none).
+            SigningTime = v.Elements.GetDateTime("/M", Date.MinValue)
             Select Case v.Elements.GetName("/SubFilter")
                 Case "/adbe.pkcs7.detached", "/ETSI.CAdES.detached" : SigType = SignatureType.SignatureTypePKCS7Detached
                 Case "/adbe.pkcs7.sha1" : SigType = SignatureType.SignatureTypePKCS7SHA1
