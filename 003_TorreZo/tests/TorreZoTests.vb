@@ -266,7 +266,7 @@ Public Class TorreZoTests
         modMain.DisposeImage(nSecond)
     End Sub
 
-    ''' <summary>A 3-page TIFF opened for editing, page 2 marked and turned, is saved with all its pages.</summary>
+    ''' <summary>A 3-page TIFF opened for editing, page 2 marked and turned, is saved with all its pages (and refused into a missing folder).</summary>
     <Fact>
     Public Sub EditedMultipageTiffIsSavedWithEveryPage()
         Dim oImaging As New TorreZoImaging
@@ -283,6 +283,12 @@ Public Class TorreZoTests
         Assert.Equal(GdPictureStatus.OK, oImaging.TiffSelectPage(nImage, 2))
         Assert.Equal(GdPictureStatus.OK, oImaging.DrawFilledRectangle(nImage, 0, 0, 10, 10, Color.White, False))
         Assert.Equal(GdPictureStatus.OK, oImaging.Rotate(nImage, RotateFlipType.Rotate90FlipNone))
+        ' Into a folder that does not exist nothing is written, and the call and GetStat say so.
+        Dim sMissing As String = Path.Combine(m_Dir, "no_such_folder", "s3.tif")
+        Dim nStatus As GdPictureStatus = oImaging.TiffSaveMultiPageToFile(nImage, sMissing, TiffCompression.TiffCompressionLZW)
+        Assert.NotEqual(GdPictureStatus.OK, nStatus)
+        Assert.Equal(nStatus, oImaging.GetStat())
+        Assert.False(File.Exists(sMissing))
         Assert.Equal(GdPictureStatus.OK, oImaging.TiffSaveMultiPageToFile(nImage, sSaved, TiffCompression.TiffCompressionLZW))
         Assert.Equal({5, 5, 5}, TiffPageCompressions(sSaved))
         Using bmp As New Bitmap(sSaved)
@@ -294,36 +300,6 @@ Public Class TorreZoTests
                 ' The white mark drawn at page 2's top left stands at its top right after the turn.
                 Assert.Equal(If(i = 1, Color.White, arColours(i)).ToArgb, bmp.GetPixel(bmp.Width - 1, 0).ToArgb)
             Next
-        End Using
-        For Each n As Integer In arPages.Concat({nImage})
-            modMain.DisposeImage(n)
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub EditedMultipageTiffSavedIntoAMissingFolderReportsTheFailure()
-        Dim oImaging As New TorreZoImaging
-        Dim arPages(2) As Integer
-        For i As Integer = 0 To 2
-            arPages(i) = oImaging.CreateNewGdPictureImage(641, 480, CShort(24), Color.Red)
-        Next
-        Dim sFile As String = Path.Combine(m_Dir, "pages.tif"), sMissing As String = Path.Combine(m_Dir, "no_such_folder", "s3.tif")
-        Assert.Equal(GdPictureStatus.OK, oImaging.TiffSaveAsMultiPageFile(arPages(0), sFile, TiffCompression.TiffCompressionNONE))
-        Assert.Equal(GdPictureStatus.OK, oImaging.TiffAddToMultiPageFile(arPages(0), arPages(1)))
-        Assert.Equal(GdPictureStatus.OK, oImaging.TiffAddToMultiPageFile(arPages(0), arPages(2)))
-        Assert.Equal(GdPictureStatus.OK, oImaging.TiffCloseMultiPageFile(arPages(0)))
-        Dim nImage As Integer = oImaging.TiffCreateMultiPageFromFile(sFile)
-        Assert.Equal(GdPictureStatus.OK, oImaging.TiffSelectPage(nImage, 2))
-        Assert.Equal(GdPictureStatus.OK, oImaging.DrawFilledRectangle(nImage, 0, 0, 10, 10, Color.White, False))
-        Dim nStatus As GdPictureStatus = oImaging.TiffSaveMultiPageToFile(nImage, sMissing, TiffCompression.TiffCompressionLZW)
-        Assert.NotEqual(GdPictureStatus.OK, nStatus)
-        Assert.Equal(nStatus, oImaging.GetStat())
-        Assert.False(File.Exists(sMissing))
-        ' The same image is then saved where the folder exists, with every page.
-        Dim sSaved As String = Path.Combine(m_Dir, "saved.tif")
-        Assert.Equal(GdPictureStatus.OK, oImaging.TiffSaveMultiPageToFile(nImage, sSaved, TiffCompression.TiffCompressionLZW))
-        Using bmp As New Bitmap(sSaved)
-            Assert.Equal(3, bmp.GetFrameCount(Imaging.FrameDimension.Page))
         End Using
         For Each n As Integer In arPages.Concat({nImage})
             modMain.DisposeImage(n)
