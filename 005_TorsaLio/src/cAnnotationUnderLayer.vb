@@ -577,6 +577,7 @@ Friend NotInheritable Class cAnnotationUnderLayer
 
         Dim idx As Integer = GetNewIdx()
         AddFreeHandAnnot = New AnnotationFreeHand(Me, Points)
+        AddFreeHandAnnot.FlattenPoints()
         AddFreeHandAnnot.Zorder = GetNewZorder()
         m_AnnotCol(idx) = AddFreeHandAnnot
         AddFreeHandAnnot.StrokeColor = BorderColor
@@ -591,6 +592,7 @@ Friend NotInheritable Class cAnnotationUnderLayer
 
         Dim idx As Integer = GetNewIdx()
         AddFreeHandHighlighterAnnot = New AnnotationFreeHandHighlighter(Me, Points)
+        AddFreeHandHighlighterAnnot.FlattenPoints()
         AddFreeHandHighlighterAnnot.Zorder = GetNewZorder()
         m_AnnotCol(idx) = AddFreeHandHighlighterAnnot
         AddFreeHandHighlighterAnnot.StrokeColor = BorderColor
@@ -606,6 +608,7 @@ Friend NotInheritable Class cAnnotationUnderLayer
 
         Dim idx As Integer = GetNewIdx()
         AddPolygonAnnot = New AnnotationPolygon(Me, Points)
+        AddPolygonAnnot.FlattenPoints()
         AddPolygonAnnot.Zorder = GetNewZorder()
         m_AnnotCol(idx) = AddPolygonAnnot
         AddPolygonAnnot.StrokeColor = BorderColor
@@ -637,6 +640,7 @@ Friend NotInheritable Class cAnnotationUnderLayer
 
         Dim idx As Integer = GetNewIdx()
         AddConnectedLinesAnnot = New AnnotationConnectedLines(Me, Points)
+        AddConnectedLinesAnnot.FlattenPoints()
         AddConnectedLinesAnnot.Zorder = GetNewZorder()
         m_AnnotCol(idx) = AddConnectedLinesAnnot
         AddConnectedLinesAnnot.StrokeColor = BorderColor

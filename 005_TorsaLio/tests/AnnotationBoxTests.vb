@@ -195,6 +195,32 @@ Public Class AnnotationBoxTests
         End If
     End Sub
 
+    ''' <summary>
+    ''' A free hand, connected lines and a polygon added through (1 in, 1 in), (2 in, 2 in) and
+    ''' (3 in, 1 in), pixels (96, 96), (192, 192) and (288, 96), are burnt on those points: ink at
+    ''' each and midway between the first two, none beyond 4 px of the box they span. Burning
+    ''' saves and reloads the layer, which read the points as offsets from that box and drew them
+    ''' an inch to the right and below. (The free-hand highlighter draws nothing under Mono.)
+    ''' </summary>
+    <Theory>
+    <InlineData("free hand")>
+    <InlineData("connected lines")>
+    <InlineData("polygon")>
+    Public Sub BurntPointAnnotationLiesOnItsPoints(ByVal kind As String)
+        Dim pts As PointF() = {New PointF(1, 1), New PointF(2, 2), New PointF(3, 1)}
+        Dim px As Integer() = Burnt(Function(m)
+                                        Select Case kind
+                                            Case "free hand" : Return m.AddFreeHandAnnot(Color.Black, pts)
+                                            Case "connected lines" : Return m.AddConnectedLinesAnnot(Color.Black, pts)
+                                            Case Else : Return m.AddPolygonAnnot(Color.Black, Color.Blue, pts)
+                                        End Select
+                                    End Function)
+        Assert.Equal(0, Ink(px, 850, New Rectangle(92, 92, 201, 105), False))
+        For Each p As Point In {New Point(96, 96), New Point(144, 144), New Point(192, 192), New Point(288, 96)}
+            Assert.True(Ink(px, 850, New Rectangle(p.X - 2, p.Y - 2, 5, 5), True) > 0, kind & " " & p.ToString())
+        Next
+    End Sub
+
     ''' <summary>The viewer's window as its pixels, row after row.</summary>
     Private Shared Function Shown(ByVal v As TestViewer) As Integer()
         v.Refresh()
