@@ -12,22 +12,7 @@ Imports Xunit
 ''' The written files are read back with PDFsharp.
 ''' </summary>
 Public Class PdfExportTests
-    Implements IDisposable
-
-    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "pdfexport_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(m_Dir)
-        ' A new PDF begins with the PDF creation licence check, which shows its message.
-        LicenceMessage.AnswerWhenShown()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Try
-            Directory.Delete(m_Dir, True)
-        Catch
-        End Try
-    End Sub
+    Inherits StoreTest
 
     ''' <summary>An image of the imaging class's store: 200 x 100 pixels, red.</summary>
     Private Function RedImage() As Integer

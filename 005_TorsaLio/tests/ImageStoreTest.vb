@@ -3,7 +3,7 @@ Option Explicit On
 
 ''' <summary>
 ''' What the image tests share: a temporary folder and the image ids a test made, both released
-''' after it, and a small ICC profile file.
+''' after it, a tag lookup and a small ICC profile file.
 ''' </summary>
 Public MustInherit Class ImageStoreTest
     Implements IDisposable
@@ -30,6 +30,14 @@ Public MustInherit Class ImageStoreTest
         Assert.NotEqual(0, id)
         m_Ids.Add(id)
         Return id
+    End Function
+
+    ''' <summary>The index of the image's first tag with that id, 0 when it has none.</summary>
+    Protected Function FindTag(ByVal id As Integer, ByVal tag As TorreZo.Tags) As Integer
+        For i As Integer = 1 To m_Img.TagCount(id)
+            If m_Img.TagGetID(id, i) = tag Then Return i
+        Next
+        Return 0
     End Function
 
     ''' <summary>A 132-byte ICC profile without tags ("acspProfTest"), written as p.icc; its path.</summary>

@@ -422,13 +422,6 @@ Public Class ImagingJobsTests
         Return p
     End Function
 
-    Private Function FindTag(ByVal id As Integer, ByVal tag As TorreZo.Tags) As Integer
-        For i As Integer = 1 To m_Img.TagCount(id)
-            If m_Img.TagGetID(id, i) = tag Then Return i
-        Next
-        Return 0
-    End Function
-
     <Fact>
     Public Sub ExifTags_AreReadAndSet()
         Dim id As Integer = Track(m_Img.CreateGdPictureImageFromFile(MakeJpegWithArtist()))

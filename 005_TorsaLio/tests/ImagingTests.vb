@@ -11,24 +11,7 @@ Imports DocumentFormat = TorreZo.DocumentFormat
 ''' hand on to.
 ''' </summary>
 Public Class ImagingTests
-    Implements IDisposable
-
-    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "imgtests_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly m_Images As New List(Of Integer)
-
-    Public Sub New()
-        Directory.CreateDirectory(m_Dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each id As Integer In m_Images
-            GdPictureBitmapManager.DisposeImage(id)
-        Next
-        Try
-            Directory.Delete(m_Dir, True)
-        Catch
-        End Try
-    End Sub
+    Inherits ImageStoreTest
 
     ''' <summary>
     ''' An 8 x 6 picture: red left half, blue right half, saved in the given format.
@@ -43,11 +26,6 @@ Public Class ImagingTests
             bmp.Save(p, format)
         End Using
         Return p
-    End Function
-
-    Private Function Track(ByVal id As Integer) As Integer
-        m_Images.Add(id)
-        Return id
     End Function
 
     Private Shared Function WidthOf(ByVal id As Integer) As Integer

@@ -17,24 +17,7 @@ Imports TorsaLio.OMRLibImports
 ''' (GdPictureBitmapManager), cFilters, and the plug-in modules the public calls hand on to.
 ''' </summary>
 Public Class NativeImagingTests
-    Implements IDisposable
-
-    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "natimg_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly m_Images As New List(Of Integer)
-
-    Public Sub New()
-        Directory.CreateDirectory(m_Dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each id As Integer In m_Images
-            GdPictureBitmapManager.DisposeImage(id)
-        Next
-        Try
-            Directory.Delete(m_Dir, True)
-        Catch
-        End Try
-    End Sub
+    Inherits ImageStoreTest
 
     ''' <summary>
     ''' A picture with four coloured quarters (red, green / blue, yellow), so that a flip or a
@@ -56,7 +39,7 @@ Public Class NativeImagingTests
             End Using
             Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, bmp, False))
         End Using
-        m_Images.Add(id)
+        Track(id)
         If fmt = PixelFormat.Format1bppIndexed Then
             ' libgdiplus converts to no indexed format while locking bits: the bitonal copy comes
             ' from the library's own threshold conversion.
@@ -64,7 +47,7 @@ Public Class NativeImagingTests
         ElseIf fmt <> PixelFormat.Format24bppRgb Then
             Dim conv As Integer
             Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.ConvertPixelFormat(id, fmt, True, conv, False, False))
-            m_Images.Add(conv)
+            Track(conv)
             id = conv
         End If
         Return id
@@ -73,7 +56,7 @@ Public Class NativeImagingTests
     Private Function Load(ByVal p As String) As Integer
         Dim id As Integer
         Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromFile(id, p, False, False, True, True, False, DocumentFormat.DocumentFormatUNKNOWN, False, False))
-        m_Images.Add(id)
+        Track(id)
         Return id
     End Function
 
@@ -322,7 +305,7 @@ Public Class NativeImagingTests
                 Next
             End Using
             GdPictureBitmapManager.LoadFromBitmap(id, bmp, False)
-            m_Images.Add(id)
+            Track(id)
         End Using
         Assert.Equal(GdPictureStatus.OK, New GdPictureImaging().ConvertTo1Bpp(id))
         Dim scan0 As IntPtr, stride As Integer
@@ -355,7 +338,7 @@ Public Class NativeImagingTests
             End Using
             GdPictureBitmapManager.LoadFromBitmap(id, bmp, False)
         End Using
-        m_Images.Add(id)
+        Track(id)
         Assert.Equal(GdPictureStatus.OK, New GdPictureImaging().ConvertTo1Bpp(id))
         Return id
     End Function
@@ -431,7 +414,7 @@ Public Class NativeImagingTests
                 g.FillRectangle(Brushes.Navy, 30, 40, 100, 60)
             End Using
             GdPictureBitmapManager.LoadFromBitmap(id, bmp, False)
-            m_Images.Add(id)
+            Track(id)
         End Using
         LicenceMessage.AnswerWhenShown()
         Assert.Equal(GdPictureStatus.OK, New GdPictureImaging().CropWhiteBorders(id))

@@ -15,20 +15,7 @@ Imports TiffCompression = TorreZo.TiffCompression
 ''' begin with licence checks that show a message box with no key, so the tests start behind them.
 ''' </summary>
 Public Class PdfImagePathTests
-    Implements IDisposable
-
-    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "pdfimg_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(m_Dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Try
-            Directory.Delete(m_Dir, True)
-        Catch
-        End Try
-    End Sub
+    Inherits ImageStoreTest
 
     ''' <summary>A 144 x 72 picture at 72 dpi in one colour, as an image id.</summary>
     Private Shared Function NewImage(ByVal c As Color) As Integer

@@ -16,20 +16,7 @@ Imports Eng = TorsaLio.Internal.PDF
 ''' GetNativePDF), since with no key the checks show a message box.
 ''' </summary>
 Public Class PdfTests
-    Implements IDisposable
-
-    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "pdftests_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(m_Dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Try
-            Directory.Delete(m_Dir, True)
-        Catch
-        End Try
-    End Sub
+    Inherits ImageStoreTest
 
     Private Function TempFile(ByVal name As String) As String
         Return Path.Combine(m_Dir, name)

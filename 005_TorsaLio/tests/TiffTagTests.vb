@@ -152,13 +152,6 @@ Public Class TiffTagTests
         End Using
     End Sub
 
-    Private Function FindTag(ByVal id As Integer, ByVal tag As TorreZo.Tags) As Integer
-        For i As Integer = 1 To m_Img.TagCount(id)
-            If m_Img.TagGetID(id, i) = tag Then Return i
-        Next
-        Return 0
-    End Function
-
     ''' <summary>Copyright (tag 33432) set on an image is found by its id in the file saved from it.</summary>
     <Theory>
     <InlineData("jpg")>
