@@ -216,15 +216,58 @@ Partial Public Class GdViewer
         MyBase.OnMouseMove(e)
         If m_NativeImage = 0 Then Return
         CalcMousePos(e.X, e.Y)
+        ' The rectangle drawn or edited follows the pointer kept within the shown image.
+        Dim dRight As Double = m_DisplayLeft + m_DisplayWidth, dBottom As Double = m_DisplayTop + m_DisplayHeight
+        Dim dX As Double = Math.Min(Math.Max(e.X, m_DisplayLeft), dRight), dY As Double = Math.Min(Math.Max(e.Y, m_DisplayTop), dBottom)
+        Dim dLeft As Double = m_Rectangle.Left, dTop As Double = m_Rectangle.Top, dWidth As Double = m_Rectangle.Width, dHeight As Double = m_Rectangle.Height
         If m_DrawingRect Then
-            Dim nLeft As Integer = Math.Min(m_PtXClick, e.X), nTop As Integer = Math.Min(m_PtYClick, e.Y)
-            m_Rectangle.SetBounds(nLeft, nTop, Math.Abs(e.X - m_PtXClick) + 1, Math.Abs(e.Y - m_PtYClick) + 1)
-            SaveRectState(True, False)
+            ' A press outside the shown image leaves the rectangle as it was.
+            If m_OutsideRectX OrElse m_OutsideRectY Then Return
+            dLeft = Math.Min(m_PtXClick, dX) : dWidth = Math.Abs(dX - m_PtXClick)
+            dTop = Math.Min(m_PtYClick, dY) : dHeight = Math.Abs(dY - m_PtYClick)
+        ElseIf m_EditingRect AndAlso m_RectEditMode = 0 Then
+            ' Moved within the image; the press point moves with it, so the pointer keeps its hold.
+            dLeft = Math.Min(Math.Max(dLeft + e.X - m_PtXClick, m_DisplayLeft), dRight - dWidth)
+            dTop = Math.Min(Math.Max(dTop + e.Y - m_PtYClick, m_DisplayTop), dBottom - dHeight)
+            m_PtXClick += CInt(dLeft - m_Rectangle.Left)
+            m_PtYClick += CInt(dTop - m_Rectangle.Top)
+        ElseIf m_EditingRect Then
+            If (m_RectEditMode And 1) <> 0 Then dLeft = dX : dWidth = m_Rectangle.Left + m_Rectangle.Width - dX
+            If (m_RectEditMode And 2) <> 0 Then dWidth = dX - dLeft
+            If (m_RectEditMode And 4) <> 0 Then dTop = dY : dHeight = m_Rectangle.Top + m_Rectangle.Height - dY
+            If (m_RectEditMode And 8) <> 0 Then dHeight = dY - dTop
+            ' A side dragged past the opposite one is refused.
+            If dWidth <= 1 OrElse dHeight <= 1 Then Return
         ElseIf m_PaningImage Then
             ScrollBy(m_PtXClick - e.X, m_PtYClick - e.Y)
             m_PtXClick = e.X
             m_PtYClick = e.Y
+            Return
+        Else
+            ' Hovering the editable rectangle in area selection picks what a press on it drags.
+            If m_RectIsEditable AndAlso m_MouseMode = ViewerMouseMode.MouseModeAreaSelection Then
+                If Not IsOnRect(e.X, e.Y) Then
+                    SetMousePointerNoAction()
+                Else
+                    m_RectEditMode = If(Math.Abs(e.X - dLeft) <= 4, 1, If(Math.Abs(e.X - dLeft - dWidth) <= 4, 2, 0)) Or If(Math.Abs(e.Y - dTop) <= 4, 4, If(Math.Abs(e.Y - dTop - dHeight) <= 4, 8, 0))
+                    If Not m_HasCustomCursor Then
+                        Select Case m_RectEditMode
+                            Case 0 : Me.Cursor = Cursors.SizeAll
+                            Case 1, 2 : Me.Cursor = Cursors.SizeWE
+                            Case 4, 8 : Me.Cursor = Cursors.SizeNS
+                            Case 5, 10 : Me.Cursor = Cursors.SizeNWSE
+                            Case Else : Me.Cursor = Cursors.SizeNESW
+                        End Select
+                    End If
+                End If
+            End If
+            Return
         End If
+        m_RegRectUpdate = CalcInvalidateRect(m_Rectangle.Left, m_Rectangle.Top, m_Rectangle.Width, m_Rectangle.Height, dLeft, dTop, dWidth, dHeight, m_Rectangle.BorderWidth)
+        m_Rectangle.SetBounds(dLeft, dTop, dWidth, dHeight)
+        SaveRectState(False, True)
+        Invalidate(m_RegRectUpdate)
+        RaiseEvent RectEditedByUser()
     End Sub
 
     Protected Overrides Sub OnMouseWheel(ByVal e As MouseEventArgs)

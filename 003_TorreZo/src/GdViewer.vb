@@ -168,7 +168,7 @@ Partial Public Class GdViewer
     Private m_EditingRect As Boolean
     Private m_EditingRegion As Integer
     Private m_DrawingRect As Boolean
-    Private m_RectEditMode As Integer
+    Private m_RectEditMode As Integer 'sides of the rectangle a press drags: 1 left, 2 right, 4 top, 8 bottom; 0 inside (moves it)
     Private m_RegionEditMode As Integer
     ''' <summary>
     ''' This array is Nothing until it is sized, so reading a frame delay before then raises a

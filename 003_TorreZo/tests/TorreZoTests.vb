@@ -157,6 +157,56 @@ Public Class TorreZoTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The selection rectangle drawn, moved and widened through the viewer's own mouse handlers, on a
+    ''' 600 x 400 image shown at 100 % in the middle of a 700 x 500 viewer (50 pixels in from each side).
+    ''' </summary>
+    <Fact>
+    Public Sub SelectionRectangleIsDrawnMovedAndResizedWithinTheImage()
+        Dim sFile As String = Path.Combine(m_Dir, "page.png")
+        Using bmp As New Bitmap(600, 400)
+            bmp.Save(sFile, Imaging.ImageFormat.Png)
+        End Using
+        Using oForm As New System.Windows.Forms.Form With {.ClientSize = New System.Drawing.Size(700, 500)}
+            Dim oViewer As New GdViewer With {.Dock = System.Windows.Forms.DockStyle.Fill}
+            oForm.Controls.Add(oViewer)
+            oForm.Show()
+            Dim nFlags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            GetType(GdViewer).GetMethod("DisplayFromImageFile", nFlags).Invoke(oViewer, New Object() {sFile, False})
+            oViewer.MouseMode = ViewerMouseMode.MouseModeAreaSelection
+            Dim nEdits As Integer
+            AddHandler oViewer.RectEditedByUser, Sub() nEdits += 1
+            Dim Send = Sub(sHandler As String, eButton As System.Windows.Forms.MouseButtons, x As Integer, y As Integer) GetType(GdViewer).GetMethod(sHandler, nFlags).Invoke(oViewer, {New System.Windows.Forms.MouseEventArgs(eButton, 1, x, y, 0)})
+            ' The pointer comes to the press point and drags in ten moves; gives the rectangle on the document.
+            Dim Drag = Function(x0 As Integer, y0 As Integer, x1 As Integer, y1 As Integer) As Integer()
+                           nEdits = 0
+                           Send("OnMouseMove", System.Windows.Forms.MouseButtons.None, x0, y0)
+                           Send("OnMouseDown", System.Windows.Forms.MouseButtons.Left, x0, y0)
+                           For n As Integer = 1 To 10
+                               Send("OnMouseMove", System.Windows.Forms.MouseButtons.Left, x0 + (x1 - x0) * n \ 10, y0 + (y1 - y0) * n \ 10)
+                           Next
+                           Send("OnMouseUp", System.Windows.Forms.MouseButtons.Left, x1, y1)
+                           Dim arRect(3) As Integer
+                           oViewer.GetRectCoordinatesOnDocument(arRect(0), arRect(1), arRect(2), arRect(3))
+                           Return arRect
+                       End Function
+            Assert.Equal({100, 100, 150, 100}, Drag(150, 150, 300, 250))
+            Assert.Equal(10, nEdits)
+            ' From inside it moves; from its right edge (now at 360) it widens.
+            Assert.Equal({160, 140, 150, 100}, Drag(220, 200, 280, 240))
+            Assert.Equal(10, nEdits)
+            Assert.Equal({160, 140, 210, 100}, Drag(360, 240, 420, 240))
+            Assert.Equal(10, nEdits)
+            ' Drawn past the image's corner (650, 450), it keeps to the image, shown as on the document.
+            Assert.Equal({500, 300, 100, 100}, Drag(550, 350, 740, 530))
+            Assert.Equal(10, nEdits)
+            Dim nLeft, nTop, nWidth, nHeight As Integer
+            oViewer.GetRectCoordinatesOnViewer(nLeft, nTop, nWidth, nHeight)
+            Assert.Equal({550, 350, 100, 100}, {nLeft, nTop, nWidth, nHeight})
+            oViewer.CloseDocument()
+        End Using
+    End Sub
+
     <Fact>
     Public Sub BlacklistedKeyUnlocksNothing()
         modUnlock.Unlock("4118459918758727573272040")
