@@ -2275,6 +2275,7 @@ Friend NotInheritable Class cAnnotationUnderLayer
 
                         Case Annotation.GdPictureAnnotationType.AnnotationTypeFreeHand, Annotation.GdPictureAnnotationType.AnnotationTypeFreeHandPolygon, Annotation.GdPictureAnnotationType.AnnotationTypeFreeHandHighlighter
                             m_AddingAnnotPoints = True
+                            m_InteractiveAdd.AddPoint(pt)
 
                         Case Else ' //Rectangle, line, etc
                             ' Boxes and lines are sized by dragging handle 4 from the press point,

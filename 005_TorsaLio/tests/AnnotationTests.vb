@@ -78,6 +78,105 @@ Public Class AnnotationTests
     End Sub
 
     <Fact>
+    Public Sub AnnotationsAreDrawnWithTheMouseOnceStarted()
+        ' The public starters pass the annotation check, whose message (no key) is answered like a
+        ' user. Without a key the viewer's own press handler cancels a pending add, so presses go to
+        ' the layer's handler behind that check; moves, releases and double-clicks go through the
+        ' viewer. Shapes are drawn in page pixels (1/96 in).
+        LicenceMessage.AnswerWhenShown()
+        Dim v = m_Host.Viewer
+        Dim before As New List(Of Integer), added As New List(Of Integer)
+        AddHandler v.BeforeAnnotationAddedByUser, Sub(i) before.Add(i)
+        AddHandler v.AnnotationAddedByUser, Sub(i) added.Add(i)
+        Dim press As Reflection.MethodInfo = GetType(cAnnotationUnderLayer).GetMethod("GdViewer_MouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim at = Function(p As Point) As Point
+                     Dim vx, vy As Integer
+                     v.CoordDocumentToViewer(p.X, p.Y, vx, vy)
+                     Return New Point(vx, vy)
+                 End Function
+        Dim down = Sub(p As Point)
+                       v.MouseMoveTo(MouseButtons.None, at(p).X, at(p).Y)
+                       press.Invoke(M.AnnotationUnderLayer, {v, New MouseEventArgs(MouseButtons.Left, 1, at(p).X, at(p).Y, 0)})
+                   End Sub
+        Dim up = Sub(p As Point) v.Mouse(False, MouseButtons.Left, at(p).X, at(p).Y)
+        Dim drag = Sub(pts As Point())
+                       down(pts(0))
+                       For Each p In pts.Skip(1) : v.MouseMoveTo(MouseButtons.Left, at(p).X, at(p).Y) : Next
+                       up(pts.Last())
+                   End Sub
+        Dim clicks = Sub(pts As Point())
+                         For Each p In pts : down(p) : up(p) : Next
+                         down(pts.Last()) : v.DoubleClicked() : up(pts.Last())
+                     End Sub
+        ' Points in inches on the page (they are kept as offsets from their box), without the
+        ' repeats of a clicked vertex.
+        Dim onPage = Function(a As Annotation) As PointF()
+                         Dim pts = a.Points.Select(Function(p) p + New SizeF(a.Left - a.Width / 2, a.Top - a.Height / 2)).ToArray()
+                         Return pts.Where(Function(p, k) k = 0 OrElse p <> pts(k - 1)).ToArray()
+                     End Function
+        Dim near = Sub(pts As Point(), got As PointF())
+                       Assert.Equal(pts.Length, got.Length)
+                       For k As Integer = 0 To pts.Length - 1
+                           Assert.Equal(pts(k).X / 96, got(k).X, 0.01)
+                           Assert.Equal(pts(k).Y / 96, got(k).Y, 0.01)
+                       Next
+                   End Sub
+
+        ' Each starter begins an add; the next one, or CancelLastAnnotInteractiveAdd, takes it away.
+        Dim img As New Bitmap(8, 8)
+        For Each start As Func(Of Integer) In New Func(Of Integer)() {
+                Function() v.AddLineAnnotInteractive(Color.Red, 0.02, Drawing2D.LineCap.Flat, Drawing2D.LineCap.Flat, 1),
+                Function() v.AddRulerAnnotInteractive(Color.Red, 0.02, 1, Annotation.UnitMode.Inch),
+                Function() v.AddLineArrowAnnotInteractive(Color.Red, 0.02, 0.1, 0.1, True, 1),
+                Function() v.AddFreeHandAnnotInteractive(Color.Red, 0.02, Drawing2D.LineCap.Flat, Drawing2D.LineCap.Flat, 1),
+                Function() v.AddFreeHandHighlighterAnnotInteractive(Color.Yellow, 0.1),
+                Function() v.AddPolygonAnnotInteractive(Color.Red, 0.02, Color.Blue, 1),
+                Function() v.AddFreeHandPolygonAnnotInteractive(Color.Red, 0.02, Color.Blue, 1),
+                Function() v.AddConnectedLinesAnnotInteractive(Color.Red, 0.02, 1),
+                Function() v.AddRectangleAnnotInteractive(True, True, Color.Yellow, Color.Red, 0.02, 1),
+                Function() v.AddRectangleHighlighterAnnotInteractive(Color.Yellow),
+                Function() v.AddEllipseAnnotInteractive(True, True, Color.Yellow, Color.Red, 0.02, 1),
+                Function() v.AddEmbeddedImageAnnotInteractive(img, False, Color.Red, 0.02, 1),
+                Function() v.AddRubberStampAnnotInteractive("PAID", Color.Red, "Arial", FontStyle.Bold, Color.Red, 0.02, 1, 0),
+                Function() v.AddTextAnnotationInteractive("hi", Color.Black, "Arial", FontStyle.Regular, 12, Color.Black, Color.White, True, 1, 0),
+                Function() v.AddLinkAnnotationInteractive("home", "http://127.0.0.1/", Color.Blue, Color.Red, "Arial", FontStyle.Regular, FontStyle.Underline, 1, 0),
+                Function() v.AddStickyNoteAnnotationInteractive("note", Color.Black, "Arial", FontStyle.Regular, 12, 1, 0)}
+            Assert.NotNull(M.GetAnnotationFromIdx(start()))
+            Assert.Equal(1, M.GetAnnotationCount_Internal())
+        Next
+        v.CancelLastAnnotInteractiveAdd()
+        Assert.Equal(0, M.GetAnnotationCount_Internal())
+        drag({New Point(96, 96), New Point(192, 144)})
+        Assert.Equal(0, M.GetAnnotationCount_Internal())
+
+        ' Drawn: a line and a rectangle from (1 in, 1 in) to (2 in, 1.5 in), a freehand stroke, and
+        ' a polygon and connected lines clicked vertex by vertex.
+        Dim box As Point() = {New Point(96, 96), New Point(144, 120), New Point(192, 144)}
+        Dim line = CType(M.GetAnnotationFromIdx(v.AddLineAnnotInteractive(Color.Red, 0.02, Drawing2D.LineCap.Flat, Drawing2D.LineCap.Flat, 1)), AnnotationLine)
+        drag(box)
+        Dim ends(1) As PointF
+        line.GetLineRect(ends(0).X, ends(0).Y, ends(1).X, ends(1).Y)
+        near({box(0), box(2)}, ends)
+        Dim rect = M.GetAnnotationFromIdx(v.AddRectangleAnnotInteractive(True, True, Color.Yellow, Color.Red, 0.02, 1))
+        drag(box)
+        near({box(0), box(2)}, {New PointF(rect.Left - rect.Width / 2, rect.Top - rect.Height / 2), New PointF(rect.Left + rect.Width / 2, rect.Top + rect.Height / 2)})
+        Dim stroke As Point() = {New Point(48, 240), New Point(96, 288), New Point(144, 240), New Point(192, 288)}
+        Dim free = M.GetAnnotationFromIdx(v.AddFreeHandAnnotInteractive(Color.Red, 0.02, Drawing2D.LineCap.Flat, Drawing2D.LineCap.Flat, 1))
+        drag(stroke)
+        near(stroke, onPage(free))
+        Dim vertices As Point() = {New Point(48, 48), New Point(96, 96), New Point(48, 144)}
+        Dim poly = M.GetAnnotationFromIdx(v.AddPolygonAnnotInteractive(Color.Red, 0.02, Color.Blue, 1))
+        clicks(vertices)
+        near(vertices, onPage(poly))
+        Dim lines = M.GetAnnotationFromIdx(v.AddConnectedLinesAnnotInteractive(Color.Red, 0.02, 1))
+        clicks(vertices.Reverse().ToArray())
+        near(vertices.Reverse().ToArray(), onPage(lines))
+        Assert.Equal({0, 1, 2, 3, 4}, before)
+        Assert.Equal({0, 1, 2, 3, 4}, added)
+        Assert.Equal(5, M.GetAnnotationCount_Internal())
+    End Sub
+
+    <Fact>
     Public Sub AnnotationsAreSavedToXmpAndLoadedBack()
         M.AddRectangleAnnot(Color.Red, Color.Yellow, 1, 1, 1, 0.5)
         M.AddTextAnnot(1.5, 2.5, 1.5, 0.4, "kept")

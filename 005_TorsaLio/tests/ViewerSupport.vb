@@ -30,6 +30,12 @@ Friend Class TestViewer
         Application.DoEvents()
     End Sub
 
+    ''' <summary>The event of a double-click, which comes after its second press.</summary>
+    Friend Sub DoubleClicked()
+        OnDoubleClick(EventArgs.Empty)
+        Application.DoEvents()
+    End Sub
+
     ''' <summary>A press, moves in steps and a release: a drag with the given button.</summary>
     Friend Sub Drag(ByVal button As MouseButtons, ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer)
         MouseMoveTo(MouseButtons.None, x1, y1)
