@@ -46,7 +46,7 @@ Public Class AnnotationTests
             M.AddPolygonAnnot(Color.Black, Color.Pink, pts),
             M.AddConnectedLinesAnnot(Color.Black, pts),
             M.AddRubberStampAnnot(Color.Red, 1.5, 1.5, 1.2, 0.5, "PAID"),
-            M.AddLinkAnnot(1, 3.8, 1, 0.2, "home", "http://127.0.0.1/"),
+            M.AddLinkAnnot(1, 3.8, 1, 0.2, "home", "http://localhost/"),
             M.AddTextAnnot(1.5, 2.5, 1.5, 0.4, "hello"),
             M.AddStickyNoteAnnot(2.5, 0.5, 0.8, 0.8, "note"),
             M.AddEmbeddedImageAnnot(ViewerHost.MakePage(20, 20, Color.Blue), 2.5, 3.5, 0.3, 0.3)}
@@ -139,7 +139,7 @@ Public Class AnnotationTests
                 Function() v.AddEmbeddedImageAnnotInteractive(img, False, Color.Red, 0.02, 1),
                 Function() v.AddRubberStampAnnotInteractive("PAID", Color.Red, "Arial", FontStyle.Bold, Color.Red, 0.02, 1, 0),
                 Function() v.AddTextAnnotationInteractive("hi", Color.Black, "Arial", FontStyle.Regular, 12, Color.Black, Color.White, True, 1, 0),
-                Function() v.AddLinkAnnotationInteractive("home", "http://127.0.0.1/", Color.Blue, Color.Red, "Arial", FontStyle.Regular, FontStyle.Underline, 1, 0),
+                Function() v.AddLinkAnnotationInteractive("home", "http://localhost/", Color.Blue, Color.Red, "Arial", FontStyle.Regular, FontStyle.Underline, 1, 0),
                 Function() v.AddStickyNoteAnnotationInteractive("note", Color.Black, "Arial", FontStyle.Regular, 12, 1, 0)}
             Assert.NotNull(M.GetAnnotationFromIdx(start()))
             Assert.Equal(1, M.GetAnnotationCount_Internal())
