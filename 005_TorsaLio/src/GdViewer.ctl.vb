@@ -896,163 +896,125 @@ Partial Public Class GdViewer
     End Sub
 
     ''' <summary>
+    ''' Checks the license and hands an interactive add on to the annotation layer; -1 without a manager
+    ''' </summary>
+    Private Function StartInteractiveAdd(ByVal Start As Func(Of cAnnotationUnderLayer, Integer)) As Integer
+        CheckLicenseAnnot(True)
+        If Not m_AnnotationManager Is Nothing Then Return Start(m_AnnotationManager.AnnotationUnderLayer)
+        m_Stat = TorreZoStatus.Aborted
+        Return -1
+    End Function
+
+    ''' <summary>
     ''' Starts a line annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddLineAnnotInteractive(ByVal BorderColor As Color, ByVal BorderWidth As Single, ByVal StartCap As Drawing2D.LineCap, ByVal EndCap As Drawing2D.LineCap, ByVal Opacity As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddLineAnnotInteractive(BorderColor, BorderWidth, StartCap, EndCap, Opacity)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddLineAnnotInteractive(BorderColor, BorderWidth, StartCap, EndCap, Opacity))
     End Function
 
     ''' <summary>
     ''' Starts a ruler annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddRulerAnnotInteractive(ByVal BorderColor As Color, ByVal BorderWidth As Single, ByVal Opacity As Single, ByVal MeasurementUnit As Annotation.UnitMode) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddRulerAnnotInteractive(BorderColor, BorderWidth, Opacity, MeasurementUnit)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddRulerAnnotInteractive(BorderColor, BorderWidth, Opacity, MeasurementUnit))
     End Function
 
     ''' <summary>
     ''' Starts a line arrow annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddLineArrowAnnotInteractive(ByVal BorderColor As Color, ByVal BorderWidth As Single, ByVal ArrowWidth As Single, ByVal ArrowHeight As Single, ByVal ArrowFilled As Boolean, ByVal Opacity As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddLineArrowAnnotInteractive(BorderColor, BorderWidth, ArrowWidth, ArrowHeight, ArrowFilled, Opacity)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddLineArrowAnnotInteractive(BorderColor, BorderWidth, ArrowWidth, ArrowHeight, ArrowFilled, Opacity))
     End Function
 
     ''' <summary>
     ''' Starts a free-hand annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddFreeHandAnnotInteractive(ByVal BorderColor As Color, ByVal BorderWidth As Single, ByVal StartCap As Drawing2D.LineCap, ByVal EndCap As Drawing2D.LineCap, ByVal Opacity As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddFreeHandAnnotInteractive(BorderColor, BorderWidth, StartCap, EndCap, Opacity)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddFreeHandAnnotInteractive(BorderColor, BorderWidth, StartCap, EndCap, Opacity))
     End Function
 
     ''' <summary>
     ''' Starts a free-hand highlighter annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddFreeHandHighlighterAnnotInteractive(ByVal BorderColor As Color, ByVal BorderWidth As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddFreeHandHighlighterAnnotInteractive(BorderColor, BorderWidth)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddFreeHandHighlighterAnnotInteractive(BorderColor, BorderWidth))
     End Function
 
     ''' <summary>
     ''' Starts a polygon annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddPolygonAnnotInteractive(ByVal BorderColor As Color, ByVal BorderWidth As Single, ByVal BackColor As Color, ByVal Opacity As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddPolygonAnnotInteractive(BorderColor, BorderWidth, BackColor, Opacity)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddPolygonAnnotInteractive(BorderColor, BorderWidth, BackColor, Opacity))
     End Function
 
     ''' <summary>
     ''' Starts a free-hand polygon annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddFreeHandPolygonAnnotInteractive(ByVal BorderColor As Color, ByVal BorderWidth As Single, ByVal BackColor As Color, ByVal Opacity As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddFreeHandPolygonAnnotInteractive(BorderColor, BorderWidth, BackColor, Opacity)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddFreeHandPolygonAnnotInteractive(BorderColor, BorderWidth, BackColor, Opacity))
     End Function
 
     ''' <summary>
     ''' Starts a connected lines annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddConnectedLinesAnnotInteractive(ByVal BorderColor As Color, ByVal BorderWidth As Single, ByVal Opacity As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddConnectedLinesAnnotInteractive(BorderColor, BorderWidth, Opacity)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddConnectedLinesAnnotInteractive(BorderColor, BorderWidth, Opacity))
     End Function
 
     ''' <summary>
     ''' Starts a rectangle annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddRectangleAnnotInteractive(ByVal Fill As Boolean, ByVal Stroke As Boolean, ByVal BackColor As Color, ByVal BorderColor As Color, ByVal BorderWidth As Single, ByVal Opacity As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddRectangleAnnotInteractive(Fill, Stroke, BackColor, BorderColor, BorderWidth, Opacity)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddRectangleAnnotInteractive(Fill, Stroke, BackColor, BorderColor, BorderWidth, Opacity))
     End Function
 
     ''' <summary>
     ''' Starts a rectangle highlighter annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddRectangleHighlighterAnnotInteractive(ByVal BackColor As Color) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddRectangleHighlighterAnnotInteractive(BackColor)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddRectangleHighlighterAnnotInteractive(BackColor))
     End Function
 
     ''' <summary>
     ''' Starts an ellipse annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddEllipseAnnotInteractive(ByVal Fill As Boolean, ByVal Stroke As Boolean, ByVal BackColor As Color, ByVal BorderColor As Color, ByVal BorderWidth As Single, ByVal Opacity As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddEllipseAnnotInteractive(Fill, Stroke, BackColor, BorderColor, BorderWidth, Opacity)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddEllipseAnnotInteractive(Fill, Stroke, BackColor, BorderColor, BorderWidth, Opacity))
     End Function
 
     ''' <summary>
     ''' Starts an embedded image annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddEmbeddedImageAnnotInteractive(ByVal Image As Bitmap, ByVal Stroke As Boolean, ByVal BorderColor As Color, ByVal BorderWidth As Single, ByVal Opacity As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddEmbeddedImageAnnotInteractive(Image, Stroke, BorderColor, BorderWidth, Opacity)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddEmbeddedImageAnnotInteractive(Image, Stroke, BorderColor, BorderWidth, Opacity))
     End Function
 
     ''' <summary>
     ''' Starts a rubber stamp annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddRubberStampAnnotInteractive(ByVal Text As String, ByVal ForeColor As Color, ByVal FontName As String, ByVal FontStyle As FontStyle, ByVal BorderColor As Color, ByVal BorderWidth As Single, ByVal Opacity As Single, ByVal Rotation As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddRubberStampAnnotInteractive(Text, ForeColor, FontName, FontStyle, BorderColor, BorderWidth, Opacity, Rotation)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddRubberStampAnnotInteractive(Text, ForeColor, FontName, FontStyle, BorderColor, BorderWidth, Opacity, Rotation))
     End Function
 
     ''' <summary>
     ''' Starts a text annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddTextAnnotationInteractive(ByVal Text As String, ByVal ForeColor As Color, ByVal FontName As String, ByVal FontStyle As FontStyle, ByVal FontSize As Single, ByVal BorderColor As Color, ByVal BackColor As Color, ByVal Fill As Boolean, ByVal Opacity As Single, ByVal Rotation As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddTextAnnotationInteractive(Text, ForeColor, FontName, FontStyle, FontSize, BorderColor, BackColor, Fill, Opacity, Rotation)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddTextAnnotationInteractive(Text, ForeColor, FontName, FontStyle, FontSize, BorderColor, BackColor, Fill, Opacity, Rotation))
     End Function
 
     ''' <summary>
     ''' Starts a link annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddLinkAnnotationInteractive(ByVal Text As String, ByVal Link As String, ByVal ForeColor As Color, ByVal HoverForeColor As Color, ByVal FontName As String, ByVal FontStyle As FontStyle, ByVal HoverFontStyle As FontStyle, ByVal Opacity As Single, ByVal Rotation As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddLinkAnnotationInteractive(Text, Link, ForeColor, HoverForeColor, FontName, FontStyle, HoverFontStyle, Opacity, Rotation)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddLinkAnnotationInteractive(Text, Link, ForeColor, HoverForeColor, FontName, FontStyle, HoverFontStyle, Opacity, Rotation))
     End Function
 
     ''' <summary>
     ''' Starts a sticky note annotation add with the mouse; returns its index in cache
     ''' </summary>
     Public Function AddStickyNoteAnnotationInteractive(ByVal Text As String, ByVal ForeColor As Color, ByVal FontName As String, ByVal FontStyle As FontStyle, ByVal FontSize As Single, ByVal Opacity As Single, ByVal Rotation As Single) As Integer
-        CheckLicenseAnnot(True)
-        If Not m_AnnotationManager Is Nothing Then Return m_AnnotationManager.AnnotationUnderLayer.AddStickyNoteAnnotationInteractive(Text, ForeColor, FontName, FontStyle, FontSize, Opacity, Rotation)
-        m_Stat = TorreZoStatus.Aborted
-        Return -1
+        Return StartInteractiveAdd(Function(Layer) Layer.AddStickyNoteAnnotationInteractive(Text, ForeColor, FontName, FontStyle, FontSize, Opacity, Rotation))
     End Function
 
     ''' <summary>
