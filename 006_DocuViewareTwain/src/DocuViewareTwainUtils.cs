@@ -277,7 +277,7 @@ namespace DocuViewareTwain {
             try {
                 Process proc = new Process() {
                     StartInfo = {
-                                    FileName = Path.Combine(Environment.CurrentDirectory, @"certutil.exe")
+                                    FileName = Path.Combine(Path.GetDirectoryName(new Uri(Assembly.GetExecutingAssembly().CodeBase).LocalPath), @"certutil.exe")
                                 }
                 };
 

@@ -173,8 +173,8 @@ namespace DocuViewareTwain.Tests
                 string savedDir = Environment.CurrentDirectory;
                 try {
                     foreach (var kv in stubEnv) Environment.SetEnvironmentVariable(kv.Key, kv.Value);
-                    // certutil.exe is run from the current directory, where the program ships it.
-                    Environment.CurrentDirectory = Path.GetDirectoryName(thumbprintFile);
+                    // certutil.exe is run from the program's folder, whatever the current directory.
+                    Environment.CurrentDirectory = ff.Root;
 
                     DocuViewareTwainUtils.Unbind(56857, 56858, false);
                 } finally {
