@@ -306,8 +306,6 @@ namespace DocuViewareTwain {
 
         private static void UpdateFireFoxCertOverride(string certOverridePath, string certData, bool delete)
         {
-            const bool ignoreCase = true;
-
             bool exists = File.Exists(certOverridePath);
             string content = exists ? File.ReadAllText(certOverridePath, Encoding.ASCII) :
                                       "# PSM Certificate Override Settings file\r\n" +
@@ -326,7 +324,7 @@ namespace DocuViewareTwain {
                         if (lines[i].Trim().StartsWith(certData))
                         {
                             lines.RemoveAt(i);
-                            changed |= ignoreCase;
+                            changed = true;
                             i--;
                         }
                     }
