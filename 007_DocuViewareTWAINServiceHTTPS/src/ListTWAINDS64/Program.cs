@@ -30,7 +30,7 @@ namespace ListTWAINDS64
                         using (StreamWriter sw = new StreamWriter(fileStream, Encoding.UTF8, 1024, true))
                         {
                             IntPtr hWnd = IntPtr.Zero;
-                            List<TwainSource> twain32Sources = new List<TwainSource>();
+                            List<TwainSource> twainSources = new List<TwainSource>();
                             //Enumerate sources.
                             using (GdPictureImaging gdPic = new GdPictureImaging())
                             {
@@ -53,10 +53,10 @@ namespace ListTWAINDS64
                                     // Only the info string is kept as the version; the major,
                                     // minor, language and country outputs are discarded.
                                     gdPic.TwainGetSourceVersionInfo(hWnd, i, ref sourceMajorVersion, ref sourceMinorVersion, ref sourceLanguage, ref sourceCountry, ref sourceInfo);
-                                    twain32Sources.Add(new TwainSource(sourceName, sourceFamily, sourceManufacturer, sourceInfo, is64bit));
+                                    twainSources.Add(new TwainSource(sourceName, sourceFamily, sourceManufacturer, sourceInfo, is64bit));
                                 }
                             }
-                            sw.Write(JsonConvert.SerializeObject(twain32Sources));
+                            sw.Write(JsonConvert.SerializeObject(twainSources));
                         }
                     }
                     catch (Exception er)
