@@ -470,7 +470,7 @@ static uint8_t *make_dib(const page_t *pg, size_t *size)
     put32(dib + 28, (uint32_t)floor(pg->yres * 10000 / 254 + 0.5));
     put32(dib + 32, ncolors);
     for (int i = 0; i < ncolors; i++) {
-        uint8_t v = ncolors == 2 ? (uint8_t)(i * 255) : (uint8_t)i; /* 0 = black (chocolate) */
+        uint8_t v = ncolors == 2 ? (uint8_t)(i * 255) : (uint8_t)i; /* 0 = black */
         dib[40 + i * 4] = dib[41 + i * 4] = dib[42 + i * 4] = v;
     }
     for (int y = 0; y < pg->h; y++)
