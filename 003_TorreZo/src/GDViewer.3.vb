@@ -286,8 +286,7 @@ Partial Public Class GdViewer
             DeleteTmpImageFilePath()
         End If
         m_NativeImage = 0
-        Dim stat As GdPictureStatus = m_Stat
-        Return stat
+        Return m_Stat
     End Function
 
     Private Sub DeleteTmpImageFilePath()
@@ -396,7 +395,6 @@ Partial Public Class GdViewer
     End Function
 
     Private Function GetGdpdfplugErrorString(ByVal nErrorNo As Integer) As String
-        Dim sResult As String
         ' Str puts a leading space before positive numbers, which Trim removes. Codes not listed
         ' return only the number.
         Dim sError As String = Trim(Str(nErrorNo))
@@ -444,8 +442,7 @@ Partial Public Class GdViewer
             Case 999
                 sError &= ": The function could not be used because the library is not unlocked."
         End Select
-        sResult = sError
-        Return sResult
+        Return sError
     End Function
 
     Private Function GetInterpolationMode() As InterpolationMode

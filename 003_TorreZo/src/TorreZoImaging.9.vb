@@ -440,9 +440,7 @@ Partial Public Class GdPictureImaging
         Return TwainSetCapCurrentNumeric(TwainCapabilities.ICAP_AUTODISCARDBLANKPAGES, TwainGetCapItemType(TwainCapabilities.ICAP_AUTODISCARDBLANKPAGES), CInt(IIf(AutoDiscard, -1, -2)))
     End Function
     Public Function TwainSetAutomaticRotation(ByVal AutoRotate As Boolean) As Boolean
-        Dim result As Boolean
-        result = (GDTWAIN_AutomaticRotate(CInt(IIf(AutoRotate, 1, 0))) = 1)
-        Return result
+        Return (GDTWAIN_AutomaticRotate(CInt(IIf(AutoRotate, 1, 0))) = 1)
     End Function
     ''' <summary>
     ''' Determines if the indicated capability is supported
@@ -530,9 +528,7 @@ Partial Public Class GdPictureImaging
     ''' Enables automatic image-capture.
     ''' </summary>
     Public Function TwainSetAutoScan(ByVal AutoScan As Boolean) As Boolean
-        Dim returnValue As Boolean
-        returnValue = (GDTWAIN_SetAutoScan(CInt(IIf(AutoScan, 1, 0))) = 1)
-        Return returnValue
+        Return (GDTWAIN_SetAutoScan(CInt(IIf(AutoScan, 1, 0))) = 1)
     End Function
 
     ''' <summary>
@@ -541,9 +537,7 @@ Partial Public Class GdPictureImaging
     ''' <param name="BitDepth">1, 8, 24 and 32 are examples of standard supported bitdepths.</param>
     ''' <returns>Returns True if the function was successful, False otherwise.</returns>
     Public Function TwainSetBitDepth(ByVal BitDepth As Integer) As Boolean
-        Dim returnValue As Boolean
-        returnValue = (GDTWAIN_SetBitDepth(BitDepth) = 1)
-        Return returnValue
+        Return (GDTWAIN_SetBitDepth(BitDepth) = 1)
     End Function
 
     ''' <summary>

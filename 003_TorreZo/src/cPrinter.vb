@@ -581,8 +581,7 @@ Friend Class cPrinter
 		Return SetPaperBinRet
 	End Function
 	Public Function GetPaperBin() As Integer
-		Dim GetPaperBinRet = m_prn.DefaultPageSettings.PaperSource.Kind
-		Return GetPaperBinRet
+		Return m_prn.DefaultPageSettings.PaperSource.Kind
 	End Function
 	Public Function GetPrinterStat() As GdPictureStatus
 		Return m_PrintStat

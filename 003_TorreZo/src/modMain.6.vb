@@ -160,8 +160,7 @@ Partial Module modMain
     End Function
 
     Public Function SetInterpolationMode(ByVal nGraphics As IntPtr, ByVal nInterpolationMode As Integer) As GdPictureStatus
-        Dim nStatus As GdPictureStatus = CType(modGdiPlus.GdipSetInterpolationMode(nGraphics, nInterpolationMode), GdPictureStatus)
-        Return nStatus
+        Return CType(modGdiPlus.GdipSetInterpolationMode(nGraphics, nInterpolationMode), GdPictureStatus)
     End Function
 
     Public Function SetResolution(ByVal nImage As Integer, ByVal nHorizontalresolution As Single, ByVal nVerticalresolution As Single, Optional ByVal bNoUpdateWrappedImage As Boolean = False) As GdPictureStatus
@@ -200,8 +199,7 @@ Partial Module modMain
     End Function
 
     Public Function SetSmoothingMode(ByVal nGraphics As IntPtr, ByVal nSmoothingMode As Integer) As GdPictureStatus
-        Dim nStatus As GdPictureStatus = CType(modGdiPlus.GdipSetSmoothingMode(nGraphics, nSmoothingMode), GdPictureStatus)
-        Return nStatus
+        Return CType(modGdiPlus.GdipSetSmoothingMode(nGraphics, nSmoothingMode), GdPictureStatus)
     End Function
 
     ''' <summary>

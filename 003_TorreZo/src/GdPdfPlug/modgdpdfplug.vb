@@ -130,8 +130,7 @@ Module modgdpdfplug
         PDF.PageIndex = PageNo
         Dim Width As Double, Height As Double
         GDPDFPLUGPageSizes(PDF, Width, Height, Rotation, PageNo)
-        Dim ZOOM As Double = HeightPixel / Height / DPI_SCREEN
-        Return ZOOM
+        Return HeightPixel / Height / DPI_SCREEN
     End Function
 
     Public Function GDPDFPLUGGetZoomForHeight(ByVal PdfID As IntPtr, ByVal HeightPixel As Integer, ByVal Rotation As RotateFlipType, ByVal PageNo As Integer) As Double
@@ -161,8 +160,7 @@ Module modgdpdfplug
         PDF.PageIndex = PageNo
         Dim Width As Double, Height As Double
         GDPDFPLUGPageSizes(PDF, Width, Height, Rotation, PageNo)
-        Dim ZOOM As Double = WidthPixel / Width / DPI_SCREEN
-        Return ZOOM
+        Return WidthPixel / Width / DPI_SCREEN
     End Function
 
     ''' <summary>
@@ -298,12 +296,9 @@ Module modgdpdfplug
         Return Count
     End Function
     Public Function GDPDFPLUGGetEncryptionScheme(ByVal PdfID As IntPtr) As PdfEncryption
-        Dim Index As PdfEncryption = PdfEncryption.PdfEncryptionNone
-        Dim word As Integer = 0
         ' The engine value is cast straight to the enum. Numbers with no matching member pass
         ' through unchanged.
-        Index = CType(GDPDFPLUG_GetEncryptionScheme(PdfID), PdfEncryption)
-        Return Index
+        Return CType(GDPDFPLUG_GetEncryptionScheme(PdfID), PdfEncryption)
     End Function
     Public Function GDPDFPLUGSetPassword(ByVal PdfID As IntPtr, ByVal PassWord As String) As Boolean
         Return GDPDFPLUG_SetPasswordW(PdfID, PassWord) > 0
