@@ -129,7 +129,7 @@ Module modHelper
 
     Public Function GetRndInt() As Integer
         Randomize(Date.Now.Millisecond)
-        Return CInt(CSng(Rnd(10000000) * 10000000))
+        Return CInt(Rnd(10000000) * 10000000)
     End Function
 
     Public Function GetNewTmpFile() As String

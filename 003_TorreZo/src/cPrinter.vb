@@ -558,8 +558,8 @@ Friend Class cPrinter
 			Dim i As Integer
 
 			For i = 0 To m_prn.DefaultPageSettings.PrinterSettings.PaperSources.Count - 1
-				If CInt(m_prn.DefaultPageSettings.PrinterSettings.PaperSources(i).Kind) = CInt(nPaperBin) Then
-					m_prn.DefaultPageSettings.PaperSource = CType(m_prn.DefaultPageSettings.PrinterSettings.PaperSources(i), PaperSource)
+				If CInt(m_prn.DefaultPageSettings.PrinterSettings.PaperSources(i).Kind) = nPaperBin Then
+					m_prn.DefaultPageSettings.PaperSource = m_prn.DefaultPageSettings.PrinterSettings.PaperSources(i)
 					Exit For
 				End If
 			Next i

@@ -589,8 +589,8 @@ Class cTesseractOCR
             Dim ScaleFactor As Single = 200 / VerticalResolution
 
             oImaging = New TorreZoImaging()
-            nNewWidth = CInt(CSng(oImaging.GetWidth(nImage) * ScaleFactor))
-            nNewHeight = CInt(CSng(oImaging.GetHeight(nImage) * ScaleFactor))
+            nNewWidth = CInt(oImaging.GetWidth(nImage) * ScaleFactor)
+            nNewHeight = CInt(oImaging.GetHeight(nImage) * ScaleFactor)
             nScaledImage = oImaging.GetResizedTorreZoImage(nImage, nNewWidth, nNewHeight, System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic)
             If nScaledImage <> 0 Then
                 nImage = nScaledImage

@@ -25,7 +25,7 @@ Partial Module modMain
         ' below is used instead.
         If ImageFormat = Global.TorreZo.DocumentFormat.DocumentFormatJPEG AndAlso GetIntPixelFormat3(nImage) = 8 AndAlso HasGrayPalette(nImage) Then
             Dim tmpFilename As String = Global.TorreZo.modHelper.GetNewTmpFile
-            If SaveAsJPEG(nImage, tmpFilename, CInt(nEncoderParameter), False, False) = TorreZoStatus.OK Then
+            If SaveAsJPEG(nImage, tmpFilename, nEncoderParameter, False, False) = TorreZoStatus.OK Then
                 Dim lbytenum As Long
                 Dim fi As FileInfo = New FileInfo(tmpFilename)
                 Dim strmRead As Stream = fi.OpenRead
@@ -48,7 +48,7 @@ Partial Module modMain
             bUseGdiPlus = False
             Dim tmpFilename As String = GetNewTmpFile
             ' Both J2K and JP2 requests go through SaveAsJ2KGdImgPlug.
-            Status = SaveAsJ2KGdImgPlug(nImage, tmpFilename, CInt(nEncoderParameter))
+            Status = SaveAsJ2KGdImgPlug(nImage, tmpFilename, nEncoderParameter)
             If Status = TorreZoStatus.OK Then
                 Dim lbytenum As Long
                 Dim fi As FileInfo = New FileInfo(tmpFilename)
