@@ -334,7 +334,7 @@ Partial Public Class GdPictureImaging
         ' With ImageID 0 the filter is not run and Output stays 0.
         If ImageID <> 0 Then
             SetRectFilter(ImageID)
-            m_Stat = m_Filters.ApplyFilter(60, ImageID, 0, m_RectFilter, dummy, 0, 0, 0, PickColor.ToArgb, 0, 0, Output)
+            m_Stat = m_Filters.ApplyFilter(cFilters.GdPictureFilter.fCOUNTCOLOR, ImageID, 0, m_RectFilter, dummy, 0, 0, 0, PickColor.ToArgb, 0, 0, Output)
         Else
             m_Stat = GdPictureStatus.GenericError
         End If
@@ -344,7 +344,7 @@ Partial Public Class GdPictureImaging
         Dim Output As Double, dummy As modTypes.Matrix3x3xFilter
         If ImageID <> 0 Then
             SetRectFilter(ImageID)
-            m_Stat = m_Filters.ApplyFilter(68, ImageID, 0, m_RectFilter, dummy, 0, 0, 0, 0, 0, 0, Output)
+            m_Stat = m_Filters.ApplyFilter(cFilters.GdPictureFilter.fAVERAGECOLOR, ImageID, 0, m_RectFilter, dummy, 0, 0, 0, 0, 0, 0, Output)
         Else
             m_Stat = GdPictureStatus.GenericError
         End If
@@ -440,7 +440,7 @@ Partial Public Class GdPictureImaging
         Dim Output As Double, dummy As modTypes.Matrix3x3xFilter
         If ImageID <> 0 Then
             SetRectFilter(ImageID)
-            m_Stat = m_Filters.ApplyFilter(36, ImageID, 0, m_RectFilter, dummy, 0, 0, 0, 0, 0, 0, Output)
+            m_Stat = m_Filters.ApplyFilter(cFilters.GdPictureFilter.fISGRAYSCALE, ImageID, 0, m_RectFilter, dummy, 0, 0, 0, 0, 0, 0, Output)
         Else
             m_Stat = GdPictureStatus.GenericError
         End If
@@ -452,7 +452,7 @@ Partial Public Class GdPictureImaging
         Dim Output As Double, dummy As modTypes.Matrix3x3xFilter
         If ImageID <> 0 Then
             SetRectFilter(ImageID)
-            m_Stat = m_Filters.ApplyFilter(59, ImageID, 0, m_RectFilter, dummy, 0, 0, 0, 0, 0, 0, Output)
+            m_Stat = m_Filters.ApplyFilter(cFilters.GdPictureFilter.fISBITONAL, ImageID, 0, m_RectFilter, dummy, 0, 0, 0, 0, 0, 0, Output)
         Else
             m_Stat = GdPictureStatus.GenericError
         End If
@@ -464,7 +464,7 @@ Partial Public Class GdPictureImaging
             SetRectFilter(ImageID)
             ' Threshold goes into the same argument slot that CountColor uses for the colour
             ' value.
-            m_Stat = m_Filters.ApplyFilter(59, ImageID, 0, m_RectFilter, dummy, 0, 0, 0, Threshold, 0, 0, Output)
+            m_Stat = m_Filters.ApplyFilter(cFilters.GdPictureFilter.fISBITONAL, ImageID, 0, m_RectFilter, dummy, 0, 0, 0, Threshold, 0, 0, Output)
         Else
             m_Stat = GdPictureStatus.GenericError
         End If
@@ -495,7 +495,7 @@ Partial Public Class GdPictureImaging
                     RectMargin.Top = Me.m_RectFilter.Top
                     RectMargin.Bottom = Me.m_RectFilter.Bottom - VertMargin
             End Select
-            m_Stat = m_Filters.ApplyFilter(53, ImageID, 0, RectMargin, dummy, 0, 0, 0, Confidence, 0, 0, Output)
+            m_Stat = m_Filters.ApplyFilter(cFilters.GdPictureFilter.fISBLANK, ImageID, 0, RectMargin, dummy, 0, 0, 0, Confidence, 0, 0, Output)
         Else
             m_Stat = GdPictureStatus.GenericError
         End If

@@ -911,7 +911,7 @@ Partial Public Class GdPictureImaging
         ' SetRectFilter runs right before ApplyFilter reads m_RectFilter. That field is shared by
         ' every filter method, so the two calls stay together.
         SetRectFilter(ImageID)
-        m_Stat = m_Filters.ApplyFilter(52, ImageID, 0.0R, m_RectFilter, PatternMatrix, 0.0!, 0.0!, 0.0!, 0.0R, 0.0R, 0.0R, 0.0R)
+        m_Stat = m_Filters.ApplyFilter(cFilters.GdPictureFilter.fMATRIX, ImageID, 0.0R, m_RectFilter, PatternMatrix, 0.0!, 0.0!, 0.0!, 0.0R, 0.0R, 0.0R, 0.0R)
         Return m_Stat
     End Function
 
@@ -926,7 +926,7 @@ Partial Public Class GdPictureImaging
             Return m_Stat
         End If
         SetRectFilter(ImageID)
-        m_Stat = m_Filters.ApplyFilter(64, ImageID, 1.0R, m_RectFilter, PatternMatrix, 0.0!, 0.0!, 0.0!, 0.0R, 0.0R, 0.0R, 0.0R)
+        m_Stat = m_Filters.ApplyFilter(cFilters.GdPictureFilter.fREMOVEISOLATEDBLACK, ImageID, 1.0R, m_RectFilter, PatternMatrix, 0.0!, 0.0!, 0.0!, 0.0R, 0.0R, 0.0R, 0.0R)
         Return m_Stat
     End Function
 
@@ -941,7 +941,7 @@ Partial Public Class GdPictureImaging
             Return m_Stat
         End If
         SetRectFilter(ImageID)
-        m_Stat = m_Filters.ApplyFilter(70, ImageID, 1.0R, m_RectFilter, PatternMatrix, 0.0!, 0.0!, 0.0!, 0.0R, 0.0R, 0.0R, 0.0R)
+        m_Stat = m_Filters.ApplyFilter(cFilters.GdPictureFilter.fREMOVEISOLATEDBLACK2X2, ImageID, 1.0R, m_RectFilter, PatternMatrix, 0.0!, 0.0!, 0.0!, 0.0R, 0.0R, 0.0R, 0.0R)
         Return m_Stat
     End Function
 
@@ -956,7 +956,7 @@ Partial Public Class GdPictureImaging
             Return m_Stat
         End If
         SetRectFilter(ImageID)
-        m_Stat = m_Filters.ApplyFilter(66, ImageID, 1.0R, m_RectFilter, PatternMatrix, 0.0!, 0.0!, 0.0!, 0.0R, 0.0R, 0.0R, 0.0R)
+        m_Stat = m_Filters.ApplyFilter(cFilters.GdPictureFilter.fFillHolesBLACK, ImageID, 1.0R, m_RectFilter, PatternMatrix, 0.0!, 0.0!, 0.0!, 0.0R, 0.0R, 0.0R, 0.0R)
         Return m_Stat
     End Function
 End Class

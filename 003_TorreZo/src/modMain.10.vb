@@ -360,23 +360,23 @@ Partial Module modMain
     Public Function ToGdimgplugTiffCompression(Tiffcomp As TiffCompression) As Integer
         Select Case Tiffcomp
             Case TiffCompression.TiffCompressionJPEG
-                Return -32768
+                Return modgdimgplug.TIFF_JPEG
             Case TiffCompression.TiffCompressionCCITT3
-                Return 1 << 12
+                Return modgdimgplug.TIFF_CCITTFAX3
             Case TiffCompression.TiffCompressionCCITT4
-                Return 1 << 13
+                Return modgdimgplug.TIFF_CCITTFAX4
             Case TiffCompression.TiffCompressionLZW
-                Return 1 << 14
+                Return modgdimgplug.TIFF_LZW
             Case TiffCompression.TiffCompressionRLE, TiffCompression.TiffCompressionCCITTRLEW, TiffCompression.TiffCompressionNEXT, TiffCompression.TiffCompressionTHUNDERSCAN, TiffCompression.TiffCompressionPACKBITS
-                Return 1 << 8
+                Return modgdimgplug.TIFF_PACKBITS
             Case TiffCompression.TiffCompressionADOBEDEFLATE
-                Return 1 << 10
+                Return modgdimgplug.TIFF_ADOBE_DEFLATE
             Case TiffCompression.TiffCompressionDEFLATE
-                Return 1 << 9
+                Return modgdimgplug.TIFF_DEFLATE
             Case TiffCompression.TiffCompressionNONE
-                Return 1 << 11
+                Return modgdimgplug.TIFF_NONE
             Case Else
-                Return 1 << 14
+                Return modgdimgplug.TIFF_LZW
         End Select
     End Function
     ''' <summary>
@@ -386,7 +386,7 @@ Partial Module modMain
     ''' </summary>
     Public Function GetTiffCompressionGdimgplug(dib As IntPtr) As Integer
         Dim compValue As Integer
-        Dim itmzero As Integer = 1 << 14
+        Dim itmzero As Integer = modgdimgplug.TIFF_LZW
         Dim mda() As modgdimgplug.FITAG = Nothing
         Dim i As Integer
         Dim ptr As IntPtr
@@ -395,7 +395,7 @@ Partial Module modMain
             For i = LBound(mda) To UBound(mda)
                 ' Length 2 means a single 16-bit SHORT value; entries of any other length are
                 ' ignored.
-                If mda(i).ID = 259 AndAlso mda(i).Length = 2 Then
+                If mda(i).ID = Tags.TagCompression AndAlso mda(i).Length = 2 Then
                     ptr = New IntPtr(mda(i).value)
                     ' ReadInt16 returns a signed value, and masking with &HFFFF gives 0 to 65535
                     ' so codes above 32767 still match. Example: a stored 32946 would read as
@@ -403,26 +403,26 @@ Partial Module modMain
                     compValue = Marshal.ReadInt16(ptr) And &HFFFF
                     Select Case compValue
                         Case 1
-                            itmzero = 1 << 11
+                            itmzero = modgdimgplug.TIFF_NONE
                         ' Codes 2, 32766, 32771, 32773 and 32809 all give the RLE-group flag,
                         ' matching that group in ToGdimgplugTiffCompression. Codes 6 and 7 both
                         ' give the JPEG flag.
                         Case 2, 32766, 32771, 32773, 32809
-                            itmzero = 1 << 8
+                            itmzero = modgdimgplug.TIFF_PACKBITS
                         Case 3
-                            itmzero = 1 << 12
+                            itmzero = modgdimgplug.TIFF_CCITTFAX3
                         Case 4
-                            itmzero = 1 << 13
+                            itmzero = modgdimgplug.TIFF_CCITTFAX4
                         Case 5
-                            itmzero = 1 << 14
+                            itmzero = modgdimgplug.TIFF_LZW
                         Case 6, 7
-                            itmzero = -32768
+                            itmzero = modgdimgplug.TIFF_JPEG
                         Case 8
-                            itmzero = 1 << 9
+                            itmzero = modgdimgplug.TIFF_DEFLATE
                         Case 32946
-                            itmzero = 1 << 10
+                            itmzero = modgdimgplug.TIFF_ADOBE_DEFLATE
                         Case Else
-                            itmzero = 1 << 14
+                            itmzero = modgdimgplug.TIFF_LZW
                     End Select
 
                 End If
