@@ -50,10 +50,10 @@ Partial Public Class GdPictureImaging
         Dim NewImageID As Integer
         Dim destScan0 As IntPtr
 
-        Dim yaim As Integer
+        Dim nBit As Integer
 
         ' Offset has indexes 0 to 8; index 0 is never used, and indexes 1 to 8 hold 1, 2, 4 ...
-        ' 128 so that yaim can index it directly.
+        ' 128 so that nBit can index it directly.
         ReDim Offset(8)
 
         If ImageID = 0 Then
@@ -115,17 +115,17 @@ Partial Public Class GdPictureImaging
 
         curPosByteX = 0
         curPosByteY = 0
-        yaim = 9
+        nBit = 9
 
         For srcPointerY = 1 To m_CurrentImageHeight
-            ' yaim restarts on every row because each row begins on a fresh byte at the start of
+            ' nBit restarts on every row because each row begins on a fresh byte at the start of
             ' its stride.
-            yaim = 9
+            nBit = 9
             For srcPointerX = 1 To m_CurrentImageWidth
-                ' yaim runs from 8 down to 1 across each group of 8 pixels, so the first pixel of
+                ' nBit runs from 8 down to 1 across each group of 8 pixels, so the first pixel of
                 ' a byte takes Offset(8) = 128, the most significant bit, and the eighth takes
                 ' Offset(1) = 1.
-                yaim = yaim - 1
+                nBit = nBit - 1
 
                 ' A pixel is set only when all three channels are strictly above Threshold. A
                 ' channel equal to Threshold clears the pixel, so Threshold 255 clears every pixel
@@ -138,11 +138,11 @@ Partial Public Class GdPictureImaging
                     ' Each bit is added at most once to a byte that starts at zero, so the
                     ' addition acts as setting a bit and never carries into a neighbouring pixel.
                     ' destPointer must be zero before the loop for this to hold.
-                    destPointer(curPosByteX) = destPointer(curPosByteX) + Offset(yaim)
+                    destPointer(curPosByteX) = destPointer(curPosByteX) + Offset(nBit)
                 End If
 
-                If yaim = 1 Then
-                    yaim = 9
+                If nBit = 1 Then
+                    nBit = 9
                 End If
 
                 curPosByteY = curPosByteY + 1
@@ -229,7 +229,7 @@ exitFunction:
         Dim NewImageID As Integer
         Dim destScan0 As IntPtr
 
-        Dim yaim As Integer
+        Dim nBit As Integer
 
         ReDim Offset(8)
 
@@ -288,12 +288,12 @@ exitFunction:
 
         curPosByteX = 0
         curPosByteY = 0
-        yaim = 9
+        nBit = 9
 
         For srcPointerY = 1 To m_CurrentImageHeight
-            yaim = 9
+            nBit = 9
             For srcPointerX = 1 To m_CurrentImageWidth
-                yaim = yaim - 1
+                nBit = nBit - 1
 
                 ' The weights 0.299, 0.587 and 0.114 sum to 1, so a gray pixel of value g scores
                 ' exactly g. Example: (R, G, B) = (200, 100, 50) scores 59.8 + 58.7 + 5.7 = 124.2.
@@ -302,11 +302,11 @@ exitFunction:
                 ' above are set. The content of the image never moves it.
                 If srcROVal > 140 Then
                     curPosByteX = destStride * (srcPointerY - 1) - Int(-(srcPointerX / 8)) - 1
-                    destPointer(curPosByteX) = destPointer(curPosByteX) + Offset(yaim)
+                    destPointer(curPosByteX) = destPointer(curPosByteX) + Offset(nBit)
                 End If
 
-                If yaim = 1 Then
-                    yaim = 9
+                If nBit = 1 Then
+                    nBit = 9
                 End If
 
                 curPosByteY = curPosByteY + 1
@@ -385,7 +385,7 @@ exitFunction:
         Dim NewImageID As Integer
         Dim destScan0 As IntPtr
 
-        Dim yaim As Integer
+        Dim nBit As Integer
 
         ReDim Offset(8)
 
@@ -451,22 +451,22 @@ exitFunction:
 
         curPosByteX = 0
         curPosByteY = 0
-        yaim = 9
+        nBit = 9
 
         For srcPointerY = 1 To m_CurrentImageHeight
-            yaim = 9
+            nBit = 9
             For srcPointerX = 1 To m_CurrentImageWidth
-                yaim = yaim - 1
+                nBit = nBit - 1
 
                 ' The whole 32-bit pixel is compared at once; any other value, however close to
                 ' white, is cleared.
                 If SceanLine(curPosByteY) = TransColor Then
                     curPosByteX = destStride * (srcPointerY - 1) - Int(-(srcPointerX / 8)) - 1
-                    destPointer(curPosByteX) = destPointer(curPosByteX) + Offset(yaim)
+                    destPointer(curPosByteX) = destPointer(curPosByteX) + Offset(nBit)
                 End If
 
-                If yaim = 1 Then
-                    yaim = 9
+                If nBit = 1 Then
+                    nBit = 9
                 End If
 
                 curPosByteY = curPosByteY + 1

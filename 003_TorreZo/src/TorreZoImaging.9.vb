@@ -943,16 +943,15 @@ Partial Public Class GdPictureImaging
         ' PdfReaderGetCurrentPage returns 0 for an encrypted document. In that case no thumbnail
         ' is made, the function returns 0, and m_Stat holds PdfDocumentMustBeUnencrypted.
         If CurrentPage > 0 Then
-            Dim zX, zY As Double
-            ' zX is the zoom computed for Height and zY the zoom computed for Width. Taking the
-            ' larger one makes the render cover the thumbnail box in both directions. For example,
-            ' a width zoom of 0.5 and a height zoom of 0.8 give 0.8.
-            zX = GDPDFPLUGGetZoomForHeight(New IntPtr(hPdf), Height, System.Drawing.RotateFlipType.RotateNoneFlipNone, CurrentPage)
-            zY = GDPDFPLUGGetZoomForWidth(New IntPtr(hPdf), Width, System.Drawing.RotateFlipType.RotateNoneFlipNone, CurrentPage)
-            If zX > zY Then
-                z = zX
+            Dim zoomForHeight, zoomForWidth As Double
+            ' Taking the larger of the two zooms makes the render cover the thumbnail box in both
+            ' directions. For example, a width zoom of 0.5 and a height zoom of 0.8 give 0.8.
+            zoomForHeight = GDPDFPLUGGetZoomForHeight(New IntPtr(hPdf), Height, System.Drawing.RotateFlipType.RotateNoneFlipNone, CurrentPage)
+            zoomForWidth = GDPDFPLUGGetZoomForWidth(New IntPtr(hPdf), Width, System.Drawing.RotateFlipType.RotateNoneFlipNone, CurrentPage)
+            If zoomForHeight > zoomForWidth Then
+                z = zoomForHeight
             Else
-                z = zY
+                z = zoomForWidth
             End If
 
             ' Thumbnails always render at 96 DPI with form fields included, whatever the caller

@@ -386,7 +386,7 @@ Partial Module modMain
     ''' </summary>
     Public Function GetTiffCompressionGdimgplug(dib As IntPtr) As Integer
         Dim compValue As Integer
-        Dim itmzero As Integer = modgdimgplug.TIFF_LZW
+        Dim nCompressionFlag As Integer = modgdimgplug.TIFF_LZW
         Dim mda() As modgdimgplug.FITAG = Nothing
         Dim i As Integer
         Dim ptr As IntPtr
@@ -403,32 +403,32 @@ Partial Module modMain
                     compValue = Marshal.ReadInt16(ptr) And &HFFFF
                     Select Case compValue
                         Case 1
-                            itmzero = modgdimgplug.TIFF_NONE
+                            nCompressionFlag = modgdimgplug.TIFF_NONE
                         ' Codes 2, 32766, 32771, 32773 and 32809 all give the RLE-group flag,
                         ' matching that group in ToGdimgplugTiffCompression. Codes 6 and 7 both
                         ' give the JPEG flag.
                         Case 2, 32766, 32771, 32773, 32809
-                            itmzero = modgdimgplug.TIFF_PACKBITS
+                            nCompressionFlag = modgdimgplug.TIFF_PACKBITS
                         Case 3
-                            itmzero = modgdimgplug.TIFF_CCITTFAX3
+                            nCompressionFlag = modgdimgplug.TIFF_CCITTFAX3
                         Case 4
-                            itmzero = modgdimgplug.TIFF_CCITTFAX4
+                            nCompressionFlag = modgdimgplug.TIFF_CCITTFAX4
                         Case 5
-                            itmzero = modgdimgplug.TIFF_LZW
+                            nCompressionFlag = modgdimgplug.TIFF_LZW
                         Case 6, 7
-                            itmzero = modgdimgplug.TIFF_JPEG
+                            nCompressionFlag = modgdimgplug.TIFF_JPEG
                         Case 8
-                            itmzero = modgdimgplug.TIFF_DEFLATE
+                            nCompressionFlag = modgdimgplug.TIFF_DEFLATE
                         Case 32946
-                            itmzero = modgdimgplug.TIFF_ADOBE_DEFLATE
+                            nCompressionFlag = modgdimgplug.TIFF_ADOBE_DEFLATE
                         Case Else
-                            itmzero = modgdimgplug.TIFF_LZW
+                            nCompressionFlag = modgdimgplug.TIFF_LZW
                     End Select
 
                 End If
             Next
 
         End If
-        Return itmzero
+        Return nCompressionFlag
     End Function
 End Module

@@ -658,7 +658,7 @@ Partial Module modMain
         Dim cPixelFormat As PixelFormat
         Dim nPage As Integer
         Dim OutputImage As System.IntPtr
-        Dim nImageScAN As Integer
+        Dim nQuantizedImage As Integer
         Dim oOutputImage As IntPtr
         Dim oStatus As GdPictureStatus
         Dim nAlpha As Double
@@ -718,13 +718,13 @@ Partial Module modMain
                                                 ' quantized with it set as well.
                                                 If nAlpha > 0 Then bHasAlpha = True
                                             End If
-                                            oStatus = Quantization(nImageX, nImageScAN, 256, oColorPalette, bHasAlpha, System.Drawing.Color.Blue, False)
+                                            oStatus = Quantization(nImageX, nQuantizedImage, 256, oColorPalette, bHasAlpha, System.Drawing.Color.Blue, False)
                                             If oStatus = GdPictureStatus.OK Then
                                                 ' The unquantized frame is disposed and replaced, so
                                                 ' the single DisposeImage below always frees
                                                 ' whichever image nImageX holds.
                                                 DisposeImage(nImageX)
-                                                nImageX = nImageScAN
+                                                nImageX = nQuantizedImage
                                             End If
                                         End If
                                         If oStatus = GdPictureStatus.OK Then
