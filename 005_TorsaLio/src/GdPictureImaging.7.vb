@@ -548,7 +548,7 @@ Partial Public NotInheritable Class GdPictureImaging
             m_Stat = GdPictureStatus.InvalidLicense
             ' Assigning to the function name and then exiting returns 0, the same as Return retImg
             ' in the other methods.
-            CreateGdPictureImageFromHwnd = CType(retImg, Integer)
+            CreateGdPictureImageFromHwnd = retImg
             Exit Function
         End If
 
@@ -581,7 +581,7 @@ Partial Public NotInheritable Class GdPictureImaging
 
         DeleteObject(MShBMP)
 
-        CreateGdPictureImageFromHwnd = CType(retImg, Integer)
+        CreateGdPictureImageFromHwnd = retImg
 
     End Function
 

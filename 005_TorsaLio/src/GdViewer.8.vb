@@ -793,14 +793,14 @@ Partial Public Class GdViewer
         Dim sngOutLeft As Single
         Dim sngOutTop As Single
         ' Each narrower overload converts the Double result, and CInt rounds halves to even.
-        CoordViewerToDocument(CDbl(ViewerLeft), CDbl(ViewerTop), sngOutLeft, sngOutTop)
+        CoordViewerToDocument(ViewerLeft, ViewerTop, sngOutLeft, sngOutTop)
         ImageLeft = CInt(sngOutLeft)
         ImageTop = CInt(sngOutTop)
     End Sub
     Private Sub CoordViewerToDocument(ByVal ViewerLeft As Double, ByVal ViewerTop As Double, ByRef ImageLeft As Single, ByRef ImageTop As Single)
         Dim dblOutLeft As Double
         Dim dblOutTop As Double
-        CoordViewerToDocument(CDbl(ViewerLeft), CDbl(ViewerTop), dblOutLeft, dblOutTop)
+        CoordViewerToDocument(ViewerLeft, ViewerTop, dblOutLeft, dblOutTop)
         ImageLeft = CSng(dblOutLeft)
         ImageTop = CSng(dblOutTop)
     End Sub
@@ -813,8 +813,8 @@ Partial Public Class GdViewer
     Private Sub CoordViewerToDocument(ByVal ViewerLeft As Double, ByVal ViewerTop As Double, ByRef ImageLeft As Double, ByRef ImageTop As Double)
 
         If Not Me.GetCanvasZoom() = 0 Then
-            ImageTop = CDbl((ViewerTop - Me.m_DisplayTop) / Me.GetCanvasZoom() * m_ResRatio)
-            ImageLeft = CDbl((ViewerLeft - Me.m_DisplayLeft) / Me.GetCanvasZoom())
+            ImageTop = (ViewerTop - Me.m_DisplayTop) / Me.GetCanvasZoom() * m_ResRatio
+            ImageLeft = (ViewerLeft - Me.m_DisplayLeft) / Me.GetCanvasZoom()
         End If
 
     End Sub

@@ -183,7 +183,7 @@ Partial Public Class GdViewer
         ' There is no range check here. Bounds are left to the manager, which reports through
         ' m_Stat.
         m_Stat = GdPictureBitmapManager.IPTCGetID(m_NativeImage, TagNo, IPTCID)
-        IPTCGetID = CType(IPTCID, IPTCTags)
+        IPTCGetID = IPTCID
     End Function
 
     ' Get the Tag name as String by its number Index (NoTag)

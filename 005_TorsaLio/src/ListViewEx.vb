@@ -298,7 +298,7 @@ Friend NotInheritable Class ListViewEx
         Dim si As WinApiInvokes.modWinapi.SCROLLINFO
         si.fMask = 23 'SIF_ALL
         ' GetScrollInfo requires cbSize to be set to the structure size before the call.
-        si.cbSize = CType(Marshal.SizeOf(si), Integer)
+        si.cbSize = Marshal.SizeOf(si)
         ' The vertical bar is queried for all three messages. If HWnd is zero, every value
         ' stays 0.
         If HWnd <> IntPtr.Zero Then WinApiInvokes.modWinapi.GetScrollInfo(HWnd, WinApiInvokes.modWinapi.ScrollBarDirection.SB_VERT, si)

@@ -679,7 +679,7 @@ Public Class ThumbnailEx
     Public Function SetItemsFont(ByVal FontName As String, ByVal FontSize As Single, ByVal FontStyle As FontStyle) As GdPictureStatus
         SetItemsFont = GdPictureStatus.OK
         Try
-            m_ListViewEx.Font = New System.Drawing.Font(FontName, FontSize, CType(FontStyle, System.Drawing.FontStyle))
+            m_ListViewEx.Font = New System.Drawing.Font(FontName, FontSize, FontStyle)
         Catch ex As Exception
             SetItemsFont = modHelper.ToGdPictureStatus(ex)
         End Try

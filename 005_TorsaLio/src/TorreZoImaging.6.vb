@@ -233,7 +233,7 @@ Partial Public NotInheritable Class GdPictureImaging
         Dim eType As TwainItemTypes
         Dim cap As TwainCapabilities = TwainCapabilities.ICAP_IMAGEFILEFORMAT
         eType = TwainGetCapItemType(cap)
-        Return TwainSetCapCurrentNumeric(cap, eType, CType(ImageFileFormat, TwainImageFileFormats))
+        Return TwainSetCapCurrentNumeric(cap, eType, ImageFileFormat)
     End Function
 
     ''' <summary>
