@@ -1663,8 +1663,7 @@ Partial Public MustInherit Class Annotation
       Using ImageToScreen As Drawing2D.Matrix = m_Owner.GetTransformationMatrix(False, CanvasRotation)
         P.Transform(ImageToScreen)
         ' The one-pixel black pen sets how close to the outline a point must be.
-        Dim Bd As Boolean = P.IsOutlineVisible(x, y, Pens.Black)
-        Return Bd
+        Return P.IsOutlineVisible(x, y, Pens.Black)
       End Using
     End Using
   End Function

@@ -758,20 +758,15 @@ Partial Public Class GdViewer
 #Region "Misc. functions"
 
     Public Function GetDocumentTop() As Integer
-        Dim intRet As Integer
         ' CInt rounds the display offset to the nearest integer, with halves going to even.
-        intRet = CInt(m_DisplayTop)
-        Return intRet
+        Return CInt(m_DisplayTop)
     End Function
     Public Function GetDocumentLeft() As Integer
-        Dim intRet As Integer
-        intRet = CInt(m_DisplayLeft)
-        Return intRet
+        Return CInt(m_DisplayLeft)
     End Function
 
     Public Function GetVersion() As Double
-        Dim dblVer As Double = 9.2004
-        Return dblVer
+        Return 9.2004
     End Function
 
     Public Sub Clear()

@@ -47,20 +47,17 @@ Partial Public NotInheritable Class GdPictureImaging
     ''' </summary>
     Public Function TwainEndAllXfers() As Boolean
         resetStatus()
-        Dim bRet As Boolean = GdTwainImports.modGdTwain.GDTWAIN_AbortAllPendingXfers = 1
-        Return bRet
+        Return GdTwainImports.modGdTwain.GDTWAIN_AbortAllPendingXfers = 1
     End Function
 
     Public Function TwainEndXfer() As Boolean
         resetStatus()
-        Dim bRet As Boolean = GdTwainImports.modGdTwain.GDTWAIN_EndXfer = 1
-        Return bRet
+        Return GdTwainImports.modGdTwain.GDTWAIN_EndXfer = 1
     End Function
 
     Public Function TwainStopFeeder() As Boolean
         resetStatus()
-        Dim bRet As Boolean = GdTwainImports.modGdTwain.GDTWAIN_StopFeeder = 1
-        Return bRet
+        Return GdTwainImports.modGdTwain.GDTWAIN_StopFeeder = 1
     End Function
 
     Public Function TwainGetAvailableImprinterModeCount() As Integer

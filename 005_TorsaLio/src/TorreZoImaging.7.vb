@@ -29,8 +29,7 @@ Partial Public NotInheritable Class GdPictureImaging
         ' TwainGetState calls resetStatus, so any status this method sets must come after it. The
         ' source manager is opened on demand and left open when this returns.
         If Me.TwainGetState < TwainStatus.TWAIN_SOURCEMANAGEROPEN Then GDTWAIN_OpenSourceManager(HANDLE)
-        Dim TwainSource = PtrToStr(GDTWAIN_GetDefaultSourceName())
-        Return TwainSource
+        Return PtrToStr(GDTWAIN_GetDefaultSourceName())
     End Function
 
     ''' <exclude />
@@ -395,8 +394,7 @@ Partial Public NotInheritable Class GdPictureImaging
     ''' <exclude />
     Public Function TwainResetImageLayout() As Boolean
         resetStatus()
-        Dim result = GDTWAIN_ResetImageLayout() = 1
-        Return result
+        Return GDTWAIN_ResetImageLayout() = 1
     End Function
 
     ''' <exclude />
@@ -679,8 +677,7 @@ Partial Public NotInheritable Class GdPictureImaging
     ''' <exclude />
     Public Function TwainSetEndorserNumber(ByVal Number As Integer) As Boolean
         resetStatus()
-        Dim result = TwainSetCapCurrentNumeric(TwainCapabilities.CAP_ENDORSER, TwainGetCapItemType(TwainCapabilities.CAP_ENDORSER), Number)
-        Return result
+        Return TwainSetCapCurrentNumeric(TwainCapabilities.CAP_ENDORSER, TwainGetCapItemType(TwainCapabilities.CAP_ENDORSER), Number)
     End Function
 
     ''' <exclude />
@@ -734,15 +731,13 @@ Partial Public NotInheritable Class GdPictureImaging
         resetStatus()
         ' This writes -1 to enable and -2 to disable, using the item type the source reports for
         ' the capability.
-        Dim result = TwainSetCapCurrentNumeric(TwainCapabilities.ICAP_AUTODISCARDBLANKPAGES, TwainGetCapItemType(TwainCapabilities.ICAP_AUTODISCARDBLANKPAGES), CInt(IIf(AutoDiscard, -1, -2)))
-        Return result
+        Return TwainSetCapCurrentNumeric(TwainCapabilities.ICAP_AUTODISCARDBLANKPAGES, TwainGetCapItemType(TwainCapabilities.ICAP_AUTODISCARDBLANKPAGES), CInt(IIf(AutoDiscard, -1, -2)))
     End Function
 
     ''' <exclude />
     Public Function TwainSetAutomaticRotation(ByVal AutoRotate As Boolean) As Boolean
         resetStatus()
-        Dim result = GDTWAIN_AutomaticRotate(CInt(IIf(AutoRotate, 1, 0))) = 1
-        Return result
+        Return GDTWAIN_AutomaticRotate(CInt(IIf(AutoRotate, 1, 0))) = 1
     End Function
 
 End Class

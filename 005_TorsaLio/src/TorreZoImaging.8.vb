@@ -177,8 +177,7 @@ Partial Public NotInheritable Class GdPictureImaging
             ' dx 900 and dy 1200 pixels at 300 dpi on both axes, the result is sqrt(3^2 + 4^2) =
             ' 5. A zero resolution gives Infinity or NaN, not an exception, because this is Double
             ' division.
-            Dim Result As Double = Math.Sqrt(((Top1 - Top2) / GetVerticalResolution(ImageID)) ^ 2 + ((Left1 - Left2) / GetHorizontalResolution(ImageID)) ^ 2)
-            Return Result
+            Return Math.Sqrt(((Top1 - Top2) / GetVerticalResolution(ImageID)) ^ 2 + ((Left1 - Left2) / GetHorizontalResolution(ImageID)) ^ 2)
         End Function
 
         Public Function UploadFileToFTP(ByVal FilePath As String, ByVal Host As String, ByVal Path As String, ByVal Login As String, ByVal Password As String, ByVal FTPPort As Integer) As TorreZoStatus

@@ -15,9 +15,7 @@ Friend NotInheritable Class cCMYK
 
     Friend Property GetRGB() As Integer
         Get 'RGB
-            Dim lngResult As Integer
-            lngResult = m_lR And &HFF& Or (m_lG And &HFF&) * &H100& Or (m_lB And &HFF&) * &H10000
-            Return lngResult
+            Return m_lR And &HFF& Or (m_lG And &HFF&) * &H100& Or (m_lB And &HFF&) * &H10000
         End Get
         Set(ByVal newValue As Integer)
             m_lR = newValue And &HFF&

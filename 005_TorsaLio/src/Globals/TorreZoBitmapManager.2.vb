@@ -217,10 +217,8 @@ Partial Module GdPictureBitmapManager
 
 
     Friend Function RotateWorldTransform(ByVal graphics As IntPtr, ByVal nRotation As Single, ByVal nOrder As Integer) As TorreZoStatus
-        Dim nResult As TorreZoStatus
         ' nRotation is in degrees. nOrder is a GDI+ MatrixOrder value: 0 prepends and 1 appends.
-        nResult = GdipRotateWorldTransform(graphics, nRotation, nOrder)
-        Return nResult
+        Return GdipRotateWorldTransform(graphics, nRotation, nOrder)
     End Function
 
     Friend Function SaveAsJBIG2(ByVal ImageID As Integer, ByVal sFilename As String) As TorreZoStatus
