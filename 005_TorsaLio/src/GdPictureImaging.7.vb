@@ -566,9 +566,8 @@ Partial Public NotInheritable Class GdPictureImaging
         MShBMP = CreateCompatibleBitmap(hscrdc, MSwitImWidth, MSwitImHeight)
         MSHOLDBMP = SelectObject(MShMDC, MShBMP)
 
-        ' &HCC0020 is the Windows SRCCOPY raster operation, a straight copy of the window pixels
-        ' starting at 0,0.
-        BitBlt(MShMDC, 0, 0, MSwitImWidth, MSwitImHeight, hscrdc, 0, 0, &HCC0020)
+        ' SRCCOPY is a straight copy of the window pixels starting at 0,0.
+        BitBlt(MShMDC, 0, 0, MSwitImWidth, MSwitImHeight, hscrdc, 0, 0, SRCCOPY)
         SelectObject(MShMDC, MSHOLDBMP)
 
         ' The original bitmap was selected back first. This releases the capture bitmap from the

@@ -260,7 +260,7 @@ Partial Public NotInheritable Class GdPictureImaging
                                         ' Starts at Integer.MaxValue so the first palette entry
                                         ' always becomes the initial best. The largest real
                                         ' distance is 3 * 255^2 = 195075, well inside Integer.
-                                        MinValue = 2147483647
+                                        MinValue = Integer.MaxValue
                                         MinIndex = 0
                                         For TempIndex = 0 To 16 - 1
                                             With Palette.Entries(TempIndex)
@@ -445,7 +445,7 @@ Partial Public NotInheritable Class GdPictureImaging
                                         YcColor = .Red
                                         GcColor = .Green
                                         BcColor = .Blue
-                                        MinValue = 2147483647
+                                        MinValue = Integer.MaxValue
                                         MinIndex = 0
                                         For TempIndex = 0 To ColorsCount - 1
                                             With Palette.Entries(TempIndex)

@@ -766,7 +766,7 @@ Partial Public Class GdViewer
     End Function
 
     Public Function GetVersion() As Double
-        Return 9.2004
+        Return TORREZO_VERSION
     End Function
 
     Public Sub Clear()

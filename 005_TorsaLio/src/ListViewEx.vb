@@ -282,13 +282,13 @@ Friend NotInheritable Class ListViewEx
         If Not Me.IsDisposed Then
             Dim nPage As Integer, nMin As Integer, nMax As Integer, nPos As Integer, nTrackPos As Integer
             Select Case m.Msg
-                Case 276 'WM_HSCROLL
+                Case WinApiInvokes.modWinapi.WM_HSCROLL
                     Me.ScrollInfo(m.HWnd, nMin, nMax, nPage, nPos, nTrackPos)
                     RaiseEvent Scroll(nMin, nMax, nPage, nPos, nTrackPos)
-                Case 277 'WM_VSCROLL
+                Case WinApiInvokes.modWinapi.WM_VSCROLL
                     Me.ScrollInfo(m.HWnd, nMin, nMax, nPage, nPos, nTrackPos)
                     RaiseEvent Scroll(nMin, nMax, nPage, nPos, nTrackPos)
-                Case &H20A 'WM_MOUSEWHEEL
+                Case WinApiInvokes.modWinapi.WM_MOUSEWHEEL
                     Me.ScrollInfo(m.HWnd, nMin, nMax, nPage, nPos, nTrackPos)
                     RaiseEvent Scroll(nMin, nMax, nPage, nPos, nTrackPos)
             End Select
@@ -296,7 +296,7 @@ Friend NotInheritable Class ListViewEx
     End Sub
     Public Sub ScrollInfo(ByVal HWnd As IntPtr, ByRef nMin As Integer, ByRef nMax As Integer, ByRef nPage As Integer, ByRef nPos As Integer, ByRef nTrackPos As Integer)
         Dim si As WinApiInvokes.modWinapi.SCROLLINFO
-        si.fMask = 23 'SIF_ALL
+        si.fMask = WinApiInvokes.modWinapi.SIF_ALL
         ' GetScrollInfo requires cbSize to be set to the structure size before the call.
         si.cbSize = Marshal.SizeOf(si)
         ' The vertical bar is queried for all three messages. If HWnd is zero, every value
@@ -648,7 +648,7 @@ Friend NotInheritable Class ListViewEx
         If m_ScrollDirection <> -1 Then
             ' This only scrolls while a drag is inside an edge band set by DragOver. MouseUp
             ' resets the direction to -1.
-            WinApiInvokes.modWinapi.SendMessage(Me.Handle, 277, m_ScrollDirection, vbNull) 'WM_VSCROLL
+            WinApiInvokes.modWinapi.SendMessage(Me.Handle, WinApiInvokes.modWinapi.WM_VSCROLL, m_ScrollDirection, vbNull)
         End If
     End Sub
 

@@ -144,7 +144,7 @@ Partial Public NotInheritable Class GdPictureImaging
 
         Public Function GetVersion() As Double
             resetStatus()
-            Return 9.2004
+            Return TORREZO_VERSION
         End Function
 
         Public Function Encode64String(ByVal StringToEncode As String) As String

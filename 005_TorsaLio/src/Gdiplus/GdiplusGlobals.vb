@@ -185,8 +185,8 @@ Namespace Gdiplus
             ' later 24-bit page gets LZW.
             oBitmap.GdipMultiTiffOutputConf.Compression = TIFFCompression
             Dim oParameters As New Drawing.Imaging.EncoderParameters(2)
-            ' 18 is EncoderValue.MultiFrame, which opens the file for more frames.
-            oParameters.Param(0) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, 18L)
+            ' MultiFrame opens the file for more frames.
+            oParameters.Param(0) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(System.Drawing.Imaging.EncoderValue.MultiFrame))
             oParameters.Param(1) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(oCompression))
             oStatus = SaveImageToFile(ImageID, FilePath, "image/tiff", oParameters)
             Return oStatus
@@ -205,8 +205,8 @@ Namespace Gdiplus
             Try
                 Dim oCompression As GdipTiffCompression = AdjustGdipTiffCompression(ImageIDAdded, oBitmapReference.GdipMultiTiffOutputConf.Compression)
                 Dim oParameters As New Drawing.Imaging.EncoderParameters(2)
-                ' 23 is EncoderValue.FrameDimensionPage, which adds the bitmap as the next page.
-                oParameters.Param(0) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, 23L)
+                ' FrameDimensionPage adds the bitmap as the next page.
+                oParameters.Param(0) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(System.Drawing.Imaging.EncoderValue.FrameDimensionPage))
                 oParameters.Param(1) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(oCompression))
                 oBitmapReference.GdiPlusBitmap.SaveAdd(oAddedBitmap.GdiPlusBitmap, oParameters)
             Catch
@@ -225,8 +225,8 @@ Namespace Gdiplus
             End If
             Dim oStatus As TorreZoStatus = TorreZoStatus.OK
             Dim oParameters As New Drawing.Imaging.EncoderParameters(1)
-            ' 20 is EncoderValue.Flush, which finishes and closes the file.
-            oParameters.Param(0) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, 20L)
+            ' Flush finishes and closes the file.
+            oParameters.Param(0) = New Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(System.Drawing.Imaging.EncoderValue.Flush))
             Try
                 oBitmap.GdiPlusBitmap.SaveAdd(oParameters)
             Catch

@@ -566,9 +566,9 @@ Partial Friend Module GdPictureBitmapManager
                             End If
                         End If
                 End Select
-                ' 2147483647 is Integer.MaxValue. The whole stream must fit one Byte array indexed
+                ' The whole stream must fit one Byte array indexed
                 ' by Integer, so larger streams return Aborted.
-                If Stream.Length < 2147483647 Then
+                If Stream.Length < Integer.MaxValue Then
                     sta = GdPictureStatus.OK
                     datasize = CInt(Stream.Length)
                     ' Reading restarts at offset 0, wherever format detection or the plugin

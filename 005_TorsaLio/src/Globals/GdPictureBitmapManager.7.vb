@@ -503,8 +503,7 @@ Partial Module GdPictureBitmapManager
         End If
         ' Convert Xmp tags from GDIMGPLUG to GdPicture
         If GDIMGPLUG_GetAllMetadataTags2(GDIMGPLUG_MDMODEL.FIMD_XMP, dib, TagArray) > 0 Then
-            ' 700 is the TIFF tag number for an XMP packet.
-            TagArray(0).ID = 700
+            TagArray(0).ID = Tags.TagXMLPackets
             ApplyGdImgPlugTags(ImageID, TagArray, nXRes, nYres)
         End If
         If GDIMGPLUG_HasICCProfile(dib) = 1 Then
