@@ -71,7 +71,7 @@ Partial Public Class GdViewer
         ' The end-of-transfer callback is moved to the UI thread the same way, before the control
         ' is touched.
         If Me.InvokeRequired Then
-            Me.Invoke(m_TransferEndedDelegateDelegate, status, Data, Download)
+            Me.Invoke(m_TransferEndedDelegate, status, Data, Download)
         Else
 
             m_WebTransfer.Close()

@@ -185,7 +185,7 @@ Partial Public Class GdViewer
 #Region "Events"
     Private m_TransferProgressDelegate As TransferProgressDelegate
 
-    Private m_TransferEndedDelegateDelegate As TransferEndedDelegate
+    Private m_TransferEndedDelegate As TransferEndedDelegate
 
     ''' <summary>
     ''' Shadows hides any inherited member of the same name. Code that sees this control only as

@@ -126,17 +126,17 @@ Friend NotInheritable Class cWebTransfer
         m_HttpWebRequest = CType(WebRequest.Create(SourceUri), HttpWebRequest)
         m_HttpWebRequest.KeepAlive = False
         If Login <> "" Then m_HttpWebRequest.Credentials = New NetworkCredential(Login, Password)
-        Dim otSendsEventArgs As New DoWorkEventArgs(Nothing)
+        Dim downloadEventArgs As New DoWorkEventArgs(Nothing)
         Try
             m_HttpWebResponse = CType(m_HttpWebRequest.GetResponse, HttpWebResponse)
         Catch ex As Exception
             m_LastError = ex.Message & " (0)"
             HTTPDownload = GdPictureStatus.InternetHttpOpenRequestError
         End Try
-        If HTTPDownload = GdPictureStatus.OK Then HTTPDownload = HttpDownloadProcess(Nothing, otSendsEventArgs)
+        If HTTPDownload = GdPictureStatus.OK Then HTTPDownload = HttpDownloadProcess(Nothing, downloadEventArgs)
         If m_HttpWebResponse IsNot Nothing Then m_HttpWebResponse.Close()
         ' If GetResponse failed, Result was never set, so Data becomes Nothing.
-        Data = CType(otSendsEventArgs.Result, Byte())
+        Data = CType(downloadEventArgs.Result, Byte())
     End Function
 
     Friend Function HTTPDownloadAsync(ByVal SourceUri As String, ByVal Login As String, ByVal Password As String) As GdPictureStatus

@@ -341,7 +341,7 @@ Module modBarcodePDF417Reader
     ''' </summary>
     Friend Function EnableBarcodedmReader(Optional TryLoadLib As Boolean = True) As Boolean
 
-        Dim DME As Boolean = False
+        Dim ThrowError As Boolean = False
         Dim RaiseException As String = ""
 
         ' After one success, no further native calls or checks are made.
@@ -356,7 +356,7 @@ Module modBarcodePDF417Reader
                 If Version = GDBARCODEPDF417READER_GetVersion() Then
                     GDPDF417BCREADER_ENABLED = True
                 Else
-                    DME = True
+                    ThrowError = True
                     ' The message names the module path from getModulePath, which is where the
                     ' loaded copy lives rather than where a new one would be copied.
                     RaiseException = "The version of " & GetPluginFile() & " is invalid. Please update the following dll to latest version: " & getModulePath(GetPluginFile())
@@ -378,7 +378,7 @@ Module modBarcodePDF417Reader
 
                 Else
 
-                    DME = True
+                    ThrowError = True
                     ' This message points at the assembly folder because that is the only place
                     ' this method tries to load from.
                     RaiseException = "Can not find " & GetPluginFile() & ". Please, copy last version of this dll into your application directory at: " & getAssemblyPath()
@@ -389,7 +389,7 @@ Module modBarcodePDF417Reader
 
             ' The throw sits after End Try so that the Catch above does not swallow it and turn a
             ' version error into another load attempt.
-            If DME Then Throw New Exception(RaiseException)
+            If ThrowError Then Throw New Exception(RaiseException)
 
         End If
 

@@ -255,7 +255,7 @@ Friend Module modFiltersDll
     Private Const AddNoiseFPF As FilterPixelFormatSupport = FilterPixelFormatSupport.FPF8BppGray Or FilterPixelFormatSupport.FPF24BppRGB Or FilterPixelFormatSupport.FPF32BppARGB
     Private Const MedianFPF As FilterPixelFormatSupport = FilterPixelFormatSupport.FPF8BppGray Or FilterPixelFormatSupport.FPF24BppRGB Or FilterPixelFormatSupport.FPF32BppARGB
     Private Const UnsharpMaskFPF As FilterPixelFormatSupport = FilterPixelFormatSupport.FPF8BppGray Or FilterPixelFormatSupport.FPF24BppRGB Or FilterPixelFormatSupport.FPF32BppARGB
-    Private Const GaussianPFP As FilterPixelFormatSupport = FilterPixelFormatSupport.FPF8BppGray Or FilterPixelFormatSupport.FPF24BppRGB Or FilterPixelFormatSupport.FPF32BppARGB
+    Private Const GaussianFPF As FilterPixelFormatSupport = FilterPixelFormatSupport.FPF8BppGray Or FilterPixelFormatSupport.FPF24BppRGB Or FilterPixelFormatSupport.FPF32BppARGB
     Private Const MinFPF As FilterPixelFormatSupport = FilterPixelFormatSupport.FPF8BppGray Or FilterPixelFormatSupport.FPF24BppRGB Or FilterPixelFormatSupport.FPF32BppARGB
     Private Const MaxFPF As FilterPixelFormatSupport = FilterPixelFormatSupport.FPF8BppGray Or FilterPixelFormatSupport.FPF24BppRGB Or FilterPixelFormatSupport.FPF32BppARGB
     Private Const StuckiBWFPF As FilterPixelFormatSupport = FilterPixelFormatSupport.FPF8BppGray Or FilterPixelFormatSupport.FPF24BppRGB Or FilterPixelFormatSupport.FPF32BppARGB
@@ -357,7 +357,7 @@ Friend Module modFiltersDll
             Case GdPictureFilter.fADDNOISE : Return (AddNoiseFPF And PFF) <> 0
             Case GdPictureFilter.fMEDIAN : Return (MedianFPF And PFF) <> 0
             Case GdPictureFilter.fUNSHARPMASK : Return (UnsharpMaskFPF And PFF) <> 0
-            Case GdPictureFilter.fGAUSSIAN : Return (GaussianPFP And PFF) <> 0
+            Case GdPictureFilter.fGAUSSIAN : Return (GaussianFPF And PFF) <> 0
             Case GdPictureFilter.fMAX : Return (MaxFPF And PFF) <> 0
             Case GdPictureFilter.fMIN : Return (MinFPF And PFF) <> 0
             Case GdPictureFilter.fSTUCKIBW : Return (StuckiBWFPF And PFF) <> 0

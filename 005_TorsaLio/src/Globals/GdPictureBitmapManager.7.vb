@@ -301,10 +301,10 @@ Partial Module GdPictureBitmapManager
                     GetHeight(ImageID, rc.Bottom)
                     Dim F2 = New cFilters()
                     F2.CheckLicense = False
-                    Dim nothing4 As Double = 0
+                    Dim ignoredOutput As Double = 0
                     ' Reverses every bit over the whole image so that minimum-is-white pixels read
                     ' correctly against the black-at-0 palette built above.
-                    gdRaw = F2.ApplyFilter(GdPictureFilter.GdPictureFilterFastInvert, ImageID, 0, rc, FilterMatrix, 0, 0.5F, 1, 0, 0, 0, nothing4)
+                    gdRaw = F2.ApplyFilter(GdPictureFilter.GdPictureFilterFastInvert, ImageID, 0, rc, FilterMatrix, 0, 0.5F, 1, 0, 0, 0, ignoredOutput)
                 End If
                 bitmap_sourcex = GDIMGPLUG_GetResolutionX(dib)
                 bitmap_sourcey = GDIMGPLUG_GetResolutionY(dib)
@@ -370,10 +370,10 @@ Partial Module GdPictureBitmapManager
                     rc.Bottom = GDIMGPLUG_JB2PDF_GetImageHeight(img)
                     Dim F As New cFilters()
                     F.CheckLicense = False
-                    Dim nothing4 As Double
+                    Dim ignoredOutput As Double
                     ' JBIG2 stores black as 1, so each copied page is inverted over its full width
                     ' and height.
-                    rslt = F.ApplyFilter(GdPictureFilter.GdPictureFilterFastInvert, ImageID, 0, rc, FilterMatrix, 0, 0.5F, 1, 0, 0, 0, nothing4)
+                    rslt = F.ApplyFilter(GdPictureFilter.GdPictureFilterFastInvert, ImageID, 0, rc, FilterMatrix, 0, 0.5F, 1, 0, 0, 0, ignoredOutput)
                 Else
                     ' A failed row copy disposes the half-filled image and resets ImageID to 0.
                     DisposeImage(ImageID)
