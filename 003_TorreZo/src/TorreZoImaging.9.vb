@@ -440,9 +440,7 @@ Partial Public Class GdPictureImaging
         Return TwainSetCapCurrentNumeric(TwainCapabilities.ICAP_AUTODISCARDBLANKPAGES, TwainGetCapItemType(TwainCapabilities.ICAP_AUTODISCARDBLANKPAGES), CInt(IIf(AutoDiscard, -1, -2)))
     End Function
     Public Function TwainSetAutomaticRotation(ByVal AutoRotate As Boolean) As Boolean
-        Dim result As Boolean
-        result = (GDTWAIN_AutomaticRotate(CInt(IIf(AutoRotate, 1, 0))) = 1)
-        Return result
+        Return (GDTWAIN_AutomaticRotate(CInt(IIf(AutoRotate, 1, 0))) = 1)
     End Function
     ''' <summary>
     ''' Determines if the indicated capability is supported
@@ -530,9 +528,7 @@ Partial Public Class GdPictureImaging
     ''' Enables automatic image-capture.
     ''' </summary>
     Public Function TwainSetAutoScan(ByVal AutoScan As Boolean) As Boolean
-        Dim returnValue As Boolean
-        returnValue = (GDTWAIN_SetAutoScan(CInt(IIf(AutoScan, 1, 0))) = 1)
-        Return returnValue
+        Return (GDTWAIN_SetAutoScan(CInt(IIf(AutoScan, 1, 0))) = 1)
     End Function
 
     ''' <summary>
@@ -541,9 +537,7 @@ Partial Public Class GdPictureImaging
     ''' <param name="BitDepth">1, 8, 24 and 32 are examples of standard supported bitdepths.</param>
     ''' <returns>Returns True if the function was successful, False otherwise.</returns>
     Public Function TwainSetBitDepth(ByVal BitDepth As Integer) As Boolean
-        Dim returnValue As Boolean
-        returnValue = (GDTWAIN_SetBitDepth(BitDepth) = 1)
-        Return returnValue
+        Return (GDTWAIN_SetBitDepth(BitDepth) = 1)
     End Function
 
     ''' <summary>
@@ -949,16 +943,15 @@ Partial Public Class GdPictureImaging
         ' PdfReaderGetCurrentPage returns 0 for an encrypted document. In that case no thumbnail
         ' is made, the function returns 0, and m_Stat holds PdfDocumentMustBeUnencrypted.
         If CurrentPage > 0 Then
-            Dim zX, zY As Double
-            ' zX is the zoom computed for Height and zY the zoom computed for Width. Taking the
-            ' larger one makes the render cover the thumbnail box in both directions. For example,
-            ' a width zoom of 0.5 and a height zoom of 0.8 give 0.8.
-            zX = GDPDFPLUGGetZoomForHeight(New IntPtr(hPdf), Height, System.Drawing.RotateFlipType.RotateNoneFlipNone, CurrentPage)
-            zY = GDPDFPLUGGetZoomForWidth(New IntPtr(hPdf), Width, System.Drawing.RotateFlipType.RotateNoneFlipNone, CurrentPage)
-            If zX > zY Then
-                z = zX
+            Dim zoomForHeight, zoomForWidth As Double
+            ' Taking the larger of the two zooms makes the render cover the thumbnail box in both
+            ' directions. For example, a width zoom of 0.5 and a height zoom of 0.8 give 0.8.
+            zoomForHeight = GDPDFPLUGGetZoomForHeight(New IntPtr(hPdf), Height, System.Drawing.RotateFlipType.RotateNoneFlipNone, CurrentPage)
+            zoomForWidth = GDPDFPLUGGetZoomForWidth(New IntPtr(hPdf), Width, System.Drawing.RotateFlipType.RotateNoneFlipNone, CurrentPage)
+            If zoomForHeight > zoomForWidth Then
+                z = zoomForHeight
             Else
-                z = zY
+                z = zoomForWidth
             End If
 
             ' Thumbnails always render at 96 DPI with form fields included, whatever the caller

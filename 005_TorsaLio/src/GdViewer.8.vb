@@ -758,20 +758,15 @@ Partial Public Class GdViewer
 #Region "Misc. functions"
 
     Public Function GetDocumentTop() As Integer
-        Dim intRet As Integer
         ' CInt rounds the display offset to the nearest integer, with halves going to even.
-        intRet = CInt(m_DisplayTop)
-        Return intRet
+        Return CInt(m_DisplayTop)
     End Function
     Public Function GetDocumentLeft() As Integer
-        Dim intRet As Integer
-        intRet = CInt(m_DisplayLeft)
-        Return intRet
+        Return CInt(m_DisplayLeft)
     End Function
 
     Public Function GetVersion() As Double
-        Dim dblVer As Double = 9.2004
-        Return dblVer
+        Return TORREZO_VERSION
     End Function
 
     Public Sub Clear()
@@ -793,14 +788,14 @@ Partial Public Class GdViewer
         Dim sngOutLeft As Single
         Dim sngOutTop As Single
         ' Each narrower overload converts the Double result, and CInt rounds halves to even.
-        CoordViewerToDocument(CDbl(ViewerLeft), CDbl(ViewerTop), sngOutLeft, sngOutTop)
+        CoordViewerToDocument(ViewerLeft, ViewerTop, sngOutLeft, sngOutTop)
         ImageLeft = CInt(sngOutLeft)
         ImageTop = CInt(sngOutTop)
     End Sub
     Private Sub CoordViewerToDocument(ByVal ViewerLeft As Double, ByVal ViewerTop As Double, ByRef ImageLeft As Single, ByRef ImageTop As Single)
         Dim dblOutLeft As Double
         Dim dblOutTop As Double
-        CoordViewerToDocument(CDbl(ViewerLeft), CDbl(ViewerTop), dblOutLeft, dblOutTop)
+        CoordViewerToDocument(ViewerLeft, ViewerTop, dblOutLeft, dblOutTop)
         ImageLeft = CSng(dblOutLeft)
         ImageTop = CSng(dblOutTop)
     End Sub
@@ -813,8 +808,8 @@ Partial Public Class GdViewer
     Private Sub CoordViewerToDocument(ByVal ViewerLeft As Double, ByVal ViewerTop As Double, ByRef ImageLeft As Double, ByRef ImageTop As Double)
 
         If Not Me.GetCanvasZoom() = 0 Then
-            ImageTop = CDbl((ViewerTop - Me.m_DisplayTop) / Me.GetCanvasZoom() * m_ResRatio)
-            ImageLeft = CDbl((ViewerLeft - Me.m_DisplayLeft) / Me.GetCanvasZoom())
+            ImageTop = (ViewerTop - Me.m_DisplayTop) / Me.GetCanvasZoom() * m_ResRatio
+            ImageLeft = (ViewerLeft - Me.m_DisplayLeft) / Me.GetCanvasZoom()
         End If
 
     End Sub

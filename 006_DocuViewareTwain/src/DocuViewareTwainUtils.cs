@@ -277,7 +277,7 @@ namespace DocuViewareTwain {
             try {
                 Process proc = new Process() {
                     StartInfo = {
-                                    FileName = Path.Combine(Environment.CurrentDirectory, @"certutil.exe")
+                                    FileName = Path.Combine(Path.GetDirectoryName(new Uri(Assembly.GetExecutingAssembly().CodeBase).LocalPath), @"certutil.exe")
                                 }
                 };
 
@@ -306,8 +306,6 @@ namespace DocuViewareTwain {
 
         private static void UpdateFireFoxCertOverride(string certOverridePath, string certData, bool delete)
         {
-            const bool ignoreCase = true;
-
             bool exists = File.Exists(certOverridePath);
             string content = exists ? File.ReadAllText(certOverridePath, Encoding.ASCII) :
                                       "# PSM Certificate Override Settings file\r\n" +
@@ -326,7 +324,7 @@ namespace DocuViewareTwain {
                         if (lines[i].Trim().StartsWith(certData))
                         {
                             lines.RemoveAt(i);
-                            changed |= ignoreCase;
+                            changed = true;
                             i--;
                         }
                     }
