@@ -173,7 +173,8 @@ Partial Public Class GdViewer
 
             Case ViewerZoomMode.ZoomModeToViewer
                 m_DisplayWidth = nWidth
-                m_DisplayHeight = nWidth
+                m_DisplayHeight = nHeight
+                dViewerRatio = nWidth / nHeight
                 Select Case m_DocumentType
                     Case DocumentType.DocumentTypeBitmap, DocumentType.DocumentTypeMetaFile
                         dZoom = ClientRectangle.Height / m_PageHeight * m_ResRatio
