@@ -79,7 +79,7 @@ Namespace GdPdfPlug.Runtime.InteropServices.ComTypes
         Sub CreateInstance(<[In](), MarshalAs(UnmanagedType.Interface)> pUnkOuter As Object, ByRef riid As Guid, <Out(), MarshalAs(UnmanagedType.Interface)> ByRef obj As Object)
 
         ''' <summary>The LockServer method of a COM class factory.</summary>
-        Sub LockServer(<[In]> fLock As Boolean)
+        Sub LockServer(<[In], MarshalAs(UnmanagedType.Bool)> fLock As Boolean)
     End Interface
 
 End Namespace
