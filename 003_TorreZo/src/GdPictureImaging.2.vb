@@ -565,13 +565,13 @@ Partial Public Class GdPictureImaging
         m_Stat = LoadFromFile(ImageID, FilePath, False, False, False, Nothing, False, True)
         If m_Stat = GdPictureStatus.OK Then
             ' An already editable multipage TIFF is returned as the loaded image itself. Any other
-            ' image is converted into a new multipage TIFF. The source is disposed only when that
-            ' conversion returned an image, and a failed conversion returns 0.
+            ' image is converted into a new multipage TIFF. The source is disposed after that
+            ' conversion whether or not it succeeded, and a failed conversion returns 0.
             If TiffIsEditableMultiPage(ImageID) Then
                 TiffCreateMultiPageFromFile = ImageID
             Else
                 TiffCreateMultiPageFromFile = TiffCreateMultiPageFromGdPictureImage(ImageID)
-                If TiffCreateMultiPageFromFile <> 0 Then DisposeImage(ImageID)
+                DisposeImage(ImageID)
             End If
         End If
     End Function
@@ -585,7 +585,7 @@ Partial Public Class GdPictureImaging
                 TiffCreateMultiPageFromFileICM = ImageID
             Else
                 TiffCreateMultiPageFromFileICM = TiffCreateMultiPageFromGdPictureImage(ImageID)
-                If TiffCreateMultiPageFromFileICM <> 0 Then DisposeImage(ImageID)
+                DisposeImage(ImageID)
             End If
         End If
     End Function
