@@ -224,6 +224,7 @@ Partial Public Class GdPictureImaging
         Dim Rights As PdfRight
         Rights = PdfRight.PdfRightCanView
         If CanPrint = True Then Rights = Rights Or PdfRight.PdfRightCanPrint
+        If CanModify = True Then Rights = Rights Or PdfRight.PdfRightCanModify
         If CanCopy = True Then Rights = Rights Or PdfRight.PdfRightCanCopy
         If CanAddNotes = True Then Rights = Rights Or PdfRight.PdfRightCanAddNotes
         If CanFillFields = True Then Rights = Rights Or PdfRight.PdfRightCanFillFields
@@ -498,7 +499,7 @@ Partial Public Class GdPictureImaging
         PdfGetImageWidth = 0
         If PdfID > 0 AndAlso PdfID <= m_PDFCreatorObjects Then
             ' Returns 0 for an invalid PdfID.
-            PdfGetImageWidth = PdfConvertPixelToNativeUnit(m_arPDFCreator(PdfID - 1).ImageWidth(PdfImageNo), CInt(m_arPDFCreator(PdfID - 1).ImageResY(PdfImageNo)))
+            PdfGetImageWidth = PdfConvertPixelToNativeUnit(m_arPDFCreator(PdfID - 1).ImageWidth(PdfImageNo), CInt(m_arPDFCreator(PdfID - 1).ImageResX(PdfImageNo)))
         End If
     End Function
 
