@@ -197,7 +197,6 @@ Partial Public Class GdPictureImaging
                     Angle = RotateFlipType.Rotate180FlipNone
                 End If
             End If
-        End If
         OCRTesseractClear()
         m_TesseractOCR.TesseractOCRDisposeEngine()
         ' A third 90-degree turn leaves the clone at 270 degrees, so a lower mean here maps to
@@ -222,6 +221,7 @@ Partial Public Class GdPictureImaging
         m_TesseractOCR.TesseractOCRDisposeEngine()
         ' The clone is released here. The caller's image is never rotated by this method.
         ReleaseGdPictureImage(clonedID)
+        End If
         ' A candidate is kept only if the upright mean exceeds it by a margin: 1.2 times at
         ' AccuracyLevel 4 or more, 1.4 times below. With an upright mean of 60 and a best mean of
         ' 45, the ratio is 1.33, so the candidate is kept at level 4 and dropped at level 3.
