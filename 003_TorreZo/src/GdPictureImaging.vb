@@ -554,6 +554,7 @@ Partial Public Class GdPictureImaging
         End If
         m_Stat = SetStringFormatFlags(lpStringFormat, StringFormatFlags.StringFormatFlagsMeasureTrailingSpaces)
         If m_Stat <> GdPictureStatus.OK Then
+            DeleteStringFormat(lpStringFormat)
             DeleteFont(lpFont)
             DeleteBrush(lpFillBrush)
             DeleteBrush(lpTextBrush)
@@ -678,7 +679,7 @@ Partial Public Class GdPictureImaging
         End If
         m_Stat = DrawString(lpGraph, Text, -1, lpFont, CurrentRect, lpStringFormat, lpBrush)
         ' The outline is drawn after the text with a 1-pixel black pen over the same rectangle.
-        If DrawBox Then
+        If DrawBox AndAlso m_Stat = GdPictureStatus.OK Then
             Dim lpPen As IntPtr
             m_Stat = CreatePen1(Color.Black, 1.0!, UnitMode.UnitPixel, lpPen)
             If m_Stat <> GdPictureStatus.OK Then
@@ -743,6 +744,7 @@ Partial Public Class GdPictureImaging
         End If
         m_Stat = SetStringFormatFlags(lpStringFormat, StringFormatFlags.StringFormatFlagsMeasureTrailingSpaces)
         If m_Stat <> GdPictureStatus.OK Then
+            DeleteStringFormat(lpStringFormat)
             DeleteFont(lpFont)
             DeleteGraphics(lpGraph)
             DeleteFontFamily(lpFontFamily)
