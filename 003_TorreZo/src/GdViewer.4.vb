@@ -346,7 +346,7 @@ Partial Public Class GdViewer
                                     m_bgGraphics.DrawImage(nimSampleThumb, New System.Drawing.Rectangle(CInt(dst_rectx), CInt(dst_recty), CInt(dst_rectW), CInt(dst_rectH)), CInt(m_ImageSrcLeft / 3), CInt(m_ImageSrcTop / 3), CInt(m_ImageSrcWidth / 3), CInt(m_ImageSrcHeight / 3), GraphicsUnit.Pixel)
                                 Else
                                     'version 5.9
-                                    m_bgGraphics.DrawImage(m_ImageForPaintBITMAP, New System.Drawing.Rectangle(CInt(dst_rectx), CInt(dst_recty), CInt(dst_rectW), CInt(dst_rectH)), CInt(m_ImageSrcLeft / 3), CInt(m_ImageSrcTop / 3), CInt(m_ImageSrcWidth / 3), CInt(m_ImageSrcHeight / 3), GraphicsUnit.Pixel, ImgAttrib)
+                                    m_bgGraphics.DrawImage(nimSampleThumb, New System.Drawing.Rectangle(CInt(dst_rectx), CInt(dst_recty), CInt(dst_rectW), CInt(dst_rectH)), CInt(m_ImageSrcLeft / 3), CInt(m_ImageSrcTop / 3), CInt(m_ImageSrcWidth / 3), CInt(m_ImageSrcHeight / 3), GraphicsUnit.Pixel, ImgAttrib)
                                 End If
                             Catch
                                 m_Stat = TorreZoStatus.OutOfMemory
@@ -374,13 +374,12 @@ Partial Public Class GdViewer
                     TmQual.Enabled = m_DisplayQualityAuto
                 End If
             End If
-            If bGammaOn Then
-                ImgAttrib.Dispose()
-            End If
+            ImgAttrib.Dispose()
             If bDocChanged Then
                 RaiseEvent AfterDocumentChange()
             End If
         Else
+            ImgAttrib.Dispose()
             m_Stat = TorreZoStatus.Aborted
         End If
         ' The kept rectangle is recomputed from document coordinates after every paint, so it
