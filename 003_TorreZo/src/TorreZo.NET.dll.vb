@@ -130,6 +130,7 @@ Module modgdimgplug
     <UnmanagedFunctionPointer(CallingConvention.Cdecl)> _
     Private Delegate Sub GDIMGPLUG_CALLBACK(ByVal param As Integer, ByVal Msg As IntPtr)
     Private Declare Sub GDIMGPLUG_SetOutputMessage Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_SetOutputMessageEx@4" (ByVal omf As GDIMGPLUG_CALLBACK)
+    Private GDIMGPLUG_MSG_CALLBACK As GDIMGPLUG_CALLBACK = New GDIMGPLUG_CALLBACK(AddressOf CALLBACK_FUNCTION)
 
     Public Declare Unicode Function GDIMGPLUG_JPEGTransformU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JPEGTransformU@16" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FileName As String, <MarshalAs(UnmanagedType.LPWStr)> ByVal FileDest As String, ByVal operation As Integer, ByVal perfect As Integer) As Integer
     Public Declare Unicode Function GDIMGPLUG_JPEGCropU Lib "TorreZo.NET.image.gdimgplug.dll" Alias "_GDIMGPLUG_JPEGCropU@24" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FileName As String, <MarshalAs(UnmanagedType.LPWStr)> ByVal FileDest As String, ByVal Left As Integer, ByVal Top As Integer, ByVal Right As Integer, ByVal Bottom As Integer) As Integer
@@ -361,7 +362,7 @@ Module modgdimgplug
         FILO_PNG_DEFAULT = 0            ' Load as 32-bit
         FILO_PNG_IGNOREGAMMA = 1            ' Avoid gamma correction
 
-        FILO_TARGA_DEFAULT = 1
+        FILO_TARGA_DEFAULT = 0
         FILO_TARGA_LOAD_RGB888 = 1            ' If set the loader converts RGB555 and ARGB8888 -> RGB888.
 
         FISO_TIFF_DEFAULT = 0            ' Loads the image as-is
@@ -599,7 +600,7 @@ Module modgdimgplug
 
             ' When DEBUG is set, every plugin message opens a message box through
             ' CALLBACK_FUNCTION and blocks the loading thread until it is dismissed.
-            If DEBUG Then modGdImgPlug.GDIMGPLUG_SetOutputMessage(AddressOf CALLBACK_FUNCTION)
+            If DEBUG Then modGdImgPlug.GDIMGPLUG_SetOutputMessage(GDIMGPLUG_MSG_CALLBACK)
 
             If Not (nImageFormat = -1) Then
 
