@@ -421,16 +421,16 @@ Partial Public Class GdPictureImaging
                                             ' CInt keeps the subtraction in Int32 rather than Byte
                                             ' arithmetic.
                                             Tmp = CInt(imgB_IMG(i)) - imgA_IMG(i)
-                                            If Tmp < 0 Then Tmp = 255
+                                            If Tmp < 0 Then Tmp = 0
                                             imgB_IMG(i) = Tmp
                                             Tmp = CInt(imgB_IMG(i + 1)) - imgA_IMG(i + 1)
-                                            If Tmp < 0 Then Tmp = 255
+                                            If Tmp < 0 Then Tmp = 0
                                             imgB_IMG(i + 1) = Tmp
                                             Tmp = CInt(imgB_IMG(i + 2)) - imgA_IMG(i + 2)
-                                            If Tmp < 0 Then Tmp = 255
+                                            If Tmp < 0 Then Tmp = 0
                                             imgB_IMG(i + 2) = Tmp
                                             Tmp = CInt(imgB_IMG(i + 3)) - imgA_IMG(i + 3)
-                                            If Tmp < 0 Then Tmp = 255
+                                            If Tmp < 0 Then Tmp = 0
                                             imgB_IMG(i + 3) = Tmp
                                         Next
                                 End Select
