@@ -265,21 +265,22 @@ Partial Public Class GdPictureImaging
                         Else
                             'clean up
                             modMain.DisposeImage(nNewImage)
+                            nNewImage = 0
                             ImageID = 0
                         End If
                     End If
+                End If
 
-                    'destroy the image attributes object
-                    modMain.DisposeImageAttributes(nImageAttr)
+                'destroy the image attributes object
+                modMain.DisposeImageAttributes(nImageAttr)
 
-                    ' A failed delete is ignored and leaves the temp file behind.
-                    If Len(sIcc) > 0 And System.IO.File.Exists(sIcc) Then
-                        Try
-                            Kill(sIcc)
-                        Catch
+                ' A failed delete is ignored and leaves the temp file behind.
+                If Len(sIcc) > 0 And System.IO.File.Exists(sIcc) Then
+                    Try
+                        Kill(sIcc)
+                    Catch
 
-                        End Try
-                    End If
+                    End Try
                 End If
             End If
 
