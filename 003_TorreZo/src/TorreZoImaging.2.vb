@@ -207,7 +207,7 @@ Partial Public Class GdPictureImaging
                     ' FillColor is dropped. Example: pure red gives 255 and pure blue gives
                     ' 16711680.
                     Dim pBrush As IntPtr = modGdi32.CreateSolidBrush(RGB(FillColor.R, FillColor.G, FillColor.B))
-                    modGdi32.SelectObject(memDC, pBrush)
+                    Dim oldBrush As IntPtr = modGdi32.SelectObject(memDC, pBrush)
                     ' Fill type 1 is FLOODFILLSURFACE. The fill spreads from the start point over
                     ' every connected pixel that has the color read at that point, so SourcePixCol
                     ' must be read before anything is painted. Any return value other than 1 is
@@ -216,6 +216,7 @@ Partial Public Class GdPictureImaging
                         m_Stat = TorreZoStatus.Win32Error
                     End If
 
+                    modGdi32.SelectObject(memDC, oldBrush)
                     modGdi32.DeleteObject(pBrush)
 
                     If (m_Stat = TorreZoStatus.OK) Then
@@ -230,9 +231,12 @@ Partial Public Class GdPictureImaging
                         ReleaseTorreZoImageDC(img_dc)
                     End If
 
-                    ReleaseHBitmap(bmp)
-                    modGdi32.DeleteDC(memDC)
                 End If
+                modGdi32.DeleteDC(memDC)
+                ReleaseHBitmap(bmp)
+            Else
+                m_Stat = TorreZoStatus.GenericError
+                modGdi32.DeleteDC(memDC)
             End If
         Else
             m_Stat = TorreZoStatus.GenericError

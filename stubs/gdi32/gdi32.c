@@ -4,7 +4,7 @@
  * - a bitmap handle (HBITMAP, HICON) is what libgdiplus's GdipCreateHBITMAPFromBitmap hands out, a
  *   GDI+ bitmap: DeleteObject disposes it; CreateCompatibleBitmap makes one (32 bpp, as a screen);
  * - a memory DC (CreateCompatibleDC) and a solid brush are objects of this library; SelectObject
- *   puts a bitmap or a brush into a DC and hands back the one it held;
+ *   puts a bitmap or a brush into a DC and hands back the one it held (nothing for no object);
  * - GetPixel, ExtFloodFill and FloodFill work on the pixels of the DC's bitmap (LockBits): the fill
  *   paints with the DC's brush every pixel 4-connected to the start that has the given colour
  *   (FLOODFILLSURFACE) or that is not of the given border colour (FLOODFILLBORDER);
@@ -144,7 +144,7 @@ EXPORT void *SelectObject(void *hdc, void *obj)
 {
     Obj *dc = find_obj(hdc, OBJ_DC), *brush = find_obj(obj, OBJ_BRUSH);
     void *old;
-    if (!dc) return NULL;
+    if (!dc || !obj) return NULL;
     if (brush) { old = dc->brush; dc->brush = brush; }
     else { old = dc->bitmap; dc->bitmap = obj; }
     return old;
