@@ -495,7 +495,7 @@ Partial Public Class GdPictureImaging
     ''' <summary>
     ''' License failure returns 0 with InvalidLicense in m_Stat. A file that already loads as an
     ''' editable multi-frame GIF is returned under its own ID. Any other file is converted, and the
-    ''' loaded image is disposed once conversion yields a new ID, so the caller holds only the
+    ''' loaded image is disposed after the conversion attempt, so the caller holds only the
     ''' returned ID.
     ''' </summary>
     Function GifCreateMultiFrameFromFile(ByVal FilePath As String) As Int32
@@ -510,9 +510,7 @@ Partial Public Class GdPictureImaging
                 Return ID
             Else
                 GifCreateMultiFrameFromFile = Me.GifCreateMultiFrameFromTorreZoImage(ID)
-                If GifCreateMultiFrameFromFile Then
-                    modMain.DisposeImage(ID)
-                End If
+                modMain.DisposeImage(ID)
             End If
         End If
     End Function
@@ -569,7 +567,7 @@ Partial Public Class GdPictureImaging
         End If
         Dim frameDelay(0) As Int32
         m_Stat = modMain.GifGetFrameDelay(ImageID, frameDelay)
-        If (modHelper.ArraySize1DInteger(frameDelay) >= (Frame - 1)) And Frame >= 0 Then
+        If (modHelper.ArraySize1DInteger(frameDelay) >= (Frame - 1)) And Frame >= 1 Then
             GifGetFrameTime = frameDelay(Frame - 1)
         End If
         Erase frameDelay
