@@ -366,7 +366,7 @@ Partial Public Class GdPictureImaging
             CheckTesseractObject()
             ImageCount = m_arPDFCreator(PdfID - 1).ImageCount
             Dim PdfPath As String = m_arPDFCreator(PdfID - 1).PDFGetPath()
-            m_arPDFCreator(PdfID - 1).ClosePDFFile()
+            m_Stat = m_arPDFCreator(PdfID - 1).ClosePDFFile()
             m_arPDFCreator(PdfID - 1) = Nothing
             ' A document that never got an image is deleted after closing. Any error from the
             ' delete is ignored.
