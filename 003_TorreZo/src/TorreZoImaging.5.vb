@@ -98,6 +98,7 @@ Partial Public Class GdPictureImaging
         m_Stat = CreateBitmapFromScan0(m_CurrentImageWidth, m_CurrentImageHeight, 0, PixelFormat.Format1bppIndexed, destScan0, NewImageID, False, False)
 
         If m_Stat <> TorreZoStatus.OK Then
+            BitmapUnlockBits(ImageID, SourceImageData)
             GoTo exitFunction
         End If
 
@@ -155,8 +156,6 @@ Partial Public Class GdPictureImaging
 
         If m_Stat = TorreZoStatus.OK Then
             m_Stat = BitmapUnlockBits(NewImageID, DestImageData)
-        Else
-            DisposeImage(NewImageID)
         End If
 
         ' The source lock is released on both paths, after the destination has been written or
@@ -271,6 +270,7 @@ exitFunction:
         m_Stat = CreateBitmapFromScan0(m_CurrentImageWidth, m_CurrentImageHeight, 0, PixelFormat.Format1bppIndexed, destScan0, NewImageID, False, False)
 
         If m_Stat <> TorreZoStatus.OK Then
+            BitmapUnlockBits(ImageID, SourceImageData)
             GoTo exitFunction
         End If
 
@@ -317,8 +317,6 @@ exitFunction:
 
         If m_Stat = TorreZoStatus.OK Then
             m_Stat = BitmapUnlockBits(NewImageID, DestImageData)
-        Else
-            DisposeImage(NewImageID)
         End If
 
         BitmapUnlockBits(ImageID, SourceImageData)
@@ -434,6 +432,7 @@ exitFunction:
         m_Stat = CreateBitmapFromScan0(m_CurrentImageWidth, m_CurrentImageHeight, 0, PixelFormat.Format1bppIndexed, destScan0, NewImageID, False, False)
 
         If m_Stat <> TorreZoStatus.OK Then
+            BitmapUnlockBits(ImageID, SourceImageData)
             GoTo exitFunction
         End If
 
@@ -667,6 +666,7 @@ exitFunction:
         m_Stat = CreateBitmapFromScan0(m_CurrentImageWidth, m_CurrentImageHeight, 0, PixelFormat.Format4bppIndexed, destScan0, NewImageID, False, False)
 
         If m_Stat <> TorreZoStatus.OK Then
+            BitmapUnlockBits(ImageID, SourceImageData)
             GoTo exitFunction
         End If
 
@@ -929,6 +929,7 @@ exitFunction:
         m_Stat = CreateBitmapFromScan0(m_CurrentImageWidth, m_CurrentImageHeight, 0, PixelFormat.Format4bppIndexed, destScan0, NewImageID, False, False)
 
         If m_Stat <> TorreZoStatus.OK Then
+            BitmapUnlockBits(ImageID, SourceImageData)
             GoTo exitFunction
         End If
 
@@ -1327,7 +1328,10 @@ exitFunction:
             m_Stat = BitmapLockBits(NewImageID, RectTmp, ImageLockMode.ImageLockModeWrite Or ImageLockMode.ImageLockModeUserInputBuffer, PixelFormat.Format8bppIndexed, DestImageData, True)
 
             If m_Stat = TorreZoStatus.OK Then
-                BitmapUnlockBits(NewImageID, DestImageData)
+                m_Stat = BitmapUnlockBits(NewImageID, DestImageData)
+                If m_Stat <> TorreZoStatus.OK Then
+                    DisposeImage(NewImageID)
+                End If
             Else
                 DisposeImage(NewImageID)
             End If
