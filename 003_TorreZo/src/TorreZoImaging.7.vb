@@ -116,9 +116,16 @@ Partial Public Class GdPictureImaging
 
     Public Sub ReleaseHICON(ByVal HICON As IntPtr)
 
-        modGdi32.DeleteObject(HICON)
+        DestroyIconHandle(HICON)
 
     End Sub
+
+    Private Declare Function DestroyIconHandle Lib "user32.dll" Alias "DestroyIcon" (ByVal hIcon As IntPtr) As Boolean
+
+    ''' <summary>
+    ''' Set by TwainAcquireToTorreZoImage so TwainAcquireToDib hands RAW buffers back to it.
+    ''' </summary>
+    Private m_TwainAcceptRaw As Boolean
 
     ''' <summary>
     ''' The returned DC is released with ReleaseTorreZoImageDC.
@@ -642,8 +649,8 @@ Partial Public Class GdPictureImaging
 
     Public Function TwainAddTorreZoImageToPdf(ByVal PdfID As Integer, ByVal ImageID As Integer) As TorreZoStatus
 
-        ' PdfID must be 1..m_PDFCreatorObjects and ImageID nonzero, else InvalidParameter.
-        If ImageID <> 0 And PdfID > 0 And PdfID <= m_PDFCreatorObjects Then
+        ' PdfID must be 1..m_PDFCreatorObjects and not stopped, and ImageID nonzero, else InvalidParameter.
+        If ImageID <> 0 AndAlso PdfID > 0 AndAlso PdfID <= m_PDFCreatorObjects AndAlso m_arPDFCreator(PdfID - 1) IsNot Nothing Then
 
             Dim LastImageID As Integer
             ' PdfAddImage returns the PDF's own image ID, which differs from ImageID; 0 means the
@@ -675,15 +682,15 @@ Partial Public Class GdPictureImaging
     <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining Or System.Runtime.CompilerServices.MethodImplOptions.NoOptimization)>
     Public Function TwainPdfStop(ByVal PdfID As Integer) As TorreZoStatus
 
-        ' An ID outside 1..m_PDFCreatorObjects gives TwainPdfMustBeCreatedFirst.
-        If PdfID > 0 And PdfID <= m_PDFCreatorObjects Then
+        ' An ID outside 1..m_PDFCreatorObjects, or already stopped, gives TwainPdfMustBeCreatedFirst.
+        If PdfID > 0 AndAlso PdfID <= m_PDFCreatorObjects AndAlso m_arPDFCreator(PdfID - 1) IsNot Nothing Then
             Dim PageNo As Integer
             ' Page count and path are read before ClosePDFFile and before the slot is cleared,
             ' because the object is gone afterwards.
             PageNo = m_arPDFCreator(PdfID - 1).ImageCount
             Dim PDFPath As String
             PDFPath = m_arPDFCreator(PdfID - 1).PDFGetPath
-            m_arPDFCreator(PdfID - 1).ClosePDFFile()
+            m_Stat = m_arPDFCreator(PdfID - 1).ClosePDFFile()
             ' The slot is cleared but the counter is not decremented, so IDs from later starts
             ' never reuse this one.
             m_arPDFCreator(PdfID - 1) = Nothing
@@ -879,7 +886,9 @@ Partial Public Class GdPictureImaging
         End If
 
         tmpID = 0
+        m_TwainAcceptRaw = True
         BitmapMemory = TwainAcquireToDib(HANDLE)
+        m_TwainAcceptRaw = False
 
         ' TwainAcquireToDib has already set m_Stat and m_TwainFilePath. A memory transfer returns
         ' the DIB, while a file transfer returns zero and leaves the image in m_TwainFilePath.
@@ -988,12 +997,16 @@ Partial Public Class GdPictureImaging
                         If modGdTwain.GDTWAIN_LastDibIsRAW() = 0 Then
                             m_Stat = TorreZoStatus.OK
                         Else
-                            ' RAW buffers are freed here and rejected, so this method only returns
-                            ' non-RAW DIBs. A returned handle is released with ReleaseDib, which
-                            ' also uses GlobalFree.
-                            modWinapi.GlobalFree(Ptr)
-                            Ptr = IntPtr.Zero
-                            m_Stat = TorreZoStatus.TwainInvalidTransferMode
+                            ' RAW buffers are freed here and rejected unless TwainAcquireToTorreZoImage
+                            ' asked for them, so other callers only get non-RAW DIBs. A returned
+                            ' handle is released with ReleaseDib, which also uses GlobalFree.
+                            If m_TwainAcceptRaw Then
+                                m_Stat = TorreZoStatus.OK
+                            Else
+                                modWinapi.GlobalFree(Ptr)
+                                Ptr = IntPtr.Zero
+                                m_Stat = TorreZoStatus.TwainInvalidTransferMode
+                            End If
                         End If
                     Else
                         If modGdTwain.GDTWAIN_UserClosedSource() Then

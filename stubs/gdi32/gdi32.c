@@ -2,7 +2,7 @@
  * STAND-IN for the gdi32.dll calls of 003 and 005 (and user32's window DC calls that go with them):
  * Mono maps gdi32 onto libgdiplus, which has none of them. Built on libgdiplus, X11 and Little CMS:
  * - a bitmap handle (HBITMAP, HICON) is what libgdiplus's GdipCreateHBITMAPFromBitmap hands out, a
- *   GDI+ bitmap: DeleteObject disposes it; CreateCompatibleBitmap makes one (32 bpp, as a screen);
+ *   GDI+ bitmap: DeleteObject (and user32's DestroyIcon) disposes it; CreateCompatibleBitmap makes one (32 bpp, as a screen);
  * - a memory DC (CreateCompatibleDC) and a solid brush are objects of this library; SelectObject
  *   puts a bitmap or a brush into a DC and hands back the one it held (nothing for no object);
  * - GetPixel, ExtFloodFill and FloodFill work on the pixels of the DC's bitmap (LockBits): the fill
