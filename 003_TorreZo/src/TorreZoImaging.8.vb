@@ -78,18 +78,22 @@ Partial Public Class GdPictureImaging
                         ' the existence check fails and every acquisition ends in TwainError even
                         ' when the scan worked.
                         If File.Exists(m_TwainFilePath) Then
-                            ' Any exception from the copy or the delete is swallowed. The
-                            ' existence check on FilePath below is the only thing that decides
+                            ' Any exception from the copy or the delete is swallowed. A copy
+                            ' that did not throw and FilePath existing afterwards decide
                             ' between OK and TwainError.
+                            Dim Copied As Boolean = False
                             Try
                                 FileCopy(m_TwainFilePath, FilePath)
-                                ' The temporary file is deleted only after a copy that did not
-                                ' throw. If the copy throws, the temporary file stays on disk.
+                                Copied = True
+                            Catch
+                            End Try
+                            ' The temporary file is deleted whether or not the copy threw.
+                            Try
                                 Kill(m_TwainFilePath)
                             Catch
                             End Try
-                            ' Success is judged only by FilePath existing after the copy attempt.
-                            If File.Exists(FilePath) Then
+                            ' Success requires a completed copy and FilePath existing after it.
+                            If Copied AndAlso File.Exists(FilePath) Then
                                 m_Stat = TorreZoStatus.OK
                             Else
                                 m_Stat = TorreZoStatus.TwainError
