@@ -787,9 +787,14 @@ Partial Public Class GdPictureImaging
         If EnableGdpdfPlug() Then
             ' The plugin is unlocked before any document is loaded from it.
             UnlockPdfPlug()
-            ' PDF handles are carried as Integer. On a 64-bit process, IntPtr.ToInt32 throws
-            ' OverflowException if the pointer does not fit in 32 bits.
-            hPdf = GDPDFPLUGLoadFromFile(FilePath).ToInt32()
+            ' PDF handles are carried as Integer. A document whose pointer does not fit in 32 bits
+            ' is closed again and reported as not opened.
+            Dim hDoc As IntPtr = GDPDFPLUGLoadFromFile(FilePath)
+            If hDoc.ToInt64() > Integer.MaxValue OrElse hDoc.ToInt64() < Integer.MinValue Then
+                GDPDFPLUG_Close(hDoc)
+                hDoc = IntPtr.Zero
+            End If
+            hPdf = hDoc.ToInt32()
             If hPdf <> 0 Then
                 ' The return value is not used. Whether the document can actually be read is
                 ' decided per call by the encryption check in each reader method.
