@@ -127,7 +127,9 @@ Partial Public Class GdPictureImaging
             If Not (IsPixelFormatHasAlpha(ImageID)) Then
                 m_Stat = modMain.ConvertPixelFormat(ImageID, System.Drawing.Imaging.PixelFormat.Format32bppArgb, False, 0, True)
             End If
-            m_Stat = m_Filters.ApplyFilter(cFilters.TorreZoFilter.TransparencyFilter, ImageID, TransparencyValue, m_RectFilter, MatrixOneUnused, 0.0F, 0.5F, 1.0F, 0, 0, 0, 0)
+            If (m_Stat = TorreZoStatus.OK) Then
+                m_Stat = m_Filters.ApplyFilter(cFilters.TorreZoFilter.TransparencyFilter, ImageID, TransparencyValue, m_RectFilter, MatrixOneUnused, 0.0F, 0.5F, 1.0F, 0, 0, 0, 0)
+            End If
         Else
             m_Stat = TorreZoStatus.GenericError
         End If
