@@ -12,7 +12,7 @@ Friend Module modBarcode1DReader
                 ' The first call into the library is where a missing DLL or entry point
                 ' surfaces, so it sits inside the Try.
                 Dim v As Double = GDBARCODE1DREADER_GetVersion()
-                If (v >= GDBARCODE1DREADER_GetVersion()) Then
+                If (v >= GDBARCODE1DREADER_Version) Then
                     GD1DBCREADER_ENABLED = True
                 Else
                     result = True
