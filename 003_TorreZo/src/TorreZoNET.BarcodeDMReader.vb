@@ -12,7 +12,7 @@ Friend Module modBarcodeDMReader
                 ' The call is inside the Try because a missing DLL or entry point is thrown on
                 ' first use.
                 Dim v As Double = GDBARCODEDMREADER_GetVersion()
-                If (v >= GDBARCODEDMREADER_GetVersion()) Then
+                If (v >= GDBARCODEDMREADER_Version) Then
                     GDDMBCREADER_ENABLED = True
                 Else
                     result = True
