@@ -254,20 +254,22 @@ Friend Class cADR
             Next i
 
             If nLen > 0 Then
-                GetTemplateTag = System.Text.Encoding.Default.GetString(m_arTemplates(nTemplateIDX).Tag, 0, nLen)
+                GetTemplateTag = System.Text.Encoding.GetEncoding(1252).GetString(m_arTemplates(nTemplateIDX).Tag, 0, nLen)
             End If
         End If
 
     End Function
 
     Public Function SetTemplateTag(ByVal nTemplateID As Integer, ByVal Tag As String) As Boolean
-        Dim nTemplateIDX As Integer
+        Dim nTemplateIDX As Integer = -1
         ' Only 1 to 255 characters are stored. Code page 1252 uses one byte per character, so the
         ' bytes fit the 256-byte slot.
         If (Len(Tag) > 0) And (Len(Tag) < 256) Then
             nTemplateIDX = GetTemplateIDX(nTemplateID)
             If nTemplateIDX >= 0 Then
-                m_arTemplates(nTemplateIDX).Tag = System.Text.Encoding.GetEncoding(1252).GetBytes(Tag)
+                Dim arTag(255) As Byte
+                System.Text.Encoding.GetEncoding(1252).GetBytes(Tag, 0, Len(Tag), arTag, 0)
+                m_arTemplates(nTemplateIDX).Tag = arTag
             End If
 
         End If
