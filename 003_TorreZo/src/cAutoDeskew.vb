@@ -113,15 +113,17 @@ Friend Class cAutoDeskew
                     MinDeviation = BestLines(0).Alpha
 
                     For iterator = 0 To MAX_BEST_LINES - 1
-                        SkewSum = SkewSum + BestLines(iterator).Alpha
-                        SkewCount = SkewCount + 1
-                        MaxDeviation = Math.Max(MaxDeviation, BestLines(iterator).Alpha)
-                        MinDeviation = Math.Min(MinDeviation, BestLines(iterator).Alpha)
+                        If BestLines(iterator).Count > 0 Then
+                            SkewSum = SkewSum + BestLines(iterator).Alpha
+                            SkewCount = SkewCount + 1
+                            MaxDeviation = Math.Max(MaxDeviation, BestLines(iterator).Alpha)
+                            MinDeviation = Math.Min(MinDeviation, BestLines(iterator).Alpha)
+                        End If
                     Next
 
-                    ' The skew is accepted only when the top 10 angles lie within 4 degrees of
-                    ' each other. Otherwise SkewAngle stays 0.
-                    If Math.Abs(MaxDeviation - MinDeviation) < MAX_DEVIATION Then
+                    ' The skew is accepted only when the top angles holding votes (up to 10) lie
+                    ' within 4 degrees of each other. Otherwise SkewAngle stays 0.
+                    If SkewCount > 0 AndAlso Math.Abs(MaxDeviation - MinDeviation) < MAX_DEVIATION Then
                         SkewAngle = SkewSum / SkewCount
                         ' A mean smaller than the spread is reported as 0. For example, angles
                         ' from 1.0 to 3.0 give a mean of 2.0 and a spread of 2.0, so 2.0 is kept.
