@@ -19,7 +19,7 @@ Friend Class cBarcode1DReader
         Dim pBarcode As IntPtr
         ' Out-of-range numbers return a neutral value without calling the native reader. The same
         ' applies to the getters below.
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             ' The native list is indexed with BarcodeNo - 1.
             pBarcode = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeType = GDBARCODE1DREADER_GetBarcodeType(pBarcode)
@@ -30,7 +30,7 @@ Friend Class cBarcode1DReader
 
     Public Function GetBarcodeValue(ByVal BarcodeNo As Integer) As String
         Dim pBarcode As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             pBarcode = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeValue = PtrToStr(GDBARCODE1DREADER_GetBarcodeValue(pBarcode))
         Else
@@ -40,7 +40,7 @@ Friend Class cBarcode1DReader
 
     Public Function GetBarcodeX1(ByVal BarcodeNo As Integer) As Integer
         Dim pBarcode As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             pBarcode = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             ' Coordinates are divided by m_ScaleFactor to undo the enlargement. For example, a
             ' native value of 400 at scale 2 gives 200. The factor is 1 unless a retry enlarged
@@ -53,7 +53,7 @@ Friend Class cBarcode1DReader
 
     Public Function GetBarcodeX2(ByVal BarcodeNo As Integer) As Integer
         Dim pBarcode As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             pBarcode = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeX2 = CInt(GDBARCODE1DREADER_GetBarcodeX2(pBarcode) / m_ScaleFactor)
         Else
@@ -63,7 +63,7 @@ Friend Class cBarcode1DReader
 
     Public Function GetBarcodeX3(ByVal BarcodeNo As Integer) As Integer
         Dim pBarcode As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             pBarcode = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeX3 = CInt(GDBARCODE1DREADER_GetBarcodeX3(pBarcode) / m_ScaleFactor)
         Else
@@ -73,7 +73,7 @@ Friend Class cBarcode1DReader
 
     Public Function GetBarcodeX4(ByVal BarcodeNo As Integer) As Integer
         Dim pBarcode As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             pBarcode = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeX4 = CInt(GDBARCODE1DREADER_GetBarcodeX4(pBarcode) / m_ScaleFactor)
         Else
@@ -83,7 +83,7 @@ Friend Class cBarcode1DReader
 
     Public Function GetBarcodeY1(ByVal BarcodeNo As Integer) As Integer
         Dim pBarcode As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             pBarcode = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeY1 = CInt(GDBARCODE1DREADER_GetBarcodeY1(pBarcode) / m_ScaleFactor)
         Else
@@ -93,7 +93,7 @@ Friend Class cBarcode1DReader
 
     Public Function GetBarcodeY2(ByVal BarcodeNo As Integer) As Integer
         Dim pBarcode As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             pBarcode = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeY2 = CInt(GDBARCODE1DREADER_GetBarcodeY2(pBarcode) / m_ScaleFactor)
         Else
@@ -103,7 +103,7 @@ Friend Class cBarcode1DReader
 
     Public Function GetBarcodeY3(ByVal BarcodeNo As Integer) As Integer
         Dim pBarcode As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             pBarcode = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeY3 = CInt(GDBARCODE1DREADER_GetBarcodeY3(pBarcode) / m_ScaleFactor)
         Else
@@ -113,7 +113,7 @@ Friend Class cBarcode1DReader
 
     Public Function GetBarcodeY4(ByVal BarcodeNo As Integer) As Integer
         Dim pBarcode As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             pBarcode = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeY4 = CInt(GDBARCODE1DREADER_GetBarcodeY4(pBarcode) / m_ScaleFactor)
         Else
@@ -124,7 +124,7 @@ Friend Class cBarcode1DReader
     Public Function GetBarcodeSkewAngle(ByVal BarcodeNo As Integer) As Double
         Dim pBarcode As IntPtr
         GetBarcodeSkewAngle = 0
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             pBarcode = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             ' The native angle is reversed: 30 becomes 330. A native 0 would give 360, which is
             ' reported as 0.
@@ -135,7 +135,7 @@ Friend Class cBarcode1DReader
 
     Public Function HasCheckSum(ByVal BarcodeNo As Integer) As Boolean
         Dim pBarcode As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             pBarcode = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             HasCheckSum = (GDBARCODE1DREADER_HasCheckSum(pBarcode) = 1)
         Else
@@ -248,7 +248,7 @@ Friend Class cBarcode1DReader
                                     If ((ROI.Top <> 0) Or (ROI.Bottom <> 0) Or (ROI.LeftRect <> 0) Or (ROI.RightRect <> 0)) = True Then
                                         ' A region is retried only when the horizontal resolution
                                         ' is below MIN_DPI_FOR_NOSCALE.
-                                        If (ROI.Bottom * ROI.Top < (ImageHeight * ImageWidth) / 4) And nX_DPI < MIN_DPI_FOR_NOSCALE Then
+                                        If (ROI.Bottom * ROI.RightRect < (ImageHeight * ImageWidth) / 4) And nX_DPI < MIN_DPI_FOR_NOSCALE Then
                                             lStatus = ReadBarcodes(OriginalImageID, ROI, Barcode1DReaderScanMode.BestQuality, True)
                                         End If
                                     Else
