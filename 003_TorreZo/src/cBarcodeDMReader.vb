@@ -26,7 +26,7 @@ Friend Class cBarcodeDMReader
     ''' BarcodeNo counts from 1 because the plugin takes BarcodeNo - 1. Out of range gives "".
     ''' </summary>
     Public Function GetBarcodeValue(ByVal BarcodeNo As Integer) As String
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim BarcodeDecoded As IntPtr
             BarcodeDecoded = GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeValue = PtrToStr(GDBARCODEDMREADER_GetBarcodeValue(BarcodeDecoded))
@@ -36,7 +36,7 @@ Friend Class cBarcodeDMReader
     End Function
 
     Public Function GetBarcodeX1(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim BarcodeDecoded As IntPtr
             BarcodeDecoded = GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             ' Corners are divided back to source scale after an enlarged scan. With scale 2, a
@@ -49,7 +49,7 @@ Friend Class cBarcodeDMReader
     ''' Like X1, an out-of-range BarcodeNo returns the Integer default 0.
     ''' </summary>
     Public Function GetBarcodeX2(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim BarcodeDecoded As IntPtr
             BarcodeDecoded = GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeX2 = GDBARCODEDMREADER_GetBarcodeX2(BarcodeDecoded) / m_ScaleFactor
@@ -57,7 +57,7 @@ Friend Class cBarcodeDMReader
     End Function
 
     Public Function GetBarcodeX3(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim BarcodeDecoded As IntPtr
             BarcodeDecoded = GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeX3 = GDBARCODEDMREADER_GetBarcodeX3(BarcodeDecoded) / m_ScaleFactor
@@ -65,7 +65,7 @@ Friend Class cBarcodeDMReader
     End Function
 
     Public Function GetBarcodeX4(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim BarcodeDecoded As IntPtr
             BarcodeDecoded = GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeX4 = GDBARCODEDMREADER_GetBarcodeX4(BarcodeDecoded) / m_ScaleFactor
@@ -73,7 +73,7 @@ Friend Class cBarcodeDMReader
     End Function
 
     Public Function GetBarcodeY1(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim BarcodeDecoded As IntPtr
             BarcodeDecoded = GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeY1 = GDBARCODEDMREADER_GetBarcodeY1(BarcodeDecoded) / m_ScaleFactor
@@ -81,7 +81,7 @@ Friend Class cBarcodeDMReader
     End Function
 
     Public Function GetBarcodeY2(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim BarcodeDecoded As IntPtr
             BarcodeDecoded = GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeY2 = GDBARCODEDMREADER_GetBarcodeY2(BarcodeDecoded) / m_ScaleFactor
@@ -89,7 +89,7 @@ Friend Class cBarcodeDMReader
     End Function
 
     Public Function GetBarcodeY3(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim BarcodeDecoded As IntPtr
             BarcodeDecoded = GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeY3 = GDBARCODEDMREADER_GetBarcodeY3(BarcodeDecoded) / m_ScaleFactor
@@ -97,7 +97,7 @@ Friend Class cBarcodeDMReader
     End Function
 
     Public Function GetBarcodeY4(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim BarcodeDecoded As IntPtr
             BarcodeDecoded = GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeY4 = GDBARCODEDMREADER_GetBarcodeY4(BarcodeDecoded) / m_ScaleFactor
@@ -105,7 +105,7 @@ Friend Class cBarcodeDMReader
     End Function
 
     Public Function GetBarcodeRows(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim BarcodeDecoded As IntPtr
             BarcodeDecoded = GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             ' Rows and columns count modules, not pixels, so they are not divided by
@@ -115,7 +115,7 @@ Friend Class cBarcodeDMReader
     End Function
 
     Public Function GetBarcodeColumns(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim BarcodeDecoded As IntPtr
             BarcodeDecoded = GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             GetBarcodeColumns = GDBARCODEDMREADER_GetBarcodeColumns(BarcodeDecoded)
@@ -225,10 +225,10 @@ Friend Class cBarcodeDMReader
                         ' found, and never from inside a retry. Its status replaces this one.
                         If m_BarcodeCount = 0 And ScanMode = BarcodeDataMatrixReaderScanMode.BestQuality And Not RecursiveCall Then
                             If ROI.Top <> 0 Or ROI.Bottom <> 0 Or ROI.LeftRect <> 0 Or ROI.RightRect <> 0 Then
-                                ' For a region, the retry needs ROI.Bottom * ROI.Top under a
+                                ' For a region, the retry needs ROI.RightRect * ROI.Bottom under a
                                 ' quarter of the pixel count, and under 150 dpi. For an 800x600
                                 ' image a quarter is 120000.
-                                If (ROI.Bottom * ROI.Top) < ((Height * Width) / 4) And HorizontalResolution < MIN_DPI_FOR_NOSCALE Then
+                                If (ROI.RightRect * ROI.Bottom) < ((Height * Width) / 4) And HorizontalResolution < MIN_DPI_FOR_NOSCALE Then
                                     nStatus = ReadBarcodes(SubImageID, ROI, BarcodeDataMatrixReaderScanMode.BestQuality, True)
                                 End If
                             Else
