@@ -65,6 +65,9 @@ Friend Class cInet
                 End If
         End Select
 
+        If Not m_hRequest = 0 Then Call InternetCloseHandle(m_hRequest)
+        m_hRequest = 0
+        If Not m_hSession = 0 Then Call InternetCloseHandle(m_hSession)
         m_hSession = InternetConnect(m_hInternet, sHost, ePort, vbNullString, vbNullString, eService, 0, 0)
         If Not m_hSession = 0 Then
             m_hRequest = HttpOpenRequest(m_hSession, sAction, sDirAndFile, "HTTP/1.0", vbNullString, 0, hFlag, 0)
