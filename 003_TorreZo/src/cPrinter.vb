@@ -5,6 +5,7 @@ Imports System.Drawing
 
 Friend Class cPrinter
 	Private m_prn As New PrintDocument
+	Private ReadOnly m_DefaultPrintController As PrintController = m_prn.PrintController
 	Private m_From As Integer
 	Private m_To As Integer
 	Private m_SetFromTo As Boolean
@@ -592,6 +593,8 @@ Friend Class cPrinter
             ' StandardPrintController prints without the progress window.
             Dim m_StdPrintController As New StandardPrintController
             m_prn.PrintController = CType(m_StdPrintController, System.Drawing.Printing.PrintController)
+        Else
+            m_prn.PrintController = m_DefaultPrintController
         End If
         m_PrintStat = GdPictureStatus.OK
 
@@ -626,8 +629,11 @@ Friend Class cPrinter
         ' The handler is attached only while Print runs, which returns after the last page.
         ' Repeated jobs therefore do not stack handlers.
         AddHandler m_prn.PrintPage, AddressOf PrintPageHandler
-        m_prn.Print()
-        RemoveHandler m_prn.PrintPage, AddressOf PrintPageHandler
+        Try
+            m_prn.Print()
+        Finally
+            RemoveHandler m_prn.PrintPage, AddressOf PrintPageHandler
+        End Try
     End Sub
     Private Sub PrintPageHandler(ByVal sender As Object, ByVal args As PrintPageEventArgs)
         Dim m_HHdc As IntPtr
@@ -700,7 +706,7 @@ Friend Class cPrinter
             If bVectorMode Then args.Graphics.ReleaseHdc(m_HHdc)
             ' Pages continue until m_PageToPrint pages have gone out. Any status other than OK
             ' below ends the job.
-            args.HasMorePages = m_Currentpage < m_PageToPrint
+            args.HasMorePages = m_Currentpage < m_PageToPrint AndAlso m_PrintStat = GdPictureStatus.OK
 
         Else
             args.HasMorePages = False
