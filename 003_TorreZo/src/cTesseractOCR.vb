@@ -48,7 +48,7 @@ Class cTesseractOCR
 
     Public Function TesseractOCRClear() As TorreZoStatus
 
-        If m_TesseractLib = Nothing Then
+        If m_TesseractLib = Nothing And m_LibraryAccessMode <> LibraryAccessMode.LAMDeclare Then
             Return TorreZoStatus.Aborted
         End If
 
@@ -142,11 +142,11 @@ Class cTesseractOCR
                     End If
 
                     ' A word is drawn only once the next word starts, or at the last character.
-                    oPDF.DrawText(m_Word_pos, Me.CalcWordPosY(arTesseractChar, m_Word_start, nTesseractCharCount, oPDF.ImageResY(PDFImageID), oPDF), m_Word, 1, CalcWordHeight(arTesseractChar, m_Word_start, nTesseractCharCount, CInt(oPDF.ImageResY(PDFImageID)), oPDF))
+                    oPDF.DrawText(m_Word_pos, Me.CalcWordPosY(arTesseractChar, m_Word_start, nTesseractCharCount, oPDF.ImageResY(PDFImageID), oPDF), m_Word, 1, CalcWordHeight(arTesseractChar, m_Word_start, nTesseractCharCount, CInt(oPDF.ImageResX(PDFImageID)), oPDF))
                     m_PageText = m_PageText & m_Word
-                    ' A separator follows each word. It is removed by Trim when a newline is
-                    ' added.
-                    If Len(m_PageText) > 0 Then m_PageText = m_PageText & " "
+                    ' A separator follows each word unless one is already there. It is removed by
+                    ' Trim when a newline is added.
+                    If Len(m_PageText) > 0 And Right(m_PageText, 1) <> " " Then m_PageText = m_PageText & " "
                 End If
                 ' ChrW accepts only -32768 to 65535 and raises an exception outside that range, so
                 ' such codes are dropped.
@@ -171,7 +171,7 @@ Class cTesseractOCR
             ' The last word is flushed here without a trailing separator.
             If n = nTesseractCharCount - 1 Then
                 If Len(m_Word) > 0 Then
-                    oPDF.DrawText(m_Word_pos, Me.CalcWordPosY(arTesseractChar, m_Word_start, nTesseractCharCount, oPDF.ImageResY(PDFImageID), oPDF), m_Word, 1, CalcWordHeight(arTesseractChar, m_Word_start, nTesseractCharCount, CInt(oPDF.ImageResY(PDFImageID)), oPDF))
+                    oPDF.DrawText(m_Word_pos, Me.CalcWordPosY(arTesseractChar, m_Word_start, nTesseractCharCount, oPDF.ImageResY(PDFImageID), oPDF), m_Word, 1, CalcWordHeight(arTesseractChar, m_Word_start, nTesseractCharCount, CInt(oPDF.ImageResX(PDFImageID)), oPDF))
                     m_PageText = m_PageText & m_Word
                 End If
             Else
@@ -297,7 +297,7 @@ Class cTesseractOCR
 
                 TesseractCharCount = TesseractCharCount - 1
                 If TesseractCharCount > 0 Then
-                    ReDim Preserve TesseractChar(TesseractCharCount)
+                    ReDim Preserve TesseractChar(TesseractCharCount - 1)
                 End If
                 RemoveExecuted = True
                 Exit For
@@ -433,8 +433,9 @@ Class cTesseractOCR
 
             If m_LibraryAccessMode = LibraryAccessMode.LAMLoadLibrary Then
 
-                ' The names carry the stdcall decoration. A missing entry point throws, leaving
-                ' the handle loaded and the mode set to LAMLoadLibrary.
+                Try
+                ' The names carry the stdcall decoration. A missing entry point frees the
+                ' library, returns the mode to LAMUnknown and rethrows.
                 Me.m_hOCR = GetProcAddress(Me.m_TesseractLib, "_OCR@92")
                 If m_hOCR = Nothing Then
                     Throw New Exception("Can't find _OCR@92 entry point of the TorreZo.NET.ocr.tesseract.dll library !")
@@ -475,6 +476,12 @@ Class cTesseractOCR
                 If m_hPASSCOUNT = Nothing Then
                     Throw New Exception("Can't find _PASSCOUNT@4 entry point of the TorreZo.NET.ocr.tesseract.dll library !")
                 End If
+                Catch
+                    FreeLibrary(Me.m_TesseractLib)
+                    Me.m_TesseractLib = Nothing
+                    Me.m_LibraryAccessMode = LibraryAccessMode.LAMUnknown
+                    Throw
+                End Try
 
             Else
 
