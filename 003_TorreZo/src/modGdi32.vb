@@ -21,7 +21,7 @@ Module modGdi32
     Public Const OBJ_BITMAP As Short = 7
 
     Public Const PS_GEOMETRIC As Long = 65536
-    Public Const PS_ENDCAP_ROUND As Long = 256
+    Public Const PS_ENDCAP_ROUND As Long = 0
     Public Const PS_ENDCAP_SQUARE As Long = 256
     Public Const PS_ENDCAP_FLAT As Long = 512
     Public Const PS_SOLID As Long = 0
@@ -40,7 +40,7 @@ Module modGdi32
     ''' </summary>
     Declare Function CreateDIBSection Lib "gdi32" (ByVal hdc As IntPtr, ByVal pbmi As Integer, ByVal iUsage As Integer, ByRef ppvBits As IntPtr, ByVal hSection As Integer, ByVal dwOffset As Integer) As IntPtr
     Declare Function CreateDIBSection Lib "gdi32" (ByVal hdc As IntPtr, ByRef pbmi As BITMAPINFO, ByVal iUsage As Integer, ByRef ppvBits As IntPtr, ByVal hSection As IntPtr, ByVal dwOffset As Integer) As IntPtr
-    Declare Function CreateBrushIndirect Lib "gdi32" (ByVal lpLogBrush As LOGBRUSH) As IntPtr
+    Declare Function CreateBrushIndirect Lib "gdi32" (ByRef lpLogBrush As LOGBRUSH) As IntPtr
     Declare Function CreatePen Lib "gdi32" (ByVal PenStyles As Integer, ByVal width As Integer, ByVal color As Integer) As IntPtr
     Declare Function CreateSolidBrush Lib "gdi32" (ByVal crColor As Integer) As IntPtr
     Declare Function DeleteDC Lib "gdi32" (ByVal hdc As IntPtr) As Integer
