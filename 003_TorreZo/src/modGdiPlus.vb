@@ -11,9 +11,9 @@ Friend Module modGdiPlus
     ''' </summary>
     Public Const ImageFormatUndefined As String = "{B96B3CA9-0728-11D3-9D7B-0000F81EF32E}"
     Public Const ImageFormatMemoryBMP As String = "{B96B3CAA-0728-11D3-9D7B-0000F81EF32E}"
-    Public Const ImageFormatBMP As String = "{B96B3CAA-0728-11D3-9D7B-0000F81EF32E}"
+    Public Const ImageFormatBMP As String = "{B96B3CAB-0728-11D3-9D7B-0000F81EF32E}"
     Public Const ImageFormatEMF As String = "{B96B3CAC-0728-11D3-9D7B-0000F81EF32E}"
-    Public Const ImageFormatWMF As String = "{B96B3CAD-0728-11D3-9D7B-0000F81EF32E }"
+    Public Const ImageFormatWMF As String = "{B96B3CAD-0728-11D3-9D7B-0000F81EF32E}"
     Public Const ImageFormatJPEG As String = "{B96B3CAE-0728-11D3-9D7B-0000F81EF32E}"
     Public Const ImageFormatPNG As String = "{B96B3CAF-0728-11D3-9D7B-0000F81EF32E}"
     Public Const ImageFormatGIF As String = "{B96B3CB0-0728-11D3-9D7B-0000F81EF32E}"
@@ -247,7 +247,7 @@ Friend Module modGdiPlus
     ''' caller must not delete it as well.
     ''' </summary>
     <DllImport("gdiplus.dll", CharSet:=CharSet.Ansi, SetLastError:=True)>
-    Public Function GdipCreateMetafileFromEmf(ByVal hEmf As Integer, ByVal bDeleteEmf As Integer, ByRef metafile As IntPtr) As Integer
+    Public Function GdipCreateMetafileFromEmf(ByVal hEmf As IntPtr, ByVal bDeleteEmf As Integer, ByRef metafile As IntPtr) As Integer
     End Function
 
     <DllImport("gdiplus.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
@@ -259,7 +259,7 @@ Friend Module modGdiPlus
     ''' transfers ownership in the same way as for EMF.
     ''' </summary>
     <DllImport("gdiplus.dll", CharSet:=CharSet.Ansi, SetLastError:=True)>
-    Public Function GdipCreateMetafileFromWmf(ByVal hWmf As Integer, ByVal bDeleteWmf As Integer, ByRef WmfPlaceableFileHdr As WmfPlaceableFileHeader, ByRef metafile As IntPtr) As Integer
+    Public Function GdipCreateMetafileFromWmf(ByVal hWmf As IntPtr, ByVal bDeleteWmf As Integer, ByRef WmfPlaceableFileHdr As WmfPlaceableFileHeader, ByRef metafile As IntPtr) As Integer
     End Function
 
     <DllImport("gdiplus.dll", CharSet:=CharSet.Ansi, SetLastError:=True)>
