@@ -423,9 +423,9 @@ Partial Module modMain
         Dim oStatus As GdPictureStatus
         nImageIdx = GetImageIDX(nImage, False)
         If nImageIdx <> -1 Then
-            ' The accepted range is 0 to 65536 inclusive. The multi-bitmap flag is not checked
+            ' The accepted range is 0 to 65535 inclusive. The multi-bitmap flag is not checked
             ' here.
-            If (nLoopCount >= 0) And (nLoopCount <= 65536) Then
+            If (nLoopCount >= 0) And (nLoopCount <= 65535) Then
                 oStatus = GdPictureStatus.OK
                 m_arGdPictureBitmap(nImageIdx).MultiBitmap.LoopCount = nLoopCount
             Else
@@ -702,6 +702,7 @@ Partial Module modMain
                                         ' 256-colour image before writing. 8-bit frames are
                                         ' written as loaded.
                                         If (GetIntPixelFormat2(cPixelFormat) <> 8) Then
+                                            bHasAlpha = False
                                             If (IsPixelFormatHasAlpha(cPixelFormat)) Then
                                                 nAlpha = 0
                                                 Dim oRectangle As RECT
@@ -713,9 +714,9 @@ Partial Module modMain
                                                 ' nAlpha is passed in as 0 and read back after the
                                                 ' filter. Any value above 0 sets bHasAlpha.
                                                 ocFilter.ApplyFilter(cFilters.GdPictureFilter.GrayScale, nImageX, 0, oRectangle, Nothing, 0, 0, 0, 0, 0, 0, nAlpha)
-                                                ' bHasAlpha is never reset inside the loop. Once one
-                                                ' frame reports alpha, every later frame is
-                                                ' quantized with it set as well.
+                                                ' bHasAlpha is cleared for each frame, so only a
+                                                ' frame that reports alpha is quantized with it
+                                                ' set.
                                                 If nAlpha > 0 Then bHasAlpha = True
                                             End If
                                             oStatus = Quantization(nImageX, nQuantizedImage, 256, oColorPalette, bHasAlpha, System.Drawing.Color.Blue, False)
