@@ -117,6 +117,17 @@ Partial Module modMain
                 Next
                 ' nFirstImage stays 0 when no page loaded, and then nothing is disposed.
                 If nFirstImage <> 0 Then
+                    ' The Flush save flag ends the multiframe TIFF in the stream; libgdiplus writes
+                    ' it whole in Save and has no SaveAdd.
+                    If Not Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
+                        Dim FlushParams As New EncoderParameters(1)
+                        FlushParams.Param(0) = New EncoderParameter(Encoder.SaveFlag, CLng(EncoderValue.Flush))
+                        Try
+                            m_arGdPictureBitmap(GetImageIDX(nFirstImage, False)).GdiPlusBitmap.SaveAdd(FlushParams)
+                        Catch ex As Exception
+                            nStatus = GdPictureStatus.GenericError
+                        End Try
+                    End If
                     DisposeImage(nFirstImage)
                 End If
             End If
@@ -438,6 +449,8 @@ Partial Module modMain
                     If nStatus = GdPictureStatus.OK Then
                         ' The close call reports success as 1, which is mapped here to status 0.
                         nStatus = CType(IIf(modgdimgplug.GDIMGPLUG_CloseMultiBitmap(hMultiBitmap, -32768) = 1, 0, GdPictureStatus.GenericError), GdPictureStatus)
+                    ElseIf hMultiBitmap <> IntPtr.Zero Then
+                        modgdimgplug.GDIMGPLUG_CloseMultiBitmap(hMultiBitmap, -32768)
                     End If
                 Else
                     nStatus = GdPictureStatus.UnsupportedImageFormat
@@ -577,7 +590,7 @@ Partial Module modMain
     End Function
 
     ''' <summary>
-    ''' Parses a comma-separated list such as "72/1, 300" into the rationals (72,1) and (300,0), 8
+    ''' Parses a comma-separated list such as "72/1, 300" into the rationals (72,1) and (300,1), 8
     ''' bytes each. Spaces are removed first.
     ''' </summary>
     Public Function TagSetRational(ByVal nImage As Integer, ByVal nTagID As Tags, ByVal sTagValue As String, ByVal bFromUser As Boolean, Optional ByVal bSRational As Boolean = False) As GdPictureStatus
@@ -602,8 +615,8 @@ Partial Module modMain
                     arRational(i).Value2 = CInt(Val(Mid(arValues(i), InStr(1, arValues(i), "/") + 1)))
                 Else
                     arRational(i).Value1 = CInt(Val(arValues(i)))
-                    ' A value without "/" gets denominator 0.
-                    arRational(i).Value2 = 0
+                    ' A value without "/" gets denominator 1.
+                    arRational(i).Value2 = 1
                 End If
             Next
         Else
