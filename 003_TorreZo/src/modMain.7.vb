@@ -125,7 +125,7 @@ Partial Module modMain
                             sNumArray = sNumArray & ", "
                         End If
                         lItemOffset = (i - 1) * 2
-                        iSingleNum = Marshal.ReadInt16(Vb6VarPtr(TagValue), lItemOffset)
+                        iSingleNum = CUShort(CInt(Marshal.ReadInt16(Vb6VarPtr(TagValue), lItemOffset)) And &HFFFF)
                         sNumArray = sNumArray & Str(iSingleNum)
                     Next
                     TagParseToString = sNumArray
@@ -628,9 +628,9 @@ Partial Module modMain
 
         Dim nIDX As Integer
 
+        hResult = LoadFromFileGdiPlusCodec(sImagePath, lImage, False, False, False)
         nIDX = GetImageIDX(lImage, False)
-        If nIDX <> -1 Then
-            hResult = LoadFromFileGdiPlusCodec(sImagePath, lImage, False, False, False)
+        If nIDX <> -1 Or hResult <> GdPictureStatus.OK Then
 
             If hResult = GdPictureStatus.OK Then
 
@@ -882,7 +882,7 @@ Partial Module modMain
                     ' Both parts must be positive, so a zero value leaves the ByRef resolution as
                     ' it was. A tag of 300 over 1 gives 300.
                     If TagValue(1) > 0 And TagValue(0) > 0 Then
-                        If Tag(i).ID = (&H11B) Then
+                        If Tag(i).ID = (&H11A) Then
                             nXRes = CType(TagValue(0), Single) / CType(TagValue(1), Single)
 
                         Else
