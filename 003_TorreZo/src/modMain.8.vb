@@ -221,6 +221,7 @@ Partial Module modMain
                                     ' The page is passed as locked with its source, so a
                                     ' pixel-type conversion unlocks it on the source instead of
                                     ' unloading it.
+                                    Dim nLockedPage As IntPtr = nDibCopy
                                     enumResult = GdImgPlugDibToGdPictureImage(nDibCopy, nPageImage, dontLoadDib, True, ptrCurrentPageDib, True, True)
 
                                     If enumResult = GdPictureStatus.OK Then
@@ -244,7 +245,11 @@ Partial Module modMain
                                     End If
 
 
-                                    modgdimgplug.GDIMGPLUG_UnlockPage(ptrCurrentPageDib, nDibCopy, Nothing)
+                                    If nDibCopy = nLockedPage Then
+                                        modgdimgplug.GDIMGPLUG_UnlockPage(ptrCurrentPageDib, nDibCopy, Nothing)
+                                    Else
+                                        modgdimgplug.GDIMGPLUG_Unload(nDibCopy)
+                                    End If
 
                                 Else
 
@@ -797,6 +802,8 @@ Partial Module modMain
             End If
 
         Next
+
+        If nTagObject Then modgdimgplug.GDIMGPLUG_DeleteTag(nTagObject)
 
         GetVerticalResolution(nImage, nYres)
         GetHorizontalResolution(nImage, nXRes)
