@@ -100,12 +100,14 @@ Partial Module modMain
     End Sub
 
     Private Sub TiffUpdateSelectedBitmap(ByVal nImage As Integer)
-        Dim nIdx As Integer, nSelectedBitmap As Integer
+        Dim nIdx As Integer, nSelectedBitmap As Integer, StreamForStorage As System.IO.Stream = Nothing
 
         nIdx = GetImageIDX(nImage, False)
         If nIdx <> -1 Then
             If m_arTorreZoBitmap(nIdx).MultiBitmap.IdxSelectedBitmap >= 0 AndAlso m_arTorreZoBitmap(nIdx).MultiBitmap.BitmapCount > 0 AndAlso m_arTorreZoBitmap(nIdx).MultiBitmap.BitmapHandle(m_arTorreZoBitmap(nIdx).MultiBitmap.IdxSelectedBitmap) <> 0 Then
-                If SaveAsStream(m_arTorreZoBitmap(nIdx).MultiBitmap.BitmapHandle(m_arTorreZoBitmap(nIdx).MultiBitmap.IdxSelectedBitmap), m_arTorreZoBitmap(nIdx).MultiBitmap.BitmapStreams(m_arTorreZoBitmap(nIdx).MultiBitmap.IdxSelectedBitmap), DocumentFormat.DocumentFormatTIFF, 2, True, True) = TorreZoStatus.OK Then
+                If SaveAsStream(m_arTorreZoBitmap(nIdx).MultiBitmap.BitmapHandle(m_arTorreZoBitmap(nIdx).MultiBitmap.IdxSelectedBitmap), StreamForStorage, DocumentFormat.DocumentFormatTIFF, 2, True, True) = TorreZoStatus.OK Then
+                    SafeStreamDispose(m_arTorreZoBitmap(nIdx).MultiBitmap.BitmapStreams(m_arTorreZoBitmap(nIdx).MultiBitmap.IdxSelectedBitmap))
+                    m_arTorreZoBitmap(nIdx).MultiBitmap.BitmapStreams(m_arTorreZoBitmap(nIdx).MultiBitmap.IdxSelectedBitmap) = StreamForStorage
                     nSelectedBitmap = m_arTorreZoBitmap(nIdx).MultiBitmap.IdxSelectedBitmap
 
                     DisposeImage(m_arTorreZoBitmap(nIdx).MultiBitmap.BitmapHandle(m_arTorreZoBitmap(nIdx).MultiBitmap.IdxSelectedBitmap))
@@ -215,6 +217,8 @@ Partial Module modMain
                 End If
                 If nPageCount < 2 Then
                     m_arTorreZoBitmap(nIdx).IsMultiBitmapTiff = False
+                    m_arTorreZoBitmap(nIdx).IsMultiBitmapGif = False
+                    m_arTorreZoBitmap(nIdx).MultiBitmap.BitmapCount = 0
                     m_arTorreZoBitmap(nIdx).MultiBitmap.BitmapHandle = Nothing
                     m_arTorreZoBitmap(nIdx).MultiBitmap.bpp = Nothing
                     m_arTorreZoBitmap(nIdx).MultiBitmap.BitmapStreams = Nothing
@@ -235,7 +239,9 @@ Partial Module modMain
         Dim nIdx As Integer, nWrappedImage As Integer
         nWrappedImage = GetWrappedTorreZoImage(nImage)
         nIdx = GetImageIDX(nWrappedImage, False)
-        m_arTorreZoBitmap(nIdx).HasEdited = False
+        If nIdx >= 0 Then
+            m_arTorreZoBitmap(nIdx).HasEdited = False
+        End If
     End Sub
 
     Private Sub WriteImagePropertiesTags(ByVal nImage As Integer)
