@@ -132,6 +132,7 @@ Partial Module modMain
     End Function
     Public Function CreateBitmapFromMetaFile(sImagePath As String, nScale As Single, ByRef nImage As Integer) As GdPictureStatus
         Dim hdc As IntPtr, _imgheight As Integer, _imgwidth As Integer, nImageSrc As IntPtr
+        nImage = Nothing
         CreateBitmapFromMetaFile = modGdiPlus.GdipCreateMetafileFromFile(sImagePath, nImageSrc)
         If CreateBitmapFromMetaFile = GdPictureStatus.OK Then
             modGdiPlus.GdipGetImageWidth(nImageSrc, _imgwidth)
@@ -157,6 +158,7 @@ Partial Module modMain
         End If
         If CreateBitmapFromMetaFile <> GdPictureStatus.OK Then
             If nImage <> Nothing Then modMain.DisposeImage(nImage)
+            nImage = Nothing
         End If
     End Function
     Public Function CreateBitmapFromFileICM(ByVal sImagePath As String, ByRef nImage As Integer) As GdPictureStatus
@@ -244,10 +246,9 @@ Partial Module modMain
                         CreateThumbnailHQ = GetHorizontalResolution(ImageID, _imgResH)
                         If CreateThumbnailHQ = GdPictureStatus.OK Then
                             CreateThumbnailHQ = CreateBitmapFromScan0(Width, Height, 0, System.Drawing.Imaging.PixelFormat.Format32bppPArgb, Nothing, nThumbImage, False, False)
-                            ' Clearing is skipped only when BackColor equals Color.Black. Color
-                            ' equality also compares the known-color identity, so a black built
-                            ' from ARGB values still goes through the clear.
-                            If BackColor <> System.Drawing.Color.Black Then
+                            ' Clearing is skipped only when BackColor is fully transparent black,
+                            ' which is what a new bitmap already holds.
+                            If BackColor.ToArgb <> 0 Then
                                 ' If no graphics context can be obtained, the background is
                                 ' silently left as created and the status is not changed.
                                 If modMain.GetImageGraphicsContext(nThumbImage, m_hdc, System.Drawing.Imaging.PixelFormat.Format32bppPArgb, True) = GdPictureStatus.OK Then
