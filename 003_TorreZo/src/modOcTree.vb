@@ -106,11 +106,12 @@ Module modOcTree
             j = iBranch
             iBranch = aNodes(iBranch).iChildren(iDNode)
 
+            i = 0
             Do While iBranch = 0
                 iBranch = aNodes(j).iChildren(i)
                 i = i + 1
                 ' No node found.
-                If i = 8 Then
+                If i = 8 AndAlso iBranch = 0 Then
                     Exit Function
                 End If
             Loop
@@ -143,11 +144,12 @@ Module modOcTree
             j = iBranch
             iBranch = aNodes(iBranch).iChildren(iDNode)
 
+            i = 0
             Do While iBranch = 0
                 iBranch = aNodes(j).iChildren(i)
                 i = i + 1
                 ' No node found.
-                If i = 8 Then
+                If i = 8 AndAlso iBranch = 0 Then
                     Exit Sub
                 End If
             Loop
@@ -262,9 +264,9 @@ Module modOcTree
 
             For i = 0 To 7
                 If aNodes(iBestNode).iChildren(i) Then
-                    vRed = CInt(vRed + aNodes(aNodes(iBestNode).iChildren(i)).vRed)
-                    vGreen = CInt(vGreen + aNodes(aNodes(iBestNode).iChildren(i)).vGreen)
-                    vBlue = CInt(vBlue + aNodes(aNodes(iBestNode).iChildren(i)).vBlue)
+                    vRed = vRed + aNodes(aNodes(iBestNode).iChildren(i)).vRed
+                    vGreen = vGreen + aNodes(aNodes(iBestNode).iChildren(i)).vGreen
+                    vBlue = vBlue + aNodes(aNodes(iBestNode).iChildren(i)).vBlue
                     cClrs = cClrs + aNodes(aNodes(iBestNode).iChildren(i)).cClrs
 
                     FreeNode(aNodes(iBestNode).iChildren(i))
