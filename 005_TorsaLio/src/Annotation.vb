@@ -1418,7 +1418,7 @@ Partial Public MustInherit Class Annotation
 
   Friend Function GetXMLField(ByVal Field As String, ByVal Data As String, ByVal DefaultValue As String) As String
     If Data <> DefaultValue Then
-      Return "               <" & Field & ">" & Data & "</" & Field & ">" & vbCrLf
+      Return "               <" & Field & ">" & EscapeForXML(Data) & "</" & Field & ">" & vbCrLf
     Else
       Return ""
     End If
@@ -1661,6 +1661,9 @@ Partial Public MustInherit Class Annotation
   Friend Function IsOutlineVisible(ByVal x As Integer, ByVal y As Integer) As Boolean
     Using P As Drawing2D.GraphicsPath = CType(m_BoundingPath.Clone, Drawing2D.GraphicsPath)
       Using ImageToScreen As Drawing2D.Matrix = m_Owner.GetTransformationMatrix(False, CanvasRotation)
+        If m_Rotation <> 0 Then
+          ImageToScreen.RotateAt(m_Rotation, New PointF(m_Left, m_Top), Drawing2D.MatrixOrder.Prepend)
+        End If
         P.Transform(ImageToScreen)
         ' The one-pixel black pen sets how close to the outline a point must be.
         Return P.IsOutlineVisible(x, y, Pens.Black)
