@@ -21,6 +21,7 @@ Public Class AnnotationFreeHandHighlighter
     Friend Overrides Sub Render(ByVal g As Graphics, ByVal interactiveMode As Boolean)
         If Me.Visible AndAlso Me.Points IsNot Nothing Then
             Dim pbrush As IntPtr = Nothing
+            Dim oldPen As IntPtr = Nothing
             Dim hdc As IntPtr = Nothing
             Try
                 Dim Pts() As PointF = Nothing
@@ -60,7 +61,7 @@ Public Class AnnotationFreeHandHighlighter
                     ' GetCanvasResYEx2 value; that single factor sets the width in both
                     ' directions.
                     pbrush = ExtCreatePen(66048, BorderWidth * Owner.GetCanvasResYEx2, lb, 0, Nothing)
-                    SelectObject(hdc, pbrush)
+                    oldPen = SelectObject(hdc, pbrush)
                     BeginPath(hdc)
                     ' An empty point array makes Pts(0) throw; the empty Catch ends the drawing
                     ' and the Finally still frees the pen and the HDC.
@@ -73,6 +74,9 @@ Public Class AnnotationFreeHandHighlighter
                 End Using
             Catch
             Finally
+                If oldPen <> Nothing Then
+                    SelectObject(hdc, oldPen)
+                End If
                 If pbrush <> Nothing Then
                     DeleteObject(pbrush)
                 End If
