@@ -23,6 +23,7 @@ Public Class AnnotationRectangleHighlighter
 
     Friend Overrides Sub Render(ByVal g As System.Drawing.Graphics, ByVal interactiveMode As Boolean)
         Dim hpen As IntPtr = Nothing
+        Dim hOldPen As IntPtr = Nothing
         Dim hdc As IntPtr = Nothing
         Dim pt() As PointF = Nothing
         If Me.Visible Then
@@ -84,13 +85,16 @@ Public Class AnnotationRectangleHighlighter
                     End With
                     hpen = ExtCreatePen(66048, iBorderWidth, lb, 0, Nothing)
 
-                    SelectObject(hdc, hpen)
+                    hOldPen = SelectObject(hdc, hpen)
 
                     MoveToEx(hdc, Math.Round(pt(0).X), pt(0).Y, Nothing)
                     LineTo(hdc, pt(1).X, pt(1).Y)
                 End Using
             Catch
             Finally
+                If hOldPen <> Nothing Then
+                    SelectObject(hdc, hOldPen)
+                End If
                 If hpen <> Nothing Then
                     DeleteObject(hpen)
                 End If
