@@ -59,6 +59,7 @@ Public Class AnnotationRubberStamp
         Dim gs As Drawing2D.GraphicsState = g.Save
         g.Transform = mat
 
+        Try
         Using strFormatText As New StringFormat 'The text format should not be changed for hit point detection otherwise wrong offset due to alignment or line span change
             Dim FStyle As FontStyle
             If RenderHover Then
@@ -92,6 +93,9 @@ Public Class AnnotationRubberStamp
                                 End If
                             End If
                         End If
+                        For Each rgn As Region In Regions
+                            rgn.Dispose()
+                        Next
 
                         If Rotation <> 0 Then
                             mat.RotateAt(Rotation, New PointF(Me.Left, Me.Top), Drawing2D.MatrixOrder.Prepend)
@@ -111,7 +115,6 @@ Public Class AnnotationRubberStamp
                                     ' Scales of 0.001 or less add nothing to the path and the
                                     ' status stays OK.
                                     If ScaleX > 0.001 AndAlso ScaleY > 0.001 Then
-                                        Dim fmatrix As New Drawing2D.Matrix(ScaleX, 0, 0, ScaleY, 0, 0)
                                         ' Prepended after the rotation, so points are scaled
                                         ' first, then rotated about (Left, Top), then put through
                                         ' the owner's matrix.
@@ -136,6 +139,9 @@ Public Class AnnotationRubberStamp
                 End Using
             End Using
         End Using
+        Catch ex As Exception
+            getAnnotPath = ToGdPictureStatus(ex)
+        End Try
         If getAnnotPath <> GdPictureStatus.OK Then
             path.Dispose()
         End If
@@ -178,6 +184,7 @@ Public Class AnnotationRubberStamp
                     End Try
                 End If
                 g.Restore(pfontstyleOld)
+                If m IsNot Nothing Then m.Dispose()
             End If
         End If
         'Optionnal rendering of interactive features (selection, handles, hitpoints) in the context of annotations created in Interactive Mode
