@@ -128,6 +128,7 @@ Public Class AnnotationStickyNote
                 ' annotation space, before the canvas scale and rotation.
                 If Rotation <> 0 Then matrix.RotateAt(Rotation, New PointF(Me.Left, Me.Top), MatrixOrder.Prepend)
                 g.Transform = matrix
+                matrix.Dispose()
                 Using penBorder As New Pen(Brushes.Black, 0.0! - 1.0!)
                     penBorder.Alignment = Drawing2D.PenAlignment.Outset
                     g.DrawPath(penBorder, Me.BoundingPath)
@@ -142,8 +143,10 @@ Public Class AnnotationStickyNote
                 Dim rectBorderRight As New RectangleF(Me.BBoxAvailable.Left + Me.BBoxAvailable.Width, Me.BBoxAvailable.Top + shadowWidth + shadowDepth, shadowWidth, Me.BBoxAvailable.Height - shadowDepth)
 
                 ' Alpha 90 of 255 keeps the shadow translucent over the page.
-                g.FillRectangle(New SolidBrush(Color.FromArgb(90, 0, 0, 0)), rectBorderBottom)
-                g.FillRectangle(New SolidBrush(Color.FromArgb(90, 0, 0, 0)), rectBorderRight)
+                Using shadowBrush As New SolidBrush(Color.FromArgb(90, 0, 0, 0))
+                    g.FillRectangle(shadowBrush, rectBorderBottom)
+                    g.FillRectangle(shadowBrush, rectBorderRight)
+                End Using
 
                 ' Restores the state so the text pass starts again from the caller's
                 ' transform.
