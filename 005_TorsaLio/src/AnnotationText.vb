@@ -84,6 +84,7 @@ Public Class AnnotationText
                 Catch
                 Finally
                     fnt.Dispose()
+                    brush.Dispose()
                     strFormat.Dispose()
                     g.Restore(gs)
                 End Try
