@@ -160,12 +160,13 @@ Module Annotations
                                             ByRef vertical As Boolean)
         If a = 0 Then
             ap = 0
+            bp = P.X
             vertical = True
         Else
             ap = -(1 / a)
+            bp = P.Y - (ap * P.X)
             vertical = False
         End If
-        bp = P.Y - (ap * P.X)
     End Sub
 
     'Retrieve the intersection point from two lines
