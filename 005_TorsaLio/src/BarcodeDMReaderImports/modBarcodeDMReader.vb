@@ -263,7 +263,7 @@ Friend Module modBarcodeDMReader
                 ' point cannot be found, the call throws and control goes to the Catch below
                 ' instead of on to the flag.
                 Dim verDll As Double = GDBARCODEDMREADER_GetVersion()
-                If verDll = GDBARCODEDMREADER_GetVersion() Then
+                If verDll = GDBARCODEDMREADER_Version Then
                     GDDMBCREADER_ENABLED = True
                     Return True
                 End If
