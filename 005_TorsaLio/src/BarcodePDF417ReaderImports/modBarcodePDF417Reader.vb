@@ -353,7 +353,7 @@ Module modBarcodePDF417Reader
                 ' cannot be resolved, it throws and control passes to the Catch.
                 Dim Version As Double = GDBARCODEPDF417READER_GetVersion()
 
-                If Version = GDBARCODEPDF417READER_GetVersion() Then
+                If Version >= GDBARCODEPDF417READER_Version Then
                     GDPDF417BCREADER_ENABLED = True
                 Else
                     ThrowError = True
