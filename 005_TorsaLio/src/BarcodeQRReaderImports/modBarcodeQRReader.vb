@@ -193,7 +193,7 @@ Namespace BarcodeQRReaderImports
                     ' resolve and load the DLL. Any binding failure therefore shows up here, not
                     ' in the scanner calls.
                     Dim InstalledVersion As Double = GDBARCODEQRREADER_GetVersion()
-                    If InstalledVersion = GDBARCODEQRREADER_GetVersion() Then
+                    If InstalledVersion = GDBARCODEQRREADER_Version Then
                         GDDMBCREADER_ENABLED = True
                     Else
                         NeedToThowError = True
