@@ -2,7 +2,7 @@
 Partial Class BookmarksTree
     Inherits System.Windows.Forms.UserControl
 
-    Private Overloads Sub Dispose(ByVal disposing As Boolean)
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If Not m_Disposed Then
             Try
                 If disposing Then

@@ -442,7 +442,7 @@ Public Class BookmarksTree
 
 #Region "Dispose"
     Public Overloads Sub Dispose()
-        ' The private overload guards against repeated calls and releases the viewer reference.
+        ' The protected override guards against repeated calls and releases the viewer reference.
         Dispose(True)
         GC.SuppressFinalize(Me)
     End Sub
