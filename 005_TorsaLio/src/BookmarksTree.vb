@@ -105,7 +105,7 @@ Public Class BookmarksTree
     End Sub
     Private Sub GdViewer_DocumentClosed() Handles m_GdViewer.DocumentClosed
         If m_Disposed Then Return
-        m_TreeView.Nodes.Clear()
+        ClearNodes_Internal()
         ' Resetting the page makes the first PageChanged of the next document register as a
         ' change.
         m_CurrentPage = 0
@@ -148,7 +148,7 @@ Public Class BookmarksTree
 
         Dim pageCount As Integer
 
-        m_TreeView.Nodes.Clear()
+        ClearNodes_Internal()
 
         pageCount = 0
         If m_GdViewer IsNot Nothing Then
@@ -263,6 +263,22 @@ Public Class BookmarksTree
             m_TreeView.Nodes.AddRange(Node)
         End If
 
+    End Sub
+
+    Private Sub ClearNodes_Internal()
+        Dim roots(m_TreeView.Nodes.Count - 1) As TreeNode
+        m_TreeView.Nodes.CopyTo(roots, 0)
+        m_TreeView.Nodes.Clear()
+        For Each root As TreeNode In roots
+            DisposeNodeFonts_Internal(root)
+        Next
+    End Sub
+
+    Private Sub DisposeNodeFonts_Internal(ByVal node As TreeNode)
+        For Each child As TreeNode In node.Nodes
+            DisposeNodeFonts_Internal(child)
+        Next
+        If node.NodeFont IsNot Nothing Then node.NodeFont.Dispose()
     End Sub
 
     Private Sub GetChildOutLines(ByVal NodParent As TreeNode)
