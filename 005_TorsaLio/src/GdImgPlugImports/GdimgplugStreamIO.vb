@@ -29,7 +29,12 @@ Namespace GdImgPlugImports
 
             For i As Integer = 0 To CInt(count) - 1
                 Try
-                    s.Read(ReadData, 0, CInt(size))
+                    Dim got As Integer = 0
+                    Do While got < CInt(size)
+                        Dim n As Integer = s.Read(ReadData, got, CInt(size) - got)
+                        If n <= 0 Then Return CUInt(len)
+                        got += n
+                    Loop
                     ' Item i goes at byte offset size*i, so size 4 and count 3 give offsets 0, 4
                     ' and 8. The address is computed in 64 bits.
                     System.Runtime.InteropServices.Marshal.Copy(ReadData, 0, New IntPtr(buffer.ToInt64() + (CLng(size) * i)), CInt(size))
