@@ -458,6 +458,8 @@ Partial Public NotInheritable Class GdPictureImaging
                         If m_Stat = GdPictureStatus.OK Then
                             Call ImageMGRGlobals.SetBitmapProperties(NewImageID, bp)
                             Globals.GdPictureBitmapManager.UpdateGdPictureImage(ImageID, NewImageID)
+                        Else
+                            Globals.GdPictureBitmapManager.DisposeImage(NewImageID)
                         End If
                         Globals.GdPictureBitmapManager.DeleteGraphics(G)
                     End If
