@@ -199,8 +199,9 @@ Partial Public NotInheritable Class GdPictureImaging
             lCurveLength = arPoints.Length
             ' The copy is sized from arPoints.Length before any handle exists. A Nothing array
             ' throws at .Length, and an empty array gives arPoints2(-1), which is a zero-length
-            ' array. In both cases the exception happens before a graphics context is acquired, so
-            ' nothing is left to release.
+            ' array. A Nothing array throws before a graphics context is acquired. With an empty
+            ' array, arPoints2(0) throws after the context and pen exist, and both are released
+            ' before the exception is passed on.
             Dim arPoints2(lCurveLength - 1) As Point
             i = 0
             ' .NET arrays start at index 0, so i and j move in step and the copy keeps the
@@ -219,7 +220,13 @@ Partial Public NotInheritable Class GdPictureImaging
                 ' arPoints2(0) is passed together with lCurveLength as a start element plus a
                 ' count. The count must equal the copied array's length, or the call reads past
                 ' the points that were copied.
-                m_Stat = globals.GdPictureBitmapManager.DrawCurveI(hGraphics, hPen, arPoints2(0), lCurveLength)
+                Try
+                    m_Stat = globals.GdPictureBitmapManager.DrawCurveI(hGraphics, hPen, arPoints2(0), lCurveLength)
+                Catch
+                    Call globals.GdPictureBitmapManager.DeletePen(hPen)
+                    Call globals.GdPictureBitmapManager.DeleteGraphics(hGraphics)
+                    Throw
+                End Try
                 Call globals.GdPictureBitmapManager.DeletePen(hPen)
             End If
             Call globals.GdPictureBitmapManager.DeleteGraphics(hGraphics)
@@ -246,7 +253,8 @@ Partial Public NotInheritable Class GdPictureImaging
             Dim i, j As Integer
             lCurveLength = arPoints.Length
             ' The copy is sized from arPoints.Length before the context is acquired. A Nothing or
-            ' empty array throws here or at arPoints2(0), before any handle exists.
+            ' empty array throws here or at arPoints2(0). At arPoints2(0) the context and brush
+            ' already exist, and both are released before the exception is passed on.
             Dim arPoints2(lCurveLength - 1) As Point
 
             i = 0
@@ -264,7 +272,13 @@ Partial Public NotInheritable Class GdPictureImaging
                 ' Tension is passed through unchanged. The documented range is 0 or more. FillMD
                 ' decides which areas of a self-intersecting curve count as inside, either
                 ' alternate or winding.
-                m_Stat = globals.GdPictureBitmapManager.FillClosedCurve2I(hGraphics, hBrush, arPoints2(0), lCurveLength, Tension, FillMD)
+                Try
+                    m_Stat = globals.GdPictureBitmapManager.FillClosedCurve2I(hGraphics, hBrush, arPoints2(0), lCurveLength, Tension, FillMD)
+                Catch
+                    Call globals.GdPictureBitmapManager.DeleteBrush(hBrush)
+                    Call globals.GdPictureBitmapManager.DeleteGraphics(hGraphics)
+                    Throw
+                End Try
                 Call globals.GdPictureBitmapManager.DeleteBrush(hBrush)
             End If
             Call globals.GdPictureBitmapManager.DeleteGraphics(hGraphics)
@@ -329,8 +343,10 @@ Partial Public NotInheritable Class GdPictureImaging
             Dim lPolygonLength As Integer
             Dim i, j As Integer
             lPolygonLength = arPoints.Length
-            ' The copy is sized from arPoints.Length before the context is acquired. A Nothing or
-            ' empty array throws before any handle is created.
+            ' The copy is sized from arPoints.Length before the context is acquired. A Nothing
+            ' array throws before any handle is created. An empty array throws at arPoints2(0),
+            ' after the context and pen exist, and both are released before the exception is
+            ' passed on.
             Dim arPoints2(lPolygonLength - 1) As Point
 
             i = 0
@@ -347,7 +363,13 @@ Partial Public NotInheritable Class GdPictureImaging
             If m_Stat = GdPictureStatus.OK Then
                 ' The polygon is closed from the last point back to the first. The caller does not
                 ' repeat the first point.
-                m_Stat = globals.GdPictureBitmapManager.DrawPolygonI(hGraphics, hPen, arPoints2(0), lPolygonLength)
+                Try
+                    m_Stat = globals.GdPictureBitmapManager.DrawPolygonI(hGraphics, hPen, arPoints2(0), lPolygonLength)
+                Catch
+                    Call globals.GdPictureBitmapManager.DeletePen(hPen)
+                    Call globals.GdPictureBitmapManager.DeleteGraphics(hGraphics)
+                    Throw
+                End Try
                 Call globals.GdPictureBitmapManager.DeletePen(hPen)
             End If
             Call globals.GdPictureBitmapManager.DeleteGraphics(hGraphics)
@@ -656,8 +678,10 @@ Partial Public NotInheritable Class GdPictureImaging
             Dim lPolygonLength As Integer
             Dim i, j As Integer
             lPolygonLength = arPoints.Length
-            ' The copy is sized from arPoints.Length before the context is acquired. A Nothing or
-            ' empty array throws before any handle is created.
+            ' The copy is sized from arPoints.Length before the context is acquired. A Nothing
+            ' array throws before any handle is created. An empty array throws at arPoints2(0),
+            ' after the context and brush exist, and both are released before the exception is
+            ' passed on.
             Dim arPoints2(lPolygonLength - 1) As Point
 
             i = 0
@@ -674,7 +698,13 @@ Partial Public NotInheritable Class GdPictureImaging
             If m_Stat = GdPictureStatus.OK Then
                 ' FillMD decides how overlapping areas of a self-intersecting polygon are filled,
                 ' either alternate or winding.
-                m_Stat = globals.GdPictureBitmapManager.FillPolygonI(hGraphics, hBrush, arPoints2(0), lPolygonLength, FillMD)
+                Try
+                    m_Stat = globals.GdPictureBitmapManager.FillPolygonI(hGraphics, hBrush, arPoints2(0), lPolygonLength, FillMD)
+                Catch
+                    Call globals.GdPictureBitmapManager.DeleteBrush(hBrush)
+                    Call globals.GdPictureBitmapManager.DeleteGraphics(hGraphics)
+                    Throw
+                End Try
                 Call globals.GdPictureBitmapManager.DeleteBrush(hBrush)
             End If
             Call globals.GdPictureBitmapManager.DeleteGraphics(hGraphics)
