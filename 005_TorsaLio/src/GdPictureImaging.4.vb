@@ -92,6 +92,7 @@ Partial Public NotInheritable Class GdPictureImaging
 
         Hbitmap = GetHBitmapFromGdPictureImage(ImageID)
         If Hbitmap = Nothing Then
+            DeleteDC(Hdc)
             Return m_Stat
         End If
 
@@ -101,7 +102,7 @@ Partial Public NotInheritable Class GdPictureImaging
 
             ' RGB drops the alpha of FillColor. Only the red, green and blue values are painted.
             Hbrush = CreateSolidBrush(RGB(FillColor.R, FillColor.G, FillColor.B))
-            SelectObject(Hdc, Hbrush)
+            Dim OldBrush As IntPtr = SelectObject(Hdc, Hbrush)
 
             ' Mode 1 fills the area that has the colour of the seed pixel, read by GetPixel. A
             ' start point outside the bitmap makes the fill fail, and the method returns
@@ -110,6 +111,7 @@ Partial Public NotInheritable Class GdPictureImaging
                 m_Stat = GdPictureStatus.Win32Error
             End If
 
+            SelectObject(Hdc, OldBrush)
             DeleteObject(Hbrush)
             DeleteDC(Hdc)
 
@@ -119,6 +121,9 @@ Partial Public NotInheritable Class GdPictureImaging
                                                   GetBitDepth(ImageID), GetStride(ImageID))
             End If
 
+            ReleaseHBitmap(Hbitmap)
+        Else
+            DeleteDC(Hdc)
             ReleaseHBitmap(Hbitmap)
         End If
 
