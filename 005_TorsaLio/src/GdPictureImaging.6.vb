@@ -659,9 +659,9 @@ Partial Public NotInheritable Class GdPictureImaging
 
                 PCHImageID = Me.GifCreateMultiFrameFromGdPictureImage(ImageID)
 
-                ' The loaded original is disposed only when conversion returned a new ID. If
-                ' conversion fails, 0 is returned and the loaded image stays allocated.
-                If PCHImageID <> 0 Then Globals.GdPictureBitmapManager.DisposeImage(ImageID)
+                ' The loaded original is disposed whether or not conversion returned a new ID.
+                ' If conversion fails, 0 is returned and no image stays allocated.
+                Globals.GdPictureBitmapManager.DisposeImage(ImageID)
 
             End If
 
