@@ -196,6 +196,8 @@ Partial Public NotInheritable Class GdPictureImaging
                 If m_Stat = GdPictureStatus.OK And m_TesseractCharCount > 0 Then
                     m_TesseractOCR.DrawPDFOCR(m_TesseractChar, m_TesseractCharCount, m_arTesseractPdfOCRCreator(PdfID - 1), GetHorizontalResolution(ImageID), GetVerticalResolution(ImageID))
                 End If
+            Else
+                m_Stat = GdPictureStatus.PdfErrorAddingImage
             End If
             m_TesseractOCR.TesseractOCRClearAdaptiveClassifier()
             m_TesseractOCR.TesseractOCRClear()
@@ -284,6 +286,7 @@ Partial Public NotInheritable Class GdPictureImaging
         ' number. The caller gets 0, never a half-built handle.
         If m_Stat <> GdPictureStatus.OK Then
             nPdfID = 0
+            m_arTesseractPdfOCRCreator(m_TesseractPdfOCRCreatorCount - 1).PDF.Dispose()
             m_arTesseractPdfOCRCreator(m_TesseractPdfOCRCreatorCount - 1) = Nothing
             m_TesseractPdfOCRCreatorCount -= 1
             m_Stat = GdPictureStatus.CanNotCreateFile
@@ -392,6 +395,7 @@ Partial Public NotInheritable Class GdPictureImaging
         Else
             m_Stat = GdPictureStatus.InvalidParameter
         End If
+        PdfOCR.PDF.Dispose()
         Return sText
     End Function
 
