@@ -333,7 +333,12 @@ Partial Public NotInheritable Class GdPictureImaging
                             ' Unpinning is only done after the unlock, because GDI+ reads through
                             ' the pinned address until then.
                             P1.Free()
+                        Else
+                            GdPictureBitmapManager.BitmapUnlockBits(ImageID, BitmpLckDesc32)
+                            GdPictureBitmapManager.DisposeImage(NewTempID)
                         End If
+                    Else
+                        GdPictureBitmapManager.BitmapUnlockBits(ImageID, BitmpLckDesc32)
                     End If
                 End If
                 ' Every path that allocated P0 reaches this Free. Moving an early return above it
@@ -502,7 +507,12 @@ Partial Public NotInheritable Class GdPictureImaging
                                 GdPictureBitmapManager.DisposeImage(NewTempID)
                             End If
                             P1.Free()
+                        Else
+                            GdPictureBitmapManager.BitmapUnlockBits(ImageID, BitmpLckDesc32)
+                            GdPictureBitmapManager.DisposeImage(NewTempID)
                         End If
+                    Else
+                        GdPictureBitmapManager.BitmapUnlockBits(ImageID, BitmpLckDesc32)
                     End If
                 End If
                 P0.Free()
