@@ -393,6 +393,7 @@ Partial Public NotInheritable Class GdPictureImaging
                 GdPictureBitmapManager.IsPixelFormatHasAlpha(GdPictureBitmapManager.GetGdPictureImagePixelFormat(ImageID))) Then
             Dim TempImageID As Integer
             m_Stat = GdPictureBitmapManager.ConvertPixelFormat(ImageID, Imaging.PixelFormat.Format32bppArgb, False, TempImageID, True, True)
+            If m_Stat <> GdPictureStatus.OK Then Return m_Stat
         End If
 
         If GdPictureBitmapManager.IsValidGdPictureImage(ImageID) Then
@@ -444,6 +445,7 @@ Partial Public NotInheritable Class GdPictureImaging
             ' runs.
             If Not IsPixelFormatHasAlpha(ImageID) Then
                 m_Stat = GdPictureBitmapManager.ConvertPixelFormat(ImageID, Imaging.PixelFormat.Format32bppArgb, False, TempImageID, True, True)
+                If m_Stat <> GdPictureStatus.OK Then Return m_Stat
             End If
 
             m_Stat = m_Filters.ApplyFilter(FiltersLibImports.modFiltersDll.GdPictureFilter.Transparency, ImageID, TransparencyValue, m_RectFilter, ParamMatrix, 0, 0.5, 1,
