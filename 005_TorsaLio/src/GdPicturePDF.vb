@@ -191,8 +191,8 @@ Partial Public NotInheritable Class GdPicturePDF
     ''' Integer.
     ''' </summary>
     Public Function RemoveBookMark(ByVal BookMarkID As Integer) As Integer
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 m_Stat = m_NativePDF.RemoveBookMark(CStr(GetObjectFromCollector(BookMarkID)))
             Else
                 m_Stat = GdPictureStatus.PdfDocumentMustBeUnencrypted
@@ -236,8 +236,8 @@ Partial Public NotInheritable Class GdPicturePDF
     ''' means the native call did not report OK or a check failed.
     ''' </summary>
     Friend Function GetBookMarkRootID_Internal() As Integer
-        If CheckEncryption() Then
-            If HasNativePDF() = False Then
+        If HasNativePDF() Then
+            If CheckEncryption() = False Then
                 m_Stat = GdPictureStatus.PdfDocumentMustBeUnencrypted
                 GetBookMarkRootID_Internal = 0
                 Exit Function
@@ -258,8 +258,8 @@ Partial Public NotInheritable Class GdPicturePDF
     ''' -1 signals failure, so a bookmark without children is told apart by its count of 0.
     ''' </summary>
     Public Function GetBookMarkChildCount(ByVal BookMarkID As Integer) As Integer
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim kidcount As Integer = 0
                 m_Stat = m_NativePDF.GetBookMarkChildCount(CStr(GetObjectFromCollector(BookMarkID)), kidcount)
                 If m_Stat = GdPictureStatus.OK Then
@@ -280,8 +280,8 @@ Partial Public NotInheritable Class GdPicturePDF
     ''' First/Next walk and any failure alike.
     ''' </summary>
     Public Function GetBookMarkFirstChildID(ByVal BookMarkID As Integer) As Integer
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim objID As String = ""
                 m_Stat = m_NativePDF.GetBookMarkFirst(CStr(GetObjectFromCollector(BookMarkID)), objID)
                 If m_Stat = GdPictureStatus.OK Then
@@ -298,8 +298,8 @@ Partial Public NotInheritable Class GdPicturePDF
     End Function
 
     Public Function GetBookMarkNextID(ByVal BookMarkID As Integer) As Integer
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim objID As String = ""
                 m_Stat = m_NativePDF.GetBookMarkNext(CStr(GetObjectFromCollector(BookMarkID)), objID)
                 If m_Stat = GdPictureStatus.OK Then
@@ -316,8 +316,8 @@ Partial Public NotInheritable Class GdPicturePDF
     End Function
 
     Public Function GetBookMarkPrevID(ByVal BookMarkID As Integer) As Integer
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim objID As String = ""
                 m_Stat = m_NativePDF.GetBookMarkPrev(CStr(GetObjectFromCollector(BookMarkID)), objID)
                 If m_Stat = GdPictureStatus.OK Then
@@ -334,8 +334,8 @@ Partial Public NotInheritable Class GdPicturePDF
     End Function
 
     Public Function GetBookMarkParentID(ByVal BookMarkID As Integer) As Integer
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim objID As String = ""
                 m_Stat = m_NativePDF.GetBookMarkParent(CStr(GetObjectFromCollector(BookMarkID)), objID)
                 If m_Stat = GdPictureStatus.OK Then
@@ -356,8 +356,8 @@ Partial Public NotInheritable Class GdPicturePDF
     ''' m_Stat tells them apart.
     ''' </summary>
     Public Function GetBookMarkTitle(ByVal BookMarkID As Integer) As String
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim title As String = ""
                 m_Stat = m_NativePDF.GetBookMarkTitle(CStr(GetObjectFromCollector(BookMarkID)), title)
                 If m_Stat = GdPictureStatus.OK Then
@@ -374,8 +374,8 @@ Partial Public NotInheritable Class GdPicturePDF
     End Function
 
     Public Function MoveBookMarkUp(ByVal BookMarkID As Integer) As GdPictureStatus
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 m_Stat = m_NativePDF.MoveBookMarkUp(CStr(GetObjectFromCollector(BookMarkID)))
             Else
                 m_Stat = GdPictureStatus.PdfDocumentMustBeUnencrypted
@@ -387,8 +387,8 @@ Partial Public NotInheritable Class GdPicturePDF
     End Function
 
     Public Function MoveBookMarkDown(ByVal BookMarkID As Integer) As GdPictureStatus
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 m_Stat = m_NativePDF.MoveBookMarkDown(CStr(GetObjectFromCollector(BookMarkID)))
             Else
                 m_Stat = GdPictureStatus.PdfDocumentMustBeUnencrypted
@@ -404,8 +404,8 @@ Partial Public NotInheritable Class GdPicturePDF
     ''' bookmark first and the destination second.
     ''' </summary>
     Public Function MoveBookMark(ByVal BookMarkID As Integer, ByVal BookMarkDestID As Integer, ByVal Before As Boolean) As GdPictureStatus
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 If Not Before Then
                     m_Stat = m_NativePDF.SetBookMarkNext(CStr(GetObjectFromCollector(BookMarkID)), CStr(GetObjectFromCollector(BookMarkDestID)))
                 Else
@@ -421,8 +421,8 @@ Partial Public NotInheritable Class GdPicturePDF
     End Function
 
     Public Function SetBookMarkTitle(ByVal BookMarkID As Integer, ByVal Title As String) As GdPictureStatus
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 m_Stat = m_NativePDF.SetBookMarkTitle(CStr(GetObjectFromCollector(BookMarkID)), Title)
             Else
                 m_Stat = GdPictureStatus.PdfDocumentMustBeUnencrypted
@@ -434,8 +434,8 @@ Partial Public NotInheritable Class GdPicturePDF
     End Function
 
     Public Function GetBookMarkTextAttribute(ByVal BookMarkID As Integer) As Integer
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim att As Integer = 0
                 m_Stat = m_NativePDF.GetBookMarkTextAttribute(CStr(GetObjectFromCollector(BookMarkID)), att)
                 ' On failure 0 is returned; m_Stat shows whether the attribute was actually read.
@@ -451,8 +451,8 @@ Partial Public NotInheritable Class GdPicturePDF
 
 
     Public Function SetBookMarkTextAttribute(ByVal BookMarkID As Integer, ByVal Attribute As Integer) As GdPictureStatus
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 m_Stat = m_NativePDF.SetBookMarkTextAttribute(CStr(GetObjectFromCollector(BookMarkID)), Attribute)
             Else
                 m_Stat = GdPictureStatus.PdfDocumentMustBeUnencrypted
@@ -465,8 +465,8 @@ Partial Public NotInheritable Class GdPicturePDF
 
 
     Public Function GetBookMarkColor(ByVal BookMarkID As Integer) As Integer
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim color As Integer = 0
                 m_Stat = m_NativePDF.GetBookMarkColor(CStr(GetObjectFromCollector(BookMarkID)), color)
                 If m_Stat = GdPictureStatus.OK Then GetBookMarkColor = color : Exit Function
@@ -487,8 +487,8 @@ Partial Public NotInheritable Class GdPicturePDF
             SetBookMarkColor = m_Stat
             Exit Function
         End If
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 ' Each 0–255 channel is scaled to the 0–1 range the native call takes; for example
                 ' 128 becomes 128 / 255 ≈ 0.502 and 255 becomes 1.0.
                 m_Stat = m_NativePDF.SetBookMarkColor(CStr(GetObjectFromCollector(BookMarkID)), CSng(Red / 255), CSng(Green / 255), CSng(Blue / 255))
@@ -506,8 +506,8 @@ Partial Public NotInheritable Class GdPicturePDF
     ''' what GetActionType, GetActionURI and GetActionPageDestination expect.
     ''' </summary>
     Public Function GetBookMarkActionID(ByVal BookMarkID As Integer) As Integer
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim actID As Integer = 0
                 m_Stat = m_NativePDF.GetBookMarkActionID(CStr(GetObjectFromCollector(BookMarkID)), actID)
                 If m_Stat = GdPictureStatus.OK Then GetBookMarkActionID = actID : Exit Function
@@ -526,8 +526,8 @@ Partial Public NotInheritable Class GdPicturePDF
     ''' enums must keep the same numeric values.
     ''' </summary>
     Public Function GetActionType(ByVal ActionID As Integer) As PdfActionType
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim t As Internal.PDF.ActionType
                 m_Stat = m_NativePDF.GetActionType(ActionID, t)
                 GetActionType = t
@@ -545,8 +545,8 @@ Partial Public NotInheritable Class GdPicturePDF
     ''' The URI is returned whatever status the native call gives; only m_Stat shows a failure.
     ''' </summary>
     Public Function GetActionURI(ByVal ActionID As Integer) As String
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim acturi As String = ""
                 m_Stat = m_NativePDF.GetActionURI(ActionID, acturi)
                 GetActionURI = acturi
@@ -565,8 +565,8 @@ Partial Public NotInheritable Class GdPicturePDF
     ''' from the internal enum by value, so both enums must stay numerically aligned.
     ''' </summary>
     Public Function GetActionPageDestination(ByVal ActionID As Integer, ByRef DestinationType As PdfDestinationType, ByRef Page As Integer, ByRef Left As Single, ByRef Bottom As Single, ByRef Right As Single, ByRef Top As Single, ByRef Zoom As Single) As GdPictureStatus
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim [goTo] As String = ""
                 Dim dt As Internal.PDF.DestinationType
                 m_Stat = m_NativePDF.GetActionPageDestination(ActionID, dt, Page, Left, Bottom, Right, Top, Zoom, False)
@@ -585,8 +585,8 @@ Partial Public NotInheritable Class GdPicturePDF
     ''' Strict Off to convert it; the enums must keep matching values.
     ''' </summary>
     Public Function SetBookMarkActionPageDestination(ByVal BookMarkID As Integer, ByVal DestinationType As PdfDestinationType, ByVal Page As Integer, ByVal Left As Single, ByVal Bottom As Single, ByVal Right As Single, ByVal Top As Single, ByVal Zoom As Single) As GdPictureStatus
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 m_Stat = m_NativePDF.SetBookMarkPageLink(CStr(GetObjectFromCollector(BookMarkID)), DestinationType, Page, Left, Bottom, Right, Top, Zoom)
             Else
                 m_Stat = GdPictureStatus.PdfDocumentMustBeUnencrypted
@@ -598,8 +598,8 @@ Partial Public NotInheritable Class GdPicturePDF
     End Function
 
     Public Function SetBookMarkActionURI(ByVal BookMarkID As Integer, ByVal URI As String) As GdPictureStatus
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 m_Stat = m_NativePDF.SetBookMarkURI(CStr(GetObjectFromCollector(BookMarkID)), URI)
             Else
                 m_Stat = GdPictureStatus.PdfDocumentMustBeUnencrypted
@@ -622,8 +622,8 @@ Partial Public NotInheritable Class GdPicturePDF
         End If
 
         Dim kidID As Integer = 0
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim objID As String = ""
                 m_Stat = m_NativePDF.NewBookMark(CStr(GetObjectFromCollector(ParentBookmarkID)), Title, objID)
                 If m_Stat = GdPictureStatus.OK Then kidID = CollectObject(objID)
@@ -641,8 +641,8 @@ Partial Public NotInheritable Class GdPicturePDF
     ''' OK or a check fails.
     ''' </summary>
     Private Function GetBookMarkID(ByVal BookmarkIdx As Integer) As Integer
-        If CheckEncryption() Then
-            If HasNativePDF() Then
+        If HasNativePDF() Then
+            If CheckEncryption() Then
                 Dim objID As String = ""
                 m_Stat = m_NativePDF.GetBookMark(BookmarkIdx, objID)
                 If m_Stat = GdPictureStatus.OK Then
