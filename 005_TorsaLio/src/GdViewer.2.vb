@@ -184,7 +184,8 @@ Partial Public Class GdViewer
 				End Select
 			Case ViewerZoomMode.ZoomModeToViewer
 				m_DisplayWidth = ClientWidth
-				m_DisplayHeight = ClientWidth
+				m_DisplayHeight = ClientHeight
+				myPageRatio = ClientWidth / ClientHeight
 				Select Case m_DocumentType
 					Case DocumentType.DocumentTypeBitmap, DocumentType.DocumentTypeMetaFile
 						NewZoom = Me.ClientRectangle.Height / m_PageHeight * m_ResRatio
