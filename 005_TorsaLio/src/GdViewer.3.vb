@@ -424,16 +424,14 @@ Partial Public Class GdViewer
                         ' edges of the scaled source rectangle, so zoomed pages keep clean
                         ' borders.
                         m_bgGraphics.DrawImage(m_ImageForPaintBITMAP, New Rectangle(CInt(lDisplayLeft), CInt(lDisplayTop), CInt(lDisplayWidth), CInt(lDisplayHeight)), CInt(m_ImageSrcLeft), CInt(m_ImageSrcTop), CInt(m_ImageSrcWidth), CInt(m_ImageSrcHeight), Drawing.GraphicsUnit.Pixel, lImageAttributes)
-                    Catch rOutOfMemoryException As OutOfMemoryException
-                    Catch rOverflowException As OverflowException
+                    Catch rOverflowException As Exception When TypeOf rOverflowException Is OutOfMemoryException OrElse TypeOf rOverflowException Is OverflowException
                         Try
                             m_bgGraphics.DrawImage(m_ImageForPaintBITMAP, New Rectangle(CInt(lDisplayLeft), CInt(lDisplayTop), CInt(lDisplayWidth), CInt(lDisplayHeight)), CInt(m_ImageSrcLeft), CInt(m_ImageSrcTop), CInt(m_ImageSrcWidth), CInt(m_ImageSrcHeight), Drawing.GraphicsUnit.Pixel, lImageAttributes)
-                        Catch rOutOfMemoryException2 As OutOfMemoryException
-                        Catch rOverflowException2 As OverflowException
+                        Catch rOverflowException2 As Exception When TypeOf rOverflowException2 Is OutOfMemoryException OrElse TypeOf rOverflowException2 Is OverflowException
                             Try
                                 Dim rImage As Image = m_ImageForPaintBITMAP.GetThumbnailImage(CInt(m_ImageForPaintBITMAP.Width / 3), CInt(m_ImageForPaintBITMAP.Height / 3), Nothing, Nothing)
                                 Try
-                                    m_bgGraphics.DrawImage(m_ImageForPaintBITMAP, New Rectangle(CInt(lDisplayLeft), CInt(lDisplayTop), CInt(lDisplayWidth), CInt(lDisplayHeight)), CInt(m_ImageSrcLeft / 3), CInt(m_ImageSrcTop / 3), CInt(m_ImageSrcWidth / 3), CInt(m_ImageSrcHeight / 3), Drawing.GraphicsUnit.Pixel, lImageAttributes)
+                                    m_bgGraphics.DrawImage(rImage, New Rectangle(CInt(lDisplayLeft), CInt(lDisplayTop), CInt(lDisplayWidth), CInt(lDisplayHeight)), CInt(m_ImageSrcLeft / 3), CInt(m_ImageSrcTop / 3), CInt(m_ImageSrcWidth / 3), CInt(m_ImageSrcHeight / 3), Drawing.GraphicsUnit.Pixel, lImageAttributes)
                                 Catch
 
                                     m_Stat = GdPictureStatus.OutOfMemory
