@@ -145,4 +145,5 @@ Public Enum MenuID
     MenuZoomViewer = 31
     MenuZoomWidth = 32
     MenuZoomHeight = 33
+    MenuFlipX = 34
 End Enum

@@ -191,7 +191,7 @@ Partial Public Class GdViewer
 
     Private Sub mnflipx_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnflipx.Click
         Rotate(System.Drawing.RotateFlipType.RotateNoneFlipX)
-        RaiseEvent ClickMenu(MenuID.Menu90)
+        RaiseEvent ClickMenu(MenuID.MenuFlipX)
     End Sub
 
     Private Sub mnhandcursor_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnhandcursor.Click
@@ -381,7 +381,11 @@ Partial Public Class GdViewer
                     ' With a followed link the index is already -1 here, so this exits only when
                     ' the pointer is over a link and a button other than the left one was
                     ' released.
-                    If Not m_MouseOverPdfLinkIdx = -1 Then Exit Sub
+                    If Not m_MouseOverPdfLinkIdx = -1 Then
+                        m_LockAutoBrowsing = False
+                        m_MouseWasDown = False
+                        Exit Sub
+                    End If
 
                     ' This restores the open-hand cursor after a pan drag, unless a custom cursor
                     ' is set.
