@@ -875,7 +875,9 @@ Partial Public Class GdViewer
         EnableGdImgPlug(True)
         ReinitViewer(False, False, False, False, False, False, False)
         ' The caller's stream is wrapped, and format detection and loading both read through the
-        ' wrapper. The adapter is kept in a field and disposed in CloseDocument.
+        ' wrapper. The adapter is kept in a field and disposed in CloseDocument or when the next
+        ' stream is loaded.
+        If m_SeekableStreamAdapter IsNot Nothing Then m_SeekableStreamAdapter.Dispose()
         m_SeekableStreamAdapter = New SeekableStreamAdapter(Stream)
         Stream = m_SeekableStreamAdapter
         ' The format is detected from the content only when the caller gave none.
