@@ -306,10 +306,10 @@ Partial Public Class GdViewer
                 ' PdfPasswordNeeded.
                 If Len(sPassword) > 0 Then
                     m_Stat = GdPictureStatus.PdfBadPassword
-                    If Not m_SilentMode Then MsgBox("The password supplied is incorrect.", MsgBoxStyle.Critical)
+                    If Not m_SilentMode And Not ForceSilentMode Then MsgBox("The password supplied is incorrect.", MsgBoxStyle.Critical)
                 Else
                     m_Stat = GdPictureStatus.PdfPasswordNeeded
-                    If Not m_SilentMode Then MsgBox("A password was required.", MsgBoxStyle.Critical)
+                    If Not m_SilentMode And Not ForceSilentMode Then MsgBox("A password was required.", MsgBoxStyle.Critical)
                 End If
             End If
         End If
@@ -614,7 +614,7 @@ Partial Public Class GdViewer
                     bBitmap = True
                     If m_ClonedNativeImage <> 0 Then bQuarter = True
                 End If
-                RaiseEvent BeforeRotation(Rotation)
+                If Not lock_events Then RaiseEvent BeforeRotation(Rotation)
                 blnProcess = True
                 If bMakeCloneImage Then
                     m_Stat = CloneNativeImage()
