@@ -102,7 +102,7 @@ Partial Public Class GdViewer
         Dim PixelFormat As System.Drawing.Imaging.PixelFormat
         If m_DocumentType <> DocumentType.DocumentTypeMetaFile Then
             If m_NativeImage <> Nothing Then
-                m_Stat = GdPictureBitmapManager.GetGdPictureImagePixelFormat(m_NativeImage, (PixelFormat))
+                m_Stat = GdPictureBitmapManager.GetGdPictureImagePixelFormat(m_NativeImage, PixelFormat)
                 ' The clone is attempted only if the pixel format was read. The caller owns the
                 ' returned ID and releases it with ReleaseGdPictureImage.
                 If m_Stat = GdPictureStatus.OK Then m_Stat = GdPictureBitmapManager.CloneBitmapAreaI(SrcLeft, SrcTop, Width, Height, PixelFormat, m_NativeImage, nNewImageID)
