@@ -145,10 +145,11 @@ Partial Public Class GdViewer
                             ' height, and it is deleted right after its single line.
                             Dim hPen As IntPtr = modGdi32.ExtCreatePen(&H10200, RHeight, lbPen, 0, 0)
                             If hPen <> IntPtr.Zero Then
-                                modGdi32.SelectObject(hdc, hPen)
+                                Dim hOldPen As IntPtr = modGdi32.SelectObject(hdc, hPen)
                                 Dim OldPoint As modTypes.POINTAPI
                                 modGdi32.MoveToEx(hdc, RLeft, RTop, OldPoint)
                                 modGdi32.LineTo(hdc, RLeft + RWidth, RTop)
+                                modGdi32.SelectObject(hdc, hOldPen)
                                 modGdi32.DeleteObject(hPen)
                             End If
                         End If
@@ -163,10 +164,13 @@ Partial Public Class GdViewer
             End Try
 
             For n = 0 To m_RegionCount - 1
+                If m_arRegion(n).Page <> Me.CurrentPage Then Continue For
                 ' GDV 233
                 If m_arRegion(n).BorderWidth <> 0 Then
                     RegionCoordsToViewerCoords(m_arRegion(n), RLeft, RTop, RWidth, RHeight, False)
-                    e.Graphics.DrawRectangle(New Pen(m_arRegion(n).BorderColor, m_arRegion(n).BorderWidth), RLeft, RTop, RWidth, RHeight)
+                    Using BorderPen As New Pen(m_arRegion(n).BorderColor, m_arRegion(n).BorderWidth)
+                        e.Graphics.DrawRectangle(BorderPen, RLeft, RTop, RWidth, RHeight)
+                    End Using
                 End If
                 If m_arRegion(n).Selected = True Then
                     RegionCoordsToViewerCoords(m_arRegion(n), RLeft, RTop, RWidth, RHeight, False)
