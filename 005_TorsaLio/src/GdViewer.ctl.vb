@@ -167,7 +167,7 @@ Partial Public Class GdViewer
             AfterPageChanged(0)
         End If
 
-        m_BypassKeepImagePosition = False
+        If Not DontResetBypassKeepImagePosition Then m_BypassKeepImagePosition = False
 
         If Not DontResetDocumentType Then
             m_DocumentType = DocumentType.DocumentTypeUnknown
@@ -721,7 +721,7 @@ Partial Public Class GdViewer
         m_ZoomOnArea = False
         m_LockScrollEvents = False
         ' After the first refresh following ReinitViewer, this flag stops m_KeepDocumentPosition
-        ' from blocking the alignment. ReinitViewer sets it back to False.
+        ' from blocking the alignment. ReinitViewer sets it back to False unless told to keep it.
         m_BypassKeepImagePosition = True
 
         ' m_DocumentNeverLoaded stays True until a refresh runs with a known document type.
