@@ -193,9 +193,11 @@ Partial Friend Module GdPictureBitmapManager
 
         Dim i As Integer
 
+        Dim oBmpPalette As System.Drawing.Imaging.ColorPalette = Image.Palette
         For i = 0 To oPalette.Count - 1
-            Image.Palette.Entries(i) = Color.FromArgb(oPalette.Entries(i))
+            oBmpPalette.Entries(i) = Color.FromArgb(oPalette.Entries(i))
         Next
+        Image.Palette = oBmpPalette
     End Function
 
     ''' <summary>
@@ -492,8 +494,8 @@ Partial Friend Module GdPictureBitmapManager
     Friend Function GifSetLoopCount(ImageID As Integer, nLoopCount As Integer) As GdPictureStatus
         Dim oDescriptor As GdPictureBitmapDescriptor = oImgManager.GetGdPictureImage(ImageID, False)
         If oDescriptor Is Nothing Then Return GdPictureStatus.InvalidParameter
-        ' Accepts 0 through 65536 inclusive.
-        If nLoopCount < 0 Or nLoopCount > 65536 Then
+        ' Accepts 0 through 65535 inclusive.
+        If nLoopCount < 0 Or nLoopCount > 65535 Then
             Return GdPictureStatus.InvalidParameter
         End If
         GifSetLoopCount = GdPictureStatus.OK
