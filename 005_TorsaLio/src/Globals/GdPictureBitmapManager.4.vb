@@ -218,7 +218,8 @@ Partial Module GdPictureBitmapManager
             Next
             ' This runs after the loop whatever the status, so an output begun on the first page
             ' is ended even when a later page failed.
-            EndMultiPageTIFF(nImageAdded)
+            Dim endStatus As GdPictureStatus = EndMultiPageTIFF(nImageAdded)
+            If status = GdPictureStatus.OK Then status = endStatus
 
             ' nImageAdded is 0 when no page was read. Any nonzero handle is disposed here.
             If nImageAdded Then DisposeImage(nImageAdded)
@@ -287,6 +288,8 @@ Partial Module GdPictureBitmapManager
                         BitmapDescriptor.GdImgplugMultiTiffOutputConf.Compression = compression
                         BitmapDescriptor.GdImgplugMultiTiffOutputConf.JpegQuality = JpegQuality
                         BitmapDescriptor.GdImgplugMultiTiffOutputConf.Dib = dib
+                    Else
+                        modgdimgplug.GDIMGPLUG_CloseMultiBitmap(dib, 0)
                     End If
                 Else
                     status = GdPictureStatus.GenericError
@@ -616,6 +619,7 @@ Partial Module GdPictureBitmapManager
         If IsReadOnlyMultiBitmap(ImageID) Then
             Dim status As GdPictureStatus = GdPictureStatus.OK
             Dim BitmapDescriptor As GdPictureBitmapDescriptor = oImgManager.GetGdPictureImage(ImageID, False)
+            If BitmapDescriptor Is Nothing Then Return GdPictureStatus.InvalidParameter
             BitmapDescriptor.MultiBitmap.IsReadOnly = False
             Return status
         Else
@@ -679,6 +683,7 @@ Partial Module GdPictureBitmapManager
 
     Friend Function IsEditableMultiBitmap(ImageID As Integer) As Boolean
         Dim BitmapDescriptor As GdPictureBitmapDescriptor = oImgManager.GetGdPictureImage(ImageID, False)
+        If BitmapDescriptor Is Nothing Then Return False
         If (BitmapDescriptor.IsMultiBitmapTiff Or BitmapDescriptor.IsMultiBitmapJB2 Or BitmapDescriptor.IsMultiBitmapGif) AndAlso BitmapDescriptor.MultiBitmap.IsReadOnly = False Then
             Return True
         Else
