@@ -409,7 +409,7 @@ Partial Friend Module GdPictureBitmapManager
         If pImage.IsMultiBitmapGif Or pImage.IsMultiBitmapJB2 Or pImage.IsMultiBitmapTiff Then
             pImage.MultiBitmap.XmpField(pImage.MultiBitmap.IdxSelectedBitmap) = Nothing
         End If
-        Return RemovePropertyItem(ImageID, 700, True)
+        Return RemovePropertyItem(ImageID, 700, bFromUser)
     End Function
 
     Friend Function TagSetShort(ByVal ImageID As Integer, ByVal nTagID As Tags, ByVal sTagValue As String, ByVal bFromUser As Boolean) As GdPictureStatus
