@@ -48,7 +48,7 @@ Partial Module GdPictureBitmapManager
         Dim lWidth As Integer
         GetHeight(ImageID, lHeight)
         GetWidth(ImageID, lWidth)
-        ' Properties are read with tags kept and applied after the copy, even when the copy fails.
+        ' Properties are read with tags kept and applied after a successful copy.
         Dim tmpBitmapProperties As BitmapProperties = GetBitmapProperties(ImageID, True)
         Dim nPixelFrmt As PixelFormat
         GetGdPictureImagePixelFormat(ImageID, nPixelFrmt)
@@ -86,11 +86,14 @@ Partial Module GdPictureBitmapManager
                 CreateClonedGdPictureImageI = BitmapLockBits(ImageID, r, ImageLockMode.ReadOnly Or ImageLockMode.UserInputBuffer, bddst.PixelFormat, bddst, False)
                 If CreateClonedGdPictureImageI = GdPictureStatus.OK Then
                     BitmapUnlockBits(ImageID, bddst)
-                    ' Runs on every successful clone, so a two-entry white-then-black palette
-                    ' always comes out as black-then-white.
-                    CreateClonedGdPictureImageI = ForcePhotometricZero(NewImage)
+                    ' Runs when ForcePhotometric0 is set, so a two-entry white-then-black palette
+                    ' then comes out as black-then-white.
+                    If ForcePhotometric0 Then CreateClonedGdPictureImageI = ForcePhotometricZero(NewImage)
+                    SetBitmapProperties(NewImage, tmpBitmapProperties)
+                Else
+                    DisposeImage(NewImage)
+                    NewImage = 0
                 End If
-                SetBitmapProperties(NewImage, tmpBitmapProperties)
             End If
         Else
             CreateClonedGdPictureImageI = GdPictureStatus.GenericError
@@ -229,9 +232,8 @@ Partial Module GdPictureBitmapManager
                     ' ceil(width/32)*4, e.g. width 33 gives 8 bytes.
                     GetStrideNext32 = Int(-(nWidth / 32)) * -4
                 Case 4
-                    ' Rounds up to whole groups of 32 pixels, 16 bytes each, e.g. width 10 gives
-                    ' 16.
-                    GetStrideNext32 = Int(-(nWidth / 32)) * -16
+                    ' ceil(width/8)*4, e.g. width 10 gives 8.
+                    GetStrideNext32 = Int(-(nWidth / 8)) * -4
                 Case 8
                     ' ceil(width/4)*4, e.g. width 10 gives 12.
                     GetStrideNext32 = nWidth + (-Int(-(nWidth / 4)) * 4 - nWidth)
@@ -245,7 +247,7 @@ Partial Module GdPictureBitmapManager
                 Case 32
                     GetStrideNext32 = 4 * nWidth
                 Case 48
-                    GetStrideNext32 = 6 * nWidth + 6 And -7
+                    GetStrideNext32 = 6 * nWidth + 3 And -4
                 Case 64
                     GetStrideNext32 = 8 * nWidth
             End Select
