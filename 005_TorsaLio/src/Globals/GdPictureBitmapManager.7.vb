@@ -199,6 +199,11 @@ Partial Module GdPictureBitmapManager
                             gdRaw = GdPictureStatus.OutOfMemory
                         End If
                     End If
+                ElseIf BPP = 16 Then
+                    dibNew = GDIMGPLUG_ConvertTo24Bits(dib)
+                    If dibNew = Nothing Then
+                        gdRaw = GdPictureStatus.OutOfMemory
+                    End If
                 End If
             Case Else
                 dibNew = GDIMGPLUG_ConvertToType(dib, GDIMGPLUG_TYPE.FIT_BITMAP, 1)
@@ -324,11 +329,11 @@ Partial Module GdPictureBitmapManager
                 ' The palette is applied last, after resolution and tags.
                 If bNeedPaletteAffectation Then SetImagePaletteARGB(ImageID, PaletteARGB)
             Else
-                If dibNew <> Nothing Then GDIMGPLUG_Unload(dibNew)
+                If dibNew <> Nothing AndAlso dibNew <> dib Then GDIMGPLUG_Unload(dibNew)
             End If
         Else
             gdRaw = GdPictureStatus.UnknownImageFormat
-            If dibNew <> Nothing Then GDIMGPLUG_Unload(dibNew)
+            If dibNew <> Nothing AndAlso dibNew <> dib Then GDIMGPLUG_Unload(dibNew)
         End If
         GdImgPlugDibToGdPictureImage = gdRaw
     End Function
