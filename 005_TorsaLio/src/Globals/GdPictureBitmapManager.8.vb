@@ -74,6 +74,9 @@ Namespace Globals
                     End If
                 End If
             Next TagID
+            If nGdiPlusTag <> 0 Then
+                Call GDIMGPLUG_DeleteTag(nGdiPlusTag) : nGdiPlusTag = 0
+            End If
             Call GetVerticalResolution(ImageID, dblResolutionY)
             Call GetHorizontalResolution(ImageID, dblResolutionX)
             ' Resolution is written only when both axes are positive. CInt rounds half to even:
@@ -195,6 +198,7 @@ Namespace Globals
                 If myGdPictureImage.IsMultiBitmapGif Then Call GifGetFrameCountGdip(ImageID, TiffFrameCount)
                 If TiffFrameCount < 2 Then
                     myGdPictureImage.IsMultiBitmapTiff = False
+                    myGdPictureImage.IsMultiBitmapGif = False
                     myGdPictureImage.MultiBitmap.BitmapStreams = Nothing
                     myGdPictureImage.MultiBitmap.XmpField = Nothing
                     myGdPictureImage.MultiBitmap.OwnerPage = Nothing
