@@ -74,7 +74,7 @@ Partial Module GdPictureBitmapManager
                     Dim pPalette As IntPtr = Marshal.AllocHGlobal(1024)
                     Dim i As Integer
                     For i = 0 To 255
-                        Marshal.WriteInt32(pPalette, i * 4)
+                        Marshal.WriteInt32(pPalette, i * 4, 0)
                     Next
 
                     Select Case destPixelFormat
@@ -128,6 +128,10 @@ Partial Module GdPictureBitmapManager
                         End If
                     End If
                     Marshal.FreeHGlobal(pPalette)
+                    If eSt <> TorreZoStatus.OK Then
+                        DisposeImage(nNewBitmap)
+                        nNewBitmap = 0
+                    End If
                 End If
             End If
         End If
