@@ -311,13 +311,14 @@ Partial Friend Module GdPictureBitmapManager
     Friend Function CreateBitmapFromMetaFile(ByVal sImagePath As String, ByVal nScale As Single, ByRef ImageID As Integer) As TorreZoStatus
         Dim nGraphics As IntPtr
         Dim nWidth As Integer, nHeight As Integer, nMetafile As IntPtr
+        Dim newimageID As Integer
         CreateBitmapFromMetaFile = GdipCreateMetafileFromFile(sImagePath, nMetafile)
         If CreateBitmapFromMetaFile = TorreZoStatus.OK Then
             GdipGetImageWidth(nMetafile, nWidth)
             GdipGetImageHeight(nMetafile, nHeight)
-            CreateBitmapFromMetaFile = CreateBitmapFromScan0(nWidth * nScale, nHeight * nScale, 0, PixelFormat.Format32bppPArgb, IntPtr.Zero, ImageID)
+            CreateBitmapFromMetaFile = CreateBitmapFromScan0(nWidth * nScale, nHeight * nScale, 0, PixelFormat.Format32bppPArgb, IntPtr.Zero, newimageID)
             If CreateBitmapFromMetaFile = TorreZoStatus.OK Then
-                CreateBitmapFromMetaFile = GetImageGraphicsContext(ImageID, nGraphics, PixelFormat.Format32bppPArgb, True)
+                CreateBitmapFromMetaFile = GetImageGraphicsContext(newimageID, nGraphics, PixelFormat.Format32bppPArgb, True)
                 If CreateBitmapFromMetaFile = TorreZoStatus.OK Then
                     CreateBitmapFromMetaFile = GdipDrawImageRectI(nGraphics, nMetafile, 0, 0, nWidth * nScale, nHeight * nScale)
                     DeleteGraphics(nGraphics)
@@ -329,7 +330,9 @@ Partial Friend Module GdPictureBitmapManager
         ' A bitmap that was registered but not fully drawn is disposed, so the caller never
         ' receives a partial render.
         If Not CreateBitmapFromMetaFile = TorreZoStatus.OK Then
-            If Not ImageID = Nothing Then DisposeImage(ImageID)
+            If Not newimageID = Nothing Then DisposeImage(newimageID)
+        Else
+            ImageID = newimageID
         End If
     End Function
 
