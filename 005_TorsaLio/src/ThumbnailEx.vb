@@ -532,6 +532,9 @@ Public Class ThumbnailEx
                         m_AllItemsLoaded = False
                     End If
                 End If
+                If m_UseBackgroundWorker AndAlso Not m_PauseThumbsLoading AndAlso Not m_BackGroundWorker.IsBusy Then
+                    m_BackGroundWorker.RunWorkerAsync()
+                End If
             End If
         End If
     End Sub
@@ -563,6 +566,9 @@ Public Class ThumbnailEx
 
         m_ListViewEx.Items.RemoveAt(ItemIdx)
         m_ListViewEx.removeBitmapAt(ItemIdx, True)
+        If m_ExtraItemsProperties(ItemIdx).CustomBitmap Then
+            Globals.GdPictureBitmapManager.DisposeImage(m_ExtraItemsProperties(ItemIdx).CustomBitmap)
+        End If
         m_ExtraItemsProperties.RemoveAt(ItemIdx)
         m_CurrentPage = 0
         m_ItemCount -= 1
@@ -1060,6 +1066,8 @@ Public Class ThumbnailEx
                 m_AllItemsLoaded = False
                 m_BackGroundWorker.RunWorkerAsync()
             End If
+        Else
+            ReinitExtraItems()
         End If
     End Function
 
@@ -1932,7 +1940,7 @@ Public Class ThumbnailEx
         If Not m_ListViewEx Is Nothing Then
             If m_ListViewEx.Items.Count > gp.Index Then
                 m_ListViewEx.setBitmapAt(gp.Index, gp.Image, True)
-                If gp.Text = NOTDEF_ITEM_TEXT Then
+                If gp.Text <> NOTDEF_ITEM_TEXT Then
                     m_ListViewEx.Items(gp.Index).Text = gp.Text
                 Else
                     m_ListViewEx.RedrawItems(gp.Index, gp.Index, True)
