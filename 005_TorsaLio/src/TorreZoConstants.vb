@@ -663,7 +663,7 @@ Public Enum PdfFormFieldType
     ''' <summary>Form field is a combo or list box</summary>
     PdfFormFieldTypeChoice = 5
     ''' <summary>Form field is a signature</summary>
-    PdfFormFieldTypeSignature = 5
+    PdfFormFieldTypeSignature = 6
 End Enum
 
 ''' <summary>

@@ -122,7 +122,7 @@ Namespace Internal.PDF
         FormFieldTypeRadioButton = 3
         FormFieldTypeText = 4
         FormFieldTypeChoice = 5
-        FormFieldTypeSignature = 5
+        FormFieldTypeSignature = 6
     End Enum
 
     Public Enum PdfImageMaskType
