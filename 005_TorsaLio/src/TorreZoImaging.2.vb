@@ -603,6 +603,7 @@ Partial Public NotInheritable Class GdPictureImaging
                     m.Dispose()
                 End If
             End If
+            If gBmp IsNot Nothing Then gBmp.Dispose()
         Else
             m_Stat = TorreZoStatus.InvalidParameter
         End If
