@@ -772,16 +772,16 @@ Partial Public NotInheritable Class GdPictureImaging
                                     Case Operators.OperatorLess
                                         For Index = 0 To DstHeight * DstWidth * 4 - 1 Step 4
                                             ResSub = CInt(DstBuf(Index)) - SrcBuf(Index)
-                                            If ResSub < 0 Then ResSub = 255
+                                            If ResSub < 0 Then ResSub = 0
                                             DstBuf(Index) = CByte(ResSub)
                                             ResSub = CInt(DstBuf(Index + 1)) - SrcBuf(Index + 1)
-                                            If ResSub < 0 Then ResSub = 255
+                                            If ResSub < 0 Then ResSub = 0
                                             DstBuf(Index + 1) = CByte(ResSub)
                                             ResSub = CInt(DstBuf(Index + 2)) - SrcBuf(Index + 2)
-                                            If ResSub < 0 Then ResSub = 255
+                                            If ResSub < 0 Then ResSub = 0
                                             DstBuf(Index + 2) = CByte(ResSub)
                                             ResSub = CInt(DstBuf(Index + 3)) - SrcBuf(Index + 3)
-                                            If ResSub < 0 Then ResSub = 255
+                                            If ResSub < 0 Then ResSub = 0
                                             DstBuf(Index + 3) = CByte(ResSub)
                                         Next
                                 End Select
