@@ -76,9 +76,8 @@ Partial Public NotInheritable Class GdPictureImaging
     ''' <exclude />
     Public Function TwainGetLastResultCode() As TwainResultCode
         resetStatus()
-        ' When GdTWAIN cannot be enabled this reports TWRC_SUCCESS, so callers cannot tell that
-        ' case apart from a real success.
-        Dim plStat As TwainResultCode = TwainResultCode.TWRC_SUCCESS
+        ' When GdTWAIN cannot be enabled this reports TWRC_FAILURE.
+        Dim plStat As TwainResultCode = TwainResultCode.TWRC_FAILURE
         If EnableGdTWAIN(True) Then plStat = CType(GDTWAIN_GetLastResultCode(), TwainResultCode)
         Return plStat
     End Function
