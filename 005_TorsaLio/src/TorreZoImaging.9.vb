@@ -250,6 +250,7 @@ Partial Public NotInheritable Class GdPictureImaging
                 DataFromImage01 = Marshal.AllocHGlobal(((height1 * width1) * 4))
                 DataFromImage02 = Marshal.AllocHGlobal(((height1 * width1) * 4))
             Catch
+                bRetVal = False
             End Try
 
             If (DataFromImage01 <> IntPtr.Zero And DataFromImage02 <> IntPtr.Zero) Then
