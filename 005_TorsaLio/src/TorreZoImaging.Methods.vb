@@ -636,8 +636,8 @@ Partial Public NotInheritable Class GdPictureImaging
                                                 m_Stat = TorreZoBitmapManager.DrawString(GraphicsContext, Text, -1, Font, rfLayoutRect, hFormat, FillBrush)
                                             End If
                                         End If
-                                        TorreZoBitmapManager.DeleteStringFormat(hFormat)
                                     End If
+                                    TorreZoBitmapManager.DeleteStringFormat(hFormat)
                                 End If
                                 TorreZoBitmapManager.DeleteFont(Font)
                             End If
