@@ -328,8 +328,8 @@ Partial Public NotInheritable Class GdPictureImaging
                 Next
                 If Not foundColor AndAlso entriesCount < 256 Then
                     needUpdate = True
-                    ReDim Preserve pEntries(entriesCount - 1)
-                    pEntries(entriesCount - 1) = Color.FromArgb(0, TransparentColor.R, TransparentColor.G, TransparentColor.B)
+                    ReDim Preserve pEntries(entriesCount)
+                    pEntries(entriesCount) = Color.FromArgb(0, TransparentColor.R, TransparentColor.G, TransparentColor.B)
                 End If
                 ' The palette is rewritten only when an entry changed, which avoids a needless
                 ' SetImagePaletteEx call.
