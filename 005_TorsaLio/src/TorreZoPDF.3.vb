@@ -123,6 +123,7 @@ Partial Public NotInheritable Class GdPicturePDF
                                     palColor.Entries(ci).Red = pal(ci * 4 + 1)
                                     palColor.Entries(ci).Green = pal(ci * 4 + 2)
                                     palColor.Entries(ci).Blue = pal(ci * 4 + 3)
+                                    If pal(ci * 4) < 255 Then palColor.flags = PaletteFlags.HasAlpha
                                 Next ci
                                 Globals.GdPictureBitmapManager.SetImagePaletteARGB(ExtractPageImage, palColor)
                             End If
