@@ -762,10 +762,10 @@ Partial Public NotInheritable Class GdPicturePDF
                 m_Stat = TorreZoStatus.OK
                 ' Colour bytes are scaled to 0.0 to 1.0, so 128 becomes 128 / 255, about
                 ' 0.502. The popup is passed as two corners, the second at PopupLeft +
-                ' PopupWidth and PopupTop + PopupHeight. For example, PopupTop 2 and
-                ' PopupHeight 1 give 3. The other annotation methods subtract the height from
-                ' Top instead.
-                Return m_NativePDF.AddStickyNoteAnnotation(IconName, Left, Top, Author, Subject, Contents, Opacity, OpenPopup, Red / CSng(255), Green / CSng(255), Blue / CSng(255), PopupLeft, PopupTop, PopupLeft + PopupWidth, PopupTop + PopupHeight)
+                ' PopupWidth and PopupTop - PopupHeight. For example, PopupTop 2 and
+                ' PopupHeight 1 give 1. The other annotation methods also subtract the height
+                ' from Top.
+                Return m_NativePDF.AddStickyNoteAnnotation(IconName, Left, Top, Author, Subject, Contents, Opacity, OpenPopup, Red / CSng(255), Green / CSng(255), Blue / CSng(255), PopupLeft, PopupTop, PopupLeft + PopupWidth, PopupTop - PopupHeight)
             Else
                 m_Stat = TorreZoStatus.PdfDocumentMustBeUnencrypted
             End If
