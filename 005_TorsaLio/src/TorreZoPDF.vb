@@ -398,13 +398,19 @@ Partial Public NotInheritable Class GdPicturePDF
                 Return m_Stat
             End If
         End If
+        If Not HasNativePDF() Then
+            m_Stat = TorreZoStatus.GenericError
+            Return m_Stat
+        End If
         ' Encryption is set for this single save. The save runs with PackDocument False, so this
         ' path never packs an encrypted file; Linearize is passed through unchanged.
-        m_NativePDF.SetEncryption(EncryptionScheme, UserPass, OwnerPass, CanPrint, CanCopy, CanModify, CanAddNotes, CanFillFields, CanCopyAccess, CanAssemble, CanPrintFull)
-        m_Stat = SaveToFile_Internal(FilePath, False, Linearize)
-        ' Removed whatever the save returned, so the encryption settings never carry over to a
-        ' later save on this object.
-        m_NativePDF.DelEncryption()
+        m_Stat = m_NativePDF.SetEncryption(EncryptionScheme, UserPass, OwnerPass, CanPrint, CanCopy, CanModify, CanAddNotes, CanFillFields, CanCopyAccess, CanAssemble, CanPrintFull)
+        If m_Stat = TorreZoStatus.OK Then
+            m_Stat = SaveToFile_Internal(FilePath, False, Linearize)
+            ' Removed whatever the save returned, so the encryption settings never carry over to a
+            ' later save on this object.
+            m_NativePDF.DelEncryption()
+        End If
         Return m_Stat
     End Function
 
@@ -543,6 +549,10 @@ Partial Public NotInheritable Class GdPicturePDF
                 Return m_Stat
             End If
         End If
+        If Not HasNativePDF() Then
+            m_Stat = TorreZoStatus.GenericError
+            Return m_Stat
+        End If
         ' Encryption applies to this one save only. If SetEncryption does not return OK, nothing
         ' is written and its status is returned.
         m_Stat = m_NativePDF.SetEncryption(EncryptionScheme, UserPass, OwnerPass, CanPrint, CanCopy, CanModify, CanAddNotes, CanFillFields, CanCopyAccess, CanAssemble, CanPrintFull)
@@ -618,9 +628,8 @@ Partial Public NotInheritable Class GdPicturePDF
                 ' Same native call as the stamp overloads, but with an all-zero rectangle, no
                 ' image resource, no text, and False for both trailing flags.
                 m_Stat = m_NativePDF.SignAndCLoseToFile(DstPDFPath, CerthPath, Password, SignerName, Reason, Location, ContactInfo, 0, 0, 0, 0, "", "", False, False)
-                ' CloseDocument runs after every signing attempt, including a failed one; the
-                ' stamp overloads close only when the status is OK.
-                CloseDocument()
+                ' As in the stamp overloads, the document is closed only when the status is OK.
+                If m_Stat = TorreZoStatus.OK Then CloseDocument()
             Else
                 m_Stat = TorreZoStatus.PdfDocumentMustBeUnencrypted
             End If
