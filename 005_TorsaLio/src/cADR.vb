@@ -146,11 +146,11 @@ Friend NotInheritable Class cADR
                         ' example, 1000 after one image plus a 2000-pixel image gives 1500. CInt
                         ' rounds at every step, so the stored mean can drift by rounding as images
                         ' are added.
-                        m_arTemplates(iIDX).PixelCount = CInt(((m_arTemplates(iIDX).PixelCount * (m_arTemplates(iIDX).ImageCount - 1)) + (iWidth * iHeight)) / m_arTemplates(iIDX).ImageCount)
-                        m_arTemplates(iIDX).BlackPixel = CInt(((m_arTemplates(iIDX).BlackPixel * (m_arTemplates(iIDX).ImageCount - 1)) + m_BlackPixelCount) / m_arTemplates(iIDX).ImageCount)
-                        m_arTemplates(iIDX).BlackPixelTop = CInt(((m_arTemplates(iIDX).BlackPixelTop * (m_arTemplates(iIDX).ImageCount - 1)) + m_BlackPixelTopCount) / m_arTemplates(iIDX).ImageCount)
+                        m_arTemplates(iIDX).PixelCount = CInt(((CLng(m_arTemplates(iIDX).PixelCount) * (m_arTemplates(iIDX).ImageCount - 1)) + (CLng(iWidth) * iHeight)) / m_arTemplates(iIDX).ImageCount)
+                        m_arTemplates(iIDX).BlackPixel = CInt(((CLng(m_arTemplates(iIDX).BlackPixel) * (m_arTemplates(iIDX).ImageCount - 1)) + m_BlackPixelCount) / m_arTemplates(iIDX).ImageCount)
+                        m_arTemplates(iIDX).BlackPixelTop = CInt(((CLng(m_arTemplates(iIDX).BlackPixelTop) * (m_arTemplates(iIDX).ImageCount - 1)) + m_BlackPixelTopCount) / m_arTemplates(iIDX).ImageCount)
                         For i = 0 To 511
-                            m_arTemplates(iIDX).HistoForms(i) = CInt(((m_arTemplates(iIDX).HistoForms(i) * (m_arTemplates(iIDX).ImageCount - 1)) + NativeHistoForms(i)) / m_arTemplates(iIDX).ImageCount)
+                            m_arTemplates(iIDX).HistoForms(i) = CInt(((CLng(m_arTemplates(iIDX).HistoForms(i)) * (m_arTemplates(iIDX).ImageCount - 1)) + NativeHistoForms(i)) / m_arTemplates(iIDX).ImageCount)
                         Next i
                     End If
                 End If
@@ -188,14 +188,17 @@ Friend NotInheritable Class cADR
         Return (sTag)
     End Function
     Friend Function SetTemplateTag(ByVal nTemplateID As Integer, ByVal Tag As String) As Boolean
-        Dim iIDX As Integer
+        Dim iIDX As Integer = -1
         ' Only tags of 1..255 characters are stored.
         If Len(Tag) > 0 And Len(Tag) < 256 Then
             iIDX = GetTemplateIDX(nTemplateID)
             If iIDX >= 0 Then
-                ' The tag array is replaced by exactly Len(Tag) bytes in code page 1252, with no
-                ' terminating zero. GetTemplateTag then stops at UBound.
-                m_arTemplates(iIDX).Tag = System.Text.Encoding.GetEncoding(1252).GetBytes(Tag)
+                ' The tag array is replaced by a 256-byte array holding Len(Tag) bytes in code page
+                ' 1252, padded with zeros. GetTemplateTag then stops at the first zero.
+                Dim arTag(255) As Byte
+                Dim arBytes() As Byte = System.Text.Encoding.GetEncoding(1252).GetBytes(Tag)
+                Array.Copy(arBytes, arTag, arBytes.Length)
+                m_arTemplates(iIDX).Tag = arTag
             End If
         End If
         Return (iIDX >= 0)
@@ -287,6 +290,7 @@ Friend NotInheritable Class cADR
             ' still open.
             FileOpen(1, sConfigFilePath, OpenMode.Binary, OpenAccess.Read)
             b = True
+            Try
             FileGet(1, iTemplateCount)
             If iTemplateCount > 0 Then
                 Dim i As Integer, j As Integer, k As Integer
@@ -316,8 +320,10 @@ Friend NotInheritable Class cADR
             Else
                 iTemplateCount = 0
             End If
-            FileClose(1)
-            b = False
+            Finally
+                FileClose(1)
+                b = False
+            End Try
         End If
         Return (iTemplateCount > 0)
     End Function
@@ -379,9 +385,11 @@ Friend NotInheritable Class cADR
         Dim rectImg As modTypes.RECT
         rectImg.Top = 0 : rectImg.Bottom = nHeight : rectImg.LeftRect = 0 : rectImg.RightRect = nWidth
         ' The counters are reset before the size check, so a zero-sized image leaves them at 0 and
-        ' returns m_Stat unchanged.
+        ' returns InvalidParameter.
         m_BlackPixelCount = 0 : m_BlackPixelTopCount = 0
+        m_Stat = GdPictureStatus.InvalidParameter
         If nHeight > 0 And nWidth > 0 Then
+            m_Stat = GdPictureStatus.OK
             m_PixelCount = nWidth * nHeight
             m_bd.Height = nHeight
             m_bd.Width = nWidth
@@ -520,7 +528,9 @@ Friend NotInheritable Class cADR
         Dim rectImg As modTypes.RECT
         rectImg.Top = 0 : rectImg.Bottom = nHeight : rectImg.LeftRect = 0 : rectImg.RightRect = nWidth
         m_BlackPixelCount = 0 : m_BlackPixelTopCount = 0
+        m_Stat = GdPictureStatus.InvalidParameter
         If nHeight > 0 And nWidth > 0 Then
+            m_Stat = GdPictureStatus.OK
             m_PixelCount = nWidth * nHeight
             m_bd.Height = nHeight
             m_bd.Width = nWidth
