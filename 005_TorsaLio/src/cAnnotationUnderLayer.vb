@@ -294,6 +294,7 @@ Friend NotInheritable Class cAnnotationUnderLayer
                 m_AnnotCol = Nothing
             End If
             m_InteractiveTextBox.Dispose()
+            m_CursorRotate.Dispose()
             disposed = True
         End If
     End Sub
@@ -311,6 +312,11 @@ Friend NotInheritable Class cAnnotationUnderLayer
         Init(GdViewer, EditorMode)
     End Sub
     Friend Sub clear()
+        If Not m_AnnotCol Is Nothing Then
+            For Each annot As Annotation In m_AnnotCol
+                If Not annot Is Nothing AndAlso annot.AnnotationType = Annotation.GdPictureAnnotationType.AnnotationTypeEmbeddedImage AndAlso Not annot.Image Is Nothing Then annot.Image.Dispose()
+            Next
+        End If
         m_AnnotCol = Nothing
         m_SelectedAnnotationIdx = -1
         m_RotatingAnnot = False
@@ -462,7 +468,7 @@ Friend NotInheritable Class cAnnotationUnderLayer
                 ' With one entry left, this produces a zero-length array rather than Nothing;
                 ' Count then reports 0.
                 ReDim Preserve m_AnnotCol(Count() - 2)
-                If m_SelectedAnnotationIdx > Count() - 1 Then m_SelectedAnnotationIdx -= 1
+                If m_SelectedAnnotationIdx > AnnotationIdx Then m_SelectedAnnotationIdx -= 1
                 If Not silentMode Then
                     If Not m_GdViewer Is Nothing Then m_GdViewer.Invalidate(invalMode)
                 End If
@@ -1569,9 +1575,10 @@ Friend NotInheritable Class cAnnotationUnderLayer
                                     .Render(g, interactiveMode)
                                     g.Dispose()
                                     modGdi32.DeleteDC(hdc)
-                                    Dim imaging As New GdPictureImaging()
-                                    FiltersLibImports.modFiltersDll.GDPICTUREFILTERS_HBitmapBitsToImg(hBitmap, imaging.GetBits(ImageID), imaging.GetWidth(ImageID), imaging.GetHeight(ImageID), imaging.GetBitDepth(ImageID), imaging.GetStride(ImageID))
-                                    imaging.ReleaseHBitmap(hBitmap)
+                                    Using imaging As New GdPictureImaging()
+                                        FiltersLibImports.modFiltersDll.GDPICTUREFILTERS_HBitmapBitsToImg(hBitmap, imaging.GetBits(ImageID), imaging.GetWidth(ImageID), imaging.GetHeight(ImageID), imaging.GetBitDepth(ImageID), imaging.GetStride(ImageID))
+                                        imaging.ReleaseHBitmap(hBitmap)
+                                    End Using
                                 End If
                                 g = Graphics.FromImage(bmp)
                             Case Else
@@ -1679,11 +1686,11 @@ Friend NotInheritable Class cAnnotationUnderLayer
         ElseIf angle > 112.5 AndAlso angle <= 157.5 Then
             GetCursorByAngle = AnnotCursor.CursorSizeNWSE
 
-        ElseIf angle > 157.5 AndAlso angle <= 205.5 Then
+        ElseIf angle > 157.5 AndAlso angle <= 202.5 Then
             GetCursorByAngle = AnnotCursor.CursorSizeNS
 
 
-        ElseIf angle > 205.5 AndAlso angle <= 247.5 Then
+        ElseIf angle > 202.5 AndAlso angle <= 247.5 Then
             GetCursorByAngle = AnnotCursor.CursorSizeNESW
 
         ElseIf angle > 247.5 AndAlso angle <= 292.5 Then
