@@ -22,7 +22,7 @@ Friend NotInheritable Class cBarcode1DReader
     ''' </summary>
     Friend Function GetBarcodeType(ByVal BarcodeNo As Integer) As Barcode1DReaderType
 
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim pBarcode As IntPtr = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CType(GDBARCODE1DREADER_GetBarcodeType(pBarcode), Barcode1DReaderType)
         End If
@@ -30,7 +30,7 @@ Friend NotInheritable Class cBarcode1DReader
     End Function
 
     Friend Function GetBarcodeValue(ByVal BarcodeNo As Integer) As String
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
 
             Dim pBarcode As IntPtr = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return modHelper.PtrToStr(GDBARCODE1DREADER_GetBarcodeValue(pBarcode))
@@ -41,7 +41,7 @@ Friend NotInheritable Class cBarcode1DReader
 
 
     Friend Function GetBarcodeX1(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
 
             Dim pBarcode As IntPtr = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             ' Native coordinates refer to the scanned copy, so dividing by the scale maps them
@@ -54,7 +54,7 @@ Friend NotInheritable Class cBarcode1DReader
     End Function
 
     Friend Function GetBarcodeX2(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
 
             Dim pBarcode As IntPtr = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODE1DREADER_GetBarcodeX2(pBarcode) / m_ScaleFactor)
@@ -64,7 +64,7 @@ Friend NotInheritable Class cBarcode1DReader
     End Function
 
     Friend Function GetBarcodeX3(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
 
             Dim pBarcode As IntPtr = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODE1DREADER_GetBarcodeX3(pBarcode) / m_ScaleFactor)
@@ -74,7 +74,7 @@ Friend NotInheritable Class cBarcode1DReader
     End Function
 
     Friend Function GetBarcodeX4(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim pBarcode As IntPtr = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODE1DREADER_GetBarcodeX4(pBarcode) / m_ScaleFactor)
         End If
@@ -82,7 +82,7 @@ Friend NotInheritable Class cBarcode1DReader
     End Function
 
     Friend Function GetBarcodeY1(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim pBarcode As IntPtr = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODE1DREADER_GetBarcodeY1(pBarcode) / m_ScaleFactor)
         End If
@@ -90,7 +90,7 @@ Friend NotInheritable Class cBarcode1DReader
     End Function
 
     Friend Function GetBarcodeY2(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim pBarcode As IntPtr = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODE1DREADER_GetBarcodeY2(pBarcode) / m_ScaleFactor)
         End If
@@ -98,7 +98,7 @@ Friend NotInheritable Class cBarcode1DReader
     End Function
 
     Friend Function GetBarcodeY3(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim pBarcode As IntPtr = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODE1DREADER_GetBarcodeY3(pBarcode) / m_ScaleFactor)
         End If
@@ -106,7 +106,7 @@ Friend NotInheritable Class cBarcode1DReader
     End Function
 
     Friend Function GetBarcodeY4(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim pBarcode As IntPtr = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODE1DREADER_GetBarcodeY4(pBarcode) / m_ScaleFactor)
         End If
@@ -115,7 +115,7 @@ Friend NotInheritable Class cBarcode1DReader
 
     Friend Function GetBarcodeSkewAngle(ByVal BarcodeNo As Integer) As Double
         Dim skewAngle As Double = 0
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim pBarcode As IntPtr = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             ' Example: a native 30 is reported as 330.
             skewAngle = 360 - GDBARCODE1DREADER_GetSkewAngle(pBarcode)  'Corrects an inversion.
@@ -127,7 +127,7 @@ Friend NotInheritable Class cBarcode1DReader
 
 
     Friend Function HasCheckSum(ByVal BarcodeNo As Integer) As Boolean
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
 
             Dim pBarcode As IntPtr = GDBARCODE1DREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             ' Only a native 1 counts as true.
@@ -170,6 +170,10 @@ Friend NotInheritable Class cBarcode1DReader
                     Globals.GdPictureBitmapManager.GetHorizontalResolution(ImageID, hres)
                     Globals.GdPictureBitmapManager.GetHeight(ImageID, h)
                     Globals.GdPictureBitmapManager.GetWidth(ImageID, w)
+
+                    ' Zero width or height means the whole image.
+                    If ROI.RightRect = 0 Then ROI.RightRect = w
+                    If ROI.Bottom = 0 Then ROI.Bottom = h
 
                     ' Enlarges the ROI by 3 below 75 dpi, otherwise by 2. Example: a 600 x 400 ROI
                     ' at 2 becomes a 1200 x 800 24bpp image.
