@@ -2,7 +2,7 @@ Imports System.Runtime.ExceptionServices
 
 ''' <summary>
 ''' Wraps one native DataMatrix scanner handle. ReadBarcodes fills it, and the getters read the
-''' results of the latest scan. A BarcodeNo outside 0 to the count gives 0 or an empty string.
+''' results of the latest scan. A BarcodeNo outside 1 to the count gives 0 or an empty string.
 ''' </summary>
 Friend NotInheritable Class cBarcodeDMReader
 
@@ -32,7 +32,7 @@ Friend NotInheritable Class cBarcodeDMReader
     ''' BarcodeNo is one-based, since the native scanner is given BarcodeNo - 1.
     ''' </summary>
     Friend Function GetBarcodeValue(ByVal BarcodeNo As Integer) As String
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return modHelper.PtrToStr(BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcodeValue(PtrBarcode))
         End If
@@ -45,7 +45,7 @@ Friend NotInheritable Class cBarcodeDMReader
     ''' and the Double is rounded to Integer on return.
     ''' </summary>
     Friend Function GetBarcodeX1(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcodeX1(PtrBarcode) / m_ScaleFactor)
         End If
@@ -53,7 +53,7 @@ Friend NotInheritable Class cBarcodeDMReader
     End Function
 
     Friend Function GetBarcodeX2(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcodeX2(PtrBarcode) / m_ScaleFactor)
         End If
@@ -61,7 +61,7 @@ Friend NotInheritable Class cBarcodeDMReader
     End Function
 
     Friend Function GetBarcodeX3(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcodeX3(PtrBarcode) / m_ScaleFactor)
         End If
@@ -69,7 +69,7 @@ Friend NotInheritable Class cBarcodeDMReader
     End Function
 
     Friend Function GetBarcodeX4(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcodeX4(PtrBarcode) / m_ScaleFactor)
         End If
@@ -77,7 +77,7 @@ Friend NotInheritable Class cBarcodeDMReader
     End Function
 
     Friend Function GetBarcodeY1(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcodeY1(PtrBarcode) / m_ScaleFactor)
         End If
@@ -85,7 +85,7 @@ Friend NotInheritable Class cBarcodeDMReader
     End Function
 
     Friend Function GetBarcodeY2(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcodeY2(PtrBarcode) / m_ScaleFactor)
         End If
@@ -93,7 +93,7 @@ Friend NotInheritable Class cBarcodeDMReader
     End Function
 
     Friend Function GetBarcodeY3(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcodeY3(PtrBarcode) / m_ScaleFactor)
         End If
@@ -101,7 +101,7 @@ Friend NotInheritable Class cBarcodeDMReader
     End Function
 
     Friend Function GetBarcodeY4(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcodeY4(PtrBarcode) / m_ScaleFactor)
         End If
@@ -113,7 +113,7 @@ Friend NotInheritable Class cBarcodeDMReader
     ''' factor.
     ''' </summary>
     Friend Function GetBarcodeRows(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcodeRows(PtrBarcode)
         End If
@@ -121,7 +121,7 @@ Friend NotInheritable Class cBarcodeDMReader
     End Function
 
     Friend Function GetBarcodeColumns(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return BarcodeDMReaderImports.modBarcodeDMReader.GDBARCODEDMREADER_GetBarcodeColumns(PtrBarcode)
         End If
