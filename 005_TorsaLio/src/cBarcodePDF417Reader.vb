@@ -2,7 +2,7 @@ Imports System.Runtime.ExceptionServices
 
 ''' <summary>
 ''' Wraps one native PDF417 scanner handle. ReadBarcodes fills it, and the getters report the latest
-''' scan, returning 0 or an empty string for a BarcodeNo outside 0 to the count.
+''' scan, returning 0 or an empty string for a BarcodeNo outside 1 to the count.
 ''' </summary>
 Friend NotInheritable Class cBarcodePDF417Reader
 
@@ -32,7 +32,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
     ''' The scanner indexes from zero, so BarcodeNo is treated as one-based.
     ''' </summary>
     Friend Function GetBarcodeValue(ByVal BarcodeNo As Integer) As String
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return modHelper.PtrToStr(BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeValue(PtrBarcode))
         End If
@@ -44,7 +44,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
     ''' result is relative to the ROI's top left and rounded to Integer.
     ''' </summary>
     Friend Function GetBarcodeX1(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeX1(PtrBarcode) / m_ScaleFactor)
         End If
@@ -52,7 +52,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
     End Function
 
     Friend Function GetBarcodeX2(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeX2(PtrBarcode) / m_ScaleFactor)
         End If
@@ -60,7 +60,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
     End Function
 
     Friend Function GetBarcodeX3(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeX3(PtrBarcode) / m_ScaleFactor)
         End If
@@ -68,7 +68,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
     End Function
 
     Friend Function GetBarcodeX4(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeX4(PtrBarcode) / m_ScaleFactor)
         End If
@@ -76,7 +76,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
     End Function
 
     Friend Function GetBarcodeY1(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeY1(PtrBarcode) / m_ScaleFactor)
         End If
@@ -84,7 +84,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
     End Function
 
     Friend Function GetBarcodeY2(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeY2(PtrBarcode) / m_ScaleFactor)
         End If
@@ -92,7 +92,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
     End Function
 
     Friend Function GetBarcodeY3(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeY3(PtrBarcode) / m_ScaleFactor)
         End If
@@ -100,7 +100,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
     End Function
 
     Friend Function GetBarcodeY4(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return (BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeY4(PtrBarcode) / m_ScaleFactor)
         End If
@@ -111,7 +111,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
     ''' Rows and columns are not divided by the scale factor.
     ''' </summary>
     Friend Function GetBarcodeRows(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeRows(PtrBarcode)
         End If
@@ -119,7 +119,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
     End Function
 
     Friend Function GetBarcodeColumns(ByVal BarcodeNo As Integer) As Integer
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeColumns(PtrBarcode)
         End If
@@ -131,7 +131,7 @@ Friend NotInheritable Class cBarcodePDF417Reader
     ''' range.
     ''' </summary>
     Friend Function GetBarcodeConfidence(ByVal BarcodeNo As Integer) As Single
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             Dim PtrBarcode As IntPtr = BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return BarcodePDF417ReaderImports.modBarcodePDF417Reader.GDBARCODEPDF417READER_GetBarcodeConfidence(PtrBarcode)
         End If
@@ -258,7 +258,11 @@ Friend NotInheritable Class cBarcodePDF417Reader
                                             Dim nClone As Integer = xFx.CreateClonedGdPictureImageI(ImageID)
                                             If nClone Then
                                                 If xFx.FxMedian(nClone, 1) = TorreZoStatus.OK Then
+                                                    Dim sf As Double = m_ScaleFactor
+                                                    ROI.RightRect = CInt(ROI.RightRect * sf)
+                                                    ROI.Bottom = CInt(ROI.Bottom * sf)
                                                     st = ReadBarcodes(nClone, ROI, BarcodePDF417ReaderScanMode.BestQuality, False, True, ExpectedCount)
+                                                    m_ScaleFactor = sf
                                                 End If
                                                 ' The clone is released here because the nested call
                                                 ' frees only images it makes.
