@@ -30,7 +30,7 @@ Friend NotInheritable Class cBarcodeQRReader
     ''' </summary>
     Friend Function GetBarcodeValue(BarcodeNo As Integer) As String
         Dim b As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             b = GDBARCODEQRREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return PtrToStr(GDBARCODEQRREADER_GetBarcodeValue(b))
         Else
@@ -40,7 +40,7 @@ Friend NotInheritable Class cBarcodeQRReader
 
     Friend Function GetBarcodeX1(BarcodeNo As Integer) As Integer
         Dim b As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             b = GDBARCODEQRREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             ' The reader works on the enlarged image, so dividing by m_ScaleFactor maps the point
             ' back. With a factor of 2, a reader X1 of 400 becomes 200. No region offset is added,
@@ -53,7 +53,7 @@ Friend NotInheritable Class cBarcodeQRReader
 
     Friend Function GetBarcodeX2(BarcodeNo As Integer) As Integer
         Dim b As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             b = GDBARCODEQRREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODEQRREADER_GetBarcodeX2(b) / m_ScaleFactor)
         Else
@@ -63,7 +63,7 @@ Friend NotInheritable Class cBarcodeQRReader
 
     Friend Function GetBarcodeX3(BarcodeNo As Integer) As Integer
         Dim b As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             b = GDBARCODEQRREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODEQRREADER_GetBarcodeX3(b) / m_ScaleFactor)
         Else
@@ -73,7 +73,7 @@ Friend NotInheritable Class cBarcodeQRReader
 
     Friend Function GetBarcodeX4(BarcodeNo As Integer) As Integer
         Dim b As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             b = GDBARCODEQRREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODEQRREADER_GetBarcodeX4(b) / m_ScaleFactor)
         Else
@@ -83,7 +83,7 @@ Friend NotInheritable Class cBarcodeQRReader
 
     Friend Function GetBarcodeY1(BarcodeNo As Integer) As Integer
         Dim b As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             b = GDBARCODEQRREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODEQRREADER_GetBarcodeY1(b) / m_ScaleFactor)
         Else
@@ -93,7 +93,7 @@ Friend NotInheritable Class cBarcodeQRReader
 
     Friend Function GetBarcodeY2(BarcodeNo As Integer) As Integer
         Dim b As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             b = GDBARCODEQRREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODEQRREADER_GetBarcodeY2(b) / m_ScaleFactor)
         Else
@@ -103,7 +103,7 @@ Friend NotInheritable Class cBarcodeQRReader
 
     Friend Function GetBarcodeY3(BarcodeNo As Integer) As Integer
         Dim b As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             b = GDBARCODEQRREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODEQRREADER_GetBarcodeY3(b) / m_ScaleFactor)
         Else
@@ -113,7 +113,7 @@ Friend NotInheritable Class cBarcodeQRReader
 
     Friend Function GetBarcodeY4(BarcodeNo As Integer) As Integer
         Dim b As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             b = GDBARCODEQRREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return CInt(GDBARCODEQRREADER_GetBarcodeY4(b) / m_ScaleFactor)
         Else
@@ -123,7 +123,7 @@ Friend NotInheritable Class cBarcodeQRReader
 
     Friend Function GetBarcodeVersion(BarcodeNo As Integer) As Integer
         Dim b As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             b = GDBARCODEQRREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return GDBARCODEQRREADER_GetBarcodeVersion(b)
         Else
@@ -133,7 +133,7 @@ Friend NotInheritable Class cBarcodeQRReader
 
     Friend Function GetBarcodeConfidence(BarcodeNo As Integer) As Single
         Dim b As IntPtr
-        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 0 Then
+        If BarcodeNo <= m_BarcodeCount And BarcodeNo >= 1 Then
             b = GDBARCODEQRREADER_GetBarcode(m_Scanner, BarcodeNo - 1)
             Return GDBARCODEQRREADER_GetBarcodeConfidence(b)
         Else
