@@ -328,7 +328,7 @@ Friend NotInheritable Class cGDIPPropertyItem
 
             Case Tags.TagJPEGProc
 
-                Return "JPEroc"
+                Return "JPEGProc"
 
             Case Tags.TagJPEGInterFormat
 
@@ -1161,7 +1161,7 @@ Friend NotInheritable Class cGDIPPropertyItem
 
                 Else
 
-                    If Globals.GdPictureBitmapManager.DEBUG Then MsgBox("Error parsing tag: " & CType(lId, Tags).ToString & " Invalid data size " & Str(data.Length))
+                    If Globals.GdPictureBitmapManager.DEBUG Then MsgBox("Error parsing tag: " & CType(lId, Tags).ToString & " Invalid data size " & Str(If(data Is Nothing, 0, data.Length)))
 
                 End If
 
