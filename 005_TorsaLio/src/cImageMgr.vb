@@ -229,6 +229,7 @@ Friend NotInheritable Class cImageMgr
 
     Friend Sub DisposeAllImages()
         Dim bDisposed As Boolean = True, oImg As GdPictureBitmapDescriptor
+        SyncLock m_SyncObj
         ' Enumeration restarts after each disposal because DisposeImage removes the entry,
         ' which invalidates the running For Each.
         While bDisposed
@@ -247,6 +248,7 @@ Friend NotInheritable Class cImageMgr
         ' Ids handed out after this start again from 1.
         m_LastImageID = 0
         m_GdPictureImageCollector.Clear()
+        End SyncLock
     End Sub
 
     ''' <summary>
