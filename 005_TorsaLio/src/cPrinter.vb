@@ -825,7 +825,7 @@ Friend NotInheritable Class cPrinter
         Dim nHeightPrint As Single
         Dim m_GdPictureImage As Integer = 0
         Dim rotateFactor As RotateFlipType = RotateFlipType.RotateNoneFlipNone
-        RaiseEvent BeforePrintPage(m_From + m_Currentpage - 1, m_PageToPrint - m_Currentpage)
+        RaiseEvent BeforePrintPage(m_From + m_Currentpage, m_PageToPrint - m_Currentpage)
         ' Page settings are supplied per page, so the colour choice is reapplied on every page.
         args.PageSettings.Color = m_prn.DefaultPageSettings.Color
         Dim ResX As Single = args.Graphics.DpiX
@@ -858,7 +858,7 @@ Friend NotInheritable Class cPrinter
             End If
             m_PrintStat = m_NativePDF.GDPDFPLUGRenderPageToGraphics(args.Graphics, 1, m_RatioX * ResX, True, m_RenderFormFields, rotateFactor, RenderDevice, CInt(m_X1 / m_RatioX * 72), CInt(m_Y1 / m_RatioX * 72))
         Else
-            m_GdPictureImage = SelectPage(CurrentPage, 0)
+            m_GdPictureImage = SelectPage(CurrentPage, ResX)
             If m_PrintStat = GdPictureStatus.OK Then
                 nWidthPrint = m_WidthPrintParam
                 nHeightPrint = m_HeightPrintParam
