@@ -217,7 +217,7 @@ Friend NotInheritable Class cTesseractOCR
             ' the following character stays on the same line.
             If PdfWord = True Then
                 If i <> 0 Then
-                    If i + 1 < nTesseractCharCount - 1 Then
+                    If i + 1 < nTesseractCharCount Then
                         If arTesseractChar(i).Line = arTesseractChar(i + 1).Line Then
                             sWord = sWord & " "
                         End If
@@ -290,7 +290,7 @@ Friend NotInheritable Class cTesseractOCR
         Dim NewLineNumber As Integer
         Dim LastLineNumber As Integer = 1
         ' A lone character with code 126 produces no text.
-        If nTesseractCharCount = 1 And arTesseractChar(NewLineNumber).char_code = 126 Then
+        If nTesseractCharCount = 1 AndAlso arTesseractChar(NewLineNumber).char_code = 126 Then
             Return ""
         End If
         For NewLineNumber = 0 To nTesseractCharCount - 1
