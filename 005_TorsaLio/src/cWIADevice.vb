@@ -328,8 +328,6 @@ Partial Friend NotInheritable Class cWIADevice
     End Function
 
     Friend Function SetAutoScantmp(ByVal AutoScan As Boolean) As Boolean
-        MsgBox(SetItemPropertyInt(3094, IIf(AutoScan, 1, 0)))
-        MsgBox(SetDevicePropertyInt(3094, IIf(AutoScan, 1, 0)))
         SetAutoScantmp = SetItemPropertyInt(3094, IIf(AutoScan, 1, 0))
     End Function
 
@@ -387,7 +385,7 @@ Partial Friend NotInheritable Class cWIADevice
                 End If
             Next
             If oProp Is Nothing = False Then
-                If (CInt(oProp.Value) And FEEDER) <> 0 Then HasMorePage = ((CInt(oProp2.Value) And FEED_READY) <> 0)
+                If (CInt(oProp.Value) And FEEDER) <> 0 AndAlso oProp2 IsNot Nothing Then HasMorePage = ((CInt(oProp2.Value) And FEED_READY) <> 0)
             End If
         End If
     End Function
@@ -421,7 +419,7 @@ Partial Friend NotInheritable Class cWIADevice
         AcquireToFile = GdPictureStatus.OK
         Dim img As TorsaLio.Internal.WIA.ImageFile = Nothing
         AcquireToFile = AcquireNative(img, DocumentFormat.DocumentFormatUNKNOWN)
-        If AcquireToFile = GdPictureStatus.OK Then
+        If AcquireToFile = GdPictureStatus.OK AndAlso img IsNot Nothing Then
             Try
                 img.SaveFile(FilePath)
             Catch
@@ -455,15 +453,15 @@ Partial Friend NotInheritable Class cWIADevice
     End Function
 
     ''' <summary>
-    ''' The acquired bytes are loaded as a new image through ImageFile2GdPictureImage. That load
-    ''' result is discarded, so the return reflects only the acquisition.
+    ''' The acquired bytes are loaded as a new image through ImageFile2GdPictureImage. A load
+    ''' failure is returned; when no image was acquired, the acquisition result is returned.
     ''' </summary>
     Friend Function AcquireToGdPictureImage(ByRef ImageID As Integer) As GdPictureStatus
         AcquireToGdPictureImage = GdPictureStatus.OK
         Dim DocumentFormat As DocumentFormat
         Dim img As TorsaLio.Internal.WIA.ImageFile = Nothing
         AcquireToGdPictureImage = AcquireNative(img, DocumentFormat)
-        If AcquireToGdPictureImage = GdPictureStatus.OK Then Call ImageFile2GdPictureImage(img, ImageID, DocumentFormat)
+        If AcquireToGdPictureImage = GdPictureStatus.OK AndAlso img IsNot Nothing Then AcquireToGdPictureImage = ImageFile2GdPictureImage(img, ImageID, DocumentFormat)
     End Function
 
     Friend Function TakePictureToGdPictureImage(ByRef ImageID As Integer) As GdPictureStatus
@@ -510,6 +508,7 @@ Partial Friend NotInheritable Class cWIADevice
             If m_CurrentSource.Items.Count > 0 Then
                 If (ItemIdx > 0) And (ItemIdx <= m_CurrentSource.Items.Count) Then
                     m_ItemIdx = ItemIdx
+                    m_LastWiaStatus = WiaStatus.WIA_OK
                 Else
                     SelectItemIdx = GdPictureStatus.InvalidParameter
                 End If
@@ -531,6 +530,7 @@ Partial Friend NotInheritable Class cWIADevice
             If m_CurrentSource.Items.Count > 0 Then
                 Dim Item As TorsaLio.Internal.WIA.Item = m_CurrentSource.Items(m_ItemIdx)
                 Ext = GeItemPropNameString(Item, "Filename extension")
+                m_LastWiaStatus = WiaStatus.WIA_OK
             Else
                 GetImageExt = GdPictureStatus.WIAGenericError
                 m_LastWiaStatus = WiaStatus.WIA_ERROR_PAPER_EMPTY
