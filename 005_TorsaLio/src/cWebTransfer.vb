@@ -163,10 +163,10 @@ Friend NotInheritable Class cWebTransfer
     ''' </summary>
     Private Function HttpDownloadProcess(ByVal sender As Object, ByVal e As DoWorkEventArgs) As GdPictureStatus
         HttpDownloadProcess = GdPictureStatus.OK
-        Dim data(0) As Byte
+        Dim data(-1) As Byte
         Dim lBytesRead As Integer
         Dim lContentLength As Long = m_HttpWebResponse.ContentLength
-        ' Same guard as the FTP path. The zeroed length still lets EndTransfser fire with a tiny
+        ' Same guard as the FTP path. The zeroed length still lets EndTransfser fire with an empty
         ' array and the error status.
         If lContentLength > Integer.MaxValue Then
             m_LastError = "Content length exceeds the supported size (14)"
@@ -196,8 +196,9 @@ Friend NotInheritable Class cWebTransfer
                     If lUndefinedLength And (lBytesRead <> 0) Then Array.Resize(data, data.Length + lBytesRead)
                 Catch ex As Exception
                     ' In undefined-length mode, a read failure after some bytes have arrived is
-                    ' only recorded in the last error and does not change the status. With a known
-                    ' length, any failure stops the transfer.
+                    ' only recorded in the last error and does not change the status; the read
+                    ' loop then ends. With a known length, any failure stops the transfer.
+                    lBytesRead = 0
                     If Not lUndefinedLength Then
                         HttpDownloadProcess = GdPictureStatus.InternetHttpSendRequestError
                     ElseIf lByteCounter = 0 Then
@@ -208,6 +209,10 @@ Friend NotInheritable Class cWebTransfer
                 ' Must come before the status check, so an undefined-length stream ends cleanly on
                 ' its zero-byte read.
                 If (lBytesRead = 0) And lUndefinedLength Then Exit While
+                If lBytesRead = 0 AndAlso HttpDownloadProcess = GdPictureStatus.OK Then
+                    m_LastError = "Connection closed before all data was received (17)"
+                    HttpDownloadProcess = GdPictureStatus.InternetHttpSendRequestError
+                End If
                 If HttpDownloadProcess <> GdPictureStatus.OK Then
                     'GdPictureStatus has changed and not is OK.
                     Exit While
@@ -290,8 +295,8 @@ Friend NotInheritable Class cWebTransfer
             m_HttpWebRequest.Method = "PUT"
             Try
                 m_HttpWebRequest.KeepAlive = False
-                ' The request stream stays open after the upload loop returns. Close, or the next
-                ' transfer's CancelTransfer, closes it.
+                ' The upload loop closes the request stream once all bytes are written. Otherwise
+                ' Close, or the next transfer's CancelTransfer, closes it.
                 m_HttpGetRequestStream = m_HttpWebRequest.GetRequestStream()
             Catch ex As Exception
                 HTTPUploadAsync_Internal = GdPictureStatus.InternetConnectError
@@ -362,6 +367,15 @@ Friend NotInheritable Class cWebTransfer
                 End If
             End If
         End While
+        If HTTPUploadProcess = GdPictureStatus.OK Then
+            Try
+                m_HttpGetRequestStream.Close()
+                m_HttpWebResponse = CType(m_HttpWebRequest.GetResponse(), HttpWebResponse)
+            Catch ex As Exception
+                m_LastError = ex.Message & " (18)"
+                HTTPUploadProcess = GdPictureStatus.InternetHTTPWriteFileError
+            End Try
+        End If
         RaiseEvent EndTransfser(HTTPUploadProcess, Nothing, False)
     End Function
 
@@ -465,6 +479,10 @@ Friend NotInheritable Class cWebTransfer
                     m_LastError = ex.Message & " (10)"
                     FtpDownloadProcess = GdPictureStatus.InternetFtpGetFileError
                 End Try
+                If lBytesRead = 0 AndAlso FtpDownloadProcess = GdPictureStatus.OK Then
+                    m_LastError = "Connection closed before all data was received (16)"
+                    FtpDownloadProcess = GdPictureStatus.InternetFtpGetFileError
+                End If
                 If FtpDownloadProcess = GdPictureStatus.OK Then
                     ' Read may return fewer bytes than requested. The destination offset is
                     ' derived from bytes still missing, so partial reads land contiguously.
