@@ -66,7 +66,7 @@ Friend Module modGdi32
 
     Friend Const OBJ_BITMAP As Short = 7
     Friend Const PS_GEOMETRIC As Long = &H10000
-    Friend Const PS_ENDCAP_ROUND As Long = 256
+    Friend Const PS_ENDCAP_ROUND As Long = 0
     Friend Const PS_ENDCAP_SQUARE As Long = 256
     Friend Const PS_ENDCAP_FLAT As Long = 512
     Friend Const PS_SOLID As Long = 0
