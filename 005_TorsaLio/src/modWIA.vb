@@ -273,11 +273,12 @@ Module modWIA
         ' &H21 = 33.
         Dim fPos As Integer = (HResult >> 16 And &H1FFF)
         If fPos = WIAFacility Then
-
+            ' Keeps only the low 16 bits, so &H80210006 becomes 6. CType does not check enum
+            ' membership, so codes with no WiaStatus member pass through as bare numbers.
+            Return CType(HResult And &HFFFF, WiaStatus)
         End If
-        ' Keeps only the low 16 bits, so &H80210006 becomes 6. CType does not check enum
-        ' membership, so codes with no WiaStatus member pass through as bare numbers.
-        Return CType(HResult And &HFFFF, WiaStatus)
+        ' Other facilities keep the whole HRESULT, so they cannot collide with a WIA status.
+        Return CType(HResult, WiaStatus)
     End Function
 
 
