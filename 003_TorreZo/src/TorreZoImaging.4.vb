@@ -292,7 +292,7 @@ Partial Public Class GdPictureImaging
         End If
 
         'Check the pdfID
-        If PdfID <= 0 Or PdfID > m_PDFCreatorObjects Then
+        If PdfID <= 0 OrElse PdfID > m_PDFCreatorObjects OrElse m_arPDFCreator(PdfID - 1) Is Nothing Then
             m_Stat = TorreZoStatus.InvalidParameter
             Exit Function
         End If
@@ -362,7 +362,7 @@ Partial Public Class GdPictureImaging
     ''' </summary>
     Public Function PdfOCRStop(ByVal PdfID As Integer) As TorreZoStatus
         Dim ImageCount As Integer
-        If PdfID > 0 AndAlso PdfID <= m_PDFCreatorObjects Then
+        If PdfID > 0 AndAlso PdfID <= m_PDFCreatorObjects AndAlso m_arPDFCreator(PdfID - 1) IsNot Nothing Then
             CheckTesseractObject()
             ImageCount = m_arPDFCreator(PdfID - 1).ImageCount
             Dim PdfPath As String = m_arPDFCreator(PdfID - 1).PDFGetPath()
@@ -557,7 +557,7 @@ Partial Public Class GdPictureImaging
     ''' once it has been ended.
     ''' </summary>
     Public Sub PdfEndPdf(ByVal PdfID As Integer)
-        If PdfID > 0 AndAlso PdfID <= m_PDFCreatorObjects Then
+        If PdfID > 0 AndAlso PdfID <= m_PDFCreatorObjects AndAlso m_arPDFCreator(PdfID - 1) IsNot Nothing Then
             m_arPDFCreator(PdfID - 1).ClosePDFFile()
             m_arPDFCreator(PdfID - 1) = Nothing
         End If
