@@ -820,7 +820,12 @@ Partial Public Class GdPictureImaging
             ' The .NET Stream is wrapped as a COM IStream because the plugin reads through that
             ' interface.
             Dim UStream As System.Runtime.InteropServices.ComTypes.IStream = New IStreamAdapter(Stream)
-            hPdf = GDPDFPLUGLoadFromStream(UStream).ToInt32()
+            Dim hDoc As IntPtr = GDPDFPLUGLoadFromStream(UStream)
+            If hDoc.ToInt64() > Integer.MaxValue OrElse hDoc.ToInt64() < Integer.MinValue Then
+                GDPDFPLUG_Close(hDoc)
+                hDoc = IntPtr.Zero
+            End If
+            hPdf = hDoc.ToInt32()
             If hPdf <> 0 Then
                 ' As in PdfReaderLoadFromFile, m_Stat is OK once a handle exists, even if the
                 ' document stays encrypted.
