@@ -105,10 +105,9 @@ Partial Public NotInheritable Class GdPictureImaging
                 ImageID = tmpID
             Else
                 ' Otherwise the loaded image is converted into an editable multipage image. The
-                ' loaded one is disposed only when the conversion returned a nonzero ID, which
-                ' implicitly converts to True.
+                ' loaded one is disposed after the conversion, whether or not it succeeded.
                 ImageID = TiffCreateMultiPageFromGdPictureImage(tmpID)
-                If ImageID Then TorreZoBitmapManager.DisposeImage(tmpID)
+                TorreZoBitmapManager.DisposeImage(tmpID)
             End If
         End If
 
@@ -156,7 +155,7 @@ Partial Public NotInheritable Class GdPictureImaging
                 ImageID = tmpID
             Else
                 ImageID = TiffCreateMultiPageFromGdPictureImage(tmpID)
-                If ImageID Then TorreZoBitmapManager.DisposeImage(tmpID)
+                TorreZoBitmapManager.DisposeImage(tmpID)
             End If
         End If
 
