@@ -364,11 +364,18 @@ Partial Public NotInheritable Class GdPictureImaging
         TwainBarCodeGetRotation = tmpRotation
     End Function
 
+    ''' <summary>
+    ''' Set by TwainAcquireToGdPictureImage so TwainAcquireToDib hands RAW buffers back to it.
+    ''' </summary>
+    Private m_TwainAcceptRaw As Boolean
+
     Public Function TwainAcquireToGdPictureImage(ByVal HANDLE As IntPtr) As Integer
         resetStatus()
         If CheckLicenseTwain() = False Then m_Stat = TorreZoStatus.InvalidLicense : Return False
         Dim ReturnedImageID As Integer = 0
+        m_TwainAcceptRaw = True
         Dim dibHandle As IntPtr = TwainAcquireToDib(HANDLE)
+        m_TwainAcceptRaw = False
         Dim RAWBufferBitmap As IntPtr = Nothing
         ' File mode means TwainAcquireToDib returned no DIB and left the path of the file written
         ' by the source in m_TwainFilePath.
@@ -466,9 +473,10 @@ Partial Public NotInheritable Class GdPictureImaging
                     m_Stat = TorreZoStatus.TwainInvalidTransferMode
                 Else
                     If ReturnHandle <> Nothing Then
-                        ' RAW buffers are not returned to callers of this method. They are freed
-                        ' with GlobalFree and reported as an invalid transfer mode.
-                        If GdTwainImports.GDTWAIN_LastDibIsRAW() Then
+                        ' RAW buffers are returned only to TwainAcquireToGdPictureImage. For other
+                        ' callers they are freed with GlobalFree and reported as an invalid
+                        ' transfer mode.
+                        If GdTwainImports.GDTWAIN_LastDibIsRAW() AndAlso Not m_TwainAcceptRaw Then
                             WinApiInvokes.GlobalFree(ReturnHandle) : ReturnHandle = Nothing
                             m_Stat = TorreZoStatus.TwainInvalidTransferMode
                         End If
