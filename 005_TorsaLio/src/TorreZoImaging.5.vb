@@ -524,14 +524,20 @@ Partial Public NotInheritable Class GdPictureImaging
                         m_TwainFilePath = PtrToStr(GDTWAIN_GetFilePathTransfer()) + "_"
                         If File.Exists(m_TwainFilePath) Then
                             'Copy
+                            ' Copy and delete errors are swallowed. Success needs a copy that did
+                            ' not throw and FilePath existing afterwards. The temporary file is
+                            ' deleted either way.
+                            Dim Copied As Boolean = False
                             Try
-                                ' Copy and delete errors are swallowed. Success is judged only by
-                                ' FilePath existing afterwards.
                                 FileCopy(m_TwainFilePath, FilePath)
+                                Copied = True
+                            Catch
+                            End Try
+                            Try
                                 File.Delete(m_TwainFilePath)
                             Catch
                             End Try
-                            If File.Exists(FilePath) Then
+                            If Copied AndAlso File.Exists(FilePath) Then
                                 'OK
                             Else
                                 m_Stat = TorreZoStatus.TwainError
