@@ -600,14 +600,14 @@ Partial Public NotInheritable Class GdPictureImaging
                                 hBitmap = 0
                             End If
                         End If
-                        Call Globals.GdPictureBitmapManager.DisposeImageAttributes(hImgAttr)
-                        ' The temporary profile file is removed. A failed delete is ignored.
-                        If Len(ICCNewTmp) > 0 And IO.File.Exists(ICCNewTmp) Then
-                            Try
-                                IO.File.Delete(ICCNewTmp)
-                            Catch
-                            End Try
-                        End If
+                    End If
+                    Call Globals.GdPictureBitmapManager.DisposeImageAttributes(hImgAttr)
+                    ' The temporary profile file is removed. A failed delete is ignored.
+                    If Len(ICCNewTmp) > 0 And IO.File.Exists(ICCNewTmp) Then
+                        Try
+                            IO.File.Delete(ICCNewTmp)
+                        Catch
+                        End Try
                     End If
                 End If
             Else
