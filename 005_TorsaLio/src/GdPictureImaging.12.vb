@@ -1015,12 +1015,14 @@ Partial Public NotInheritable Class GdPictureImaging
 
     ''' <summary>
     ''' The ReleaseHICON releases Win32 object that was obtained from the GetHICONFromGdPictureImage function by
-    ''' calling the Win32 DeleteObject function. Not releasing Icon (HICON) may result in memory leaks.
+    ''' calling the Win32 DestroyIcon function. Not releasing Icon (HICON) may result in memory leaks.
     ''' </summary>
     ''' <param name="HICON">The handle of the icon.</param>
     Public Sub ReleaseHICON(HICON As IntPtr)
-        modGdi32.DeleteObject(HICON)
+        DestroyIconHandle(HICON)
     End Sub
+
+    Private Declare Function DestroyIconHandle Lib "user32.dll" Alias "DestroyIcon" (ByVal hIcon As IntPtr) As Boolean
 
     ''' <summary>
     ''' The GetDCFromGdPictureImage function retrieves a handle to a Win32 Device Context (HDC) from a GdPicture image.
