@@ -139,4 +139,16 @@ Public Class FilterArithmeticTests
         modMain.DisposeImage(nImage)
     End Sub
 
+    ''' <summary>Subtracting a brighter source leaves the destination channel black (0), not white.</summary>
+    <Fact>
+    Public Sub SubtractingABrighterSourceClampsAtBlack()
+        Dim oImaging As New TorreZoImaging
+        Dim nDst As Integer = oImaging.CreateNewGdPictureImage(8, 8, CShort(24), Color.FromArgb(100, 100, 100))
+        Dim nSrc As Integer = oImaging.CreateNewGdPictureImage(8, 8, CShort(24), Color.FromArgb(200, 50, 200))
+        Assert.Equal(GdPictureStatus.OK, oImaging.DrawTorreZoImageOPRect(nSrc, nDst, 0, 0, 8, 8, 0, 0, 8, 8, Operators.OperatorLess, Drawing2D.InterpolationMode.NearestNeighbor))
+        Assert.Equal(Color.FromArgb(0, 50, 0).ToArgb, PixelOf(nDst, 4, 4).ToArgb)
+        modMain.DisposeImage(nSrc)
+        modMain.DisposeImage(nDst)
+    End Sub
+
 End Class
