@@ -119,4 +119,37 @@ Public Class PdfExportTests
         Assert.Equal(0, pdf.PdfAddImage(Path.Combine(m_Dir, "missing.png"), cPDF.PdfAddImageFrom.PdfAddImageFromFile, False))
     End Sub
 
+    ''' <summary>
+    ''' The width of an image in a PDF of the imaging class follows its horizontal resolution, and
+    ''' the rights asked for include modifying.
+    ''' </summary>
+    <Fact>
+    Public Sub PdfImageWidthFollowsTheHorizontalResolution()
+        Dim oImaging As New GdPictureImaging()
+        Dim id As Integer = oImaging.CreateNewGdPictureImage(200, 100, CShort(24), Color.Red)
+        Assert.Equal(GdPictureStatus.OK, modMain.SetResolution(id, 100, 50, False))
+        Dim nPdf As Integer = oImaging.PdfNewPdf(New MemoryStream())
+        Dim n As Integer = oImaging.PdfAddImageFromGdPictureImage(nPdf, id)
+        ' 200 pixels at 100 dpi are 144 points; 100 pixels at 50 dpi are 144 points too.
+        Assert.Equal(144.0F, oImaging.PdfGetImageWidth(nPdf, n), 1)
+        Assert.Equal(144.0F, oImaging.PdfGetImageHeight(nPdf, n), 1)
+        Assert.Equal(PdfRight.PdfRightCanView Or PdfRight.PdfRightCanModify, oImaging.PdfCreateRights(False, True, False, False, False, False, False, False))
+        oImaging.PdfEndPdf(nPdf)
+        modMain.DisposeImage(id)
+    End Sub
+
+    ''' <summary>
+    ''' Stopping a PDF reports its own close after an earlier failed call, and a second stop of the
+    ''' same PdfID, or an image added to it, is refused.
+    ''' </summary>
+    <Fact>
+    Public Sub StoppedPdfReportsItsCloseAndRefusesASecondStop()
+        Dim oImaging As New GdPictureImaging()
+        Dim nPdf As Integer = oImaging.PdfNewPdf(New MemoryStream())
+        Assert.Equal(GdPictureStatus.InvalidParameter, oImaging.TwainAddTorreZoImageToPdf(nPdf, 0))
+        Assert.Equal(GdPictureStatus.OK, oImaging.TwainPdfStop(nPdf))
+        Assert.Equal(GdPictureStatus.TwainPdfMustBeCreatedFirst, oImaging.TwainPdfStop(nPdf))
+        Assert.Equal(GdPictureStatus.InvalidParameter, oImaging.TwainAddTorreZoImageToPdf(nPdf, RedImage()))
+    End Sub
+
 End Class
