@@ -377,4 +377,19 @@ Public Class TorreZoTests
         modMain.DisposeImage(nLoaded)
     End Sub
 
+    ''' <summary>Frames are counted from 1: frame 0 of a GIF has no time, and asking for it throws nothing.</summary>
+    <Fact>
+    Public Sub GifFrameZeroHasNoTime()
+        Dim sFile As String = Path.Combine(m_Dir, "one.gif")
+        Using bmp As New Bitmap(8, 8)
+            bmp.Save(sFile, Imaging.ImageFormat.Gif)
+        End Using
+        Dim nImage As Integer
+        Assert.Equal(GdPictureStatus.OK, modMain.LoadFromFile(nImage, sFile, False, False, True, Nothing, True))
+        Dim oImaging As New TorreZoImaging
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(0, oImaging.GifGetFrameTime(nImage, 0))
+        modMain.DisposeImage(nImage)
+    End Sub
+
 End Class
