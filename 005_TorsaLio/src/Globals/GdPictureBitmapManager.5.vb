@@ -154,7 +154,7 @@ Partial Friend Module GdPictureBitmapManager
         If iItemCount > 0 Then
             ReDim NewTagValue(iItemCount - 1)
             For I = 0 To iItemCount - 1
-                ' Example: "3/2" gives 3 and 2, while "5" gives 5 with denominator 0.
+                ' Example: "3/2" gives 3 and 2, while "5" gives 5 with denominator 1.
                 If InStr(1, sVals(I), "/") > 0 Then
                     ' Val reads the leading number and yields 0 for text that does not start with
                     ' one. CUInt throws OverflowException for values outside the UInteger range.
@@ -162,7 +162,7 @@ Partial Friend Module GdPictureBitmapManager
                     NewTagValue(I).Value2 = CUInt(Val(Mid(sVals(I), InStr(1, sVals(I), "/") + 1)))
                 Else
                     NewTagValue(I).Value1 = CUInt(Val(sVals(I)))
-                    NewTagValue(I).Value2 = 0
+                    NewTagValue(I).Value2 = 1
                 End If
             Next I
         Else
@@ -204,7 +204,7 @@ Partial Friend Module GdPictureBitmapManager
                     NewTagValue(I).Value2 = CInt(Val(Mid(sVals(I), InStr(1, sVals(I), "/") + 1)))
                 Else
                     NewTagValue(I).Value1 = CInt(Val(sVals(I)))
-                    NewTagValue(I).Value2 = 0
+                    NewTagValue(I).Value2 = 1
                 End If
             Next I
         Else
