@@ -192,7 +192,7 @@ Partial Module modMain
     ''' nDeleteWmf is passed straight to GDI+, which decides whether the metafile handle is freed
     ''' along with the image.
     ''' </summary>
-    Public Function CreateMetafileFromWmf(hWmf As Integer, nDeleteWmf As Integer, ByRef oWmfPlaceableFileHeader As modTypes.WmfPlaceableFileHeader, ByRef nImage As Integer) As GdPictureStatus
+    Public Function CreateMetafileFromWmf(hWmf As IntPtr, nDeleteWmf As Integer, ByRef oWmfPlaceableFileHeader As modTypes.WmfPlaceableFileHeader, ByRef nImage As Integer) As GdPictureStatus
         Dim nImagePtr As IntPtr
         CreateMetafileFromWmf = modGdiPlus.GdipCreateMetafileFromWmf(hWmf, nDeleteWmf, oWmfPlaceableFileHeader, nImagePtr)
         If nImagePtr <> Nothing Then
@@ -201,7 +201,7 @@ Partial Module modMain
             nImage = nNewID
         End If
     End Function
-    Public Function CreateMetafileFromEmf(hEmf As Integer, nDeleteEmf As Integer, ByRef nImage As Integer) As GdPictureStatus
+    Public Function CreateMetafileFromEmf(hEmf As IntPtr, nDeleteEmf As Integer, ByRef nImage As Integer) As GdPictureStatus
         Dim nImagePtr As IntPtr
         CreateMetafileFromEmf = modGdiPlus.GdipCreateMetafileFromEmf(hEmf, nDeleteEmf, nImagePtr)
         If nImagePtr <> Nothing Then
