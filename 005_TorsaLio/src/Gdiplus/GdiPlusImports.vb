@@ -106,11 +106,11 @@ Friend Module GdiPlusImports
     ''' A nonzero bDeleteEmf hands the handle to the metafile, which deletes it on disposal. With
     ''' zero, the caller keeps ownership.
     ''' </summary>
-    Friend Declare Function GdipCreateMetafileFromEmf Lib "gdiplus.dll" (ByVal hEmf As Integer, ByVal bDeleteEmf As Integer, ByRef metafile As IntPtr) As Integer
+    Friend Declare Function GdipCreateMetafileFromEmf Lib "gdiplus.dll" (ByVal hEmf As IntPtr, ByVal bDeleteEmf As Integer, ByRef metafile As IntPtr) As Integer
 
     Friend Declare Unicode Function GdipCreateMetafileFromFile Lib "gdiplus.dll" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FilenameW As String, ByRef metafile As IntPtr) As Integer
 
-    Friend Declare Function GdipCreateMetafileFromWmf Lib "gdiplus.dll" (ByVal hWmf As Integer, ByVal bDeleteWmf As Integer, ByRef WmfPlaceableFileHdr As System.Drawing.Imaging.WmfPlaceableFileHeader, ByRef metafile As IntPtr) As Integer
+    Friend Declare Function GdipCreateMetafileFromWmf Lib "gdiplus.dll" (ByVal hWmf As IntPtr, ByVal bDeleteWmf As Integer, ByRef WmfPlaceableFileHdr As System.Drawing.Imaging.WmfPlaceableFileHeader, ByRef metafile As IntPtr) As Integer
     Friend Declare Function GdipCreatePathGradientFromPath Lib "gdiplus.dll" (ByVal Path As IntPtr, ByRef polyGradient As IntPtr) As Integer
     Friend Declare Function GdipCreatePen1 Lib "gdiplus.dll" (ByVal color As Integer, ByVal Width As Single, ByVal unit As Integer, ByRef pen As IntPtr) As Integer
     Friend Declare Function GdipCreatePen2 Lib "gdiplus.dll" (ByVal Brush As IntPtr, ByVal Width As Single, ByVal unit As Integer, ByRef pen As IntPtr) As Integer
