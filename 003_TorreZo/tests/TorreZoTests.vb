@@ -392,4 +392,52 @@ Public Class TorreZoTests
         modMain.DisposeImage(nImage)
     End Sub
 
+    ''' <summary>A wide image thumbnailed into a square on black: the bands above and below it are opaque black.</summary>
+    <Fact>
+    Public Sub ThumbnailBandsTakeTheBlackBackground()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Dim nThumb As Integer = oImaging.CreateThumbnailHQ(nImage, 20, 20, Color.Black)
+        Assert.Equal(GdPictureStatus.OK, oImaging.GetStat())
+        Assert.Equal(Color.Black.ToArgb, PixelOf(nThumb, 10, 0).ToArgb)
+        Assert.Equal(Color.Black.ToArgb, PixelOf(nThumb, 10, 19).ToArgb)
+        Assert.Equal(Color.White.ToArgb, PixelOf(nThumb, 10, 10).ToArgb)
+        modMain.DisposeImage(nImage)
+        modMain.DisposeImage(nThumb)
+    End Sub
+
+    <Fact>
+    Public Sub JpegTransformWritesTheImageToTheOutputFile()
+        Dim sFile As String = Path.Combine(m_Dir, "wide.jpg"), sTurned As String = Path.Combine(m_Dir, "turned.jpg")
+        Using bmp As New Bitmap(48, 32)
+            Using g = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+            End Using
+            bmp.Save(sFile, Imaging.ImageFormat.Jpeg)
+        End Using
+        Assert.Equal(GdPictureStatus.OK, New TorreZoImaging().TransformJPEG(sFile, sTurned, JPEGTransformation.JPEGTransformationotate90))
+        Using bmp As New Bitmap(sTurned)
+            ' libgdiplus's encoder leaves the turn out, so only the size of the side is checked.
+            Assert.Equal(48, Math.Max(bmp.Width, bmp.Height))
+        End Using
+    End Sub
+
+    ''' <summary>Template tags shorter than their 256-byte slot are saved with the configuration and read back from it.</summary>
+    <Fact>
+    Public Sub AdrTemplateTagsAreSavedAndLoadedBack()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Dim arTemplates() As Integer = {oImaging.ADRCreateTemplateFromGdPictureImage(nImage), oImaging.ADRCreateTemplateFromGdPictureImage(nImage)}
+        Assert.False(oImaging.ADRSetTemplateTag(arTemplates(0), ""))
+        Assert.True(oImaging.ADRSetTemplateTag(arTemplates(0), "Invoice"))
+        Assert.True(oImaging.ADRSetTemplateTag(arTemplates(1), "Order"))
+        Dim sFile As String = Path.Combine(m_Dir, "adr.cfg")
+        Assert.True(oImaging.ADRSaveTemplateConfig(sFile))
+        Dim oOther As New TorreZoImaging
+        Assert.True(oOther.ADRLoadTemplateConfig(sFile))
+        Assert.Equal(arTemplates, {oOther.ADRGetTemplateID(1), oOther.ADRGetTemplateID(2)})
+        Assert.Equal({"Invoice", "Order"}, {oOther.ADRGetTemplateTag(arTemplates(0)), oOther.ADRGetTemplateTag(arTemplates(1))})
+        modMain.DisposeImage(nImage)
+    End Sub
+
 End Class
