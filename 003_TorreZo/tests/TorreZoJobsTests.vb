@@ -177,4 +177,14 @@ Public Class TorreZoJobsTests
         modMain.DisposeImage(nLoaded)
     End Sub
 
+    ''' <summary>A rational written without a denominator (as 300 for 300/1) is read back as that value.</summary>
+    <Fact>
+    Public Sub RationalWithoutDenominatorIsReadBack()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Assert.Equal(TorreZoStatus.OK, oImaging.TagSetValueString(nImage, Tags.TagYResolution, TagType.TagTypeRational, "300"))
+        Assert.Equal("300", TagsOf(oImaging, nImage)(Tags.TagYResolution))
+        modMain.DisposeImage(nImage)
+    End Sub
+
 End Class
