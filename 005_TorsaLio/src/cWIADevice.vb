@@ -469,7 +469,7 @@ Partial Friend NotInheritable Class cWIADevice
         Dim DocumentFormat As DocumentFormat
         Dim img As TorsaLio.Internal.WIA.ImageFile = Nothing
         TakePictureToGdPictureImage = TakePicture(img, DocumentFormat)
-        If TakePictureToGdPictureImage = GdPictureStatus.OK Then Call ImageFile2GdPictureImage(img, ImageID, DocumentFormat)
+        If TakePictureToGdPictureImage = GdPictureStatus.OK Then TakePictureToGdPictureImage = ImageFile2GdPictureImage(img, ImageID, DocumentFormat)
     End Function
 
     ''' <summary>
