@@ -602,4 +602,57 @@ Public Class ImagingJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AdrTemplate_RefusesAnEmptyTag_AndTakesAnImageAfterAFailedCall()
+        Dim t1 As Integer = m_Img.ADRCreateTemplateFromGdPictureImage(NewImage())
+        Assert.False(m_Img.ADRSetTemplateTag(t1, ""))
+        Assert.True(m_Img.ADRSetTemplateTag(t1, "Invoice"))
+        Assert.Equal("Invoice", m_Img.ADRGetTemplateTag(t1))
+        ' A call on an unknown template fails; the next image is still added.
+        Assert.Equal(GdPictureStatus.TemplateNotFound, m_Img.ADRAddGdPictureImageToTemplate(-1, NewImage()))
+        Assert.Equal(GdPictureStatus.OK, m_Img.ADRAddGdPictureImageToTemplate(t1, NewImage("Red", "Lime")))
+        Assert.Equal(2, m_Img.ADRGetTemplateImageCount(t1))
+    End Sub
+
+    <Fact>
+    Public Sub TransparentColourMissingFromASmallPalette_IsAppended_AndTheImageKeepsItsColours()
+        Dim id As Integer = NewImage("White", "Black")
+        Assert.Equal(GdPictureStatus.OK, m_Img.ConvertTo1Bpp(id))
+        Dim before() As Color = Nothing, n As Integer
+        Assert.Equal(GdPictureStatus.OK, m_Img.PaletteGet(id, before, n))
+        Assert.Equal(2, n)
+        Assert.Equal(GdPictureStatus.OK, m_Img.PaletteSetTransparentColor(id, Color.Red))
+        Dim after() As Color = Nothing
+        Assert.Equal(GdPictureStatus.OK, m_Img.PaletteGet(id, after, n))
+        Assert.Equal(3, n)
+        Assert.Equal(before(0).ToArgb(), after(0).ToArgb())
+        Assert.Equal(before(1).ToArgb(), after(1).ToArgb())
+        Assert.Equal(Color.FromArgb(0, 255, 0, 0).ToArgb(), after(2).ToArgb())
+        AssertColor(Color.White, m_Img.PixelGetColor(id, 3, 3))
+        AssertColor(Color.Black, m_Img.PixelGetColor(id, 30, 3))
+    End Sub
+
+    <Fact>
+    Public Sub Http_DownloadWithoutALength_GivesExactlyTheBytesSent()
+        Dim sent() As Byte = {1, 2, 3, 4, 5, 6, 7, 8, 9, 10}
+        Dim port As Integer = FreePort()
+        Using server As New HttpListener()
+            server.Prefixes.Add("http://127.0.0.1:" & port & "/")
+            server.Start()
+            Dim serve As Threading.Tasks.Task = Threading.Tasks.Task.Run(
+                Sub()
+                    Dim ctx As HttpListenerContext = server.GetContext()
+                    ctx.Response.SendChunked = True
+                    ctx.Response.OutputStream.Write(sent, 0, sent.Length)
+                    ctx.Response.Close()
+                End Sub)
+            Dim got() As Byte = Nothing
+            Dim wt As New cWebTransfer()
+            Assert.Equal(GdPictureStatus.OK, wt.HTTPDownload("http://127.0.0.1:" & port & "/data.bin", "", "", got))
+            wt.Close()
+            Assert.Equal(sent, got)
+            Assert.True(serve.Wait(10000))
+        End Using
+    End Sub
+
 End Class
