@@ -943,6 +943,15 @@ Public Class PdfTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub EncryptedSaveWithAnUnknownSchemeFailsAndWritesNothing()
+        Dim file As String = TempFile("unknown.pdf")
+        Using pdf = Load(MakeTextPdf(1))
+            Assert.Equal(GdPictureStatus.InvalidParameter, pdf.SaveToFile_Internal(file, TorsaLio.PdfEncryption.PdfEncryptionUnknown, "user", "owner", True, False, False, False, False, False, False, False, False, False))
+        End Using
+        Assert.False(IO.File.Exists(file))
+    End Sub
+
 End Class
 
 ''' <summary>
