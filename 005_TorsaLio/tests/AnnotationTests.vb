@@ -246,4 +246,15 @@ Public Class AnnotationTests
             Assert.Contains("in the pdf", pdf.GetPageMetadata())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub DeletingAnAnnotationBeforeTheSelectedOneKeepsThatOneSelected()
+        For i As Integer = 0 To 3
+            M.AddRectangleAnnot(Color.Red, Color.Yellow, 0.5 + i * 0.5, 1, 0.4, 0.4)
+        Next
+        Dim chosen As Annotation = M.GetAnnotationFromIdx(1)
+        M.AnnotationUnderLayer.SelectAnnotation(1)
+        Assert.Equal(GdPictureStatus.OK, M.DeleteAnnotation(0))
+        Assert.Same(chosen, M.GetAnnotationFromIdx(M.AnnotationUnderLayer.GetSelectedAnnotationIdx()))
+    End Sub
 End Class
