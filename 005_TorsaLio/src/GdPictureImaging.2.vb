@@ -318,7 +318,13 @@ Partial Public NotInheritable Class GdPictureImaging
             If m_Stat = GdPictureStatus.OK Then
                 ' The closing segment of the curve runs from the last point back to the first, so
                 ' the first point is not repeated.
-                m_Stat = globals.GdPictureBitmapManager.DrawClosedCurveI(hGraphics, hPen, arPoints2(0), lCurveLength)
+                Try
+                    m_Stat = globals.GdPictureBitmapManager.DrawClosedCurveI(hGraphics, hPen, arPoints2(0), lCurveLength)
+                Catch
+                    Call globals.GdPictureBitmapManager.DeletePen(hPen)
+                    Call globals.GdPictureBitmapManager.DeleteGraphics(hGraphics)
+                    Throw
+                End Try
                 Call globals.GdPictureBitmapManager.DeletePen(hPen)
             End If
             Call globals.GdPictureBitmapManager.DeleteGraphics(hGraphics)
