@@ -257,4 +257,16 @@ Public Class AnnotationTests
         Assert.Equal(GdPictureStatus.OK, M.DeleteAnnotation(0))
         Assert.Same(chosen, M.GetAnnotationFromIdx(M.AnnotationUnderLayer.GetSelectedAnnotationIdx()))
     End Sub
+
+    <Fact>
+    Public Sub FontNameWithAnAmpersandIsSavedAndLoadedBack()
+        Dim a = M.AddTextAnnot(1.5, 2.5, 1.5, 0.4, "kept")
+        a.FontName = "Sans & Serif"
+        Dim xmp As Byte() = M.AnnotationUnderLayer.AsXML(False)
+        Dim other As New AnnotationManager()
+        Assert.Equal(GdPictureStatus.OK, other.InitFromGdPictureImage_Internal(m_Host.Viewer.GetNativeImage()))
+        other.AnnotationUnderLayer.LoadAnnotations(New MemoryStream(xmp))
+        Assert.Equal(1, other.GetAnnotationCount_Internal())
+        Assert.Equal("Sans & Serif", CType(other.GetAnnotationFromIdx(0), AnnotationText).FontName)
+    End Sub
 End Class
