@@ -465,7 +465,7 @@ Partial Public Class GdViewer
 
    Private Sub mnflipx_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnflipx.Click
       Call Rotate(RotateFlipType.RotateNoneFlipX)
-      RaiseEvent ClickMenu(ViewerMenuEntry.viewmn90)
+      RaiseEvent ClickMenu(ViewerMenuEntry.viewmnFlipX)
    End Sub
 
    Private Sub mnhandcursor_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnhandcursor.Click
