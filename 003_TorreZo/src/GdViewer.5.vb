@@ -49,7 +49,7 @@ Partial Public Class GdViewer
       End If
       If Not bKeepPageCount Then m_PageCount = 0
       If Not DontResetCurrentPage Then Call UpdateCurrentPage(0)
-      m_BypassKeepImagePosition = False
+      If Not DontResetBypassKeepImagePosition Then m_BypassKeepImagePosition = False
       If Not DontResetDocumentType Then m_DocumentType = DocumentType.DocumentTypeUnknown
       m_KeepRect = False
 
