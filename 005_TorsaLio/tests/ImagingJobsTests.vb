@@ -655,4 +655,13 @@ Public Class ImagingJobsTests
         End Using
     End Sub
 
+    ''' <summary>The minus operator at an offset: a channel that would go below 0 stays 0, the rest is subtracted, and the page around the area is untouched.</summary>
+    <Fact>
+    Public Sub DrawGdPictureImageOP_Minus_StopsAtZero_AtAnOffset()
+        Dim page As Integer = NewImage("Lime", "Lime"), stamp As Integer = NewImage("Gray", "Gray")
+        Assert.Equal(GdPictureStatus.OK, m_Img.DrawGdPictureImageOP(stamp, page, 25, 10, 10, 10, TorsaLio.Operators.OperatorLess, Drawing2D.InterpolationMode.NearestNeighbor))
+        AssertColor(Color.FromArgb(0, 127, 0), m_Img.PixelGetColor(page, 30, 15))
+        AssertColor(Color.Lime, m_Img.PixelGetColor(page, 5, 5))
+    End Sub
+
 End Class
