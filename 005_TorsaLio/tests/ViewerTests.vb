@@ -267,4 +267,22 @@ Public Class ViewerTests
         End While
         Assert.True(Directory.GetFiles(outDir, "*.pdf").Length > before)
     End Sub
+
+    <Fact>
+    Public Sub ZoomToViewer_FitsATallPdfPageByItsHeight()
+        m_Host.Open(m_Host.MakePdf("toviewer.pdf", 1))
+        Assert.Equal(GdPictureStatus.OK, V.SetZoomViewer())
+        Assert.Equal(ViewerZoomMode.ZoomModeToViewer, V.ZoomMode)
+        ' The page is narrower than the viewer's proportions, so its 1056 px height fits the 400 px.
+        Assert.InRange(V.Zoom * 1056, 370, 400)
+    End Sub
+
+    <Fact>
+    Public Sub FlipMenuItemRaisesClickMenuForTheFlip()
+        m_Host.Open(m_Host.MakeTiff("flip.tif", Color.Red))
+        Dim clicked As New List(Of Integer)
+        AddHandler V.ClickMenu, Sub(m) clicked.Add(m)
+        V.mnflipx.PerformClick()
+        Assert.Equal(New Integer() {MenuID.MenuFlipX}, clicked.ToArray())
+    End Sub
 End Class
