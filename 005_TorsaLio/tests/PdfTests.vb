@@ -952,6 +952,45 @@ Public Class PdfTests
         Assert.False(IO.File.Exists(file))
     End Sub
 
+    ''' <summary>Bookmark calls with no document report GenericError, not the status kept for an encrypted one.</summary>
+    <Fact>
+    Public Sub BookmarkCallsWithNoDocument_AreGenericError()
+        Using pdf As New GdPicturePDF()
+            Assert.Equal(0, pdf.GetBookMarkRootID_Internal())
+            Assert.Equal(GdPictureStatus.GenericError, pdf.GetStat())
+            Assert.Equal(GdPictureStatus.GenericError, pdf.MoveBookMarkUp(1))
+        End Using
+    End Sub
+
+    ''' <summary>A signature field is told apart from a combo or list box.</summary>
+    <Fact>
+    Public Sub SignatureFieldIsNotReportedAsAChoice()
+        Dim file As String = TempFile("sig.pdf")
+        Dim doc As New PdfSharp.Pdf.PdfDocument()
+        Dim page = doc.AddPage()
+        Dim sig As New PdfSharp.Pdf.PdfDictionary(doc)
+        sig.Elements.SetName("/Type", "/Annot")
+        sig.Elements.SetName("/Subtype", "/Widget")
+        sig.Elements.SetName("/FT", "/Sig")
+        sig.Elements.SetString("/T", "signature")
+        sig.Elements.SetValue("/Rect", New PdfSharp.Pdf.PdfRectangle(New PdfSharp.Drawing.XPoint(20, 20), New PdfSharp.Drawing.XPoint(200, 60)))
+        doc.Internals.AddObject(sig)
+        sig.Elements.SetReference("/P", page)
+        page.Elements.SetValue("/Annots", New PdfSharp.Pdf.PdfArray(doc, sig.Reference))
+        Dim form As New PdfSharp.Pdf.PdfDictionary(doc)
+        form.Elements.SetValue("/Fields", New PdfSharp.Pdf.PdfArray(doc, sig.Reference))
+        doc.Internals.Catalog.Elements.SetValue("/AcroForm", form)
+        doc.Save(file)
+        Using pdf = Load(file)
+            Dim id As Object = Nothing, type As Eng.FormFieldType
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().GetFormFieldIdByIndex(0, id))
+            Assert.Equal(GdPictureStatus.OK, pdf.GetNativePDF().GetFormFieldType(id, type))
+            ' GetFormFieldType hands the engine's value on as the public type.
+            Assert.NotEqual(PdfFormFieldType.PdfFormFieldTypeChoice, CType(type, PdfFormFieldType))
+            Assert.Equal(PdfFormFieldType.PdfFormFieldTypeSignature, CType(type, PdfFormFieldType))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>
