@@ -648,9 +648,9 @@ Friend Class cPrinter
         Dim bVectorMode As Boolean = m_PDFMode And (m_WidthPrintParam + m_HeightPrintParam = 0)
         Dim bPrinterVectorMode As Boolean = False
         Dim nPdfZoomFactor As Double
-        ' This is raised before m_Currentpage advances, so the values differ by one from those
+        ' This is raised before m_Currentpage advances, so PageLeft is one more than the value
         ' passed to AfterPrintPage.
-        RaiseEvent BeforePrintPage(m_From + m_Currentpage - 1, m_PageToPrint - m_Currentpage)
+        RaiseEvent BeforePrintPage(m_From + m_Currentpage, m_PageToPrint - m_Currentpage)
         Dim PrintDpi As Single = args.Graphics.DpiX
         ' Rasterised PDF pages are capped at 400 dpi. A 600-dpi printer still gets pages rendered
         ' at 400.
