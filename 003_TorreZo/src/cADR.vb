@@ -198,14 +198,13 @@ Friend Class cADR
                     Else
                         ' Running mean over ImageCount images: new = (old * (n - 1) + value) / n.
                         ' With old 100, n = 2 and value 103, the result 101.5 is stored as 102 in
-                        ' the Integer field. The product is formed in Integer before dividing, so
-                        ' it must stay within Integer range.
-                        m_arTemplates(nTemplateIDX).PixelCount = (m_arTemplates(nTemplateIDX).PixelCount * (m_arTemplates(nTemplateIDX).ImageCount - 1) + nWidth * nHeight) / m_arTemplates(nTemplateIDX).ImageCount
-                        m_arTemplates(nTemplateIDX).BlackPixel = (m_arTemplates(nTemplateIDX).BlackPixel * (m_arTemplates(nTemplateIDX).ImageCount - 1) + m_BlackPixelCount) / m_arTemplates(nTemplateIDX).ImageCount
-                        m_arTemplates(nTemplateIDX).BlackPixelTop = (m_arTemplates(nTemplateIDX).BlackPixelTop * (m_arTemplates(nTemplateIDX).ImageCount - 1) + m_BlackPixelTopCount) / m_arTemplates(nTemplateIDX).ImageCount
+                        ' the Integer field. The product is formed in Long before dividing.
+                        m_arTemplates(nTemplateIDX).PixelCount = (CLng(m_arTemplates(nTemplateIDX).PixelCount) * (m_arTemplates(nTemplateIDX).ImageCount - 1) + CLng(nWidth) * nHeight) / m_arTemplates(nTemplateIDX).ImageCount
+                        m_arTemplates(nTemplateIDX).BlackPixel = (CLng(m_arTemplates(nTemplateIDX).BlackPixel) * (m_arTemplates(nTemplateIDX).ImageCount - 1) + m_BlackPixelCount) / m_arTemplates(nTemplateIDX).ImageCount
+                        m_arTemplates(nTemplateIDX).BlackPixelTop = (CLng(m_arTemplates(nTemplateIDX).BlackPixelTop) * (m_arTemplates(nTemplateIDX).ImageCount - 1) + m_BlackPixelTopCount) / m_arTemplates(nTemplateIDX).ImageCount
 
                         For i = 0 To 511
-                            m_arTemplates(nTemplateIDX).HistoForms(i) = (m_arTemplates(nTemplateIDX).HistoForms(i) * (m_arTemplates(nTemplateIDX).ImageCount - 1) + NativeHistoForms(i)) / m_arTemplates(nTemplateIDX).ImageCount
+                            m_arTemplates(nTemplateIDX).HistoForms(i) = (CLng(m_arTemplates(nTemplateIDX).HistoForms(i)) * (m_arTemplates(nTemplateIDX).ImageCount - 1) + NativeHistoForms(i)) / m_arTemplates(nTemplateIDX).ImageCount
                         Next
                     End If
                 End If
@@ -536,6 +535,7 @@ funcerr:
 
         m_BlackPixelCount = 0
         m_BlackPixelTopCount = 0
+        m_Stat = GdPictureStatus.InvalidParameter
 
         If nHeight > 0 And nWidth > 0 Then
 
@@ -678,6 +678,7 @@ funcerr:
 
         m_BlackPixelCount = 0
         m_BlackPixelTopCount = 0
+        m_Stat = GdPictureStatus.InvalidParameter
 
 
         If nHeight > 0 And nWidth > 0 Then
