@@ -663,10 +663,8 @@ Partial Module modMain
                     ' 32 pixels fill one 4-byte word, so width 33 needs 2 words, which is 8 bytes.
                     GetStrideNext32 = CInt(-Int(-(nWidth / 32))) * 4
                 Case 4
-                    ' This rounds up to whole blocks of 32 pixels at 16 bytes each, which can
-                    ' exceed the minimum. Width 100 gives 4 blocks, 64 bytes, though 50 bytes hold
-                    ' the pixels.
-                    GetStrideNext32 = CInt(-Int(-(nWidth / 32))) * 16
+                    ' 8 pixels fill one 4-byte word, so width 10 needs 2 words, which is 8 bytes.
+                    GetStrideNext32 = CInt(-Int(-(nWidth / 8))) * 4
                 Case 8
                     ' The padding up to the next multiple of 4 is added, so width 10 gives 12.
                     GetStrideNext32 = CInt((nWidth + ((-Int(-(nWidth / 4))) * 4 - (nWidth))))
@@ -682,9 +680,9 @@ Partial Module modMain
                 Case 32
                     GetStrideNext32 = 4 * nWidth
                 Case 48
-                    ' And -7 clears bits 1 and 2, leaving a multiple of 8 no smaller than 6w.
-                    ' Width 1 gives 12 And -7 = 8, and width 3 gives 24.
-                    GetStrideNext32 = (6 * nWidth + 6) And -7
+                    ' 6w is rounded to a multiple of 4, so width 3 gives 21 And -4 = 20, which
+                    ' holds the 18 bytes.
+                    GetStrideNext32 = (6 * nWidth + 3) And -4
                 Case 64
                     GetStrideNext32 = 8 * nWidth
             End Select
