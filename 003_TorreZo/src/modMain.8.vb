@@ -406,6 +406,22 @@ Partial Module modMain
 
                         End If
                     End If
+                ElseIf BPP = 16 Then
+                    ' 16-bit colour (5-5-5 or 5-6-5) is widened to 24 bits.
+                    NewDib = modgdimgplug.GDIMGPLUG_ConvertTo24Bits(dib)
+                    If Not NewDib = Nothing Then
+
+                        If bIsLockedDib Then
+                            modgdimgplug.GDIMGPLUG_UnlockPage(nLockedDibSource, dib, Nothing)
+                            bIsLockedDib = False
+                        Else
+                            modgdimgplug.GDIMGPLUG_Unload(dib)
+                        End If
+
+                        dib = NewDib
+                        BPP = 24
+
+                    End If
                 End If
 
             Case Else
