@@ -440,4 +440,55 @@ Public Class TorreZoTests
         modMain.DisposeImage(nImage)
     End Sub
 
+    ''' <summary>An image that can no longer be read makes no template, also after one made from a good image.</summary>
+    <Fact>
+    Public Sub AdrTemplateIsNotMadeFromAnUnreadableImage()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Assert.NotEqual(0, oImaging.ADRCreateTemplateFromGdPictureImage(nImage))
+        modMain.DisposeImage(nImage)
+        Assert.Equal(0, oImaging.ADRCreateTemplateFromGdPictureImage(nImage))
+        Assert.Equal(1, oImaging.ADRGetTemplateCount())
+    End Sub
+
+    ''' <summary>A template trained on 300 pages of 10,000,000 pixels keeps its mean size when a small page is added.</summary>
+    <Fact>
+    Public Sub AdrTemplateMeanOfManyLargePagesStaysRight()
+        Dim sFile As String = Path.Combine(m_Dir, "trained.cfg"), sSaved As String = Path.Combine(m_Dir, "saved.cfg")
+        ' One template: ID, 512 histogram counts, PixelCount, BlackPixel, BlackPixelTop, ImageCount, 256 tag bytes.
+        Using oWriter As New BinaryWriter(File.Create(sFile))
+            oWriter.Write(1) : oWriter.Write(7) : oWriter.Write(New Byte(2047) {})
+            oWriter.Write(10000000) : oWriter.Write(0) : oWriter.Write(0) : oWriter.Write(300) : oWriter.Write(New Byte(255) {})
+        End Using
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Assert.True(oImaging.ADRLoadTemplateConfig(sFile))
+        Assert.Equal(GdPictureStatus.OK, oImaging.ADRAddGdPictureImageToTemplate(7, nImage))
+        Assert.True(oImaging.ADRSaveTemplateConfig(sSaved))
+        ' (10,000,000 * 300 + 40 * 30) / 301
+        Assert.Equal(9966781, BitConverter.ToInt32(File.ReadAllBytes(sSaved), 8 + 2048))
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    ''' <summary>A 16-bit colour Targa image loads with its colours.</summary>
+    <Fact>
+    Public Sub SixteenBitColourTargaLoadsWithItsColours()
+        Dim sFile As String = Path.Combine(m_Dir, "rgb555.tga")
+        ' Uncompressed true-colour, 4 x 2, 16 bits a pixel (5-5-5), top row first: red, then white.
+        Using oWriter As New BinaryWriter(File.Create(sFile))
+            oWriter.Write(New Byte() {0, 0, 2, 0, 0, 0, 0, 0, 0, 0, 0, 0, 4, 0, 2, 0, 16, &H20})
+            oWriter.Write(CShort(&H7C00))
+            For i As Integer = 1 To 7
+                oWriter.Write(CShort(&H7FFF))
+            Next
+        End Using
+        Using New Bitmap(1, 1) ' starts GDI+ (System.Drawing does on first use)
+        End Using
+        Dim nImage As Integer
+        Assert.Equal(GdPictureStatus.OK, modMain.LoadFromFile(nImage, sFile, False, False, True, Nothing, True))
+        Assert.Equal(Color.Red.ToArgb, PixelOf(nImage, 0, 0).ToArgb)
+        Assert.Equal(Color.White.ToArgb, PixelOf(nImage, 3, 1).ToArgb)
+        modMain.DisposeImage(nImage)
+    End Sub
+
 End Class
