@@ -13,6 +13,7 @@ Friend NotInheritable Class cPrinter
 #End Region
 #Region "cPrinter"
     Private m_prn As PrintDocument = New PrintDocument
+    Private ReadOnly m_DefaultPrintController As PrintController = m_prn.PrintController
     Private m_From As Integer
     Private m_To As Integer
     Private m_SetFromTo As Boolean
@@ -747,11 +748,13 @@ Friend NotInheritable Class cPrinter
         Dim bMultiPages As Boolean = False
         Dim m_CurrentSelectedPage As Integer
 
-        ' Once set, StandardPrintController stays on m_prn for later jobs. It is never reset when
-        ' HidePrintProgress turns False.
+        ' StandardPrintController is set only while HidePrintProgress is True; otherwise the
+        ' document's starting controller is put back.
         If m_HidePrintProgress = True Then
             Dim myStandardPrintcontroller As New StandardPrintController
             m_prn.PrintController = myStandardPrintcontroller
+        Else
+            m_prn.PrintController = m_DefaultPrintController
         End If
 
         'reset print stat value
@@ -924,7 +927,7 @@ Friend NotInheritable Class cPrinter
         End If
         'End Annot Render
 
-        args.HasMorePages = m_Currentpage < m_PageToPrint
+        args.HasMorePages = m_Currentpage < m_PageToPrint AndAlso m_PrintStat = GdPictureStatus.OK
         RaiseEvent AfterPrintPage(m_From + m_Currentpage - 1, m_PageToPrint - m_Currentpage)
     End Sub
 
