@@ -234,7 +234,7 @@ Friend NotInheritable Class cTesseractOCR
                     oPDF.PDF.DrawText(oPDF.FontResName, wordX, wordy, sWord)
                     sPage = sPage & sWord
 
-                    If Len(sPage) > 0 Then
+                    If Len(sPage) > 0 And Right(sPage, 1) <> " " Then
                         sPage = sPage & " "
                     End If
                 End If
