@@ -494,7 +494,17 @@ Partial Module GdPictureBitmapManager
                 Next i
 
                 ' nFirstEncoded stays 0 when no page stream was loaded, and then there is nothing
-                ' to release.
+                ' to release. The Flush save flag ends the multiframe TIFF in the stream;
+                ' libgdiplus writes it whole in Save and has no SaveAdd.
+                If Not nFirstEncoded = 0 AndAlso Not TorreZo.Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
+                    Dim params As New System.Drawing.Imaging.EncoderParameters(1)
+                    params.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(System.Drawing.Imaging.EncoderValue.Flush))
+                    Try
+                        oImgManager.GetGdPictureImage(nFirstEncoded, False).GdiPlusBitmap.SaveAdd(params)
+                    Catch ex As Exception
+                        status = ToGdPictureStatus(ex)
+                    End Try
+                End If
                 If Not nFirstEncoded = 0 Then DisposeImage(nFirstEncoded)
             End If
 
