@@ -366,7 +366,7 @@ Partial Friend Module GdPictureBitmapManager
         End If
     End Function
 
-    Friend Function CreateMetafileFromWmf(ByVal hWmf As Integer, ByVal nDeleteWmf As Integer, ByRef oWmfPlaceableFileHeader As WmfPlaceableFileHeader, ByRef ImageID As Integer) As TorreZoStatus
+    Friend Function CreateMetafileFromWmf(ByVal hWmf As IntPtr, ByVal nDeleteWmf As Integer, ByRef oWmfPlaceableFileHeader As WmfPlaceableFileHeader, ByRef ImageID As Integer) As TorreZoStatus
         Dim ghbmp As IntPtr
         CreateMetafileFromWmf = GdipCreateMetafileFromWmf(hWmf, nDeleteWmf, oWmfPlaceableFileHeader, ghbmp)
         Dim newimageID As Integer
@@ -376,7 +376,7 @@ Partial Friend Module GdPictureBitmapManager
         End If
     End Function
 
-    Friend Function CreateMetafileFromEmf(ByVal hEmf As Integer, ByVal nDeleteEmf As Integer, ByRef ImageID As Integer) As TorreZoStatus
+    Friend Function CreateMetafileFromEmf(ByVal hEmf As IntPtr, ByVal nDeleteEmf As Integer, ByRef ImageID As Integer) As TorreZoStatus
         Dim ghbmp As IntPtr
         CreateMetafileFromEmf = GdipCreateMetafileFromEmf(hEmf, nDeleteEmf, ghbmp)
         Dim newimageID As Integer
