@@ -152,7 +152,7 @@ Partial Public NotInheritable Class GdPictureImaging
         Dim sText As String
         Dim arChars As GdPictureTesseract3Invokes.ARRAY_TESSERACTOCRPLUG_CHAR
         sText = ""
-        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) AndAlso PdfID > 0 AndAlso PdfID <= m_TesseractPdfOCRCreatorCount Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) AndAlso PdfID > 0 AndAlso PdfID <= m_TesseractPdfOCRCreatorCount AndAlso m_arTesseractPdfOCRCreator(PdfID - 1).PDF IsNot Nothing Then
             CheckTesseractObject()
             If m_arTesseractPdfOCRCreator(PdfID - 1).PDF.AddImageFromGdPictureImage(ImageID, False, True) <> "" Then
                 m_TesseractOCR.TesseractOCRClearAdaptiveClassifier()
@@ -184,7 +184,7 @@ Partial Public NotInheritable Class GdPictureImaging
     Public Function PdfAddGdPictureImageToPdfOCR(ByVal PdfID As Integer, ByVal ImageID As Integer, ByVal Dictionary As String, ByVal DictionaryPath As String, ByVal CharWhiteList As String, ByVal Timeout As Integer) As String
         resetStatus()
         Dim sText As String = ""
-        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) AndAlso PdfID > 0 AndAlso PdfID <= m_TesseractPdfOCRCreatorCount Then
+        If Globals.GdPictureBitmapManager.IsValidGdPictureImage(ImageID) AndAlso PdfID > 0 AndAlso PdfID <= m_TesseractPdfOCRCreatorCount AndAlso m_arTesseractPdfOCRCreator(PdfID - 1).PDF IsNot Nothing Then
             CheckTesseractObject()
             If m_arTesseractPdfOCRCreator(PdfID - 1).PDF.AddImageFromGdPictureImage(ImageID, False, True) <> "" Then
                 ' Clears any region of interest so the whole page is recognized.
@@ -213,7 +213,7 @@ Partial Public NotInheritable Class GdPictureImaging
     ''' </summary>
     Public Function PdfOCRStop(ByVal PdfID As Integer) As GdPictureStatus
         resetStatus()
-        If PdfID > 0 AndAlso PdfID <= m_TesseractPdfOCRCreatorCount Then
+        If PdfID > 0 AndAlso PdfID <= m_TesseractPdfOCRCreatorCount AndAlso m_arTesseractPdfOCRCreator(PdfID - 1).PDF IsNot Nothing Then
             CheckTesseractObject()
             ' The rights are read once before the save call unpacks them into separate permission
             ' flags.
@@ -224,8 +224,8 @@ Partial Public NotInheritable Class GdPictureImaging
                 m_Stat = m_arTesseractPdfOCRCreator(PdfID - 1).PDF.SaveToFile_Internal(m_arTesseractPdfOCRCreator(PdfID - 1).FileDest, m_arTesseractPdfOCRCreator(PdfID - 1).Encryption, m_arTesseractPdfOCRCreator(PdfID - 1).UserPassword, m_arTesseractPdfOCRCreator(PdfID - 1).OwnerPassword, (Rights And PdfRight.PdfRightCanPrint) <> 0, (Rights And PdfRight.PdfRightCanCopy) <> 0, (Rights And PdfRight.PdfRightCanModify) <> 0, (Rights And PdfRight.PdfRightCanAddNotes) <> 0, (Rights And PdfRight.PdfRightCanFillFields) <> 0, (Rights And PdfRight.PdfRightCanCopyAccess) <> 0, (Rights And PdfRight.PdfRightCanAssemble) <> 0, (Rights And PdfRight.PdfRightCanPrintFull) <> 0, False, False)
             End If
             m_arTesseractPdfOCRCreator(PdfID - 1).PDF.Dispose()
-            ' Only the slot is cleared; the count is unchanged, so later calls on this handle hit
-            ' an empty slot rather than InvalidPDFHandle.
+            ' Only the slot is cleared; the count is unchanged, so a later stop or page of this
+            ' handle finds the empty slot and is refused.
             m_arTesseractPdfOCRCreator(PdfID - 1) = Nothing
         Else
             m_Stat = GdPictureStatus.InvalidPDFHandle
