@@ -177,4 +177,38 @@ Public Class OcrTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub OCR_PageTextOfASearchablePdfHasOneSpaceBetweenWords()
+        Dim id As Integer = TextPage(900, 130, {"QUICK BROWN FOX"})
+        Dim ocrPdf As GdPictureTesseract3Invokes.TesseractPdfOCR
+        ocrPdf.PDF = New GdPicturePDF()
+        Try
+            Assert.Equal(GdPictureStatus.OK, ocrPdf.PDF.NewPDF_Internal(False, False))
+            Dim chars() As GdPictureTesseract3Invokes.TESSERACTOCRPLUG_CHAR = Nothing
+            Dim count As Integer
+            Assert.Equal(0, Recognise(id, chars, count))
+            Assert.Equal("QUICK BROWN FOX", m_Ocr.DrawPDFOCR(chars, count, ocrPdf, 300, 300))
+        Finally
+            ocrPdf.PDF.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' An OCR PDF handle that was stopped refuses a second stop and a new page instead of throwing.
+    ''' </summary>
+    <Fact>
+    Public Sub OCR_StoppedPdfRefusesASecondStopAndAPage()
+        LicenceMessage.AnswerWhenShown()
+        Dim img As New GdPictureImaging()
+        Dim nPdf As Integer = img.PdfOCRStart(New MemoryStream(), False, "", "", "", "", "")
+        Assert.NotEqual(0, nPdf)
+        ' The first stop releases the document; its save status is not tested here.
+        img.PdfOCRStop(nPdf)
+        Assert.Equal(GdPictureStatus.InvalidPDFHandle, img.PdfOCRStop(nPdf))
+        Assert.Equal("", img.PdfAddGdPictureImageToPdfOCR(nPdf, TextPage(), "eng", DictionaryPath(), ""))
+        Assert.Equal(GdPictureStatus.InvalidParameter, img.GetStat())
+        Assert.Equal("", img.PdfAddGdPictureImageToPdfOCR(nPdf, TextPage(), "eng", DictionaryPath(), "", 10000))
+        Assert.Equal(GdPictureStatus.PdfErrorAddingImage, img.GetStat())
+    End Sub
+
 End Class
