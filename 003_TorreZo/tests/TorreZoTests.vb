@@ -491,4 +491,19 @@ Public Class TorreZoTests
         modMain.DisposeImage(nImage)
     End Sub
 
+    ''' <summary>A multipage TIFF of one page is saved to a stream and reads back.</summary>
+    <Fact>
+    Public Sub MultipageTiffIsSavedToAStream()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Dim nMulti As Integer = oImaging.TiffCreateMultiPageFromGdPictureImage(nImage)
+        Dim oStream As Stream = Nothing
+        Assert.Equal(GdPictureStatus.OK, oImaging.SaveAsStream(nMulti, oStream, DocumentFormat.DocumentFormatTIFF, 0))
+        Using bmp As New Bitmap(oStream)
+            Assert.Equal(40, bmp.Width)
+        End Using
+        modMain.DisposeImage(nImage)
+        modMain.DisposeImage(nMulti)
+    End Sub
+
 End Class
