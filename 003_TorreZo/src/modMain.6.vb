@@ -87,9 +87,9 @@ Partial Module modMain
                                 ' Image property tags are written on the first page only, before
                                 ' it starts the stream.
                                 WriteImagePropertiesTags(nFirstImage)
-                                ' 18 is the GDI+ EncoderValue.MultiFrame flag, which starts a
-                                ' multi-frame TIFF with this first page.
-                                FirstParams.Param(0) = New EncoderParameter(Encoder.SaveFlag, 18L)
+                                ' The MultiFrame flag starts a multi-frame TIFF with this first
+                                ' page.
+                                FirstParams.Param(0) = New EncoderParameter(Encoder.SaveFlag, CLng(EncoderValue.MultiFrame))
                                 FirstParams.Param(1) = New EncoderParameter(Encoder.Compression, CLng(nCompression))
                                 Try
                                     m_arGdPictureBitmap(GetImageIDX(nFirstImage, False)).GdiPlusBitmap.Save(Stream, GetEncoderInfo("image/tiff"), FirstParams)
@@ -98,9 +98,9 @@ Partial Module modMain
                                 End Try
                             Else
                                 NextParams = New EncoderParameters(2)
-                                ' 23 is EncoderValue.FrameDimensionPage. Each later page is
-                                ' appended as a new frame through the first page's bitmap.
-                                NextParams.Param(0) = New EncoderParameter(Encoder.SaveFlag, 23L)
+                                ' With FrameDimensionPage each later page is appended as a new
+                                ' frame through the first page's bitmap.
+                                NextParams.Param(0) = New EncoderParameter(Encoder.SaveFlag, CLng(EncoderValue.FrameDimensionPage))
                                 NextParams.Param(1) = New EncoderParameter(Encoder.Compression, CLng(nCompression))
                                 Try
                                     m_arGdPictureBitmap(GetImageIDX(nFirstImage, False)).GdiPlusBitmap.SaveAdd(m_arGdPictureBitmap(GetImageIDX(nPageImage, False)).GdiPlusBitmap, NextParams)

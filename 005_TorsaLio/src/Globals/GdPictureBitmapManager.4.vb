@@ -460,11 +460,11 @@ Partial Module GdPictureBitmapManager
                                 Dim params As New System.Drawing.Imaging.EncoderParameters(2)
                                 nFirstEncoded = nImage
                                 WriteImagePropertiesTags(nFirstEncoded)
-                                ' The first page is saved with the GDI+ MultiFrame save flag
-                                ' (EncoderValue 18), which starts a multiframe TIFF in the stream.
+                                ' The first page is saved with the GDI+ MultiFrame save flag,
+                                ' which starts a multiframe TIFF in the stream.
                                 ' That image then stays the host that every later page is appended
                                 ' through.
-                                params.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, &H12L)
+                                params.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(System.Drawing.Imaging.EncoderValue.MultiFrame))
                                 params.Param(1) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(nEncoderGdipCompression))
                                 Try
                                     oImgManager.GetGdPictureImage(nFirstEncoded, False).GdiPlusBitmap.Save(Stream, GetEncoderInfo("image/tiff"), params)
@@ -473,11 +473,11 @@ Partial Module GdPictureBitmapManager
                                 End Try
                             Else
                                 Dim params As New System.Drawing.Imaging.EncoderParameters(2)
-                                ' Later pages use SaveAdd with the FrameDimensionPage save flag
-                                ' (EncoderValue 23), so each becomes a new page after the host
+                                ' Later pages use SaveAdd with the FrameDimensionPage save flag,
+                                ' so each becomes a new page after the host
                                 ' frame. Compression is computed for each page because
                                 ' AdjustGdipTiffCompression is given that page's image.
-                                params.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, &H17L)
+                                params.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(System.Drawing.Imaging.EncoderValue.FrameDimensionPage))
                                 params.Param(1) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(nEncoderGdipCompression))
                                 Try
                                     oImgManager.GetGdPictureImage(nFirstEncoded, False).GdiPlusBitmap.SaveAdd(oImgManager.GetGdPictureImage(nImage, False).GdiPlusBitmap, params)
