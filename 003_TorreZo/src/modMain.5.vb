@@ -104,7 +104,7 @@ Partial Module modMain
                 Dim nPixelFormat As Integer = CInt(GetImagePixelFormat2(nImage))
                 ' Only these five GetImagePixelFormat2 values are accepted; any other value
                 ' returns UnsupportedPixelFormat before any DIB is created.
-                If nPixelFormat = 198659 Or nPixelFormat = 137224 Or nPixelFormat = 2498570 Or nPixelFormat = 139273 Or nPixelFormat = 925707 Then    '1, 8 or 24 bpp
+                If nPixelFormat = System.Drawing.Imaging.PixelFormat.Format8bppIndexed Or nPixelFormat = System.Drawing.Imaging.PixelFormat.Format24bppRgb Or nPixelFormat = System.Drawing.Imaging.PixelFormat.Format32bppArgb Or nPixelFormat = System.Drawing.Imaging.PixelFormat.Format32bppRgb Or nPixelFormat = System.Drawing.Imaging.PixelFormat.Format32bppPArgb Then    '1, 8 or 24 bpp
                     Dim Status As TorreZoStatus
                     If Status = TorreZoStatus.OK Then
                         Dim dib As IntPtr
@@ -260,7 +260,7 @@ Partial Module modMain
             If GetImageIDX(nImage, False) <> -1 Then
                 Dim nPixelFormat As Integer = CInt(GetImagePixelFormat2(nImage))
                 ' Same pixel format list as SaveAsJ2KGdImgPlug.
-                If nPixelFormat = 198659 Or nPixelFormat = 137224 Or nPixelFormat = 2498570 Or nPixelFormat = 139273 Or nPixelFormat = 925707 Then    '1, 8 or 24 bpp
+                If nPixelFormat = System.Drawing.Imaging.PixelFormat.Format8bppIndexed Or nPixelFormat = System.Drawing.Imaging.PixelFormat.Format24bppRgb Or nPixelFormat = System.Drawing.Imaging.PixelFormat.Format32bppArgb Or nPixelFormat = System.Drawing.Imaging.PixelFormat.Format32bppRgb Or nPixelFormat = System.Drawing.Imaging.PixelFormat.Format32bppPArgb Then    '1, 8 or 24 bpp
                     Dim Status As TorreZoStatus
                     If Status = TorreZoStatus.OK Then
                         Dim dib As IntPtr
