@@ -49,7 +49,7 @@ Partial Public Class GdViewer
       End If
       If Not bKeepPageCount Then m_PageCount = 0
       If Not DontResetCurrentPage Then Call UpdateCurrentPage(0)
-      m_BypassKeepImagePosition = False
+      If Not DontResetBypassKeepImagePosition Then m_BypassKeepImagePosition = False
       If Not DontResetDocumentType Then m_DocumentType = DocumentType.DocumentTypeUnknown
       m_KeepRect = False
 
@@ -465,7 +465,7 @@ Partial Public Class GdViewer
 
    Private Sub mnflipx_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnflipx.Click
       Call Rotate(RotateFlipType.RotateNoneFlipX)
-      RaiseEvent ClickMenu(ViewerMenuEntry.viewmn90)
+      RaiseEvent ClickMenu(ViewerMenuEntry.viewmnFlipX)
    End Sub
 
    Private Sub mnhandcursor_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnhandcursor.Click

@@ -198,14 +198,13 @@ Friend Class cADR
                     Else
                         ' Running mean over ImageCount images: new = (old * (n - 1) + value) / n.
                         ' With old 100, n = 2 and value 103, the result 101.5 is stored as 102 in
-                        ' the Integer field. The product is formed in Integer before dividing, so
-                        ' it must stay within Integer range.
-                        m_arTemplates(nTemplateIDX).PixelCount = (m_arTemplates(nTemplateIDX).PixelCount * (m_arTemplates(nTemplateIDX).ImageCount - 1) + nWidth * nHeight) / m_arTemplates(nTemplateIDX).ImageCount
-                        m_arTemplates(nTemplateIDX).BlackPixel = (m_arTemplates(nTemplateIDX).BlackPixel * (m_arTemplates(nTemplateIDX).ImageCount - 1) + m_BlackPixelCount) / m_arTemplates(nTemplateIDX).ImageCount
-                        m_arTemplates(nTemplateIDX).BlackPixelTop = (m_arTemplates(nTemplateIDX).BlackPixelTop * (m_arTemplates(nTemplateIDX).ImageCount - 1) + m_BlackPixelTopCount) / m_arTemplates(nTemplateIDX).ImageCount
+                        ' the Integer field. The product is formed in Long before dividing.
+                        m_arTemplates(nTemplateIDX).PixelCount = (CLng(m_arTemplates(nTemplateIDX).PixelCount) * (m_arTemplates(nTemplateIDX).ImageCount - 1) + CLng(nWidth) * nHeight) / m_arTemplates(nTemplateIDX).ImageCount
+                        m_arTemplates(nTemplateIDX).BlackPixel = (CLng(m_arTemplates(nTemplateIDX).BlackPixel) * (m_arTemplates(nTemplateIDX).ImageCount - 1) + m_BlackPixelCount) / m_arTemplates(nTemplateIDX).ImageCount
+                        m_arTemplates(nTemplateIDX).BlackPixelTop = (CLng(m_arTemplates(nTemplateIDX).BlackPixelTop) * (m_arTemplates(nTemplateIDX).ImageCount - 1) + m_BlackPixelTopCount) / m_arTemplates(nTemplateIDX).ImageCount
 
                         For i = 0 To 511
-                            m_arTemplates(nTemplateIDX).HistoForms(i) = (m_arTemplates(nTemplateIDX).HistoForms(i) * (m_arTemplates(nTemplateIDX).ImageCount - 1) + NativeHistoForms(i)) / m_arTemplates(nTemplateIDX).ImageCount
+                            m_arTemplates(nTemplateIDX).HistoForms(i) = (CLng(m_arTemplates(nTemplateIDX).HistoForms(i)) * (m_arTemplates(nTemplateIDX).ImageCount - 1) + NativeHistoForms(i)) / m_arTemplates(nTemplateIDX).ImageCount
                         Next
                     End If
                 End If
@@ -254,20 +253,22 @@ Friend Class cADR
             Next i
 
             If nLen > 0 Then
-                GetTemplateTag = System.Text.Encoding.Default.GetString(m_arTemplates(nTemplateIDX).Tag, 0, nLen)
+                GetTemplateTag = System.Text.Encoding.GetEncoding(1252).GetString(m_arTemplates(nTemplateIDX).Tag, 0, nLen)
             End If
         End If
 
     End Function
 
     Public Function SetTemplateTag(ByVal nTemplateID As Integer, ByVal Tag As String) As Boolean
-        Dim nTemplateIDX As Integer
+        Dim nTemplateIDX As Integer = -1
         ' Only 1 to 255 characters are stored. Code page 1252 uses one byte per character, so the
         ' bytes fit the 256-byte slot.
         If (Len(Tag) > 0) And (Len(Tag) < 256) Then
             nTemplateIDX = GetTemplateIDX(nTemplateID)
             If nTemplateIDX >= 0 Then
-                m_arTemplates(nTemplateIDX).Tag = System.Text.Encoding.GetEncoding(1252).GetBytes(Tag)
+                Dim arTag(255) As Byte
+                System.Text.Encoding.GetEncoding(1252).GetBytes(Tag, 0, Len(Tag), arTag, 0)
+                m_arTemplates(nTemplateIDX).Tag = arTag
             End If
 
         End If
@@ -534,6 +535,7 @@ funcerr:
 
         m_BlackPixelCount = 0
         m_BlackPixelTopCount = 0
+        m_Stat = GdPictureStatus.InvalidParameter
 
         If nHeight > 0 And nWidth > 0 Then
 
@@ -676,6 +678,7 @@ funcerr:
 
         m_BlackPixelCount = 0
         m_BlackPixelTopCount = 0
+        m_Stat = GdPictureStatus.InvalidParameter
 
 
         If nHeight > 0 And nWidth > 0 Then

@@ -221,6 +221,7 @@ Partial Module modMain
                                     ' The page is passed as locked with its source, so a
                                     ' pixel-type conversion unlocks it on the source instead of
                                     ' unloading it.
+                                    Dim nLockedPage As IntPtr = nDibCopy
                                     enumResult = GdImgPlugDibToGdPictureImage(nDibCopy, nPageImage, dontLoadDib, True, ptrCurrentPageDib, True, True)
 
                                     If enumResult = GdPictureStatus.OK Then
@@ -244,7 +245,11 @@ Partial Module modMain
                                     End If
 
 
-                                    modgdimgplug.GDIMGPLUG_UnlockPage(ptrCurrentPageDib, nDibCopy, Nothing)
+                                    If nDibCopy = nLockedPage Then
+                                        modgdimgplug.GDIMGPLUG_UnlockPage(ptrCurrentPageDib, nDibCopy, Nothing)
+                                    Else
+                                        modgdimgplug.GDIMGPLUG_Unload(nDibCopy)
+                                    End If
 
                                 Else
 
@@ -400,6 +405,22 @@ Partial Module modMain
                             BPP = 32
 
                         End If
+                    End If
+                ElseIf BPP = 16 Then
+                    ' 16-bit colour (5-5-5 or 5-6-5) is widened to 24 bits.
+                    NewDib = modgdimgplug.GDIMGPLUG_ConvertTo24Bits(dib)
+                    If Not NewDib = Nothing Then
+
+                        If bIsLockedDib Then
+                            modgdimgplug.GDIMGPLUG_UnlockPage(nLockedDibSource, dib, Nothing)
+                            bIsLockedDib = False
+                        Else
+                            modgdimgplug.GDIMGPLUG_Unload(dib)
+                        End If
+
+                        dib = NewDib
+                        BPP = 24
+
                     End If
                 End If
 
@@ -797,6 +818,8 @@ Partial Module modMain
             End If
 
         Next
+
+        If nTagObject Then modgdimgplug.GDIMGPLUG_DeleteTag(nTagObject)
 
         GetVerticalResolution(nImage, nYres)
         GetHorizontalResolution(nImage, nXRes)

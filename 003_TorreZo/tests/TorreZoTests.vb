@@ -377,4 +377,133 @@ Public Class TorreZoTests
         modMain.DisposeImage(nLoaded)
     End Sub
 
+    ''' <summary>Frames are counted from 1: frame 0 of a GIF has no time, and asking for it throws nothing.</summary>
+    <Fact>
+    Public Sub GifFrameZeroHasNoTime()
+        Dim sFile As String = Path.Combine(m_Dir, "one.gif")
+        Using bmp As New Bitmap(8, 8)
+            bmp.Save(sFile, Imaging.ImageFormat.Gif)
+        End Using
+        Dim nImage As Integer
+        Assert.Equal(GdPictureStatus.OK, modMain.LoadFromFile(nImage, sFile, False, False, True, Nothing, True))
+        Dim oImaging As New TorreZoImaging
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(0, oImaging.GifGetFrameTime(nImage, 0))
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    ''' <summary>A wide image thumbnailed into a square on black: the bands above and below it are opaque black.</summary>
+    <Fact>
+    Public Sub ThumbnailBandsTakeTheBlackBackground()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Dim nThumb As Integer = oImaging.CreateThumbnailHQ(nImage, 20, 20, Color.Black)
+        Assert.Equal(GdPictureStatus.OK, oImaging.GetStat())
+        Assert.Equal(Color.Black.ToArgb, PixelOf(nThumb, 10, 0).ToArgb)
+        Assert.Equal(Color.Black.ToArgb, PixelOf(nThumb, 10, 19).ToArgb)
+        Assert.Equal(Color.White.ToArgb, PixelOf(nThumb, 10, 10).ToArgb)
+        modMain.DisposeImage(nImage)
+        modMain.DisposeImage(nThumb)
+    End Sub
+
+    <Fact>
+    Public Sub JpegTransformWritesTheImageToTheOutputFile()
+        Dim sFile As String = Path.Combine(m_Dir, "wide.jpg"), sTurned As String = Path.Combine(m_Dir, "turned.jpg")
+        Using bmp As New Bitmap(48, 32)
+            Using g = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+            End Using
+            bmp.Save(sFile, Imaging.ImageFormat.Jpeg)
+        End Using
+        Assert.Equal(GdPictureStatus.OK, New TorreZoImaging().TransformJPEG(sFile, sTurned, JPEGTransformation.JPEGTransformationotate90))
+        Using bmp As New Bitmap(sTurned)
+            ' libgdiplus's encoder leaves the turn out, so only the size of the side is checked.
+            Assert.Equal(48, Math.Max(bmp.Width, bmp.Height))
+        End Using
+    End Sub
+
+    ''' <summary>Template tags shorter than their 256-byte slot are saved with the configuration and read back from it.</summary>
+    <Fact>
+    Public Sub AdrTemplateTagsAreSavedAndLoadedBack()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Dim arTemplates() As Integer = {oImaging.ADRCreateTemplateFromGdPictureImage(nImage), oImaging.ADRCreateTemplateFromGdPictureImage(nImage)}
+        Assert.False(oImaging.ADRSetTemplateTag(arTemplates(0), ""))
+        Assert.True(oImaging.ADRSetTemplateTag(arTemplates(0), "Invoice"))
+        Assert.True(oImaging.ADRSetTemplateTag(arTemplates(1), "Order"))
+        Dim sFile As String = Path.Combine(m_Dir, "adr.cfg")
+        Assert.True(oImaging.ADRSaveTemplateConfig(sFile))
+        Dim oOther As New TorreZoImaging
+        Assert.True(oOther.ADRLoadTemplateConfig(sFile))
+        Assert.Equal(arTemplates, {oOther.ADRGetTemplateID(1), oOther.ADRGetTemplateID(2)})
+        Assert.Equal({"Invoice", "Order"}, {oOther.ADRGetTemplateTag(arTemplates(0)), oOther.ADRGetTemplateTag(arTemplates(1))})
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    ''' <summary>An image that can no longer be read makes no template, also after one made from a good image.</summary>
+    <Fact>
+    Public Sub AdrTemplateIsNotMadeFromAnUnreadableImage()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Assert.NotEqual(0, oImaging.ADRCreateTemplateFromGdPictureImage(nImage))
+        modMain.DisposeImage(nImage)
+        Assert.Equal(0, oImaging.ADRCreateTemplateFromGdPictureImage(nImage))
+        Assert.Equal(1, oImaging.ADRGetTemplateCount())
+    End Sub
+
+    ''' <summary>A template trained on 300 pages of 10,000,000 pixels keeps its mean size when a small page is added.</summary>
+    <Fact>
+    Public Sub AdrTemplateMeanOfManyLargePagesStaysRight()
+        Dim sFile As String = Path.Combine(m_Dir, "trained.cfg"), sSaved As String = Path.Combine(m_Dir, "saved.cfg")
+        ' One template: ID, 512 histogram counts, PixelCount, BlackPixel, BlackPixelTop, ImageCount, 256 tag bytes.
+        Using oWriter As New BinaryWriter(File.Create(sFile))
+            oWriter.Write(1) : oWriter.Write(7) : oWriter.Write(New Byte(2047) {})
+            oWriter.Write(10000000) : oWriter.Write(0) : oWriter.Write(0) : oWriter.Write(300) : oWriter.Write(New Byte(255) {})
+        End Using
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Assert.True(oImaging.ADRLoadTemplateConfig(sFile))
+        Assert.Equal(GdPictureStatus.OK, oImaging.ADRAddGdPictureImageToTemplate(7, nImage))
+        Assert.True(oImaging.ADRSaveTemplateConfig(sSaved))
+        ' (10,000,000 * 300 + 40 * 30) / 301
+        Assert.Equal(9966781, BitConverter.ToInt32(File.ReadAllBytes(sSaved), 8 + 2048))
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    ''' <summary>A 16-bit colour Targa image loads with its colours.</summary>
+    <Fact>
+    Public Sub SixteenBitColourTargaLoadsWithItsColours()
+        Dim sFile As String = Path.Combine(m_Dir, "rgb555.tga")
+        ' Uncompressed true-colour, 4 x 2, 16 bits a pixel (5-5-5), top row first: red, then white.
+        Using oWriter As New BinaryWriter(File.Create(sFile))
+            oWriter.Write(New Byte() {0, 0, 2, 0, 0, 0, 0, 0, 0, 0, 0, 0, 4, 0, 2, 0, 16, &H20})
+            oWriter.Write(CShort(&H7C00))
+            For i As Integer = 1 To 7
+                oWriter.Write(CShort(&H7FFF))
+            Next
+        End Using
+        Using New Bitmap(1, 1) ' starts GDI+ (System.Drawing does on first use)
+        End Using
+        Dim nImage As Integer
+        Assert.Equal(GdPictureStatus.OK, modMain.LoadFromFile(nImage, sFile, False, False, True, Nothing, True))
+        Assert.Equal(Color.Red.ToArgb, PixelOf(nImage, 0, 0).ToArgb)
+        Assert.Equal(Color.White.ToArgb, PixelOf(nImage, 3, 1).ToArgb)
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    ''' <summary>A multipage TIFF of one page is saved to a stream and reads back.</summary>
+    <Fact>
+    Public Sub MultipageTiffIsSavedToAStream()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Dim nMulti As Integer = oImaging.TiffCreateMultiPageFromGdPictureImage(nImage)
+        Dim oStream As Stream = Nothing
+        Assert.Equal(GdPictureStatus.OK, oImaging.SaveAsStream(nMulti, oStream, DocumentFormat.DocumentFormatTIFF, 0))
+        Using bmp As New Bitmap(oStream)
+            Assert.Equal(40, bmp.Width)
+        End Using
+        modMain.DisposeImage(nImage)
+        modMain.DisposeImage(nMulti)
+    End Sub
+
 End Class

@@ -364,11 +364,18 @@ Partial Public NotInheritable Class GdPictureImaging
         TwainBarCodeGetRotation = tmpRotation
     End Function
 
+    ''' <summary>
+    ''' Set by TwainAcquireToGdPictureImage so TwainAcquireToDib hands RAW buffers back to it.
+    ''' </summary>
+    Private m_TwainAcceptRaw As Boolean
+
     Public Function TwainAcquireToGdPictureImage(ByVal HANDLE As IntPtr) As Integer
         resetStatus()
         If CheckLicenseTwain() = False Then m_Stat = TorreZoStatus.InvalidLicense : Return False
         Dim ReturnedImageID As Integer = 0
+        m_TwainAcceptRaw = True
         Dim dibHandle As IntPtr = TwainAcquireToDib(HANDLE)
+        m_TwainAcceptRaw = False
         Dim RAWBufferBitmap As IntPtr = Nothing
         ' File mode means TwainAcquireToDib returned no DIB and left the path of the file written
         ' by the source in m_TwainFilePath.
@@ -466,9 +473,10 @@ Partial Public NotInheritable Class GdPictureImaging
                     m_Stat = TorreZoStatus.TwainInvalidTransferMode
                 Else
                     If ReturnHandle <> Nothing Then
-                        ' RAW buffers are not returned to callers of this method. They are freed
-                        ' with GlobalFree and reported as an invalid transfer mode.
-                        If GdTwainImports.GDTWAIN_LastDibIsRAW() Then
+                        ' RAW buffers are returned only to TwainAcquireToGdPictureImage. For other
+                        ' callers they are freed with GlobalFree and reported as an invalid
+                        ' transfer mode.
+                        If GdTwainImports.GDTWAIN_LastDibIsRAW() AndAlso Not m_TwainAcceptRaw Then
                             WinApiInvokes.GlobalFree(ReturnHandle) : ReturnHandle = Nothing
                             m_Stat = TorreZoStatus.TwainInvalidTransferMode
                         End If
@@ -516,14 +524,20 @@ Partial Public NotInheritable Class GdPictureImaging
                         m_TwainFilePath = PtrToStr(GDTWAIN_GetFilePathTransfer()) + "_"
                         If File.Exists(m_TwainFilePath) Then
                             'Copy
+                            ' Copy and delete errors are swallowed. Success needs a copy that did
+                            ' not throw and FilePath existing afterwards. The temporary file is
+                            ' deleted either way.
+                            Dim Copied As Boolean = False
                             Try
-                                ' Copy and delete errors are swallowed. Success is judged only by
-                                ' FilePath existing afterwards.
                                 FileCopy(m_TwainFilePath, FilePath)
+                                Copied = True
+                            Catch
+                            End Try
+                            Try
                                 File.Delete(m_TwainFilePath)
                             Catch
                             End Try
-                            If File.Exists(FilePath) Then
+                            If Copied AndAlso File.Exists(FilePath) Then
                                 'OK
                             Else
                                 m_Stat = TorreZoStatus.TwainError

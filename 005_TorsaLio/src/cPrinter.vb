@@ -13,6 +13,7 @@ Friend NotInheritable Class cPrinter
 #End Region
 #Region "cPrinter"
     Private m_prn As PrintDocument = New PrintDocument
+    Private ReadOnly m_DefaultPrintController As PrintController = m_prn.PrintController
     Private m_From As Integer
     Private m_To As Integer
     Private m_SetFromTo As Boolean
@@ -747,11 +748,13 @@ Friend NotInheritable Class cPrinter
         Dim bMultiPages As Boolean = False
         Dim m_CurrentSelectedPage As Integer
 
-        ' Once set, StandardPrintController stays on m_prn for later jobs. It is never reset when
-        ' HidePrintProgress turns False.
+        ' StandardPrintController is set only while HidePrintProgress is True; otherwise the
+        ' document's starting controller is put back.
         If m_HidePrintProgress = True Then
             Dim myStandardPrintcontroller As New StandardPrintController
             m_prn.PrintController = myStandardPrintcontroller
+        Else
+            m_prn.PrintController = m_DefaultPrintController
         End If
 
         'reset print stat value
@@ -825,7 +828,7 @@ Friend NotInheritable Class cPrinter
         Dim nHeightPrint As Single
         Dim m_GdPictureImage As Integer = 0
         Dim rotateFactor As RotateFlipType = RotateFlipType.RotateNoneFlipNone
-        RaiseEvent BeforePrintPage(m_From + m_Currentpage - 1, m_PageToPrint - m_Currentpage)
+        RaiseEvent BeforePrintPage(m_From + m_Currentpage, m_PageToPrint - m_Currentpage)
         ' Page settings are supplied per page, so the colour choice is reapplied on every page.
         args.PageSettings.Color = m_prn.DefaultPageSettings.Color
         Dim ResX As Single = args.Graphics.DpiX
@@ -858,7 +861,7 @@ Friend NotInheritable Class cPrinter
             End If
             m_PrintStat = m_NativePDF.GDPDFPLUGRenderPageToGraphics(args.Graphics, 1, m_RatioX * ResX, True, m_RenderFormFields, rotateFactor, RenderDevice, CInt(m_X1 / m_RatioX * 72), CInt(m_Y1 / m_RatioX * 72))
         Else
-            m_GdPictureImage = SelectPage(CurrentPage, 0)
+            m_GdPictureImage = SelectPage(CurrentPage, ResX)
             If m_PrintStat = GdPictureStatus.OK Then
                 nWidthPrint = m_WidthPrintParam
                 nHeightPrint = m_HeightPrintParam
@@ -924,7 +927,7 @@ Friend NotInheritable Class cPrinter
         End If
         'End Annot Render
 
-        args.HasMorePages = m_Currentpage < m_PageToPrint
+        args.HasMorePages = m_Currentpage < m_PageToPrint AndAlso m_PrintStat = GdPictureStatus.OK
         RaiseEvent AfterPrintPage(m_From + m_Currentpage - 1, m_PageToPrint - m_Currentpage)
     End Sub
 

@@ -246,4 +246,27 @@ Public Class AnnotationTests
             Assert.Contains("in the pdf", pdf.GetPageMetadata())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub DeletingAnAnnotationBeforeTheSelectedOneKeepsThatOneSelected()
+        For i As Integer = 0 To 3
+            M.AddRectangleAnnot(Color.Red, Color.Yellow, 0.5 + i * 0.5, 1, 0.4, 0.4)
+        Next
+        Dim chosen As Annotation = M.GetAnnotationFromIdx(1)
+        M.AnnotationUnderLayer.SelectAnnotation(1)
+        Assert.Equal(GdPictureStatus.OK, M.DeleteAnnotation(0))
+        Assert.Same(chosen, M.GetAnnotationFromIdx(M.AnnotationUnderLayer.GetSelectedAnnotationIdx()))
+    End Sub
+
+    <Fact>
+    Public Sub FontNameWithAnAmpersandIsSavedAndLoadedBack()
+        Dim a = M.AddTextAnnot(1.5, 2.5, 1.5, 0.4, "kept")
+        a.FontName = "Sans & Serif"
+        Dim xmp As Byte() = M.AnnotationUnderLayer.AsXML(False)
+        Dim other As New AnnotationManager()
+        Assert.Equal(GdPictureStatus.OK, other.InitFromGdPictureImage_Internal(m_Host.Viewer.GetNativeImage()))
+        other.AnnotationUnderLayer.LoadAnnotations(New MemoryStream(xmp))
+        Assert.Equal(1, other.GetAnnotationCount_Internal())
+        Assert.Equal("Sans & Serif", CType(other.GetAnnotationFromIdx(0), AnnotationText).FontName)
+    End Sub
 End Class

@@ -218,7 +218,8 @@ Partial Module GdPictureBitmapManager
             Next
             ' This runs after the loop whatever the status, so an output begun on the first page
             ' is ended even when a later page failed.
-            EndMultiPageTIFF(nImageAdded)
+            Dim endStatus As GdPictureStatus = EndMultiPageTIFF(nImageAdded)
+            If status = GdPictureStatus.OK Then status = endStatus
 
             ' nImageAdded is 0 when no page was read. Any nonzero handle is disposed here.
             If nImageAdded Then DisposeImage(nImageAdded)
@@ -287,6 +288,8 @@ Partial Module GdPictureBitmapManager
                         BitmapDescriptor.GdImgplugMultiTiffOutputConf.Compression = compression
                         BitmapDescriptor.GdImgplugMultiTiffOutputConf.JpegQuality = JpegQuality
                         BitmapDescriptor.GdImgplugMultiTiffOutputConf.Dib = dib
+                    Else
+                        modgdimgplug.GDIMGPLUG_CloseMultiBitmap(dib, 0)
                     End If
                 Else
                     status = GdPictureStatus.GenericError
@@ -457,11 +460,11 @@ Partial Module GdPictureBitmapManager
                                 Dim params As New System.Drawing.Imaging.EncoderParameters(2)
                                 nFirstEncoded = nImage
                                 WriteImagePropertiesTags(nFirstEncoded)
-                                ' The first page is saved with the GDI+ MultiFrame save flag
-                                ' (EncoderValue 18), which starts a multiframe TIFF in the stream.
+                                ' The first page is saved with the GDI+ MultiFrame save flag,
+                                ' which starts a multiframe TIFF in the stream.
                                 ' That image then stays the host that every later page is appended
                                 ' through.
-                                params.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, &H12L)
+                                params.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(System.Drawing.Imaging.EncoderValue.MultiFrame))
                                 params.Param(1) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(nEncoderGdipCompression))
                                 Try
                                     oImgManager.GetGdPictureImage(nFirstEncoded, False).GdiPlusBitmap.Save(Stream, GetEncoderInfo("image/tiff"), params)
@@ -470,11 +473,11 @@ Partial Module GdPictureBitmapManager
                                 End Try
                             Else
                                 Dim params As New System.Drawing.Imaging.EncoderParameters(2)
-                                ' Later pages use SaveAdd with the FrameDimensionPage save flag
-                                ' (EncoderValue 23), so each becomes a new page after the host
+                                ' Later pages use SaveAdd with the FrameDimensionPage save flag,
+                                ' so each becomes a new page after the host
                                 ' frame. Compression is computed for each page because
                                 ' AdjustGdipTiffCompression is given that page's image.
-                                params.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, &H17L)
+                                params.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(System.Drawing.Imaging.EncoderValue.FrameDimensionPage))
                                 params.Param(1) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, CLng(nEncoderGdipCompression))
                                 Try
                                     oImgManager.GetGdPictureImage(nFirstEncoded, False).GdiPlusBitmap.SaveAdd(oImgManager.GetGdPictureImage(nImage, False).GdiPlusBitmap, params)
@@ -491,7 +494,17 @@ Partial Module GdPictureBitmapManager
                 Next i
 
                 ' nFirstEncoded stays 0 when no page stream was loaded, and then there is nothing
-                ' to release.
+                ' to release. The Flush save flag ends the multiframe TIFF in the stream;
+                ' libgdiplus writes it whole in Save and has no SaveAdd.
+                If Not nFirstEncoded = 0 AndAlso Not TorreZo.Gdiplus.GdiplusScan0Shadow.IsLibgdiplus Then
+                    Dim params As New System.Drawing.Imaging.EncoderParameters(1)
+                    params.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(System.Drawing.Imaging.EncoderValue.Flush))
+                    Try
+                        oImgManager.GetGdPictureImage(nFirstEncoded, False).GdiPlusBitmap.SaveAdd(params)
+                    Catch ex As Exception
+                        status = ToGdPictureStatus(ex)
+                    End Try
+                End If
                 If Not nFirstEncoded = 0 Then DisposeImage(nFirstEncoded)
             End If
 
@@ -616,6 +629,7 @@ Partial Module GdPictureBitmapManager
         If IsReadOnlyMultiBitmap(ImageID) Then
             Dim status As GdPictureStatus = GdPictureStatus.OK
             Dim BitmapDescriptor As GdPictureBitmapDescriptor = oImgManager.GetGdPictureImage(ImageID, False)
+            If BitmapDescriptor Is Nothing Then Return GdPictureStatus.InvalidParameter
             BitmapDescriptor.MultiBitmap.IsReadOnly = False
             Return status
         Else
@@ -679,6 +693,7 @@ Partial Module GdPictureBitmapManager
 
     Friend Function IsEditableMultiBitmap(ImageID As Integer) As Boolean
         Dim BitmapDescriptor As GdPictureBitmapDescriptor = oImgManager.GetGdPictureImage(ImageID, False)
+        If BitmapDescriptor Is Nothing Then Return False
         If (BitmapDescriptor.IsMultiBitmapTiff Or BitmapDescriptor.IsMultiBitmapJB2 Or BitmapDescriptor.IsMultiBitmapGif) AndAlso BitmapDescriptor.MultiBitmap.IsReadOnly = False Then
             Return True
         Else
