@@ -225,7 +225,7 @@ Friend NotInheritable Class cTesseractOCR
 
                     Dim fWordHeight As Single
 
-                    fWordHeight = CalcWordHeight(arTesseractChar, nFirstCharOfWord, nTesseractCharCount, YRes, oPDF)
+                    fWordHeight = CalcWordHeight(arTesseractChar, nFirstCharOfWord, nTesseractCharCount, XRes, oPDF)
 
                     Dim wordX As Single = fStartWord
                     Dim wordy As Single = CalcWordPosY(arTesseractChar, nFirstCharOfWord, nTesseractCharCount, YRes, oPDF)
@@ -262,7 +262,7 @@ Friend NotInheritable Class cTesseractOCR
 
                     Dim fWordHeight As Single
 
-                    fWordHeight = CalcWordHeight(arTesseractChar, nFirstCharOfWord, nTesseractCharCount, YRes, oPDF)
+                    fWordHeight = CalcWordHeight(arTesseractChar, nFirstCharOfWord, nTesseractCharCount, XRes, oPDF)
 
                     Dim wordX As Single = fStartWord
                     Dim wordy As Single = CalcWordPosY(arTesseractChar, nFirstCharOfWord, nTesseractCharCount, YRes, oPDF)
