@@ -312,7 +312,7 @@ Class cTesseractOCR
     ''' image. The word runs from Start while the line stays the same and no later character has
     ''' blanks.
     ''' </summary>
-    Private Function CalcWordHeight(ByRef arTesseractChar() As modTesseractOCR.TESSERACTOCRPLUG_CHAR, ByVal Start As Integer, ByVal nTesseractCharCount As Integer, ByVal Yres As Single, ByRef opdf As cPDF) As Single
+    Private Function CalcWordHeight(ByRef arTesseractChar() As modTesseractOCR.TESSERACTOCRPLUG_CHAR, ByVal Start As Integer, ByVal nTesseractCharCount As Integer, ByVal Xres As Single, ByRef opdf As cPDF) As Single
         Dim n As Integer
         Dim bCalc As Boolean = True
 
@@ -355,7 +355,7 @@ Class cTesseractOCR
 
         hFontHeight = 0.1
         ' Target width in points. For example, a span of 600 px at 300 dpi gives 144 pt.
-        nMaxWordWidth = CShort(arTesseractChar(nLastChar).Right - arTesseractChar(Start).Left) / Yres * 72
+        nMaxWordWidth = CShort(arTesseractChar(nLastChar).Right - arTesseractChar(Start).Left) / Xres * 72
 
         bCalc = True
         Dim OldWidth As Single = -1
