@@ -778,6 +778,18 @@ Partial Public Class GdPictureImaging
         End If
     End Function
 
+    ''' <summary>
+    ''' PDF handles are carried as Integer. A document whose pointer does not fit in 32 bits is
+    ''' closed again and reported as not opened (0).
+    ''' </summary>
+    Private Function PdfReaderHandle(ByVal hDoc As IntPtr) As Integer
+        If hDoc.ToInt64() > Integer.MaxValue OrElse hDoc.ToInt64() < Integer.MinValue Then
+            GDPDFPLUG_Close(hDoc)
+            Return 0
+        End If
+        Return hDoc.ToInt32()
+    End Function
+
     ''' <summary>Create a PdfReader instance and loads a PDF file from the specified path.</summary>
     ''' <param name="FilePath">Filename of the PDF document to load.</param>
     ''' <returns>Returns a &lt;Integer&gt; value specifying the handle of the PDF document or 0 on failure.</returns>
@@ -787,14 +799,7 @@ Partial Public Class GdPictureImaging
         If EnableGdpdfPlug() Then
             ' The plugin is unlocked before any document is loaded from it.
             UnlockPdfPlug()
-            ' PDF handles are carried as Integer. A document whose pointer does not fit in 32 bits
-            ' is closed again and reported as not opened.
-            Dim hDoc As IntPtr = GDPDFPLUGLoadFromFile(FilePath)
-            If hDoc.ToInt64() > Integer.MaxValue OrElse hDoc.ToInt64() < Integer.MinValue Then
-                GDPDFPLUG_Close(hDoc)
-                hDoc = IntPtr.Zero
-            End If
-            hPdf = hDoc.ToInt32()
+            hPdf = PdfReaderHandle(GDPDFPLUGLoadFromFile(FilePath))
             If hPdf <> 0 Then
                 ' The return value is not used. Whether the document can actually be read is
                 ' decided per call by the encryption check in each reader method.
@@ -820,12 +825,7 @@ Partial Public Class GdPictureImaging
             ' The .NET Stream is wrapped as a COM IStream because the plugin reads through that
             ' interface.
             Dim UStream As System.Runtime.InteropServices.ComTypes.IStream = New IStreamAdapter(Stream)
-            Dim hDoc As IntPtr = GDPDFPLUGLoadFromStream(UStream)
-            If hDoc.ToInt64() > Integer.MaxValue OrElse hDoc.ToInt64() < Integer.MinValue Then
-                GDPDFPLUG_Close(hDoc)
-                hDoc = IntPtr.Zero
-            End If
-            hPdf = hDoc.ToInt32()
+            hPdf = PdfReaderHandle(GDPDFPLUGLoadFromStream(UStream))
             If hPdf <> 0 Then
                 ' As in PdfReaderLoadFromFile, m_Stat is OK once a handle exists, even if the
                 ' document stays encrypted.
