@@ -424,10 +424,10 @@ Partial Public Class GdViewer
                         ' edges of the scaled source rectangle, so zoomed pages keep clean
                         ' borders.
                         m_bgGraphics.DrawImage(m_ImageForPaintBITMAP, New Rectangle(CInt(lDisplayLeft), CInt(lDisplayTop), CInt(lDisplayWidth), CInt(lDisplayHeight)), CInt(m_ImageSrcLeft), CInt(m_ImageSrcTop), CInt(m_ImageSrcWidth), CInt(m_ImageSrcHeight), Drawing.GraphicsUnit.Pixel, lImageAttributes)
-                    Catch rOverflowException As Exception When TypeOf rOverflowException Is OutOfMemoryException OrElse TypeOf rOverflowException Is OverflowException
+                    Catch rDrawException As Exception When TypeOf rDrawException Is OutOfMemoryException OrElse TypeOf rDrawException Is OverflowException
                         Try
                             m_bgGraphics.DrawImage(m_ImageForPaintBITMAP, New Rectangle(CInt(lDisplayLeft), CInt(lDisplayTop), CInt(lDisplayWidth), CInt(lDisplayHeight)), CInt(m_ImageSrcLeft), CInt(m_ImageSrcTop), CInt(m_ImageSrcWidth), CInt(m_ImageSrcHeight), Drawing.GraphicsUnit.Pixel, lImageAttributes)
-                        Catch rOverflowException2 As Exception When TypeOf rOverflowException2 Is OutOfMemoryException OrElse TypeOf rOverflowException2 Is OverflowException
+                        Catch rDrawException2 As Exception When TypeOf rDrawException2 Is OutOfMemoryException OrElse TypeOf rDrawException2 Is OverflowException
                             Try
                                 Dim rImage As Image = m_ImageForPaintBITMAP.GetThumbnailImage(CInt(m_ImageForPaintBITMAP.Width / 3), CInt(m_ImageForPaintBITMAP.Height / 3), Nothing, Nothing)
                                 Try
