@@ -196,8 +196,7 @@ Friend NotInheritable Class cADR
                 ' The tag array is replaced by a 256-byte array holding Len(Tag) bytes in code page
                 ' 1252, padded with zeros. GetTemplateTag then stops at the first zero.
                 Dim arTag(255) As Byte
-                Dim arBytes() As Byte = System.Text.Encoding.GetEncoding(1252).GetBytes(Tag)
-                Array.Copy(arBytes, arTag, arBytes.Length)
+                System.Text.Encoding.GetEncoding(1252).GetBytes(Tag, 0, Len(Tag), arTag, 0)
                 m_arTemplates(iIDX).Tag = arTag
             End If
         End If
