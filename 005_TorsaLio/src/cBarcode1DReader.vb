@@ -184,9 +184,6 @@ Friend NotInheritable Class cBarcode1DReader
                             m_ScaleFactor = 2
                         End If
 
-                        ' Zero width or height means the whole image.
-                        If ROI.RightRect = 0 Then ROI.RightRect = w
-                        If ROI.Bottom = 0 Then ROI.Bottom = h
                         status = AreaFastResize(ImageID, resizedImage, ROI)
 
                         If status = GdPictureStatus.OK Then
