@@ -385,11 +385,11 @@ Vb6ErrHandler:
 
         ' Target counts the line breaks plus one, so LinePos - EOL_SIZE * Target is the number of
         ' Base64 characters written.
-        Select Case (LinePos - EOL_SIZE * Target) Mod 3
-            Case 1
+        Select Case (LinePos - EOL_SIZE * Target) Mod 4
+            Case EOL_SIZE
                 Mid(Temp, LinePos + 1, EOL_SIZE) = Base64_EOF & Base64_EOF
                 LinePos = LinePos + EOL_SIZE
-            Case EOL_SIZE
+            Case 3
                 Mid(Temp, LinePos + 1, 1) = Base64_EOF
                 LinePos = LinePos + 1
         End Select
@@ -403,7 +403,7 @@ Vb6ErrHandler:
     Public Function hash_string(ByRef S As String) As String
         Dim i As Integer, a As Integer
         For i = 1 To Len(S)
-            a = ((a And &HFF000000) \ &H1000000) + (CShort(a And &HFFFFFF) * 8 + Asc(Mid(S, i, 1)))
+            a = ((a And &HFF000000) \ &H1000000) + ((a And &HFFFFFF) * 8 + Asc(Mid(S, i, 1)))
         Next
         hash_string = Right("00000000" & Hex(a), 8)
     End Function

@@ -506,4 +506,27 @@ Public Class TorreZoTests
         modMain.DisposeImage(nMulti)
     End Sub
 
+    ''' <summary>
+    ''' Base64 of 1 to 7 characters and of 31 (one line break after 40 characters) is the standard one,
+    ''' padded with "=" to a multiple of four.
+    ''' </summary>
+    <Fact>
+    Public Sub Encode64GivesTheStandardBase64WithItsPadding()
+        For Each nLength As Integer In {1, 2, 3, 4, 5, 6, 7, 31}
+            Dim sText As String = "The quick brown fox jumps over the lazy dog".Substring(0, nLength)
+            Dim sExpected As String = Convert.ToBase64String(Text.Encoding.ASCII.GetBytes(sText))
+            If sExpected.Length > 40 Then sExpected = sExpected.Insert(40, vbCrLf)
+            Assert.Equal(sExpected, modHelper.Encode64(sText))
+        Next
+    End Sub
+
+    ''' <summary>Each character shifts the hash left by 3; past 24 bits the top byte folds back in.</summary>
+    <Fact>
+    Public Sub LongStringsAreHashed()
+        Assert.Equal("0000024A", modHelper.hash_string("AB"))
+        Assert.Equal("0004A725", modHelper.hash_string("ABCDE"))
+        Assert.Equal("039782DC", modHelper.hash_string("ABCDEFGHIJ"))
+    End Sub
+
+
 End Class
