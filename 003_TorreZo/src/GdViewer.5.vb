@@ -72,11 +72,11 @@ Partial Public Class GdViewer
          If Not DontResetScrollBars Then
             If Not m_KeepDocumentPosition And Not m_VscrollMax = 0 Then
                oVScroll.Maximum = 0
-               m_HscrollMax = 0
+               m_VscrollMax = 0
             End If
 
             If Not m_KeepDocumentPosition And Not m_HscrollMax = 0 Then
-               m_VscrollMax = 0
+               m_HscrollMax = 0
                oHScroll.Maximum = 0
             End If
 

@@ -528,5 +528,26 @@ Public Class TorreZoTests
         Assert.Equal("039782DC", modHelper.hash_string("ABCDEFGHIJ"))
     End Sub
 
+    ''' <summary>
+    ''' A 600 x 600 image at 100 % in a 200 x 150 viewer needs both bars; closing it leaves neither a
+    ''' range nor an enabled bar.
+    ''' </summary>
+    <Fact>
+    Public Sub ClosedDocumentLeavesNoScrollRange()
+        Dim sFile As String = Path.Combine(m_Dir, "large.png")
+        Using bmp As New Bitmap(600, 600)
+            bmp.Save(sFile, Imaging.ImageFormat.Png)
+        End Using
+        Using oForm As New System.Windows.Forms.Form With {.ClientSize = New System.Drawing.Size(200, 150)}
+            Dim oViewer As New GdViewer With {.Dock = System.Windows.Forms.DockStyle.Fill, .ZoomMode = ViewerZoomMode.ZoomMode100}
+            oForm.Controls.Add(oViewer)
+            oForm.Show()
+            GetType(GdViewer).GetMethod("DisplayFromImageFile", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(oViewer, New Object() {sFile, False})
+            Assert.True(oViewer.oVScroll.Enabled AndAlso oViewer.oHScroll.Enabled)
+            oViewer.CloseDocument()
+            Assert.False(oViewer.oVScroll.Enabled OrElse oViewer.oHScroll.Enabled)
+            Assert.Equal({0, 0}, {oViewer.oVScroll.Maximum, oViewer.oHScroll.Maximum})
+        End Using
+    End Sub
 
 End Class
