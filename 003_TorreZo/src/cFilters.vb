@@ -2927,7 +2927,7 @@ Friend Class cFilters
                             End With
                         End If
                     Else
-                        Dst = ((z - 1) * m_Width) + Dst
+                        Dst = ((z - 1) * m_Width) + Dst - 1
                         With iDATA(lLng)
                             .Green = bDATA(Dst).Green : .Blue = bDATA(Dst).Blue : .Red = bDATA(Dst).Red
                         End With
@@ -3405,7 +3405,7 @@ Friend Class cFilters
 
     ''' <summary>
     ''' Replaces blocks of PixSize × PixSize pixels by their average from the source copy. PixSize 0
-    ''' or below means 3. A block's average is computed when X − 1 is a multiple of PixSize and
+    ''' or below means 3. A block's average is computed when X is a multiple of PixSize and
     ''' reused for the following columns of that block.
     ''' </summary>
     Private Sub Pixelize(ByVal PixSize As Integer, ByRef iDATA() As ColorArgb, ByRef bDATA() As ColorArgb)
@@ -3418,8 +3418,8 @@ Friend Class cFilters
         iBlue = 0
         For Y2 As Integer = 1 To m_Height
             For X = 0 To m_Width - 1
-                If ((X - 1) Mod PixSize) = 0 Then
-                    L1 = (((X - 1) \ PixSize) * PixSize) + 1
+                If (X Mod PixSize) = 0 Then
+                    L1 = (X \ PixSize) * PixSize
                     L2 = (((Y2 - 1) \ PixSize) * PixSize) + 1
                     iRed = 0 : iGreen = 0 : iBlue = 0
                     NbPix = 0

@@ -151,4 +151,41 @@ Public Class FilterArithmeticTests
         modMain.DisposeImage(nDst)
     End Sub
 
+    ''' <summary>
+    ''' Pixelize averages 3 x 3 blocks from the left edge: on a white 7 x 3 image with one black pixel
+    ''' at (0, 0), the first block turns to 8 x 255 / 9 = 226 and the others stay white.
+    ''' </summary>
+    <Fact>
+    Public Sub PixelizeAveragesTheBlocksFromTheLeftEdge()
+        Dim oImaging As New TorreZoImaging
+        Dim nImage As Integer = oImaging.CreateNewGdPictureImage(7, 3, CShort(24), Color.White)
+        Assert.Equal(GdPictureStatus.OK, modMain.SetPixelColor(nImage, 0, 0, Color.Black))
+        Assert.Equal(GdPictureStatus.OK, oImaging.FxPixelize(nImage))
+        For y As Integer = 0 To 2
+            For x As Integer = 0 To 6
+                Assert.Equal(If(x < 3, Color.FromArgb(226, 226, 226), Color.White).ToArgb, PixelOf(nImage, x, y).ToArgb)
+            Next
+        Next
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    ''' <summary>
+    ''' Twirl (factor 1) on an 8 x 6 image of coloured columns: the centre (3, 2) keeps its own
+    ''' colour, and (7, 4), whose source is the last pixel (7, 5), takes the last column's.
+    ''' </summary>
+    <Fact>
+    Public Sub TwirlReadsItsSourceColumn()
+        Dim oImaging As New TorreZoImaging
+        Dim nImage As Integer = oImaging.CreateNewGdPictureImage(8, 6, CShort(24), Color.White)
+        For y As Integer = 0 To 5
+            For x As Integer = 0 To 7
+                Assert.Equal(GdPictureStatus.OK, modMain.SetPixelColor(nImage, x, y, Color.FromArgb(x * 30, 0, 0)))
+            Next
+        Next
+        Assert.Equal(GdPictureStatus.OK, oImaging.FxTwirl(nImage, 1))
+        Assert.Equal(Color.FromArgb(90, 0, 0).ToArgb, PixelOf(nImage, 3, 2).ToArgb)
+        Assert.Equal(Color.FromArgb(210, 0, 0).ToArgb, PixelOf(nImage, 7, 4).ToArgb)
+        modMain.DisposeImage(nImage)
+    End Sub
+
 End Class
