@@ -509,9 +509,9 @@ Partial Public Class GdPictureImaging
         If lImg <> 0 Then DisposeImage(lImg)
     End Function
 
-    Public Function ADRGetCloserTemplateForFileICM(ByVal FilePath As Integer) As Integer
+    Public Function ADRGetCloserTemplateForFileICM(ByVal FilePath As String) As Integer
         Dim lImg As Integer
-        m_Stat = LoadFromFile(lImg, CStr(FilePath), True, False, True, Nothing, False, True)
+        m_Stat = LoadFromFile(lImg, FilePath, True, False, True, Nothing, False, True)
         ADRGetCloserTemplateForFileICM = ADRGetCloserTemplateForGdPictureImage(lImg)
         If lImg <> 0 Then DisposeImage(lImg)
     End Function

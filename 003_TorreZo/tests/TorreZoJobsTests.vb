@@ -187,4 +187,18 @@ Public Class TorreZoJobsTests
         modMain.DisposeImage(nImage)
     End Sub
 
+    ''' <summary>The closer template of an image file is found through the ICM lookup as through the plain one.</summary>
+    <Fact>
+    Public Sub CloserTemplateOfAFileIsFoundWithIcm()
+        LicenceMessage.AnswerWhenShown()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Dim nTemplate As Integer = oImaging.ADRCreateTemplateFromGdPictureImage(nImage)
+        Dim sFile As String = Path.Combine(m_Dir, "adr.png")
+        Assert.Equal(TorreZoStatus.OK, modMain.SaveAsPNG(nImage, sFile))
+        modMain.DisposeImage(nImage)
+        Assert.Equal(nTemplate, oImaging.ADRGetCloserTemplateForFile(sFile))
+        Assert.Equal(nTemplate, oImaging.ADRGetCloserTemplateForFileICM(sFile))
+    End Sub
+
 End Class
