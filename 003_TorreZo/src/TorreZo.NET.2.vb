@@ -57,21 +57,21 @@ Partial Public Class GdPictureImaging
                 If MultiBitmap <> IntPtr.Zero Then
                     If modgdimgplug.GDIMGPLUG_CreateICCProfileFromFile(MultiBitmap, ProfilePath) <> 1 Then
                         m_Stat = GdPictureStatus.GenericError
+                    Else
+                        ' The image is written back over ImagePath, so the source file itself receives
+                        ' the profile.
+                        Select Case ImageFormat
+                            Case GDIMGPLUG_FORMAT.FIF_TIFF
+                                TiffComp = modMain.GetTiffCompressionGdimgplug(MultiBitmap)
+                                ' The existing TIFF compression is read back and passed to the save,
+                                ' so the rewritten file keeps it.
+                                m_Stat = CType(IIf(modgdimgplug.GDIMGPLUG_Save(ImageFormat, MultiBitmap, ImagePath, 1 Or TiffComp), GdPictureStatus.OK, GdPictureStatus.GenericError), GdPictureStatus)
+                            Case GDIMGPLUG_FORMAT.FIF_JPEG
+                                m_Stat = CType(IIf(modgdimgplug.GDIMGPLUG_Save(ImageFormat, MultiBitmap, ImagePath, 0), GdPictureStatus.OK, GdPictureStatus.GenericError), GdPictureStatus)
+                            Case GDIMGPLUG_FORMAT.FIF_PNG
+                                m_Stat = CType(IIf(modgdimgplug.GDIMGPLUG_Save(ImageFormat, MultiBitmap, ImagePath, 0), GdPictureStatus.OK, GdPictureStatus.GenericError), GdPictureStatus)
+                        End Select
                     End If
-
-                    ' The image is written back over ImagePath, so the source file itself receives
-                    ' the profile.
-                    Select Case ImageFormat
-                        Case GDIMGPLUG_FORMAT.FIF_TIFF
-                            TiffComp = modMain.GetTiffCompressionGdimgplug(MultiBitmap)
-                            ' The existing TIFF compression is read back and passed to the save,
-                            ' so the rewritten file keeps it.
-                            m_Stat = CType(IIf(modgdimgplug.GDIMGPLUG_Save(ImageFormat, MultiBitmap, ImagePath, 1 Or TiffComp), GdPictureStatus.OK, GdPictureStatus.GenericError), GdPictureStatus)
-                        Case GDIMGPLUG_FORMAT.FIF_JPEG
-                            m_Stat = CType(IIf(modgdimgplug.GDIMGPLUG_Save(ImageFormat, MultiBitmap, ImagePath, 0), GdPictureStatus.OK, GdPictureStatus.GenericError), GdPictureStatus)
-                        Case GDIMGPLUG_FORMAT.FIF_PNG
-                            m_Stat = CType(IIf(modgdimgplug.GDIMGPLUG_Save(ImageFormat, MultiBitmap, ImagePath, 0), GdPictureStatus.OK, GdPictureStatus.GenericError), GdPictureStatus)
-                    End Select
 
                     ' When the loader kept the file open, the bitmap and the file handle are
                     ' released separately. Otherwise a single unload frees the bitmap.

@@ -187,6 +187,20 @@ Public Class TorreZoJobsTests
         modMain.DisposeImage(nImage)
     End Sub
 
+    ''' <summary>A profile that cannot be embedded is reported and leaves the file as it was.</summary>
+    <Fact>
+    Public Sub ProfileThatCannotBeEmbeddedIsReported()
+        LicenceMessage.AnswerWhenShown()
+        Dim nImage As Integer = MarkedImage()
+        Dim sFile As String = Path.Combine(m_Dir, "profiled.png"), sProfile As String = Path.Combine(m_Dir, "empty.icc")
+        Assert.Equal(TorreZoStatus.OK, modMain.SaveAsPNG(nImage, sFile))
+        modMain.DisposeImage(nImage)
+        File.WriteAllBytes(sProfile, New Byte() {})
+        Dim arBefore As Byte() = File.ReadAllBytes(sFile)
+        Assert.Equal(TorreZoStatus.GenericError, New TorreZoImaging().ICCAddProfileToFile(sFile, sProfile))
+        Assert.Equal(arBefore, File.ReadAllBytes(sFile))
+    End Sub
+
     ''' <summary>The closer template of an image file is found through the ICM lookup as through the plain one.</summary>
     <Fact>
     Public Sub CloserTemplateOfAFileIsFoundWithIcm()
