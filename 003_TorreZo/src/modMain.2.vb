@@ -184,18 +184,21 @@ Partial Module modMain
 
 #Region "Bitmaps Descriptors"
 
+    ''' <summary>Serializes the releases of images, which share the descriptor array and its used count.</summary>
+    Private ReadOnly m_SyncSelect As New Object
+
     ''' <summary>Dispose all images from the Bitmap descriptor collection.</summary>
     Public Sub DisposeAllImages()
-        Dim oSyncSelect As New Object
-        SyncLock oSyncSelect
+        SyncLock m_SyncSelect
             ' Each pass releases the first occupied slot and then starts again from slot 0,
             ' because one release can also free frame images held in other slots. The loop ends
-            ' only after a full pass finds every BitmapHandle at 0.
+            ' only after a full pass finds every BitmapHandle at 0, or at -1 for an image kept on
+            ' release, whose slot DisposeImage leaves in place.
             Dim bFind As Boolean = True
             While bFind
                 bFind = False
                 For i As Integer = 0 To m_GdPictureBitmapDescriptorLength - 1
-                    If m_arTorreZoBitmap(i).BitmapHandle <> 0 Then
+                    If m_arTorreZoBitmap(i).BitmapHandle > 0 Then
                         bFind = True
                         DisposeImage(m_arTorreZoBitmap(i).BitmapHandle)
                         Exit For
@@ -215,8 +218,7 @@ Partial Module modMain
     ''' <returns>TorreZoStatus</returns>
     <MethodImpl(MethodImplOptions.NoInlining Or MethodImplOptions.NoOptimization)>
     Public Function DisposeImage(ByVal nImage As Integer) As TorreZoStatus
-        Dim oSyncSelect As New Object
-        SyncLock oSyncSelect
+        SyncLock m_SyncSelect
             Dim eStatus As TorreZoStatus = TorreZoStatus.OK
             Dim nImageIDX As Integer = GetImageIDX(nImage, False)
             Dim j As Integer

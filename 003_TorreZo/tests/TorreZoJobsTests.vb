@@ -215,4 +215,15 @@ Public Class TorreZoJobsTests
         Assert.Equal(nTemplate, oImaging.ADRGetCloserTemplateForFileICM(sFile))
     End Sub
 
+    ''' <summary>Releasing all images ends also when an image keeps its GDI+ image on release.</summary>
+    <Fact>
+    Public Sub DisposeAllImagesEndsWithAKeptImage()
+        Dim nImage As Integer = MarkedImage()
+        modMain.ForceKeepGdipFlateImageSrc(nImage, True)
+        Dim oRelease As New Thread(AddressOf modMain.DisposeAllImages) With {.IsBackground = True}
+        oRelease.Start()
+        Assert.True(oRelease.Join(20000))
+        Assert.Equal(TorreZoStatus.InvalidParameter, modMain.DisposeImage(nImage))
+    End Sub
+
 End Class
