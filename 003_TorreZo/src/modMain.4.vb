@@ -42,21 +42,25 @@ Partial Module modMain
             bmp.Dispose()
         ElseIf (CBData.GetDataPresent(DataFormats.MetafilePict)) Then
             If (cClipboardAPI.OpenClipboard(cbMFPHandle)) Then
-                If (cClipboardAPI.IsClipboardFormatAvailable(14) <> 0) Then
-                    cbMFP = cClipboardAPI.GetClipboardData(14)
-                    ' With deleteEmf True, disposing MfP also releases the metafile handle.
-                    MfP = New Metafile(cbMFP, True)
+                Try
+                    If (cClipboardAPI.IsClipboardFormatAvailable(14) <> 0) Then
+                        cbMFP = cClipboardAPI.GetClipboardData(14)
+                        ' The clipboard owns the metafile handle: with deleteEmf False, disposing MfP
+                        ' leaves it alone, and the clipboard stays open until MfP is disposed.
+                        MfP = New Metafile(cbMFP, False)
+                        bmpClone = New Bitmap(MfP.Width, MfP.Height, MfP.PixelFormat)
+                        gC = Graphics.FromImage(bmpClone)
+                        ' The metafile is drawn over white, so areas it does not paint come out white.
+                        gC.Clear(Color.White)
+                        gC.DrawImage(MfP, 0, 0, MfP.Width, MfP.Height)
+                        gC.Dispose()
+                        LoadFromClipboard = CreateBitmapFromHBITMAP(bmpClone.GetHbitmap, cbMFPHandle, nImage)
+                        bmpClone.Dispose()
+                        MfP.Dispose()
+                    End If
+                Finally
                     cClipboardAPI.CloseClipboard()
-                    bmpClone = New Bitmap(MfP.Width, MfP.Height, MfP.PixelFormat)
-                    gC = Graphics.FromImage(bmpClone)
-                    ' The metafile is drawn over white, so areas it does not paint come out white.
-                    gC.Clear(Color.White)
-                    gC.DrawImage(MfP, 0, 0, MfP.Width, MfP.Height)
-                    gC.Dispose()
-                    LoadFromClipboard = CreateBitmapFromHBITMAP(bmpClone.GetHbitmap, cbMFPHandle, nImage)
-                    bmpClone.Dispose()
-                    MfP.Dispose()
-                End If
+                End Try
             End If
         End If
     End Function
