@@ -492,7 +492,7 @@ Partial Public Class GdViewer
 
             Case TorsaLio.Internal.PDF.DestinationType.Three
                 If followZoom Then SetZoomHeightViewer()
-                SetVScrollBarPosition(CInt(toLeft))
+                SetHScrollBarPosition(CInt(toLeft))
 
             Case TorsaLio.Internal.PDF.DestinationType.Four
                 If followZoom Then ZoomArea(CInt(toLeft), CInt(CSng(m_PageHeight - toBottom)), CInt(toRight - toLeft), CInt(toBottom - toTop))

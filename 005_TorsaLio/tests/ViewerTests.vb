@@ -285,4 +285,17 @@ Public Class ViewerTests
         V.mnflipx.PerformClick()
         Assert.Equal(New Integer() {MenuID.MenuFlipX}, clicked.ToArray())
     End Sub
+
+    <Fact>
+    Public Sub PdfFitVDestinationScrollsAcrossToItsLeft()
+        ' A /FitV destination (the page's height, from left 200) moves the horizontal bar only.
+        Dim file As String = m_Host.MakePdf("fitv.pdf", 1)
+        IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("/XYZ 0 792 0", "/FitV 200   "))
+        m_Host.Open(file)
+        Dim pdf As GdPicturePDF = V.GetNativePDF()
+        V.SetHVScrollBarPosition(0, 0)
+        V.PdfFitScreenToDestination(pdf, pdf.GetBookMarkActionID(pdf.GetBookMarkRootID_Internal()), False)
+        Assert.Equal(200, V.GetHScrollBarPosition())
+        Assert.Equal(0, V.GetVScrollBarPosition())
+    End Sub
 End Class
