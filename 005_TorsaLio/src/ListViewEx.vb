@@ -454,7 +454,15 @@ Friend NotInheritable Class ListViewEx
             m_SavedItem.BackColor = m_SavedItemBackColor
             m_SavedItem.ForeColor = m_SavedItemForeColor
             m_SavedItem = Nothing
+            m_SavedHoverIndex = -1
         End If
+    End Sub
+
+    Private Sub ListViewEx_DragLeave(ByVal sender As Object, ByVal e As EventArgs) Handles Me.DragLeave, Me.DragDrop
+        ' No mouse-up follows a drag, so leaving or dropping ends the auto-scroll and the hover
+        ' highlight as MouseUp does.
+        m_ScrollDirection = -1
+        RestoreItemAppearance()
     End Sub
 
     Private Sub listView1_DrawItem(ByVal sender As Object, ByVal e As System.Windows.Forms.DrawListViewItemEventArgs) Handles Me.DrawItem
@@ -646,8 +654,8 @@ Friend NotInheritable Class ListViewEx
 
     Private Sub m_Timer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_Timer.Tick
         If m_ScrollDirection <> -1 Then
-            ' This only scrolls while a drag is inside an edge band set by DragOver. MouseUp
-            ' resets the direction to -1.
+            ' This only scrolls while a drag is inside an edge band set by DragOver. MouseUp,
+            ' DragLeave and DragDrop reset the direction to -1.
             WinApiInvokes.modWinapi.SendMessage(Me.Handle, WinApiInvokes.modWinapi.WM_VSCROLL, m_ScrollDirection, vbNull)
         End If
     End Sub

@@ -83,4 +83,35 @@ Public Class ThumbnailExTests
         Application.DoEvents()
         Assert.Equal(New Integer() {0}, changes.ToArray())
     End Sub
+
+    <Fact>
+    Public Sub DragLeavingTheListStopsTheEdgeScrollAndTheHoverTint()
+        Dim a = m_Host.MakeImageFile("a.png", Color.Red, ImageFormat.Png)
+        Dim b = m_Host.MakeImageFile("b.png", Color.Lime, ImageFormat.Png)
+        Assert.Equal(GdPictureStatus.OK, m_Thumbs.LoadFromFiles_Internal(New String() {a, b}))
+        WaitLoaded()
+        m_Thumbs.AllowMoveItems = True
+        Dim lv As ListView = m_Thumbs.Controls.OfType(Of ListView)().First()
+        Dim item As ListViewItem = lv.Items(1)
+        Dim back As Color = item.BackColor
+        Dim data As New DataObject("System.Windows.Forms.ListView+SelectedListViewItemCollection", lv.SelectedItems)
+        Dim raise = Sub(name As String, e As EventArgs) GetType(Control).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lv, {e})
+        Dim over = Function(p As Point) New DragEventArgs(data, 0, lv.PointToScreen(p).X, lv.PointToScreen(p).Y, DragDropEffects.Move, DragDropEffects.None)
+        ' Over the second item it is tinted; then in the top edge band the list scrolls up.
+        raise("OnDragOver", over(New Point(item.Bounds.X + 5, item.Bounds.Y + 5)))
+        Assert.NotEqual(back, item.BackColor)
+        raise("OnDragOver", over(New Point(item.Bounds.X + 5, 1)))
+        Dim direction As Reflection.FieldInfo = lv.GetType().GetField("m_ScrollDirection", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Assert.Equal(0, CInt(direction.GetValue(lv)))
+        raise("OnDragLeave", EventArgs.Empty)
+        Assert.Equal(-1, CInt(direction.GetValue(lv)))
+        Assert.Equal(back, item.BackColor)
+        ' Back over the same item it is tinted again, and a drop in the edge band ends both too.
+        raise("OnDragOver", over(New Point(item.Bounds.X + 5, item.Bounds.Y + 5)))
+        Assert.NotEqual(back, item.BackColor)
+        raise("OnDragOver", over(New Point(item.Bounds.X + 5, 1)))
+        raise("OnDragDrop", over(New Point(item.Bounds.X + 5, 1)))
+        Assert.Equal(-1, CInt(direction.GetValue(lv)))
+        Assert.Equal(back, item.BackColor)
+    End Sub
 End Class
