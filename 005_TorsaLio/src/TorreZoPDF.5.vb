@@ -930,7 +930,7 @@ Partial Public NotInheritable Class GdPicturePDF
         isImage = IsPageImage_Internal(ImageID, True)
         If isImage = False Then
             ' This path never burns annotations: it passes False and no manager.
-            GDPDFPLUGRenderPageToGdPictureImage(ImageID, ZOOM, Res, SilentMode, RenderFormFields, Rotation, DestDev, OffsetX, OffsetY, PF, False, Nothing, keepTransparency)
+            iStat = GDPDFPLUGRenderPageToGdPictureImage(ImageID, ZOOM, Res, SilentMode, RenderFormFields, Rotation, DestDev, OffsetX, OffsetY, PF, False, Nothing, keepTransparency)
         End If
         Return iStat
     End Function

@@ -991,6 +991,15 @@ Public Class PdfTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RenderingAPageThatFails_IsReportedAsFailed()
+        ' A text page at resolution 0 cannot be rasterized.
+        Using pdf = Load(MakeTextPdf(1))
+            Dim id As Integer
+            Assert.Equal(GdPictureStatus.InvalidParameter, pdf.GDPDFPLUGRenderPageToGdPictureImageEx(id, False, 1, 0, True, False, RotateFlipType.RotateNoneFlipNone, TorreZoPDFGlobals.PdfRasterDestinationDev.PRDScreen, 0, 0, Imaging.PixelFormat.Format32bppPArgb, False))
+            Assert.Equal(0, id)
+        End Using
+    End Sub
 End Class
 
 ''' <summary>
