@@ -123,6 +123,7 @@ Public Class AnnotationLine
 		RectRight = RectLeft + Me.Width
 		If (Me.Orientation And 2) <> 0 Then
 			RectBottom = RectTop
+			RectTop = RectTop + H
 		Else
 			RectBottom = RectTop + H
 		End If

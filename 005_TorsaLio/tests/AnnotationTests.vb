@@ -269,4 +269,14 @@ Public Class AnnotationTests
         Assert.Equal(1, other.GetAnnotationCount_Internal())
         Assert.Equal("Sans & Serif", CType(other.GetAnnotationFromIdx(0), AnnotationText).FontName)
     End Sub
+
+    <Fact>
+    Public Sub LineWithOrientationBit2RunsUpFromItsLeftEnd()
+        ' Orientation bit 2 marks a left end lower than the right one: (0.5, 2) to (2, 1).
+        Dim line = M.AddLineAnnot(Color.Green, 0.5, 1, 2, 2)
+        line.Orientation = 2
+        Dim ends(1) As PointF
+        line.GetLineRect(ends(0).X, ends(0).Y, ends(1).X, ends(1).Y)
+        Assert.Equal({New PointF(0.5, 2), New PointF(2, 1)}, ends)
+    End Sub
 End Class
