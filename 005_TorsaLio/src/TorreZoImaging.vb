@@ -622,6 +622,7 @@ Partial Public NotInheritable Class GdPictureImaging
         Cyan = CMYK.C
         Magenta = CMYK.M
         Yellow = CMYK.Y
+        Black = CMYK.K
     End Sub
 
 #End Region

@@ -664,4 +664,12 @@ Public Class ImagingJobsTests
         AssertColor(Color.Lime, m_Img.PixelGetColor(page, 5, 5))
     End Sub
 
+    <Fact>
+    Public Sub RgbToCmyk_GivesTheBlackComponent()
+        Dim c, m, y As Integer, k As Integer = -1
+        ' R=100, G=150, B=200: plain CMY 155, 105, 55, so K = 55.
+        m_Img.ColorRGBtoCMYK(100, 150, 200, c, m, y, k)
+        Assert.Equal(New Integer() {128, 64, 0, 55}, New Integer() {c, m, y, k})
+    End Sub
+
 End Class
