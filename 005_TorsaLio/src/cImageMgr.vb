@@ -266,15 +266,16 @@ Friend NotInheritable Class cImageMgr
     End Function
 
     ''' <summary>
-    ''' Both ids must be registered. An editable multi-page image gets NewImage as its current
-    ''' page. Anything else takes over NewImage's contents and NewImageID is dropped.
+    ''' Both ids must be registered. An editable multi-page image with a page selected gets
+    ''' NewImage as that page. Anything else takes over NewImage's contents and NewImageID is
+    ''' dropped.
     ''' </summary>
     Friend Sub UpdateGdPictureImage(ByVal ImageToUpdateID As Integer, ByVal NewImageID As Integer)
         Dim imgToUpdate As GdPictureBitmapDescriptor, iBitmap As Integer
         imgToUpdate = GetGdPictureImage(ImageToUpdateID)
         Dim NewImage As GdPictureBitmapDescriptor
         NewImage = GetGdPictureImage(NewImageID)
-        If (imgToUpdate.IsMultiBitmapTiff Or imgToUpdate.IsMultiBitmapGif Or imgToUpdate.IsMultiBitmapJB2) And (Not imgToUpdate.MultiBitmap.IsReadOnly) Then
+        If (imgToUpdate.IsMultiBitmapTiff Or imgToUpdate.IsMultiBitmapGif Or imgToUpdate.IsMultiBitmapJB2) And (Not imgToUpdate.MultiBitmap.IsReadOnly) And (imgToUpdate.MultiBitmap.IdxSelectedBitmap >= 0) Then
             iBitmap = imgToUpdate.MultiBitmap.SelectedBitmapID
             If iBitmap Then
                 Call DisposeImage(iBitmap)

@@ -672,4 +672,17 @@ Public Class ImagingJobsTests
         Assert.Equal(New Integer() {128, 64, 0, 55}, New Integer() {c, m, y, k})
     End Sub
 
+    <Fact>
+    Public Sub MultipageTiff_UpdatedWithNoPageSelected_TakesTheNewImage()
+        ' Deleting the only page leaves the container with no page selected.
+        Dim mp As Integer
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffCreateFromImage(NewImage(), mp))
+        Track(mp)
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffDeletePage(mp, 1))
+        Dim page As Integer = NewImage("Lime", "Lime")
+        GdPictureBitmapManager.UpdateGdPictureImage(mp, page)
+        Assert.Equal(40, m_Img.GetWidth(mp))
+        AssertColor(Color.Lime, m_Img.PixelGetColor(mp, 5, 5))
+    End Sub
+
 End Class
