@@ -297,24 +297,25 @@ Partial Public NotInheritable Class GdPictureImaging
                 If hBmp <> IntPtr.Zero Then
                     If GDIMGPLUG_CreateICCProfileFromFile(hBmp, ProfilePath) <> 1 Then
                         m_Stat = GdPictureStatus.InvalidParameter
+                    Else
+                        Dim tmpTiffCompression As Integer
+                        Select Case FIO
+                            Case GDIMGPLUG_FORMAT.FIF_TIFF
+                                ' The file is overwritten in place with the profile attached.
+                                tmpTiffCompression = GDIMGPLUG_GetTiffCompression(hBmp)
+                                ' The original TIFF compression is read back and ORed into the save
+                                ' flags, so the rewrite keeps the file's compression.
+                                m_Stat = If(GDIMGPLUG_Save(FIO, hBmp, ImagePath, 1 Or tmpTiffCompression), GdPictureStatus.OK, GdPictureStatus.GenericError)
+                            Case GDIMGPLUG_FORMAT.FIF_JPEG
+                                ' JPEG and PNG pixel rows are flipped vertically before saving. The
+                                ' TIFF branch saves without a flip.
+                                GDPICTUREFILTERS_FlipY(GDIMGPLUG_GetBits(hBmp), GDIMGPLUG_GetHeight(hBmp), GDIMGPLUG_GetPitch(hBmp))
+                                m_Stat = If(GDIMGPLUG_Save(FIO, hBmp, ImagePath, 0), GdPictureStatus.OK, GdPictureStatus.GenericError)
+                            Case GDIMGPLUG_FORMAT.FIF_PNG
+                                GDPICTUREFILTERS_FlipY(GDIMGPLUG_GetBits(hBmp), GDIMGPLUG_GetHeight(hBmp), GDIMGPLUG_GetPitch(hBmp))
+                                m_Stat = If(GDIMGPLUG_Save(FIO, hBmp, ImagePath, 0), GdPictureStatus.OK, GdPictureStatus.GenericError)
+                        End Select
                     End If
-                    Dim tmpTiffCompression As Integer
-                    Select Case FIO
-                        Case GDIMGPLUG_FORMAT.FIF_TIFF
-                            ' The file is overwritten in place with the profile attached.
-                            tmpTiffCompression = GDIMGPLUG_GetTiffCompression(hBmp)
-                            ' The original TIFF compression is read back and ORed into the save
-                            ' flags, so the rewrite keeps the file's compression.
-                            m_Stat = If(GDIMGPLUG_Save(FIO, hBmp, ImagePath, 1 Or tmpTiffCompression), GdPictureStatus.OK, GdPictureStatus.GenericError)
-                        Case GDIMGPLUG_FORMAT.FIF_JPEG
-                            ' JPEG and PNG pixel rows are flipped vertically before saving. The
-                            ' TIFF branch saves without a flip.
-                            GDPICTUREFILTERS_FlipY(GDIMGPLUG_GetBits(hBmp), GDIMGPLUG_GetHeight(hBmp), GDIMGPLUG_GetPitch(hBmp))
-                            m_Stat = If(GDIMGPLUG_Save(FIO, hBmp, ImagePath, 0), GdPictureStatus.OK, GdPictureStatus.GenericError)
-                        Case GDIMGPLUG_FORMAT.FIF_PNG
-                            GDPICTUREFILTERS_FlipY(GDIMGPLUG_GetBits(hBmp), GDIMGPLUG_GetHeight(hBmp), GDIMGPLUG_GetPitch(hBmp))
-                            m_Stat = If(GDIMGPLUG_Save(FIO, hBmp, ImagePath, 0), GdPictureStatus.OK, GdPictureStatus.GenericError)
-                    End Select
                     If Multi Then
                         GDIMGPLUG_CloseMultiBitmap(hBmp, 0)
                     Else

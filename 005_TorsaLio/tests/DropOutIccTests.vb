@@ -104,4 +104,17 @@ Public Class DropOutIccTests
         Dim c As Color = m_Img.PixelGetColor(back, 30, 20)
         Assert.True(c.R > 230 AndAlso c.G < 30 AndAlso c.B < 30, c.ToString())
     End Sub
+
+    ''' <summary>A profile file that cannot be embedded is reported, and the image file stays as it was.</summary>
+    <Fact>
+    Public Sub IccAddProfileToFile_ProfileThatCannotBeEmbedded_IsReported()
+        Dim png As String = Path.Combine(m_Dir, "p.png"), iccPath As String = Path.Combine(m_Dir, "empty.icc")
+        Using bmp As New Bitmap(64, 48, PixelFormat.Format24bppRgb)
+            Assert.Equal(GdPictureStatus.OK, m_Img.SaveAsPNG(Track(m_Img.CreateGdPictureImageFromBitmap(bmp)), png))
+        End Using
+        File.WriteAllBytes(iccPath, New Byte() {})
+        Dim before As Byte() = File.ReadAllBytes(png)
+        Assert.Equal(GdPictureStatus.InvalidParameter, m_Img.ICCAddProfileToFile(png, iccPath))
+        Assert.Equal(before, File.ReadAllBytes(png))
+    End Sub
 End Class
