@@ -158,4 +158,12 @@ Public Class ImagingTests
         Assert.Equal("1", ex.Message)
     End Sub
 
+    <Fact>
+    Public Sub LoadFromFile_Jbig2AskedForAPng_IsNotLoaded()
+        Dim id As Integer
+        Dim p As String = MakeImageFile("a.png", ImageFormat.Png)
+        Assert.Equal(GdPictureStatus.UnknownImageFormat, GdPictureBitmapManager.LoadFromFile(id, p, False, False, True, True, False, DocumentFormat.DocumentFormatJBIG2, False, False))
+        Assert.False(GdPictureBitmapManager.IsValidGdPictureImage(id))
+    End Sub
+
 End Class

@@ -261,7 +261,7 @@ Partial Friend Module GdPictureBitmapManager
 
     Friend Function LoadFromFile(ByRef ImageID As Integer, ByRef filePath As String, ByVal bICM As Boolean, ByVal bForceGdiplus As Boolean, ByVal bOpenMultipageTiffAsReadOnly As Boolean, ByVal bOpenMultipageGifAsReadOnly As Boolean, ByVal OnlyFirstPage As Boolean, ByVal DocumentFormat As DocumentFormat, ByVal loadInMemory As Boolean, ByVal thumbnail As Boolean) As GdPictureStatus
         Dim currentPixelFormat As PixelFormat
-        Dim sta As GdPictureStatus
+        Dim sta As GdPictureStatus = GdPictureStatus.UnknownImageFormat
         ' A JBIG2 format skips every other decoder, the path expansion and the existence check,
         ' and goes straight to the JBIG2 test.
         If DocumentFormat <> DocumentFormat.DocumentFormatJBIG2 Then
@@ -321,7 +321,8 @@ Partial Friend Module GdPictureBitmapManager
                 Return GdPictureStatus.FileNotFound
             End If
         End If
-        ' When the file is not JBIG2, the last decoder's failure status is returned.
+        ' When the file is not JBIG2, the last decoder's failure status is returned, or
+        ' UnknownImageFormat when the JBIG2 format was asked for and no decoder ran.
         If GDIMGPLUG_JB2_IsJB2File(filePath) = 1 Then
             sta = LoadJBIG2FromFileGdImgPlugCodec(ImageID, filePath, True)
         End If
