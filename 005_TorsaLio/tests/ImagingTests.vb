@@ -166,4 +166,25 @@ Public Class ImagingTests
         Assert.False(GdPictureBitmapManager.IsValidGdPictureImage(id))
     End Sub
 
+    Private Declare Function GdipGetPathGradientSurroundColorCount Lib "gdiplus.dll" (ByVal brush As IntPtr, ByRef count As Integer) As Integer
+    Private Declare Function GdipGetPathGradientSurroundColorsWithCount Lib "gdiplus.dll" (ByVal brush As IntPtr, ByVal argb() As Integer, ByRef count As Integer) As Integer
+
+    ''' <summary>Three surround colours set on the path gradient brush of a triangle are the three read back.</summary>
+    <Fact>
+    Public Sub PathGradient_ThreeSurroundColours_AreAllSet()
+        Dim path, brush As IntPtr, n As Integer
+        Dim pts() As Point = {New Point(0, 0), New Point(10, 0), New Point(10, 10)}
+        Dim colours() As Color = {Color.Red, Color.Lime, Color.Blue}
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.CreatePath(0, path))
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.AddPathPolygonI(path, pts(0), 3))
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.CreatePathGradientFromPath(path, brush))
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.SetPathGradientSurroundColorsWithCount(brush, colours, 3))
+        GdipGetPathGradientSurroundColorCount(brush, n)
+        Dim back(n - 1) As Integer
+        Assert.Equal(0, GdipGetPathGradientSurroundColorsWithCount(brush, back, n))
+        Assert.Equal(colours.Select(Function(c) c.ToArgb()).ToArray(), back.Take(3).ToArray())
+        GdPictureBitmapManager.DeleteBrush(brush)
+        GdPictureBitmapManager.DeletePath(path)
+    End Sub
+
 End Class

@@ -109,8 +109,9 @@ Partial Module GdPictureBitmapManager
         Return CType(GdiPlusImports.GdipSetPathGradientCenterPointI(Brush, Points), GdPictureStatus)
     End Function
 
-    Friend Function SetPathGradientSurroundColorsWithCount(ByVal Brush As IntPtr, ByRef ARGB As System.Drawing.Color, ByRef Count As Integer) As GdPictureStatus
-        Return CType(GdiPlusImports.GdipSetPathGradientSurroundColorsWithCount(Brush, ARGB.ToArgb, Count), GdPictureStatus)
+    Friend Function SetPathGradientSurroundColorsWithCount(ByVal Brush As IntPtr, ByVal ARGB() As System.Drawing.Color, ByRef Count As Integer) As GdPictureStatus
+        Dim colors() As Integer = Array.ConvertAll(ARGB, Function(c As System.Drawing.Color) c.ToArgb)
+        Return CType(GdiPlusImports.GdipSetPathGradientSurroundColorsWithCount(Brush, colors(0), Count), GdPictureStatus)
     End Function
 
     Friend Function SetPathGradientFocusScales(ByVal Brush As IntPtr, ByVal xScale As Single, ByVal yScale As Single) As GdPictureStatus
