@@ -620,7 +620,6 @@ Friend NotInheritable Class cFilters
                     gdStatus = GdPictureBitmapManager.BitmapLockBits(nBitmap, FilterRect, ImageLockMode.UserInputBuffer Or ImageLockMode.ReadOnly, PixelFormat.Format32bppPArgb, bmd, True)
                     If gdStatus = GdPictureStatus.OK Then gdStatus = GdPictureBitmapManager.BitmapUnlockBits(nBitmap, bmd)
                 End If
-                h.Free()
             End If
 
             ' In the managed filters the first array argument is written and the second is only
@@ -768,11 +767,13 @@ Friend NotInheritable Class cFilters
                 End If
 
                 If bColorModified Then
-                    ' Writes SourceARGB back through the same bmd that described it for the read.
+                    ' Writes SourceARGB back through the same bmd that described it for the read,
+                    ' while h still pins it.
                     gdStatus = GdPictureBitmapManager.BitmapLockBits(nBitmap, FilterRect, ImageLockMode.UserInputBuffer Or ImageLockMode.WriteOnly, PixelFormat.Format32bppPArgb, bmd, True)
                     If gdStatus = GdPictureStatus.OK Then gdStatus = GdPictureBitmapManager.BitmapUnlockBits(nBitmap, bmd)
                 End If
             End If
+            If h.IsAllocated Then h.Free()
 
         End If
 
@@ -975,7 +976,7 @@ Friend NotInheritable Class cFilters
 
                 Case 0
                     FillHoles(1, iDATA, bDATA)
-                    iDATA = bDATA
+                    iDATA.CopyTo(bDATA, 0)
                     FillHoles(2, iDATA, bDATA)
 
                 Case 1

@@ -485,4 +485,21 @@ Public Class NativeImagingTests
         ' As OMRDetectMarks does past its plug-in licence check: the bitmap handle is given back.
         Call New GdPictureImaging().ReleaseHBitmap(hbmp)
     End Sub
+
+    ''' <summary>Fill holes in both directions (0) fills a white pixel between black ones in a row and one in a column.</summary>
+    <Fact>
+    Public Sub FillHoles_BothDirections_FillsTheRowAndTheColumnHole()
+        Dim id As Integer = NewBitonalPage(Sub(g)
+                                               For Each p As Point In {New Point(1, 7), New Point(3, 7), New Point(4, 3), New Point(4, 5)}
+                                                   g.FillRectangle(Brushes.Black, p.X, p.Y, 1, 1)
+                                               Next
+                                           End Sub, 10, 10)
+        Dim filters As New cFilters()
+        filters.CheckLicense = False
+        Dim rect As New RECT() With {.Bottom = 10, .RightRect = 10}
+        Assert.Equal(GdPictureStatus.OK, filters.ApplyFilter(modFiltersDll.GdPictureFilter.fFillHolesBLACK, id, 0, rect, Nothing))
+        AssertNear(Color.Black, Pixel(id, 2, 7), 0)
+        AssertNear(Color.Black, Pixel(id, 4, 4), 0)
+        AssertNear(Color.White, Pixel(id, 6, 6), 0)
+    End Sub
 End Class
