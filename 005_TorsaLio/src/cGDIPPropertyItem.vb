@@ -1042,14 +1042,14 @@ Friend NotInheritable Class cGDIPPropertyItem
     End Function
 
     ''' <summary>
-    ''' Treats m_lLength as a number of elements, so a Rational item of length 3 needs 8 * 3 = 24
-    ''' bytes. A type that ElementDataSize does not list gives 0.
+    ''' m_lLength is already a byte count, as ValueCount takes it, so a Rational item of three
+    ''' values has length 24 and needs 24 bytes.
     ''' </summary>
     Friend ReadOnly Property DataBufferSize() As Integer
 
         Get
 
-            Return (ElementDataSize() * m_lLength)
+            Return m_lLength
 
         End Get
 
@@ -1087,7 +1087,7 @@ Friend NotInheritable Class cGDIPPropertyItem
     End Property
 
     ''' <summary>
-    ''' Unlike DataBufferSize, this treats m_lLength as a byte count and divides it by the element
+    ''' Like DataBufferSize, this treats m_lLength as a byte count, and divides it by the element
     ''' size. An ASCII item always counts as one value, whatever its length. Types not listed give
     ''' 0.
     ''' </summary>

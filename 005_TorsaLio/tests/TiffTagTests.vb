@@ -169,4 +169,18 @@ Public Class TiffTagTests
         Assert.True(copyright > 0)
         Assert.StartsWith("ACME 2026", m_Img.TagGetValueString(loaded, copyright))
     End Sub
+
+    ''' <summary>A Rational and a Long tag need a buffer the size of their data, which their length gives in bytes.</summary>
+    <Fact>
+    Public Sub RationalAndLongTags_BufferSizeIsTheirDataSize()
+        Dim id As Integer = NewPage(Color.White, 10, 10, False)
+        Assert.Equal(GdPictureStatus.OK, m_Img.TagSetValueBytes(id, TorreZo.Tags.TagXResolution, TorreZo.TagType.TagTypeRational, New Byte() {200, 0, 0, 0, 1, 0, 0, 0}))
+        Assert.Equal(GdPictureStatus.OK, m_Img.TagSetValueBytes(id, TorreZo.Tags.TagImageWidth, TorreZo.TagType.TagTypeLong, BitConverter.GetBytes(641)))
+        For Each tag As TorreZo.Tags In {TorreZo.Tags.TagXResolution, TorreZo.Tags.TagImageWidth}
+            Dim item As cGDIPPropertyItem = GdPictureBitmapManager.PropertyItem(id, FindTag(id, tag), m_Img.TagCount(id))
+            Dim data() As Byte = Nothing
+            Assert.True(item.GetData(data))
+            Assert.Equal(data.Length, item.DataBufferSize)
+        Next
+    End Sub
 End Class
