@@ -212,24 +212,27 @@ Partial Friend Module GdPictureBitmapManager
             End Using
         ElseIf clpdO.GetDataPresent(DataFormats.MetafilePict) Then
             If cClipboardAPI.OpenClipboard(IntPtr.Zero) Then
-                If cClipboardAPI.IsClipboardFormatAvailable(14) <> 0 Then
-                    Dim hDC As IntPtr = cClipboardAPI.GetClipboardData(14)
-                    Using emf As New Metafile(hDC, True)
-                        ' The clipboard is closed as soon as the metafile object exists, before
-                        ' rendering.
-                        cClipboardAPI.CloseClipboard()
-                        Using bm As New Bitmap(emf.Width, emf.Height, emf.PixelFormat)
-                            Using g As Graphics = Graphics.FromImage(bm)
-                                ' The canvas is cleared to white, so areas the metafile does not
-                                ' paint come out white rather than keeping the bitmap's initial
-                                ' zero value.
-                                g.Clear(Color.White)
-                                g.DrawImage(emf, 0, 0, emf.Width, emf.Height)
+                Try
+                    If cClipboardAPI.IsClipboardFormatAvailable(14) <> 0 Then
+                        Dim hDC As IntPtr = cClipboardAPI.GetClipboardData(14)
+                        ' The clipboard owns the metafile handle: with deleteEmf False, disposing
+                        ' emf leaves it alone, and the clipboard stays open until emf is disposed.
+                        Using emf As New Metafile(hDC, False)
+                            Using bm As New Bitmap(emf.Width, emf.Height, emf.PixelFormat)
+                                Using g As Graphics = Graphics.FromImage(bm)
+                                    ' The canvas is cleared to white, so areas the metafile does not
+                                    ' paint come out white rather than keeping the bitmap's initial
+                                    ' zero value.
+                                    g.Clear(Color.White)
+                                    g.DrawImage(emf, 0, 0, emf.Width, emf.Height)
+                                End Using
+                                sta = CreateBitmapFromHBITMAP(bm.GetHbitmap(), clphDIBtmp, ImageID)
                             End Using
-                            sta = CreateBitmapFromHBITMAP(bm.GetHbitmap(), clphDIBtmp, ImageID)
                         End Using
-                    End Using
-                End If
+                    End If
+                Finally
+                    cClipboardAPI.CloseClipboard()
+                End Try
             End If
         End If
         ' GenericError is returned when neither a bitmap nor a metafile could be read.
