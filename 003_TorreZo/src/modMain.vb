@@ -475,12 +475,9 @@ Partial Module modMain
     Public Function SetPathGradientCenterPointI(Brush As IntPtr, ByRef Points As System.Drawing.Point) As GdPictureStatus
         Return modGdiPlus.GdipSetPathGradientCenterPointI(Brush, Points)
     End Function
-    ''' <summary>
-    ''' Only one colour is converted and passed by reference, so a Count above 1 reads past that
-    ''' single value.
-    ''' </summary>
-    Public Function SetPathGradientSurroundColorsWithCount(Brush As IntPtr, ByRef ARGB As System.Drawing.Color, ByRef Count As Integer) As GdPictureStatus
-        Return modGdiPlus.GdipSetPathGradientSurroundColorsWithCount(Brush, ARGB.ToArgb, Count)
+    Public Function SetPathGradientSurroundColorsWithCount(Brush As IntPtr, ARGB() As System.Drawing.Color, ByRef Count As Integer) As GdPictureStatus
+        Dim colors() As Integer = Array.ConvertAll(ARGB, Function(c As System.Drawing.Color) c.ToArgb)
+        Return modGdiPlus.GdipSetPathGradientSurroundColorsWithCount(Brush, colors(0), Count)
     End Function
     Public Function SetPathGradientFocusScales(Brush As IntPtr, xScale As Single, yScale As Single) As GdPictureStatus
         Return modGdiPlus.GdipSetPathGradientFocusScales(Brush, xScale, yScale)

@@ -550,4 +550,27 @@ Public Class TorreZoTests
         End Using
     End Sub
 
+    Private Declare Function GdipGetPathGradientSurroundColorCount Lib "gdiplus.dll" (ByVal brush As IntPtr, ByRef count As Integer) As Integer
+    Private Declare Function GdipGetPathGradientSurroundColorsWithCount Lib "gdiplus.dll" (ByVal brush As IntPtr, ByVal argb() As Integer, ByRef count As Integer) As Integer
+
+    ''' <summary>Three surround colours set on the path gradient brush of a triangle are the three read back.</summary>
+    <Fact>
+    Public Sub PathGradientTakesAllItsSurroundColours()
+        ' GDI+ starts with System.Drawing's first image, as in a program that has made one.
+        Dim oStarted As New Bitmap(1, 1)
+        Dim nPath, nBrush As IntPtr
+        Dim arPoints() As Point = {New Point(0, 0), New Point(10, 0), New Point(10, 10)}
+        Dim arColours() As Color = {Color.Red, Color.Lime, Color.Blue}
+        Assert.Equal(TorreZoStatus.OK, modMain.CreatePath(0, nPath))
+        Assert.Equal(TorreZoStatus.OK, modMain.AddPathPolygonI(nPath, arPoints(0), 3))
+        Assert.Equal(TorreZoStatus.OK, modMain.CreatePathGradientFromPath(nPath, nBrush))
+        Assert.Equal(TorreZoStatus.OK, modMain.SetPathGradientSurroundColorsWithCount(nBrush, arColours, 3))
+        Dim nCount As Integer
+        GdipGetPathGradientSurroundColorCount(nBrush, nCount)
+        Dim arBack(nCount - 1) As Integer
+        Assert.Equal(0, GdipGetPathGradientSurroundColorsWithCount(nBrush, arBack, nCount))
+        Assert.Equal(arColours.Select(Function(c) c.ToArgb()).ToArray(), arBack.Take(3).ToArray())
+        modMain.DeleteBrush(nBrush)
+        modMain.DeletePath(nPath)
+    End Sub
 End Class
