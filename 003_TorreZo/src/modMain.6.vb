@@ -224,9 +224,9 @@ Partial Module modMain
         Dim nStatus As GdPictureStatus
         Dim nResult As Integer
         If nIdx <> -1 Then
-            ' For an editable multi-page TIFF or GIF, only the selected page is replaced and the
-            ' document handle stays alive.
-            If (m_arGdPictureBitmap(nIdx).IsMultiBitmapTiff Or m_arGdPictureBitmap(nIdx).IsMultiBitmapGif) And Not m_arGdPictureBitmap(nIdx).MultiBitmap.IsReadOnly Then
+            ' For an editable multi-page TIFF or GIF with a page selected, only that page is
+            ' replaced and the document handle stays alive.
+            If (m_arGdPictureBitmap(nIdx).IsMultiBitmapTiff Or m_arGdPictureBitmap(nIdx).IsMultiBitmapGif) And Not m_arGdPictureBitmap(nIdx).MultiBitmap.IsReadOnly And m_arGdPictureBitmap(nIdx).MultiBitmap.IdxSelectedBitmap >= 0 Then
                 nSelectedBitmap = m_arGdPictureBitmap(nIdx).MultiBitmap.BitmapHandle(m_arGdPictureBitmap(nIdx).MultiBitmap.IdxSelectedBitmap)
                 If nSelectedBitmap <> 0 Then
                     DisposeImage(nSelectedBitmap)
@@ -258,7 +258,8 @@ Partial Module modMain
                 End If
                 nResult = nImageToDispose
             Else
-                ' A single image, or a read-only multi-page one, is disposed whole. The descriptor
+                ' A single image, or a read-only multi-page one or one with no page selected, is
+                ' disposed whole. The descriptor
                 ' of nNewBitmap then takes over the old handle number, so callers keep using
                 ' nImageToDispose.
                 DisposeImage(nImageToDispose)

@@ -226,4 +226,15 @@ Public Class TorreZoJobsTests
         Assert.Equal(TorreZoStatus.InvalidParameter, modMain.DisposeImage(nImage))
     End Sub
 
+    ''' <summary>A multi-page TIFF whose only page was deleted, so no page is selected, takes a new image whole.</summary>
+    <Fact>
+    Public Sub MultiPageTiffWithNoPageSelectedIsUpdatedWhole()
+        Dim nTiff As Integer, oColour As Color
+        Assert.Equal(TorreZoStatus.OK, modMain.TiffCreateFromImage(MarkedImage(), nTiff))
+        Assert.Equal(TorreZoStatus.OK, modMain.TiffDeletePage(nTiff, 1))
+        Assert.Equal(nTiff, modMain.UpdateGdPictureImage(nTiff, MarkedImage()))
+        Assert.Equal(TorreZoStatus.OK, modMain.GetPixelColor(nTiff, 5, 5, oColour))
+        Assert.Equal(Color.Red.ToArgb, oColour.ToArgb)
+        modMain.DisposeImage(nTiff)
+    End Sub
 End Class
