@@ -1295,8 +1295,8 @@ Friend NotInheritable Class cFilters
          For i = 1 To m_Height
             j = 0
             Do While j < m_Width
-                If (j - 1) Mod PixSize = 0 Then
-                    Left = ((j - 1) \ PixSize) * PixSize + 1
+                If j Mod PixSize = 0 Then
+                    Left = (j \ PixSize) * PixSize
                     Top = ((i - 1) \ PixSize) * PixSize + 1
                     RedSum = 0
                     GreenSum = 0
