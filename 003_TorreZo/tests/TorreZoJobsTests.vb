@@ -187,4 +187,54 @@ Public Class TorreZoJobsTests
         modMain.DisposeImage(nImage)
     End Sub
 
+    ''' <summary>A profile that cannot be embedded is reported and leaves the file as it was.</summary>
+    <Fact>
+    Public Sub ProfileThatCannotBeEmbeddedIsReported()
+        LicenceMessage.AnswerWhenShown()
+        Dim nImage As Integer = MarkedImage()
+        Dim sFile As String = Path.Combine(m_Dir, "profiled.png"), sProfile As String = Path.Combine(m_Dir, "empty.icc")
+        Assert.Equal(TorreZoStatus.OK, modMain.SaveAsPNG(nImage, sFile))
+        modMain.DisposeImage(nImage)
+        File.WriteAllBytes(sProfile, New Byte() {})
+        Dim arBefore As Byte() = File.ReadAllBytes(sFile)
+        Assert.Equal(TorreZoStatus.GenericError, New TorreZoImaging().ICCAddProfileToFile(sFile, sProfile))
+        Assert.Equal(arBefore, File.ReadAllBytes(sFile))
+    End Sub
+
+    ''' <summary>The closer template of an image file is found through the ICM lookup as through the plain one.</summary>
+    <Fact>
+    Public Sub CloserTemplateOfAFileIsFoundWithIcm()
+        LicenceMessage.AnswerWhenShown()
+        Dim nImage As Integer = MarkedImage()
+        Dim oImaging As New TorreZoImaging
+        Dim nTemplate As Integer = oImaging.ADRCreateTemplateFromGdPictureImage(nImage)
+        Dim sFile As String = Path.Combine(m_Dir, "adr.png")
+        Assert.Equal(TorreZoStatus.OK, modMain.SaveAsPNG(nImage, sFile))
+        modMain.DisposeImage(nImage)
+        Assert.Equal(nTemplate, oImaging.ADRGetCloserTemplateForFile(sFile))
+        Assert.Equal(nTemplate, oImaging.ADRGetCloserTemplateForFileICM(sFile))
+    End Sub
+
+    ''' <summary>Releasing all images ends also when an image keeps its GDI+ image on release.</summary>
+    <Fact>
+    Public Sub DisposeAllImagesEndsWithAKeptImage()
+        Dim nImage As Integer = MarkedImage()
+        modMain.ForceKeepGdipFlateImageSrc(nImage, True)
+        Dim oRelease As New Thread(AddressOf modMain.DisposeAllImages) With {.IsBackground = True}
+        oRelease.Start()
+        Assert.True(oRelease.Join(20000))
+        Assert.Equal(TorreZoStatus.InvalidParameter, modMain.DisposeImage(nImage))
+    End Sub
+
+    ''' <summary>A multi-page TIFF whose only page was deleted, so no page is selected, takes a new image whole.</summary>
+    <Fact>
+    Public Sub MultiPageTiffWithNoPageSelectedIsUpdatedWhole()
+        Dim nTiff As Integer, oColour As Color
+        Assert.Equal(TorreZoStatus.OK, modMain.TiffCreateFromImage(MarkedImage(), nTiff))
+        Assert.Equal(TorreZoStatus.OK, modMain.TiffDeletePage(nTiff, 1))
+        Assert.Equal(nTiff, modMain.UpdateGdPictureImage(nTiff, MarkedImage()))
+        Assert.Equal(TorreZoStatus.OK, modMain.GetPixelColor(nTiff, 5, 5, oColour))
+        Assert.Equal(Color.Red.ToArgb, oColour.ToArgb)
+        modMain.DisposeImage(nTiff)
+    End Sub
 End Class

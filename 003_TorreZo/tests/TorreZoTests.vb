@@ -506,4 +506,71 @@ Public Class TorreZoTests
         modMain.DisposeImage(nMulti)
     End Sub
 
+    ''' <summary>
+    ''' Base64 of 1 to 7 characters and of 31 (one line break after 40 characters) is the standard one,
+    ''' padded with "=" to a multiple of four.
+    ''' </summary>
+    <Fact>
+    Public Sub Encode64GivesTheStandardBase64WithItsPadding()
+        For Each nLength As Integer In {1, 2, 3, 4, 5, 6, 7, 31}
+            Dim sText As String = "The quick brown fox jumps over the lazy dog".Substring(0, nLength)
+            Dim sExpected As String = Convert.ToBase64String(Text.Encoding.ASCII.GetBytes(sText))
+            If sExpected.Length > 40 Then sExpected = sExpected.Insert(40, vbCrLf)
+            Assert.Equal(sExpected, modHelper.Encode64(sText))
+        Next
+    End Sub
+
+    ''' <summary>Each character shifts the hash left by 3; past 24 bits the top byte folds back in.</summary>
+    <Fact>
+    Public Sub LongStringsAreHashed()
+        Assert.Equal("0000024A", modHelper.hash_string("AB"))
+        Assert.Equal("0004A725", modHelper.hash_string("ABCDE"))
+        Assert.Equal("039782DC", modHelper.hash_string("ABCDEFGHIJ"))
+    End Sub
+
+    ''' <summary>
+    ''' A 600 x 600 image at 100 % in a 200 x 150 viewer needs both bars; closing it leaves neither a
+    ''' range nor an enabled bar.
+    ''' </summary>
+    <Fact>
+    Public Sub ClosedDocumentLeavesNoScrollRange()
+        Dim sFile As String = Path.Combine(m_Dir, "large.png")
+        Using bmp As New Bitmap(600, 600)
+            bmp.Save(sFile, Imaging.ImageFormat.Png)
+        End Using
+        Using oForm As New System.Windows.Forms.Form With {.ClientSize = New System.Drawing.Size(200, 150)}
+            Dim oViewer As New GdViewer With {.Dock = System.Windows.Forms.DockStyle.Fill, .ZoomMode = ViewerZoomMode.ZoomMode100}
+            oForm.Controls.Add(oViewer)
+            oForm.Show()
+            GetType(GdViewer).GetMethod("DisplayFromImageFile", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(oViewer, New Object() {sFile, False})
+            Assert.True(oViewer.oVScroll.Enabled AndAlso oViewer.oHScroll.Enabled)
+            oViewer.CloseDocument()
+            Assert.False(oViewer.oVScroll.Enabled OrElse oViewer.oHScroll.Enabled)
+            Assert.Equal({0, 0}, {oViewer.oVScroll.Maximum, oViewer.oHScroll.Maximum})
+        End Using
+    End Sub
+
+    Private Declare Function GdipGetPathGradientSurroundColorCount Lib "gdiplus.dll" (ByVal brush As IntPtr, ByRef count As Integer) As Integer
+    Private Declare Function GdipGetPathGradientSurroundColorsWithCount Lib "gdiplus.dll" (ByVal brush As IntPtr, ByVal argb() As Integer, ByRef count As Integer) As Integer
+
+    ''' <summary>Three surround colours set on the path gradient brush of a triangle are the three read back.</summary>
+    <Fact>
+    Public Sub PathGradientTakesAllItsSurroundColours()
+        ' GDI+ starts with System.Drawing's first image, as in a program that has made one.
+        Dim oStarted As New Bitmap(1, 1)
+        Dim nPath, nBrush As IntPtr
+        Dim arPoints() As Point = {New Point(0, 0), New Point(10, 0), New Point(10, 10)}
+        Dim arColours() As Color = {Color.Red, Color.Lime, Color.Blue}
+        Assert.Equal(TorreZoStatus.OK, modMain.CreatePath(0, nPath))
+        Assert.Equal(TorreZoStatus.OK, modMain.AddPathPolygonI(nPath, arPoints(0), 3))
+        Assert.Equal(TorreZoStatus.OK, modMain.CreatePathGradientFromPath(nPath, nBrush))
+        Assert.Equal(TorreZoStatus.OK, modMain.SetPathGradientSurroundColorsWithCount(nBrush, arColours, 3))
+        Dim nCount As Integer
+        GdipGetPathGradientSurroundColorCount(nBrush, nCount)
+        Dim arBack(nCount - 1) As Integer
+        Assert.Equal(0, GdipGetPathGradientSurroundColorsWithCount(nBrush, arBack, nCount))
+        Assert.Equal(arColours.Select(Function(c) c.ToArgb()).ToArray(), arBack.Take(3).ToArray())
+        modMain.DeleteBrush(nBrush)
+        modMain.DeletePath(nPath)
+    End Sub
 End Class

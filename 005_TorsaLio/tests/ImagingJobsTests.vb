@@ -289,7 +289,9 @@ Public Class ImagingJobsTests
                                                          g.FillRectangle(Brushes.Yellow, 21, 15, 20, 16)
                                                      End Sub)
         Assert.Equal(GdPictureStatus.OK, m_Img.FxPixelize(id))
+        AssertColor(Color.Red, m_Img.PixelGetColor(id, 0, 5))
         AssertColor(Color.Red, m_Img.PixelGetColor(id, 5, 5))
+        AssertColor(Color.Lime, m_Img.PixelGetColor(id, 21, 5))
         AssertColor(Color.Lime, m_Img.PixelGetColor(id, 35, 5))
         AssertColor(Color.Blue, m_Img.PixelGetColor(id, 5, 25))
         AssertColor(Color.Yellow, m_Img.PixelGetColor(id, 35, 25))
@@ -662,6 +664,27 @@ Public Class ImagingJobsTests
         Assert.Equal(GdPictureStatus.OK, m_Img.DrawGdPictureImageOP(stamp, page, 25, 10, 10, 10, TorsaLio.Operators.OperatorLess, Drawing2D.InterpolationMode.NearestNeighbor))
         AssertColor(Color.FromArgb(0, 127, 0), m_Img.PixelGetColor(page, 30, 15))
         AssertColor(Color.Lime, m_Img.PixelGetColor(page, 5, 5))
+    End Sub
+
+    <Fact>
+    Public Sub RgbToCmyk_GivesTheBlackComponent()
+        Dim c, m, y As Integer, k As Integer = -1
+        ' R=100, G=150, B=200: plain CMY 155, 105, 55, so K = 55.
+        m_Img.ColorRGBtoCMYK(100, 150, 200, c, m, y, k)
+        Assert.Equal(New Integer() {128, 64, 0, 55}, New Integer() {c, m, y, k})
+    End Sub
+
+    <Fact>
+    Public Sub MultipageTiff_UpdatedWithNoPageSelected_TakesTheNewImage()
+        ' Deleting the only page leaves the container with no page selected.
+        Dim mp As Integer
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffCreateFromImage(NewImage(), mp))
+        Track(mp)
+        Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.TiffDeletePage(mp, 1))
+        Dim page As Integer = NewImage("Lime", "Lime")
+        GdPictureBitmapManager.UpdateGdPictureImage(mp, page)
+        Assert.Equal(40, m_Img.GetWidth(mp))
+        AssertColor(Color.Lime, m_Img.PixelGetColor(mp, 5, 5))
     End Sub
 
 End Class

@@ -212,24 +212,27 @@ Partial Friend Module GdPictureBitmapManager
             End Using
         ElseIf clpdO.GetDataPresent(DataFormats.MetafilePict) Then
             If cClipboardAPI.OpenClipboard(IntPtr.Zero) Then
-                If cClipboardAPI.IsClipboardFormatAvailable(14) <> 0 Then
-                    Dim hDC As IntPtr = cClipboardAPI.GetClipboardData(14)
-                    Using emf As New Metafile(hDC, True)
-                        ' The clipboard is closed as soon as the metafile object exists, before
-                        ' rendering.
-                        cClipboardAPI.CloseClipboard()
-                        Using bm As New Bitmap(emf.Width, emf.Height, emf.PixelFormat)
-                            Using g As Graphics = Graphics.FromImage(bm)
-                                ' The canvas is cleared to white, so areas the metafile does not
-                                ' paint come out white rather than keeping the bitmap's initial
-                                ' zero value.
-                                g.Clear(Color.White)
-                                g.DrawImage(emf, 0, 0, emf.Width, emf.Height)
+                Try
+                    If cClipboardAPI.IsClipboardFormatAvailable(14) <> 0 Then
+                        Dim hDC As IntPtr = cClipboardAPI.GetClipboardData(14)
+                        ' The clipboard owns the metafile handle: with deleteEmf False, disposing
+                        ' emf leaves it alone, and the clipboard stays open until emf is disposed.
+                        Using emf As New Metafile(hDC, False)
+                            Using bm As New Bitmap(emf.Width, emf.Height, emf.PixelFormat)
+                                Using g As Graphics = Graphics.FromImage(bm)
+                                    ' The canvas is cleared to white, so areas the metafile does not
+                                    ' paint come out white rather than keeping the bitmap's initial
+                                    ' zero value.
+                                    g.Clear(Color.White)
+                                    g.DrawImage(emf, 0, 0, emf.Width, emf.Height)
+                                End Using
+                                sta = CreateBitmapFromHBITMAP(bm.GetHbitmap(), clphDIBtmp, ImageID)
                             End Using
-                            sta = CreateBitmapFromHBITMAP(bm.GetHbitmap(), clphDIBtmp, ImageID)
                         End Using
-                    End Using
-                End If
+                    End If
+                Finally
+                    cClipboardAPI.CloseClipboard()
+                End Try
             End If
         End If
         ' GenericError is returned when neither a bitmap nor a metafile could be read.
@@ -261,7 +264,7 @@ Partial Friend Module GdPictureBitmapManager
 
     Friend Function LoadFromFile(ByRef ImageID As Integer, ByRef filePath As String, ByVal bICM As Boolean, ByVal bForceGdiplus As Boolean, ByVal bOpenMultipageTiffAsReadOnly As Boolean, ByVal bOpenMultipageGifAsReadOnly As Boolean, ByVal OnlyFirstPage As Boolean, ByVal DocumentFormat As DocumentFormat, ByVal loadInMemory As Boolean, ByVal thumbnail As Boolean) As GdPictureStatus
         Dim currentPixelFormat As PixelFormat
-        Dim sta As GdPictureStatus
+        Dim sta As GdPictureStatus = GdPictureStatus.UnknownImageFormat
         ' A JBIG2 format skips every other decoder, the path expansion and the existence check,
         ' and goes straight to the JBIG2 test.
         If DocumentFormat <> DocumentFormat.DocumentFormatJBIG2 Then
@@ -321,7 +324,8 @@ Partial Friend Module GdPictureBitmapManager
                 Return GdPictureStatus.FileNotFound
             End If
         End If
-        ' When the file is not JBIG2, the last decoder's failure status is returned.
+        ' When the file is not JBIG2, the last decoder's failure status is returned, or
+        ' UnknownImageFormat when the JBIG2 format was asked for and no decoder ran.
         If GDIMGPLUG_JB2_IsJB2File(filePath) = 1 Then
             sta = LoadJBIG2FromFileGdImgPlugCodec(ImageID, filePath, True)
         End If
