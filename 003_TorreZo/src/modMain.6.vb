@@ -259,9 +259,8 @@ Partial Module modMain
                 nResult = nImageToDispose
             Else
                 ' A single image, or a read-only multi-page one or one with no page selected, is
-                ' disposed whole. The descriptor
-                ' of nNewBitmap then takes over the old handle number, so callers keep using
-                ' nImageToDispose.
+                ' disposed whole. The descriptor of nNewBitmap then takes over the old handle
+                ' number, so callers keep using nImageToDispose.
                 DisposeImage(nImageToDispose)
                 For i As Integer = 0 To m_GdPictureBitmapDescriptorUsed - 1
                     If nNewBitmap = m_arGdPictureBitmap(i).BitmapHandle Then
