@@ -4263,14 +4263,14 @@ Friend Class cFilters
 
     ''' <summary>
     ''' Returns 0 at the origin and replaces X = 0 by 0.0001 so the division below cannot fail.
-    ''' CShort(True) is −1 in VB, so for negative X this adds 3 to Math.Atan(y / X).
+    ''' CShort(True) is −1 in VB, so for negative X this adds pi to Math.Atan(y / X).
     ''' </summary>
     Private Function Atan2(ByVal y As Double, ByVal X As Double) As Double
         If (X = 0) And (y = 0) Then
             Atan2 = 0
         Else
             If (X = 0) Then X = 0.0001
-            Atan2 = Math.Atan(y / X) - (3 * CShort(X < 0))
+            Atan2 = Math.Atan(y / X) - (Math.PI * CShort(X < 0))
         End If
     End Function
 

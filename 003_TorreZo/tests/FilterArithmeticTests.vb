@@ -188,4 +188,22 @@ Public Class FilterArithmeticTests
         modMain.DisposeImage(nImage)
     End Sub
 
+    ''' <summary>
+    ''' Swirl (factor 1) on a 20 x 20 image whose pixel (x, y) is (10x, 10y, 100): (12, 0), right of the
+    ''' centre, turns by the same angle as its neighbours and takes the colour of (1, 4), not (2, 3).
+    ''' </summary>
+    <Fact>
+    Public Sub SwirlTurnsEveryPixelByItsPolarAngle()
+        Dim oImaging As New TorreZoImaging
+        Dim nImage As Integer = oImaging.CreateNewGdPictureImage(20, 20, CShort(24), Color.White)
+        For y As Integer = 0 To 19
+            For x As Integer = 0 To 19
+                Assert.Equal(GdPictureStatus.OK, modMain.SetPixelColor(nImage, x, y, Color.FromArgb(x * 10, y * 10, 100)))
+            Next
+        Next
+        Assert.Equal(GdPictureStatus.OK, oImaging.FxSwirl(nImage, 1))
+        Assert.Equal(Color.FromArgb(10, 40, 100).ToArgb, PixelOf(nImage, 12, 0).ToArgb)
+        modMain.DisposeImage(nImage)
+    End Sub
+
 End Class
