@@ -3999,23 +3999,23 @@ Friend Class cFilters
                 bMatch = False
                 z = ((Y - 1) * m_Width) + (X - 1)
                 ' if the upper left pixel match (R,G,B) value
-                If ((bDATA(z - 1 - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Red) And (iDATA(z - 1 - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Green) And (iDATA(z - 1 - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Blue)) Then
+                If ((bDATA(z - 1 - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Red) And (bDATA(z - 1 - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Green) And (bDATA(z - 1 - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Blue)) Then
                     ' if the upper pixel match (R,G,B) value
-                    If ((bDATA(z - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Red) And (iDATA(z - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Green) And (iDATA(z - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Blue)) Then
+                    If ((bDATA(z - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Red) And (bDATA(z - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Green) And (bDATA(z - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Blue)) Then
                         ' if the upper right pixel match (R,G,B) value
-                        If ((bDATA(z + 1 - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Red) And (iDATA(z + 1 - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Green) And (iDATA(z + 1 - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Blue)) Then
+                        If ((bDATA(z + 1 - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Red) And (bDATA(z + 1 - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Green) And (bDATA(z + 1 - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Blue)) Then
                             ' if the left pixel match (R,G,B) value
-                            If ((bDATA(z - 1).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Red) And (iDATA(z - 1).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Green) And (iDATA(z - 1).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Blue)) Then
+                            If ((bDATA(z - 1).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Red) And (bDATA(z - 1).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Green) And (bDATA(z - 1).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Blue)) Then
                                 ' if the middle pixel Match (R,G,B) value
-                                If ((bDATA(z).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Red) And (iDATA(z).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Green) And (iDATA(z).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Blue)) Then
+                                If ((bDATA(z).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Red) And (bDATA(z).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Green) And (bDATA(z).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Blue)) Then
                                     ' if the right pixel match (R,G,B) value
-                                    If ((bDATA(z + 1).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Red) And (iDATA(z + 1).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Green) And (iDATA(z + 1).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Blue)) Then
+                                    If ((bDATA(z + 1).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Red) And (bDATA(z + 1).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Green) And (bDATA(z + 1).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Blue)) Then
                                         ' if the lower left pixel match (R,G,B) value
-                                        If ((bDATA(z - 1 + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Red) And (iDATA(z - 1 + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Green) And (iDATA(z - 1 + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Blue)) Then
+                                        If ((bDATA(z - 1 + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Red) And (bDATA(z - 1 + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Green) And (bDATA(z - 1 + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Blue)) Then
                                             ' if the lower pixel match (R,G,B) value
-                                            If ((bDATA(z + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Red) And (iDATA(z + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Green) And (iDATA(z + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Blue)) Then
+                                            If ((bDATA(z + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Red) And (bDATA(z + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Green) And (bDATA(z + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Blue)) Then
                                                 'if the lower right pixel Match (R,G,B) value
-                                                If ((bDATA(z + 1 + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Red) And (iDATA(z + 1 + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Green) And (iDATA(z + 1 + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Blue)) Then
+                                                If ((bDATA(z + 1 + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Red) And (bDATA(z + 1 + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Green) And (bDATA(z + 1 + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Blue)) Then
                                                     bMatch = True
                                                 End If
                                             End If

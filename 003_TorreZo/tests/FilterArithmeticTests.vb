@@ -206,4 +206,27 @@ Public Class FilterArithmeticTests
         modMain.DisposeImage(nImage)
     End Sub
 
+    ''' <summary>
+    ''' A pattern that turns a black 3 x 3 block into (0, 200, 200), on a black 4 x 3 image: the
+    ''' windows centred on (1, 1) and (2, 1) overlap and both match the source, so (3, 1) turns too.
+    ''' </summary>
+    <Fact>
+    Public Sub MatrixFilterFindsOverlappingMatchesInTheSource()
+        Dim oImaging As New TorreZoImaging
+        Dim nImage As Integer = oImaging.CreateNewGdPictureImage(4, 3, CShort(24), Color.Black)
+        Dim oPattern As New modTypes.Matrix3x3xFilter()
+        oPattern.Matrix3x3xIN.Initialize()
+        oPattern.Matrix3x3xOUT.Initialize()
+        For i As Integer = 0 To 8
+            oPattern.Matrix3x3xOUT.n3xPixelsMatrix(i).Green = 200
+            oPattern.Matrix3x3xOUT.n3xPixelsMatrix(i).Blue = 200
+        Next
+        Dim oFilters As New cFilters()
+        oFilters.CheckLicense = False
+        Dim rect As New modTypes.RECT() With {.Bottom = 3, .RightRect = 4}
+        Assert.Equal(GdPictureStatus.OK, oFilters.ApplyFilter(cFilters.GdPictureFilter.fMATRIX, nImage, 0, rect, oPattern))
+        Assert.Equal(Color.FromArgb(0, 200, 200).ToArgb, PixelOf(nImage, 3, 1).ToArgb)
+        modMain.DisposeImage(nImage)
+    End Sub
+
 End Class
