@@ -502,4 +502,32 @@ Public Class NativeImagingTests
         AssertNear(Color.Black, Pixel(id, 4, 4), 0)
         AssertNear(Color.White, Pixel(id, 6, 6), 0)
     End Sub
+
+    ''' <summary>
+    ''' A pattern that turns a black 3 x 3 block into (0, 200, 200), on a black 4 x 3 image: the
+    ''' windows centred on (1, 1) and (2, 1) overlap and both match the source, so (3, 1) turns too.
+    ''' </summary>
+    <Fact>
+    Public Sub MatrixFilterFindsOverlappingMatchesInTheSource()
+        Dim id As Integer
+        Using bmp As New Bitmap(4, 3, PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.Black)
+            End Using
+            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, bmp, False))
+        End Using
+        Track(id)
+        Dim pattern As New Matrix3x3xFilter()
+        pattern.Matrix3x3xIN.Initialize()
+        pattern.Matrix3x3xOUT.Initialize()
+        For i As Integer = 0 To 8
+            pattern.Matrix3x3xOUT.n3xPixelsMatrix(i).Green = 200
+            pattern.Matrix3x3xOUT.n3xPixelsMatrix(i).Blue = 200
+        Next
+        Dim filters As New cFilters()
+        filters.CheckLicense = False
+        Dim rect As New RECT() With {.Bottom = 3, .RightRect = 4}
+        Assert.Equal(GdPictureStatus.OK, filters.ApplyFilter(modFiltersDll.GdPictureFilter.fMATRIX, id, 0, rect, pattern))
+        AssertNear(Color.FromArgb(0, 200, 200), Pixel(id, 3, 1), 0)
+    End Sub
 End Class
