@@ -4097,7 +4097,7 @@ Friend Class cFilters
                 If Rayon < rMax Then
                     x1 = Atan2(y2, x2)
                     y1 = x1 + Rayon / Koeff
-                    x2 = CInt(nwidth / 2 + Rayon * Math.Cos(y1))
+                    x2 = CInt(nwidth / 2 - Rayon * Math.Cos(y1))
                     y2 = CInt(nheight / 2 - Rayon * Math.Sin(y1))
                     If x2 < 1 Then x2 = 1
                     If y2 < 1 Then y2 = 1

@@ -190,7 +190,8 @@ Public Class FilterArithmeticTests
 
     ''' <summary>
     ''' Swirl (factor 1) on a 20 x 20 image whose pixel (x, y) is (10x, 10y, 100): (12, 0), right of the
-    ''' centre, turns by the same angle as its neighbours and takes the colour of (1, 4), not (2, 3).
+    ''' centre, turns by the same angle as its neighbours on its own side and takes the colour of (17, 4),
+    ''' not (2, 3) or (1, 4).
     ''' </summary>
     <Fact>
     Public Sub SwirlTurnsEveryPixelByItsPolarAngle()
@@ -202,7 +203,7 @@ Public Class FilterArithmeticTests
             Next
         Next
         Assert.Equal(GdPictureStatus.OK, oImaging.FxSwirl(nImage, 1))
-        Assert.Equal(Color.FromArgb(10, 40, 100).ToArgb, PixelOf(nImage, 12, 0).ToArgb)
+        Assert.Equal(Color.FromArgb(170, 40, 100).ToArgb, PixelOf(nImage, 12, 0).ToArgb)
         modMain.DisposeImage(nImage)
     End Sub
 

@@ -1671,7 +1671,7 @@ Friend NotInheritable Class cFilters
                 If rAbs < rMax Then
                     Alpha = Math.Atan2(Ys, Xs)
                     Beta = Alpha + rAbs / Koeff
-                    Xs = Lx / 2 + rAbs * Math.Cos(Beta)
+                    Xs = Lx / 2 - rAbs * Math.Cos(Beta)
                     Ys = Ly / 2 - rAbs * Math.Sin(Beta)
                     ' Source coordinates are clamped to the region, so pixels turned past an edge
                     ' repeat the edge colour.

@@ -530,4 +530,25 @@ Public Class NativeImagingTests
         Assert.Equal(GdPictureStatus.OK, filters.ApplyFilter(modFiltersDll.GdPictureFilter.fMATRIX, id, 0, rect, pattern))
         AssertNear(Color.FromArgb(0, 200, 200), Pixel(id, 3, 1), 0)
     End Sub
+
+    ''' <summary>
+    ''' FxSwirl (factor 1) on a 20 x 20 image whose pixel (x, y) is (10x, 10y, 100): (12, 0) turns
+    ''' about the centre on its own side and takes the colour of (17, 4), not the mirrored (1, 4).
+    ''' </summary>
+    <Fact>
+    Public Sub Swirl_TurnsEachPixelOnItsOwnSideOfTheCentre()
+        Dim id As Integer
+        Using bmp As New Bitmap(20, 20, PixelFormat.Format24bppRgb)
+            For y As Integer = 0 To 19
+                For x As Integer = 0 To 19
+                    bmp.SetPixel(x, y, Color.FromArgb(x * 10, y * 10, 100))
+                Next
+            Next
+            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, bmp, False))
+        End Using
+        Track(id)
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(GdPictureStatus.OK, New GdPictureImaging().FxSwirl(id, 1))
+        AssertNear(Color.FromArgb(170, 40, 100), Pixel(id, 12, 0), 0)
+    End Sub
 End Class
