@@ -482,7 +482,7 @@ Vb6ErrHandler:
             LockMem = GlobalLock(ptr)
             If LockMem <> 0 Then
                 Try
-                    CopyMemoryPtrToPtr(Vb6VarPtr(data), LockMem, length)
+                    System.Runtime.InteropServices.Marshal.Copy(LockMem, data, 0, length)
                     GlobalUnlock(ptr)
                     If FreeInput Then GlobalFree(ptr)
                 Catch
