@@ -299,6 +299,7 @@ Vb6ErrHandler:
     Public Function DataToStruct(ByVal data As Object, ByVal ToType As System.Type) As Object
         Dim gch As System.Runtime.InteropServices.GCHandle = System.Runtime.InteropServices.GCHandle.Alloc(data, Runtime.InteropServices.GCHandleType.Pinned)
         DataToStruct = System.Runtime.InteropServices.Marshal.PtrToStructure(gch.AddrOfPinnedObject, ToType)
+        gch.Free()
     End Function
 
     ''' <summary>

@@ -136,4 +136,24 @@ Public Class RotateScan0Tests
         End Using
     End Sub
 
+    ''' <summary>Bytes read as a structure are left free to be collected afterwards.</summary>
+    <Fact>
+    Public Sub BytesReadAsAStructureCanBeCollectedAfterwards()
+        Dim oWeak As WeakReference = Nothing
+        Dim nValue As Integer
+        ' On a thread of its own, so no stack slot of the test keeps the bytes alive.
+        Dim oReader As New Threading.Thread(Sub()
+                                                Dim arData() As Byte = {1, 2, 3, 4}
+                                                oWeak = New WeakReference(arData)
+                                                nValue = CInt(modHelper.DataToStruct(arData, GetType(Integer)))
+                                            End Sub)
+        oReader.Start()
+        oReader.Join()
+        Assert.Equal(&H4030201, nValue)
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        GC.Collect()
+        Assert.False(oWeak.IsAlive)
+    End Sub
+
 End Class
