@@ -222,8 +222,8 @@ Partial Module modMain
                 Select Case BIH.biBitCount
                     Case 1
                         ' Header size is the 40-byte BITMAPINFOHEADER plus 4 bytes per palette
-                        ' entry, assuming a full palette: 2 entries give 48, 16 give 104, 256 give
-                        ' 1064. Formats above 8 bpp get no palette.
+                        ' entry: a full palette (2 entries give 48, 16 give 104, 256 give 1064)
+                        ' unless biClrUsed lists fewer. Formats above 8 bpp get no palette.
                         lHdrSZ = 48
                     Case 4
                         lHdrSZ = 104
@@ -232,6 +232,7 @@ Partial Module modMain
                     Case Else
                         lHdrSZ = 40
                 End Select
+                If BIH.biBitCount <= 8 And BIH.biClrUsed > 0 Then lHdrSZ = 40 + BIH.biClrUsed * 4
                 lBitsPtr = Marshal.AllocHGlobal(lHdrSZ)
                 modWinapi.CopyMemoryPtrToPtr(lBitsPtr, dibHeaderPtr, lHdrSZ)
                 ' Pixel data is taken to follow the header and palette directly in the locked

@@ -156,4 +156,30 @@ Public Class RotateScan0Tests
         Assert.False(oWeak.IsAlive)
     End Sub
 
+    ''' <summary>
+    ''' A 4 x 2 8 bpp DIB whose header lists 2 colours (red, blue), not 256: its pixels are read from
+    ''' right after those 2 palette entries.
+    ''' </summary>
+    <Fact>
+    Public Sub DibWithAShortPaletteLoadsItsPixels()
+        ' Rows bottom-up: the bottom row blue red red blue, the top row red blue blue red. The
+        ' block runs on past the pixels with zeros, as far as a full palette would reach.
+        Dim arDib(40 + 2 * 4 + 2 * 4 + 1100 - 1) As Byte
+        For Each arField As Integer() In {({0, 40}), ({4, 4}), ({8, 2}), ({12, 1 Or 8 << 16}), ({20, 8}), ({32, 2})}
+            BitConverter.GetBytes(arField(1)).CopyTo(arDib, arField(0))
+        Next
+        Array.Copy(New Byte() {0, 0, 255, 0, 255, 0, 0, 0}, 0, arDib, 40, 8)
+        Array.Copy(New Byte() {1, 0, 0, 1, 0, 1, 1, 0}, 0, arDib, 48, 8)
+        Dim hDib As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(arDib.Length)
+        Runtime.InteropServices.Marshal.Copy(arDib, 0, hDib, arDib.Length)
+        Dim nImage As Integer = m_Imaging.CreateGdPictureImageFromDIB(hDib)
+        Runtime.InteropServices.Marshal.FreeHGlobal(hDib)
+        Assert.NotEqual(0, nImage)
+        Assert.Equal(Color.Red.ToArgb, PixelOf(nImage, 0, 0).ToArgb)
+        Assert.Equal(Color.Blue.ToArgb, PixelOf(nImage, 1, 0).ToArgb)
+        Assert.Equal(Color.Blue.ToArgb, PixelOf(nImage, 0, 1).ToArgb)
+        Assert.Equal(Color.Red.ToArgb, PixelOf(nImage, 1, 1).ToArgb)
+        m_Imaging.ReleaseGdPictureImage(nImage)
+    End Sub
+
 End Class

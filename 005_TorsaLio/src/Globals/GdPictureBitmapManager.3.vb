@@ -438,7 +438,8 @@ Partial Friend Module GdPictureBitmapManager
         If lpbi <> IntPtr.Zero Then
             bih = DirectCast(Marshal.PtrToStructure(lpbi, GetType(modTypes.BITMAPINFOHEADER)), modTypes.BITMAPINFOHEADER)
             ' Header size is the 40-byte BITMAPINFOHEADER plus 4 bytes per palette entry. 1 bpp
-            ' gives 40 + 2*4 = 48, 4 bpp gives 40 + 16*4 = 104, and 8 bpp gives 40 + 256*4 = 1064.
+            ' gives 40 + 2*4 = 48, 4 bpp gives 40 + 16*4 = 104, and 8 bpp gives 40 + 256*4 = 1064,
+            ' unless biClrUsed lists fewer entries.
             ' Other depths are taken to have no palette and no colour masks after the header.
             Select Case bih.biBitCount
                 Case 1
@@ -450,6 +451,7 @@ Partial Friend Module GdPictureBitmapManager
                 Case Else
                     hdrSize = 40
             End Select
+            If bih.biBitCount <= 8 And bih.biClrUsed > 0 Then hdrSize = 40 + bih.biClrUsed * 4
             Return New IntPtr(lpbi.ToInt64 + hdrSize)
         Else
             Return IntPtr.Zero
@@ -487,6 +489,7 @@ Partial Friend Module GdPictureBitmapManager
                     Case Else
                         hdrSize = 40
                 End Select
+                If bih.biBitCount <= 8 And bih.biClrUsed > 0 Then hdrSize = 40 + bih.biClrUsed * 4
                 nNewDibData = Marshal.AllocHGlobal(hdrSize)
                 ' The header and palette are copied to a separate buffer. The pixel bits are read
                 ' in place, right after the header.
