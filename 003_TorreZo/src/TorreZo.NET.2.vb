@@ -806,7 +806,15 @@ L0:
 
             Dim gr As Graphics
             Dim hdc As IntPtr = GetDCFromTorreZoImage(ImageID)
-            Dim metafile1 As Metafile = New Metafile(FilePath, hdc)
+            Dim metafile1 As Metafile
+            Try
+                metafile1 = New Metafile(FilePath, hdc)
+            Catch ex As Exception
+                ' A metafile that cannot be made gives the DC back and ends with a status.
+                ReleaseTorreZoImageDC(hdc)
+                m_Stat = ToGdPictureStatus(ex)
+                Return m_Stat
+            End Try
             gr = Graphics.FromImage(metafile1)
 
             ' The metafile needs the image's DC only as a reference device at construction, so the

@@ -182,4 +182,16 @@ Public Class RotateScan0Tests
         m_Imaging.ReleaseGdPictureImage(nImage)
     End Sub
 
+    ''' <summary>
+    ''' SaveAsWMF of an image already released, which gives no device context to make the metafile
+    ''' against (the metafile cannot be made), gives a status, not an exception.
+    ''' </summary>
+    <Fact>
+    Public Sub SaveAsWmfOfAReleasedImageGivesAStatus()
+        Dim nImage As Integer = m_Imaging.CreateNewGdPictureImage(20, 10, CShort(24), Color.White)
+        Assert.NotEqual(0, nImage)
+        m_Imaging.ReleaseGdPictureImage(nImage)
+        Assert.Equal(GdPictureStatus.InvalidParameter, m_Imaging.SaveAsWMF(nImage, Path.Combine(m_Dir, "page.wmf")))
+    End Sub
+
 End Class

@@ -471,7 +471,14 @@ Partial Public NotInheritable Class GdPictureImaging
             ' is released right after the Graphics is created, before any drawing, so no DC stays
             ' held during DrawImage.
             m_HDC = GetDCFromGdPictureImage(ImageID)
-            NewWMFImage = New System.Drawing.Imaging.Metafile(FilePath, m_HDC)
+            Try
+                NewWMFImage = New System.Drawing.Imaging.Metafile(FilePath, m_HDC)
+            Catch ex As Exception
+                ' A metafile that cannot be made gives the DC back and ends with a status.
+                ReleaseGdPictureImageDC(m_HDC)
+                m_Stat = ToGdPictureStatus(ex)
+                Return m_Stat
+            End Try
             GraphicsObject = Graphics.FromImage(NewWMFImage)
             ReleaseGdPictureImageDC(m_HDC)
 
