@@ -423,9 +423,9 @@ Friend Class cPrinter
                 nX1 = (nPrintPaperWidth - nWidthPrint) / 2
             Case PrintAlignment.PrintAlignmentDefault
                 ' The graphics origin sits at the printable area, so the negative hard margin puts
-                ' the page at the paper corner. Left alignments are not listed, so they keep the
-                ' incoming nX1.
-                nX1 = -nMargin
+                ' the page at the paper corner when the caller gave no X (0). Left alignments are
+                ' not listed, so they keep the incoming nX1.
+                If nX1 = 0 Then nX1 = -nMargin
         End Select
         Select Case m_ImageAlignment
             Case PrintAlignment.PrintAlignmentMiddleLeft, PrintAlignment.PrintAlignmentMiddleRight, PrintAlignment.PrintAlignmentMiddleCenter
@@ -433,8 +433,9 @@ Friend Class cPrinter
             Case PrintAlignment.PrintAlignmentBottomLeft, PrintAlignment.PrintAlignmentBottomRight, PrintAlignment.PrintAlignmentBottomCenter
                 nY1 = nPrintPaperHeight - nHeightPrint
             Case PrintAlignment.PrintAlignmentDefault
-                ' Top alignments are not listed, so they keep the incoming nY1.
-                nY1 = -nTopMargin
+                ' Likewise for a Y of 0. Top alignments are not listed, so they keep the incoming
+                ' nY1.
+                If nY1 = 0 Then nY1 = -nTopMargin
         End Select
     End Sub
     Private Sub CalcDestinationSize(ByVal ptImage As Integer, ByVal PageNo As Integer, VectorMode As Boolean, ByRef nWidthPrint As Single, ByRef nHeightPrint As Single, ByVal bFit As Boolean)

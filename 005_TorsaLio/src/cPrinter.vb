@@ -549,28 +549,28 @@ Friend NotInheritable Class cPrinter
 
         ' Offsets are in inches from the printable-area origin, with W being the printable width.
         ' For example, with W = 8.0 and a 6-inch-wide image, right alignment gives 2.0 and center
-        ' gives 1.0. Left alignments, and Default with fit, leave m_X1 as the caller or an earlier
-        ' page set it.
+        ' gives 1.0. Left alignments, and Default with fit or with an X given (not 0), leave m_X1
+        ' as the caller or an earlier page set it.
         Select Case m_ImageAlignment
             Case PrintAlignment.PrintAlignmentMiddleRight, PrintAlignment.PrintAlignmentTopRight, PrintAlignment.PrintAlignmentBottomRight
                 m_X1 = (W - nWidthPrint)
             Case PrintAlignment.PrintAlignmentMiddleCenter, PrintAlignment.PrintAlignmentTopCenter, PrintAlignment.PrintAlignmentBottomCenter
                 m_X1 = (W - nWidthPrint) / 2
             Case PrintAlignment.PrintAlignmentDefault
-                If m_Fit = False Then
+                If m_Fit = False And m_X1 = 0 Then
                     ' Moves back by the hard margin so an unfitted image starts at the paper edge
                     ' rather than at the printable area.
                     m_X1 = -LeftMargin
                 End If
         End Select
-        ' Top alignments, and Default with fit, leave m_Y1 unchanged.
+        ' Top alignments, and Default with fit or with a Y given (not 0), leave m_Y1 unchanged.
         Select Case m_ImageAlignment
             Case PrintAlignment.PrintAlignmentMiddleLeft, PrintAlignment.PrintAlignmentMiddleRight, PrintAlignment.PrintAlignmentMiddleCenter
                 m_Y1 = (H - nHeightPrint) / 2
             Case PrintAlignment.PrintAlignmentBottomLeft, PrintAlignment.PrintAlignmentBottomRight, PrintAlignment.PrintAlignmentBottomCenter
                 m_Y1 = (H - nHeightPrint)
             Case PrintAlignment.PrintAlignmentDefault
-                If m_Fit = False Then
+                If m_Fit = False And m_Y1 = 0 Then
                     m_Y1 = -TopMargin
                 End If
         End Select
@@ -606,7 +606,7 @@ Friend NotInheritable Class cPrinter
             Case PrintAlignment.PrintAlignmentMiddleCenter, PrintAlignment.PrintAlignmentTopCenter, PrintAlignment.PrintAlignmentBottomCenter
                 m_X1 = (W - nWidthPrint) / 2
             Case PrintAlignment.PrintAlignmentDefault
-                If m_Fit = False Then m_X1 = -LeftMargin
+                If m_Fit = False And m_X1 = 0 Then m_X1 = -LeftMargin
         End Select
         Select Case m_ImageAlignment
             Case PrintAlignment.PrintAlignmentMiddleLeft, PrintAlignment.PrintAlignmentMiddleRight, PrintAlignment.PrintAlignmentMiddleCenter
@@ -614,7 +614,7 @@ Friend NotInheritable Class cPrinter
             Case PrintAlignment.PrintAlignmentBottomLeft, PrintAlignment.PrintAlignmentBottomRight, PrintAlignment.PrintAlignmentBottomCenter
                 m_Y1 = (H - nHeightPrint)
             Case PrintAlignment.PrintAlignmentDefault
-                If m_Fit = False Then m_Y1 = -TopMargin
+                If m_Fit = False And m_Y1 = 0 Then m_Y1 = -TopMargin
         End Select
     End Sub
 

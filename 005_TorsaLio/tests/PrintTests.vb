@@ -161,4 +161,76 @@ Public Class PrintTests
             Globals.GdPictureBitmapManager.DisposeImage(id)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Waits for the job printed since the test began on paper of the given size in points, renders its
+    ''' page at 72 dpi and gives the top-left corner of its dark pixels.
+    ''' </summary>
+    Private Function DarkCornerOfPrintedPage(ByVal widthPt As Integer, ByVal heightPt As Integer) As Point
+        Dim limit As Date = Date.Now.AddSeconds(60)
+        Do
+            For Each f As String In Directory.GetFiles(OutDir, "*.pdf")
+                If m_Before.Contains(f) Then Continue For
+                Dim content As String = System.Text.Encoding.GetEncoding(28591).GetString(File.ReadAllBytes(f))
+                If Not content.Contains("/MediaBox [0 0 " & widthPt & " " & heightPt & "]") OrElse Not content.TrimEnd().EndsWith("%%EOF") Then Continue For
+                Using pdf As New GdPicturePDF()
+                    Assert.Equal(GdPictureStatus.OK, pdf.LoadFromFile_internal(f, False))
+                    Dim id As Integer = pdf.RenderPageToGdPictureImage_Internal(72, False, Imaging.PixelFormat.Format32bppArgb, False)
+                    Dim page As Bitmap = Globals.GdPictureBitmapManager.GetGdiplusBitmap(id)
+                    Dim corner As New Point(page.Width, page.Height)
+                    For y As Integer = 0 To page.Height - 1
+                        For x As Integer = 0 To page.Width - 1
+                            If page.GetPixel(x, y).GetBrightness() < 0.3 Then corner = New Point(Math.Min(corner.X, x), Math.Min(corner.Y, y))
+                        Next
+                    Next
+                    Globals.GdPictureBitmapManager.DisposeImage(id)
+                    Return corner
+                End Using
+            Next
+            Thread.Sleep(250)
+        Loop While Date.Now < limit
+        Return Point.Empty
+    End Function
+
+    ''' <summary>
+    ''' Printing by size at the default alignment puts the image where the caller asks: 1 in from the
+    ''' left and 0.5 in from the top, 2 in square, so its navy block (0.1 in into the image) starts at
+    ''' 1.1 in x 0.6 in, 79 x 43 pixels at 72 dpi. Both libraries' printers, on paper of sizes no other
+    ''' job uses.
+    ''' </summary>
+    <Fact>
+    Public Sub PrintingBySizeAtTheDefaultAlignmentKeepsTheGivenPlace()
+        Dim id As Integer = NewImage(200, 200)
+        Try
+            m_Printer.SetNativeImage(id)
+            m_Printer.SetUserPaperSize(4.1, 3.1)
+            m_Printer.PrintImageBySize(1, 0.5, 2, 2, False)
+            Assert.Equal(GdPictureStatus.OK, m_Printer.GetPrinterStat())
+            Dim corner As Point = DarkCornerOfPrintedPage(295, 223)
+            Assert.InRange(corner.X, 78, 80)
+            Assert.InRange(corner.Y, 42, 44)
+        Finally
+            Globals.GdPictureBitmapManager.DisposeImage(id)
+        End Try
+        Dim file As String = Path.Combine(m_Dir, "page.jpg")
+        Using bmp As New Bitmap(200, 200)
+            bmp.SetResolution(100, 100)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.White)
+                g.FillRectangle(Brushes.Navy, 10, 10, 100, 100)
+            End Using
+            bmp.Save(file, Imaging.ImageFormat.Jpeg)
+        End Using
+        Dim nImage As Integer
+        Assert.Equal(GdPictureStatus.OK, TorreZo.modMain.LoadFromFile(nImage, file, False, False, True, Nothing, True))
+        Dim oPrinter As New TorreZo.cPrinter()
+        oPrinter.HidePrintProgress = True
+        oPrinter.SetUserPaperSize(4.2, 3.1)
+        oPrinter.PrintImageBySize(nImage, 1, 0.5, 2, 2)
+        Assert.Equal(GdPictureStatus.OK, oPrinter.GetPrinterStat())
+        TorreZo.modMain.DisposeImage(nImage)
+        Dim corner003 As Point = DarkCornerOfPrintedPage(302, 223)
+        Assert.InRange(corner003.X, 78, 80)
+        Assert.InRange(corner003.Y, 42, 44)
+    End Sub
 End Class
