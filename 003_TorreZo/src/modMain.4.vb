@@ -223,7 +223,9 @@ Partial Module modMain
                     Case 1
                         ' Header size is the 40-byte BITMAPINFOHEADER plus 4 bytes per palette
                         ' entry: a full palette (2 entries give 48, 16 give 104, 256 give 1064)
-                        ' unless biClrUsed lists fewer. Formats above 8 bpp get no palette.
+                        ' unless biClrUsed lists fewer. Formats above 8 bpp get no palette. A
+                        ' BI_BITFIELDS header (compression 3) has its three 4-byte colour masks
+                        ' after it.
                         lHdrSZ = 48
                     Case 4
                         lHdrSZ = 104
@@ -233,6 +235,7 @@ Partial Module modMain
                         lHdrSZ = 40
                 End Select
                 If BIH.biBitCount <= 8 And BIH.biClrUsed > 0 Then lHdrSZ = 40 + BIH.biClrUsed * 4
+                If BIH.biCompression = 3 Then lHdrSZ = lHdrSZ + 12
                 lBitsPtr = Marshal.AllocHGlobal(lHdrSZ)
                 modWinapi.CopyMemoryPtrToPtr(lBitsPtr, dibHeaderPtr, lHdrSZ)
                 ' Pixel data is taken to follow the header and palette directly in the locked

@@ -194,4 +194,25 @@ Public Class RotateScan0Tests
         Assert.Equal(GdPictureStatus.InvalidParameter, m_Imaging.SaveAsWMF(nImage, Path.Combine(m_Dir, "page.wmf")))
     End Sub
 
+    ''' <summary>
+    ''' A 2 x 1 32 bpp DIB with its three colour masks after the header (BI_BITFIELDS), red then blue:
+    ''' its pixels are read from after the masks.
+    ''' </summary>
+    <Fact>
+    Public Sub DibWithColourMasksLoadsItsPixels()
+        Dim arDib(40 + 12 + 8 + 16 - 1) As Byte
+        For Each arField As Integer() In {({0, 40}), ({4, 2}), ({8, 1}), ({12, 1 Or 32 << 16}), ({16, 3}), ({20, 8}), ({40, &HFF0000}), ({44, &HFF00}), ({48, &HFF})}
+            BitConverter.GetBytes(arField(1)).CopyTo(arDib, arField(0))
+        Next
+        Array.Copy(New Byte() {0, 0, 255, 0, 255, 0, 0, 0}, 0, arDib, 52, 8)
+        Dim hDib As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(arDib.Length)
+        Runtime.InteropServices.Marshal.Copy(arDib, 0, hDib, arDib.Length)
+        Dim nImage As Integer = m_Imaging.CreateGdPictureImageFromDIB(hDib)
+        Runtime.InteropServices.Marshal.FreeHGlobal(hDib)
+        Assert.NotEqual(0, nImage)
+        Assert.Equal(Color.Red.ToArgb, PixelOf(nImage, 0, 0).ToArgb)
+        Assert.Equal(Color.Blue.ToArgb, PixelOf(nImage, 1, 0).ToArgb)
+        m_Imaging.ReleaseGdPictureImage(nImage)
+    End Sub
+
 End Class

@@ -440,7 +440,8 @@ Partial Friend Module GdPictureBitmapManager
             ' Header size is the 40-byte BITMAPINFOHEADER plus 4 bytes per palette entry. 1 bpp
             ' gives 40 + 2*4 = 48, 4 bpp gives 40 + 16*4 = 104, and 8 bpp gives 40 + 256*4 = 1064,
             ' unless biClrUsed lists fewer entries.
-            ' Other depths are taken to have no palette and no colour masks after the header.
+            ' Other depths are taken to have no palette after the header, and colour masks (12
+            ' bytes) only with BI_BITFIELDS compression (3).
             Select Case bih.biBitCount
                 Case 1
                     hdrSize = 48
@@ -452,6 +453,7 @@ Partial Friend Module GdPictureBitmapManager
                     hdrSize = 40
             End Select
             If bih.biBitCount <= 8 And bih.biClrUsed > 0 Then hdrSize = 40 + bih.biClrUsed * 4
+            If bih.biCompression = 3 Then hdrSize = hdrSize + 12
             Return New IntPtr(lpbi.ToInt64 + hdrSize)
         Else
             Return IntPtr.Zero
@@ -490,6 +492,7 @@ Partial Friend Module GdPictureBitmapManager
                         hdrSize = 40
                 End Select
                 If bih.biBitCount <= 8 And bih.biClrUsed > 0 Then hdrSize = 40 + bih.biClrUsed * 4
+                If bih.biCompression = 3 Then hdrSize = hdrSize + 12
                 nNewDibData = Marshal.AllocHGlobal(hdrSize)
                 ' The header and palette are copied to a separate buffer. The pixel bits are read
                 ' in place, right after the header.
