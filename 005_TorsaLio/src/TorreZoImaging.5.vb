@@ -243,6 +243,7 @@ Partial Public NotInheritable Class GdPictureImaging
         Dim ReturnedValue As String
         ReturnedValue = ""
         m_Stat = TorreZoBitmapManager.IPTCGetValueString(ImageID, TagNo, ReturnedValue)
+        m_Stat = TorreZoBitmapManager.IPTCGetValueBytes(ImageID, TagNo, Data)
         Return ReturnedValue
     End Function
 

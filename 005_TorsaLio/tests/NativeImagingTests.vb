@@ -167,7 +167,8 @@ Public Class NativeImagingTests
 
     ''' <summary>
     ''' A JPEG whose APP13 (Photoshop 8BIM resource 0x0404) holds an IPTC caption, written by the
-    ''' test: the plug-in load hands the IPTC record to the image, where IPTCGetValueString reads it.
+    ''' test: the plug-in load hands the IPTC record to the image, where IPTCGetValueString and
+    ''' IPTCGetValueBytes read it.
     ''' </summary>
     <Fact>
     Public Sub Iptc_CaptionOfAJpeg_IsRead()
@@ -193,6 +194,10 @@ Public Class NativeImagingTests
         Assert.Equal(1, imaging.IPTCCount(id))
         Assert.Equal(IPTCTags.IPTCTagCaption, imaging.IPTCGetID(id, 1))
         Assert.Equal("Harbour at dawn", imaging.IPTCGetValueString(id, 1).TrimEnd(Chr(0)))
+        Dim data() As Byte = Nothing
+        imaging.IPTCGetValueBytes(id, 1, data)
+        Assert.Equal(GdPictureStatus.OK, imaging.GetStat())
+        Assert.Equal("Harbour at dawn", Text.Encoding.ASCII.GetString(data).TrimEnd(Chr(0)))
     End Sub
 
     ''' <summary>
