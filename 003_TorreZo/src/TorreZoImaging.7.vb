@@ -546,6 +546,7 @@ Partial Public Class GdPictureImaging
         Dim strTag As String
         strTag = ""
         m_Stat = modMain.IPTCGetValueString(ImageID, TagNo, strTag)
+        m_Stat = modMain.IPTCGetValueBytes(ImageID, TagNo, arTagData)
         IPTCGetValueBytes = strTag
 
     End Function

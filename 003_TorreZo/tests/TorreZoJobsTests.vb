@@ -237,4 +237,39 @@ Public Class TorreZoJobsTests
         Assert.Equal(Color.Red.ToArgb, oColour.ToArgb)
         modMain.DisposeImage(nTiff)
     End Sub
+
+    ''' <summary>
+    ''' A JPEG whose APP13 (Photoshop 8BIM resource 0x0404) holds an IPTC caption: the caption's
+    ''' bytes are handed back in the caller's array.
+    ''' </summary>
+    <Fact>
+    Public Sub IptcBytesOfACaptionFillTheCallersArray()
+        Dim arJpeg() As Byte
+        Using oStream As New MemoryStream(), bmp As New Bitmap(8, 8)
+            bmp.Save(oStream, Imaging.ImageFormat.Jpeg)
+            arJpeg = oStream.ToArray()
+        End Using
+        Dim arCaption() As Byte = Text.Encoding.ASCII.GetBytes("Harbour at dawn")
+        Dim arIptc As New List(Of Byte) From {&H1C, 2, &H78, 0, CByte(arCaption.Length)}
+        arIptc.AddRange(arCaption)
+        If arIptc.Count Mod 2 = 1 Then arIptc.Add(0)
+        Dim arBody As New List(Of Byte)(Text.Encoding.ASCII.GetBytes("Photoshop 3.0" & Chr(0) & "8BIM"))
+        arBody.AddRange(New Byte() {4, 4, 0, 0, 0, 0, 0, CByte(arIptc.Count)})
+        arBody.AddRange(arIptc)
+        Dim arFile As New List(Of Byte) From {arJpeg(0), arJpeg(1), &HFF, &HED, 0, CByte(arBody.Count + 2)}
+        arFile.AddRange(arBody)
+        arFile.AddRange(arJpeg.Skip(2))
+        Dim sFile As String = Path.Combine(m_Dir, "iptc.jpg")
+        File.WriteAllBytes(sFile, arFile.ToArray())
+        Dim nImage As Integer
+        Assert.Equal(TorreZoStatus.OK, modMain.LoadFromFile(nImage, sFile, False, False, True, Nothing, True))
+        Dim oImaging As New TorreZoImaging
+        Dim arData() As Byte = Nothing
+        oImaging.IPTCGetValueBytes(nImage, 1, arData)
+        Assert.Equal(TorreZoStatus.OK, oImaging.GetStat())
+        Assert.NotNull(arData)
+        Assert.Equal("Harbour at dawn", Text.Encoding.ASCII.GetString(arData).TrimEnd(Chr(0)))
+        modMain.DisposeImage(nImage)
+    End Sub
+
 End Class
