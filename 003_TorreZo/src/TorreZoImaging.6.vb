@@ -528,6 +528,7 @@ Partial Public Class GdPictureImaging
                 If m_Stat <> TorreZoStatus.OK Then Exit For
                 Try
                     File_Handle = FreeFile()
+                    System.IO.File.Delete(FilePath)
                     FileOpen(File_Handle, FilePath, OpenMode.Binary, OpenAccess.Write, OpenShare.Default)
                     ' The flag is True while the file is open. If writing throws, the handle is
                     ' closed after the loop.

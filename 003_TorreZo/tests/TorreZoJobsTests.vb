@@ -272,4 +272,24 @@ Public Class TorreZoJobsTests
         modMain.DisposeImage(nImage)
     End Sub
 
+    ''' <summary>
+    ''' An image's profile exported over an existing longer file leaves the file holding the
+    ''' profile alone, with nothing of the old file after it.
+    ''' </summary>
+    <Fact>
+    Public Sub IccProfileExportedOverALongerFileIsAloneInIt()
+        LicenceMessage.AnswerWhenShown()
+        Dim nImage As Integer = MarkedImage()
+        Dim arProfile(131) As Byte
+        arProfile(3) = 132 : arProfile(8) = 2 : arProfile(9) = &H10
+        Array.Copy(Text.Encoding.ASCII.GetBytes("mntrRGB XYZ acsp"), 0, arProfile, 12, 16)
+        Dim sProfile As String = Path.Combine(m_Dir, "p.icc"), sOut As String = Path.Combine(m_Dir, "out.icc")
+        File.WriteAllBytes(sProfile, arProfile)
+        Dim oImaging As New TorreZoImaging
+        Assert.Equal(TorreZoStatus.OK, oImaging.ICCAddFromFile(nImage, sProfile))
+        File.WriteAllBytes(sOut, Enumerable.Repeat(CByte(&HAA), 1000).ToArray())
+        Assert.Equal(TorreZoStatus.OK, oImaging.ICCExportToFile(nImage, sOut))
+        Assert.Equal(arProfile, File.ReadAllBytes(sOut))
+        modMain.DisposeImage(nImage)
+    End Sub
 End Class

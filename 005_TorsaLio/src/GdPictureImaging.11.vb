@@ -121,6 +121,7 @@ Partial Public NotInheritable Class GdPictureImaging
                 If m_Stat = GdPictureStatus.OK Then
                     Try
                         LFil = FreeFile()
+                        File.Delete(FilePath)
                         FileOpen(LFil, FilePath, OpenMode.Binary, OpenAccess.Write)
                         ' inUse marks the file as open, so a failure in FilePut still closes it
                         ' after the Catch.

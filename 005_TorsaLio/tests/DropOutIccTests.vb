@@ -117,4 +117,21 @@ Public Class DropOutIccTests
         Assert.Equal(GdPictureStatus.InvalidParameter, m_Img.ICCAddProfileToFile(png, iccPath))
         Assert.Equal(before, File.ReadAllBytes(png))
     End Sub
+
+    ''' <summary>
+    ''' An image's profile exported over an existing longer file leaves the file holding the
+    ''' profile alone, with nothing of the old file after it.
+    ''' </summary>
+    <Fact>
+    Public Sub IccExportToFile_OverALongerFile_WritesOnlyTheProfile()
+        Dim iccPath As String = WriteTestProfile(), outPath As String = Path.Combine(m_Dir, "out.icc")
+        Dim id As Integer
+        Using bmp As New Bitmap(16, 16, PixelFormat.Format24bppRgb)
+            id = Track(m_Img.CreateGdPictureImageFromBitmap(bmp))
+        End Using
+        Assert.Equal(GdPictureStatus.OK, m_Img.ICCAddFromFile(id, iccPath))
+        File.WriteAllBytes(outPath, Enumerable.Repeat(CByte(&HAA), 1000).ToArray())
+        Assert.Equal(GdPictureStatus.OK, m_Img.ICCExportToFile(id, outPath))
+        Assert.Equal(File.ReadAllBytes(iccPath), File.ReadAllBytes(outPath))
+    End Sub
 End Class
