@@ -335,6 +335,7 @@ Partial Public Class GdViewer
         If intID <> 0 Then
             ' A failed thumbnail (ID 0) returns Nothing.
             bmpToReturn = New Bitmap(CType(TorsaLio.Globals.GdPictureBitmapManager.GetGdiplusBitmap(intID), Image))
+            TorsaLio.Globals.GdPictureBitmapManager.DisposeImage(intID)
         End If
 
         Return bmpToReturn

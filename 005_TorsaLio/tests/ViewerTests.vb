@@ -298,4 +298,21 @@ Public Class ViewerTests
         Assert.Equal(200, V.GetHScrollBarPosition())
         Assert.Equal(0, V.GetVScrollBarPosition())
     End Sub
+
+    <Fact>
+    Public Sub PageThumbnailAsBitmapKeepsNoImageInTheStore()
+        m_Host.Open(m_Host.MakeTiff("thumbbitmap.tif", Color.Red, Color.Lime))
+        ' Image ids grow by one, so the ids taken between two thumbnails are those of the bitmap call.
+        Dim first As Integer = V.GetPageThumbnail(30, 40, 2, Color.White)
+        GdPictureBitmapManager.DisposeImage(first)
+        Using bmp As Bitmap = V.GetPageThumbnailAsBitmap(30, 40, 2, Color.White)
+            Assert.Equal(Color.Lime.ToArgb(), bmp.GetPixel(20, 30).ToArgb())
+        End Using
+        Dim last As Integer = V.GetPageThumbnail(30, 40, 2, Color.White)
+        GdPictureBitmapManager.DisposeImage(last)
+        Assert.True(last > first + 1)
+        For id As Integer = first + 1 To last - 1
+            Assert.False(GdPictureBitmapManager.IsValidGdPictureImage(id), "image " & id & " is still held")
+        Next
+    End Sub
 End Class
