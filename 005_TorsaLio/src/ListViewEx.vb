@@ -776,10 +776,10 @@ Friend NotInheritable Class ListViewEx
     End Sub
 
     ''' <summary>
-    ''' When disposing is False, only the timer reference is dropped. Bitmaps and the ImageList
-    ''' are disposed only when disposing is True.
+    ''' When disposing is False, only the timer reference is dropped here. Bitmaps and the
+    ''' ImageList are disposed only when disposing is True. The base control is disposed either way.
     ''' </summary>
-    Private Overloads Sub Dispose(ByVal disposing As Boolean)
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If m_Disposed = False Then
             If disposing Then
                 ClearBitmaps()
@@ -788,6 +788,7 @@ Friend NotInheritable Class ListViewEx
             m_Timer = Nothing
             m_Disposed = True
         End If
+        MyBase.Dispose(disposing)
     End Sub
 
     Public Overloads Sub Dispose()

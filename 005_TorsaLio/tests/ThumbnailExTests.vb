@@ -114,4 +114,23 @@ Public Class ThumbnailExTests
         Assert.Equal(-1, CInt(direction.GetValue(lv)))
         Assert.Equal(back, item.BackColor)
     End Sub
+
+    <Fact>
+    Public Sub ThumbnailListFreesItsPicturesAndItsWindowWhenDisposed()
+        ' Disposed with the form that holds it, the list frees the pictures it keeps.
+        Dim lv As New ListViewEx()
+        Dim pic As New Bitmap(10, 10)
+        lv.addBitmap(pic)
+        Using f As New Form()
+            f.Controls.Add(lv)
+            f.Show()
+            Application.DoEvents()
+        End Using
+        Assert.True(lv.IsDisposed)
+        Assert.ThrowsAny(Of Exception)(Function() pic.Width)
+        ' Disposed by its own call, the list is disposed as a control too.
+        Dim alone As New ListViewEx()
+        alone.Dispose()
+        Assert.True(alone.IsDisposed)
+    End Sub
 End Class
