@@ -1402,6 +1402,7 @@ Public NotInheritable Class AnnotationManager
             ' Stream is neither rewound nor closed. The caller owns it and its position after the
             ' write.
             Stream.Write(ByteArray, 0, ByteArray.Length)
+            m_Stat = TorreZoStatus.OK
         Else
             m_Stat = TorreZoStatus.GenericError
         End If

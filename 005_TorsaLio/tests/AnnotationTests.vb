@@ -279,4 +279,15 @@ Public Class AnnotationTests
         line.GetLineRect(ends(0).X, ends(0).Y, ends(1).X, ends(1).Y)
         Assert.Equal({New PointF(0.5, 2), New PointF(2, 1)}, ends)
     End Sub
+
+    <Fact>
+    Public Sub AnnotationsAreSavedToBase64AfterAFailedCall()
+        ' The save begins with the annotation check, whose message (no key) is answered like a user.
+        LicenceMessage.AnswerWhenShown()
+        M.AddTextAnnot(1.5, 2.5, 1.5, 0.4, "kept")
+        ' The picture has one page, so asking for the fifth fails.
+        Assert.NotEqual(GdPictureStatus.OK, M.SelectPage(5))
+        Dim saved As String = M.SaveAnnotationsToXMPBase64()
+        Assert.Contains("kept", Text.Encoding.UTF8.GetString(Convert.FromBase64String(saved)))
+    End Sub
 End Class
