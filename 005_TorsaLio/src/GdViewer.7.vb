@@ -82,7 +82,9 @@ Partial Public Class GdViewer
     End Function
     Public Function DisplayFromByteArrayICM(ByVal Data() As Byte) As GdPictureStatus
         m_Stream = New MemoryStream(Data)
-        Return DisplayFromStream(m_Stream)
+        ' As with DisplayFromFileICM, ICM applies to images: a PDF is displayed as DisplayFromByteArray does.
+        If GdPictureBitmapManager.GetDocumentFormatFromStream(m_Stream) = DocumentFormat.DocumentFormatPDF Then Return DisplayFromStream(m_Stream)
+        Return DisplayFromStreamICM(m_Stream)
     End Function
     Public Function DisplayFromMemory(ByVal hMem As IntPtr, ByVal Length As Integer, ByVal UseICM As Boolean) As GdPictureStatus
         Dim tabVal() As Byte = Nothing

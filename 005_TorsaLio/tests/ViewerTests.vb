@@ -315,4 +315,21 @@ Public Class ViewerTests
             Assert.False(GdPictureBitmapManager.IsValidGdPictureImage(id), "image " & id & " is still held")
         Next
     End Sub
+
+    <Fact>
+    Public Sub ByteArrayIcmLoadsAPictureTheWayFileIcmDoes()
+        ' libgdiplus converts no colours, so a run shows the ICM load by its decoder: GDI+'s ICM
+        ' load for a JPEG, where the plain load takes the plug-in.
+        Dim jpg As String = m_Host.MakeImageFile("icm.jpg", Color.Red, ImageFormat.Jpeg)
+        m_Host.Open(jpg)
+        Dim plain As PixelSource = GdPictureBitmapManager.oImgManager.GetGdPictureImage(V.GetNativeImage()).PixelSource
+        Assert.Equal(GdPictureStatus.OK, V.DisplayFromFile_Internal(jpg, "", True))
+        Dim fromFile As PixelSource = GdPictureBitmapManager.oImgManager.GetGdPictureImage(V.GetNativeImage()).PixelSource
+        Assert.NotEqual(plain, fromFile)
+        Assert.Equal(GdPictureStatus.OK, V.DisplayFromByteArrayICM(File.ReadAllBytes(jpg)))
+        Assert.Equal(fromFile, GdPictureBitmapManager.oImgManager.GetGdPictureImage(V.GetNativeImage()).PixelSource)
+        ' A PDF is shown as DisplayFromByteArray shows it.
+        Assert.Equal(GdPictureStatus.OK, V.DisplayFromByteArrayICM(File.ReadAllBytes(m_Host.MakePdf("icm.pdf", 2))))
+        Assert.Equal(2, V.PageCount)
+    End Sub
 End Class
