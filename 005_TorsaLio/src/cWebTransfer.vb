@@ -619,9 +619,11 @@ Friend NotInheritable Class cWebTransfer
     Friend Sub CancelTransfer()
         If IsBusy() Then
             If Not m_BackgroundWorker.CancellationPending Then m_BackgroundWorker.CancelAsync()
-            ' Gives the worker a short window to see CancellationPending before Close tears down
-            ' the streams it reads or writes. It does not wait for the worker to finish.
-            System.Threading.Thread.Sleep(300)
+            ' Waits for the worker to see CancellationPending and finish before Close tears down
+            ' the streams it reads or writes. Its events are handled meanwhile.
+            Do While IsBusy()
+                System.Windows.Forms.Application.DoEvents()
+            Loop
         End If
         ' Every transfer entry point calls this first, so each instance runs one transfer at a
         ' time. Starting a new transfer disposes the previous worker, streams and requests.

@@ -687,4 +687,58 @@ Public Class ImagingJobsTests
         AssertColor(Color.Lime, m_Img.PixelGetColor(mp, 5, 5))
     End Sub
 
+    <Fact>
+    Public Sub Http_NewAsyncDownloadWaitsForTheRunningOneToEnd()
+        ' The first file comes in two parts a second apart; the second file at once.
+        Dim port As Integer = FreePort()
+        Using server As New HttpListener()
+            server.Prefixes.Add("http://127.0.0.1:" & port & "/")
+            server.Start()
+            Dim serve As Threading.Tasks.Task = Threading.Tasks.Task.Run(
+                Sub()
+                    Dim handlers As New List(Of Threading.Tasks.Task)
+                    For i As Integer = 1 To 2
+                        Dim ctx As HttpListenerContext = server.GetContext()
+                        handlers.Add(Threading.Tasks.Task.Run(
+                            Sub()
+                                Dim slow As Boolean = ctx.Request.Url.AbsolutePath = "/first.bin"
+                                Dim part(4095) As Byte
+                                For k As Integer = 0 To part.Length - 1 : part(k) = If(slow, 1, 2) : Next
+                                ctx.Response.ContentLength64 = 2 * part.Length
+                                ctx.Response.OutputStream.Write(part, 0, part.Length)
+                                ctx.Response.OutputStream.Flush()
+                                If slow Then Threading.Thread.Sleep(1000)
+                                ctx.Response.OutputStream.Write(part, 0, part.Length)
+                                ctx.Response.Close()
+                            End Sub))
+                    Next
+                    Threading.Tasks.Task.WaitAll(handlers.ToArray())
+                End Sub)
+            Dim ends As New List(Of KeyValuePair(Of GdPictureStatus, Byte()))
+            Dim wt As New cWebTransfer()
+            AddHandler wt.EndTransfser, Sub(status, data, download)
+                                            SyncLock ends
+                                                ends.Add(New KeyValuePair(Of GdPictureStatus, Byte())(status, data))
+                                            End SyncLock
+                                        End Sub
+            Assert.Equal(GdPictureStatus.OK, wt.HTTPDownloadAsync("http://127.0.0.1:" & port & "/first.bin", "", ""))
+            Threading.Thread.Sleep(300)
+            Assert.Equal(GdPictureStatus.OK, wt.HTTPDownloadAsync("http://127.0.0.1:" & port & "/second.bin", "", ""))
+            ' The first download has ended, as cancelled, before the second one runs.
+            SyncLock ends
+                Assert.Equal(1, ends.Count)
+                Assert.Equal(GdPictureStatus.Aborted, ends(0).Key)
+            End SyncLock
+            Dim deadline As Date = Date.Now.AddSeconds(10)
+            While Date.Now < deadline AndAlso ends.Count < 2
+                Threading.Thread.Sleep(20)
+            End While
+            wt.Close()
+            Assert.Equal(2, ends.Count)
+            Assert.Equal(GdPictureStatus.OK, ends(1).Key)
+            Assert.Equal(Enumerable.Repeat(CByte(2), 8192).ToArray(), ends(1).Value)
+            Assert.True(serve.Wait(10000))
+        End Using
+    End Sub
+
 End Class
