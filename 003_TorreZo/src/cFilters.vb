@@ -3999,23 +3999,23 @@ Friend Class cFilters
                 bMatch = False
                 z = ((Y - 1) * m_Width) + (X - 1)
                 ' if the upper left pixel match (R,G,B) value
-                If ((bDATA(z - 1 - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Red) And (iDATA(z - 1 - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Green) And (iDATA(z - 1 - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Blue)) Then
+                If ((bDATA(z - 1 - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Red) And (bDATA(z - 1 - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Green) And (bDATA(z - 1 - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Blue)) Then
                     ' if the upper pixel match (R,G,B) value
-                    If ((bDATA(z - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Red) And (iDATA(z - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Green) And (iDATA(z - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Blue)) Then
+                    If ((bDATA(z - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Red) And (bDATA(z - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Green) And (bDATA(z - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Blue)) Then
                         ' if the upper right pixel match (R,G,B) value
-                        If ((bDATA(z + 1 - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Red) And (iDATA(z + 1 - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Green) And (iDATA(z + 1 - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Blue)) Then
+                        If ((bDATA(z + 1 - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Red) And (bDATA(z + 1 - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Green) And (bDATA(z + 1 - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Blue)) Then
                             ' if the left pixel match (R,G,B) value
-                            If ((bDATA(z - 1).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Red) And (iDATA(z - 1).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Green) And (iDATA(z - 1).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Blue)) Then
+                            If ((bDATA(z - 1).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Red) And (bDATA(z - 1).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Green) And (bDATA(z - 1).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Blue)) Then
                                 ' if the middle pixel Match (R,G,B) value
-                                If ((bDATA(z).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Red) And (iDATA(z).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Green) And (iDATA(z).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Blue)) Then
+                                If ((bDATA(z).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Red) And (bDATA(z).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Green) And (bDATA(z).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Blue)) Then
                                     ' if the right pixel match (R,G,B) value
-                                    If ((bDATA(z + 1).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Red) And (iDATA(z + 1).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Green) And (iDATA(z + 1).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Blue)) Then
+                                    If ((bDATA(z + 1).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Red) And (bDATA(z + 1).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Green) And (bDATA(z + 1).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Blue)) Then
                                         ' if the lower left pixel match (R,G,B) value
-                                        If ((bDATA(z - 1 + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Red) And (iDATA(z - 1 + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Green) And (iDATA(z - 1 + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Blue)) Then
+                                        If ((bDATA(z - 1 + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Red) And (bDATA(z - 1 + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Green) And (bDATA(z - 1 + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Blue)) Then
                                             ' if the lower pixel match (R,G,B) value
-                                            If ((bDATA(z + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Red) And (iDATA(z + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Green) And (iDATA(z + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Blue)) Then
+                                            If ((bDATA(z + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Red) And (bDATA(z + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Green) And (bDATA(z + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Blue)) Then
                                                 'if the lower right pixel Match (R,G,B) value
-                                                If ((bDATA(z + 1 + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Red) And (iDATA(z + 1 + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Green) And (iDATA(z + 1 + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Blue)) Then
+                                                If ((bDATA(z + 1 + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Red) And (bDATA(z + 1 + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Green) And (bDATA(z + 1 + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Blue)) Then
                                                     bMatch = True
                                                 End If
                                             End If
@@ -4097,7 +4097,7 @@ Friend Class cFilters
                 If Rayon < rMax Then
                     x1 = Atan2(y2, x2)
                     y1 = x1 + Rayon / Koeff
-                    x2 = CInt(nwidth / 2 + Rayon * Math.Cos(y1))
+                    x2 = CInt(nwidth / 2 - Rayon * Math.Cos(y1))
                     y2 = CInt(nheight / 2 - Rayon * Math.Sin(y1))
                     If x2 < 1 Then x2 = 1
                     If y2 < 1 Then y2 = 1
@@ -4263,14 +4263,14 @@ Friend Class cFilters
 
     ''' <summary>
     ''' Returns 0 at the origin and replaces X = 0 by 0.0001 so the division below cannot fail.
-    ''' CShort(True) is −1 in VB, so for negative X this adds 3 to Math.Atan(y / X).
+    ''' CShort(True) is −1 in VB, so for negative X this adds pi to Math.Atan(y / X).
     ''' </summary>
     Private Function Atan2(ByVal y As Double, ByVal X As Double) As Double
         If (X = 0) And (y = 0) Then
             Atan2 = 0
         Else
             If (X = 0) Then X = 0.0001
-            Atan2 = Math.Atan(y / X) - (3 * CShort(X < 0))
+            Atan2 = Math.Atan(y / X) - (Math.PI * CShort(X < 0))
         End If
     End Function
 

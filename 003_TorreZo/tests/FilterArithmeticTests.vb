@@ -188,4 +188,46 @@ Public Class FilterArithmeticTests
         modMain.DisposeImage(nImage)
     End Sub
 
+    ''' <summary>
+    ''' Swirl (factor 1) on a 20 x 20 image whose pixel (x, y) is (10x, 10y, 100): (12, 0), right of the
+    ''' centre, turns by the same angle as its neighbours on its own side and takes the colour of (17, 4),
+    ''' not (2, 3) or (1, 4).
+    ''' </summary>
+    <Fact>
+    Public Sub SwirlTurnsEveryPixelByItsPolarAngle()
+        Dim oImaging As New TorreZoImaging
+        Dim nImage As Integer = oImaging.CreateNewGdPictureImage(20, 20, CShort(24), Color.White)
+        For y As Integer = 0 To 19
+            For x As Integer = 0 To 19
+                Assert.Equal(GdPictureStatus.OK, modMain.SetPixelColor(nImage, x, y, Color.FromArgb(x * 10, y * 10, 100)))
+            Next
+        Next
+        Assert.Equal(GdPictureStatus.OK, oImaging.FxSwirl(nImage, 1))
+        Assert.Equal(Color.FromArgb(170, 40, 100).ToArgb, PixelOf(nImage, 12, 0).ToArgb)
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    ''' <summary>
+    ''' A pattern that turns a black 3 x 3 block into (0, 200, 200), on a black 4 x 3 image: the
+    ''' windows centred on (1, 1) and (2, 1) overlap and both match the source, so (3, 1) turns too.
+    ''' </summary>
+    <Fact>
+    Public Sub MatrixFilterFindsOverlappingMatchesInTheSource()
+        Dim oImaging As New TorreZoImaging
+        Dim nImage As Integer = oImaging.CreateNewGdPictureImage(4, 3, CShort(24), Color.Black)
+        Dim oPattern As New modTypes.Matrix3x3xFilter()
+        oPattern.Matrix3x3xIN.Initialize()
+        oPattern.Matrix3x3xOUT.Initialize()
+        For i As Integer = 0 To 8
+            oPattern.Matrix3x3xOUT.n3xPixelsMatrix(i).Green = 200
+            oPattern.Matrix3x3xOUT.n3xPixelsMatrix(i).Blue = 200
+        Next
+        Dim oFilters As New cFilters()
+        oFilters.CheckLicense = False
+        Dim rect As New modTypes.RECT() With {.Bottom = 3, .RightRect = 4}
+        Assert.Equal(GdPictureStatus.OK, oFilters.ApplyFilter(cFilters.GdPictureFilter.fMATRIX, nImage, 0, rect, oPattern))
+        Assert.Equal(Color.FromArgb(0, 200, 200).ToArgb, PixelOf(nImage, 3, 1).ToArgb)
+        modMain.DisposeImage(nImage)
+    End Sub
+
 End Class

@@ -136,4 +136,83 @@ Public Class RotateScan0Tests
         End Using
     End Sub
 
+    ''' <summary>Bytes read as a structure are left free to be collected afterwards.</summary>
+    <Fact>
+    Public Sub BytesReadAsAStructureCanBeCollectedAfterwards()
+        Dim oWeak As WeakReference = Nothing
+        Dim nValue As Integer
+        ' On a thread of its own, so no stack slot of the test keeps the bytes alive.
+        Dim oReader As New Threading.Thread(Sub()
+                                                Dim arData() As Byte = {1, 2, 3, 4}
+                                                oWeak = New WeakReference(arData)
+                                                nValue = CInt(modHelper.DataToStruct(arData, GetType(Integer)))
+                                            End Sub)
+        oReader.Start()
+        oReader.Join()
+        Assert.Equal(&H4030201, nValue)
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        GC.Collect()
+        Assert.False(oWeak.IsAlive)
+    End Sub
+
+    ''' <summary>
+    ''' A 4 x 2 8 bpp DIB whose header lists 2 colours (red, blue), not 256: its pixels are read from
+    ''' right after those 2 palette entries.
+    ''' </summary>
+    <Fact>
+    Public Sub DibWithAShortPaletteLoadsItsPixels()
+        ' Rows bottom-up: the bottom row blue red red blue, the top row red blue blue red. The
+        ' block runs on past the pixels with zeros, as far as a full palette would reach.
+        Dim arDib(40 + 2 * 4 + 2 * 4 + 1100 - 1) As Byte
+        For Each arField As Integer() In {({0, 40}), ({4, 4}), ({8, 2}), ({12, 1 Or 8 << 16}), ({20, 8}), ({32, 2})}
+            BitConverter.GetBytes(arField(1)).CopyTo(arDib, arField(0))
+        Next
+        Array.Copy(New Byte() {0, 0, 255, 0, 255, 0, 0, 0}, 0, arDib, 40, 8)
+        Array.Copy(New Byte() {1, 0, 0, 1, 0, 1, 1, 0}, 0, arDib, 48, 8)
+        Dim hDib As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(arDib.Length)
+        Runtime.InteropServices.Marshal.Copy(arDib, 0, hDib, arDib.Length)
+        Dim nImage As Integer = m_Imaging.CreateGdPictureImageFromDIB(hDib)
+        Runtime.InteropServices.Marshal.FreeHGlobal(hDib)
+        Assert.NotEqual(0, nImage)
+        Assert.Equal(Color.Red.ToArgb, PixelOf(nImage, 0, 0).ToArgb)
+        Assert.Equal(Color.Blue.ToArgb, PixelOf(nImage, 1, 0).ToArgb)
+        Assert.Equal(Color.Blue.ToArgb, PixelOf(nImage, 0, 1).ToArgb)
+        Assert.Equal(Color.Red.ToArgb, PixelOf(nImage, 1, 1).ToArgb)
+        m_Imaging.ReleaseGdPictureImage(nImage)
+    End Sub
+
+    ''' <summary>
+    ''' SaveAsWMF of an image already released, which gives no device context to make the metafile
+    ''' against (the metafile cannot be made), gives a status, not an exception.
+    ''' </summary>
+    <Fact>
+    Public Sub SaveAsWmfOfAReleasedImageGivesAStatus()
+        Dim nImage As Integer = m_Imaging.CreateNewGdPictureImage(20, 10, CShort(24), Color.White)
+        Assert.NotEqual(0, nImage)
+        m_Imaging.ReleaseGdPictureImage(nImage)
+        Assert.Equal(GdPictureStatus.InvalidParameter, m_Imaging.SaveAsWMF(nImage, Path.Combine(m_Dir, "page.wmf")))
+    End Sub
+
+    ''' <summary>
+    ''' A 2 x 1 32 bpp DIB with its three colour masks after the header (BI_BITFIELDS), red then blue:
+    ''' its pixels are read from after the masks.
+    ''' </summary>
+    <Fact>
+    Public Sub DibWithColourMasksLoadsItsPixels()
+        Dim arDib(40 + 12 + 8 + 16 - 1) As Byte
+        For Each arField As Integer() In {({0, 40}), ({4, 2}), ({8, 1}), ({12, 1 Or 32 << 16}), ({16, 3}), ({20, 8}), ({40, &HFF0000}), ({44, &HFF00}), ({48, &HFF})}
+            BitConverter.GetBytes(arField(1)).CopyTo(arDib, arField(0))
+        Next
+        Array.Copy(New Byte() {0, 0, 255, 0, 255, 0, 0, 0}, 0, arDib, 52, 8)
+        Dim hDib As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(arDib.Length)
+        Runtime.InteropServices.Marshal.Copy(arDib, 0, hDib, arDib.Length)
+        Dim nImage As Integer = m_Imaging.CreateGdPictureImageFromDIB(hDib)
+        Runtime.InteropServices.Marshal.FreeHGlobal(hDib)
+        Assert.NotEqual(0, nImage)
+        Assert.Equal(Color.Red.ToArgb, PixelOf(nImage, 0, 0).ToArgb)
+        Assert.Equal(Color.Blue.ToArgb, PixelOf(nImage, 1, 0).ToArgb)
+        m_Imaging.ReleaseGdPictureImage(nImage)
+    End Sub
+
 End Class

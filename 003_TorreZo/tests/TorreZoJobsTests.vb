@@ -237,4 +237,59 @@ Public Class TorreZoJobsTests
         Assert.Equal(Color.Red.ToArgb, oColour.ToArgb)
         modMain.DisposeImage(nTiff)
     End Sub
+
+    ''' <summary>
+    ''' A JPEG whose APP13 (Photoshop 8BIM resource 0x0404) holds an IPTC caption: the caption's
+    ''' bytes are handed back in the caller's array.
+    ''' </summary>
+    <Fact>
+    Public Sub IptcBytesOfACaptionFillTheCallersArray()
+        Dim arJpeg() As Byte
+        Using oStream As New MemoryStream(), bmp As New Bitmap(8, 8)
+            bmp.Save(oStream, Imaging.ImageFormat.Jpeg)
+            arJpeg = oStream.ToArray()
+        End Using
+        Dim arCaption() As Byte = Text.Encoding.ASCII.GetBytes("Harbour at dawn")
+        Dim arIptc As New List(Of Byte) From {&H1C, 2, &H78, 0, CByte(arCaption.Length)}
+        arIptc.AddRange(arCaption)
+        If arIptc.Count Mod 2 = 1 Then arIptc.Add(0)
+        Dim arBody As New List(Of Byte)(Text.Encoding.ASCII.GetBytes("Photoshop 3.0" & Chr(0) & "8BIM"))
+        arBody.AddRange(New Byte() {4, 4, 0, 0, 0, 0, 0, CByte(arIptc.Count)})
+        arBody.AddRange(arIptc)
+        Dim arFile As New List(Of Byte) From {arJpeg(0), arJpeg(1), &HFF, &HED, 0, CByte(arBody.Count + 2)}
+        arFile.AddRange(arBody)
+        arFile.AddRange(arJpeg.Skip(2))
+        Dim sFile As String = Path.Combine(m_Dir, "iptc.jpg")
+        File.WriteAllBytes(sFile, arFile.ToArray())
+        Dim nImage As Integer
+        Assert.Equal(TorreZoStatus.OK, modMain.LoadFromFile(nImage, sFile, False, False, True, Nothing, True))
+        Dim oImaging As New TorreZoImaging
+        Dim arData() As Byte = Nothing
+        oImaging.IPTCGetValueBytes(nImage, 1, arData)
+        Assert.Equal(TorreZoStatus.OK, oImaging.GetStat())
+        Assert.NotNull(arData)
+        Assert.Equal("Harbour at dawn", Text.Encoding.ASCII.GetString(arData).TrimEnd(Chr(0)))
+        modMain.DisposeImage(nImage)
+    End Sub
+
+    ''' <summary>
+    ''' An image's profile exported over an existing longer file leaves the file holding the
+    ''' profile alone, with nothing of the old file after it.
+    ''' </summary>
+    <Fact>
+    Public Sub IccProfileExportedOverALongerFileIsAloneInIt()
+        LicenceMessage.AnswerWhenShown()
+        Dim nImage As Integer = MarkedImage()
+        Dim arProfile(131) As Byte
+        arProfile(3) = 132 : arProfile(8) = 2 : arProfile(9) = &H10
+        Array.Copy(Text.Encoding.ASCII.GetBytes("mntrRGB XYZ acsp"), 0, arProfile, 12, 16)
+        Dim sProfile As String = Path.Combine(m_Dir, "p.icc"), sOut As String = Path.Combine(m_Dir, "out.icc")
+        File.WriteAllBytes(sProfile, arProfile)
+        Dim oImaging As New TorreZoImaging
+        Assert.Equal(TorreZoStatus.OK, oImaging.ICCAddFromFile(nImage, sProfile))
+        File.WriteAllBytes(sOut, Enumerable.Repeat(CByte(&HAA), 1000).ToArray())
+        Assert.Equal(TorreZoStatus.OK, oImaging.ICCExportToFile(nImage, sOut))
+        Assert.Equal(arProfile, File.ReadAllBytes(sOut))
+        modMain.DisposeImage(nImage)
+    End Sub
 End Class

@@ -1567,32 +1567,32 @@ Friend NotInheritable Class cFilters
                 bModifyColor = False
                 nXo = (j - 1) * m_Width + i - 1
                 If bDATA(nXo - 1 - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Red AndAlso _
-                    iDATA(nXo - 1 - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Green AndAlso _
-                     iDATA(nXo - 1 - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Blue AndAlso _
+                    bDATA(nXo - 1 - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Green AndAlso _
+                     bDATA(nXo - 1 - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(0).Blue AndAlso _
                    bDATA(nXo - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Red AndAlso _
-                    iDATA(nXo - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Green AndAlso _
-                     iDATA(nXo - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Blue AndAlso _
+                    bDATA(nXo - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Green AndAlso _
+                     bDATA(nXo - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(1).Blue AndAlso _
                     bDATA(nXo + 1 - m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Red AndAlso _
-                     iDATA(nXo + 1 - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Green AndAlso _
-                      iDATA(nXo + 1 - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Blue AndAlso _
+                     bDATA(nXo + 1 - m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Green AndAlso _
+                      bDATA(nXo + 1 - m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(2).Blue AndAlso _
                      bDATA(nXo - 1).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Red AndAlso _
-                      iDATA(nXo - 1).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Green AndAlso _
-                       iDATA(nXo - 1).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Blue AndAlso _
+                      bDATA(nXo - 1).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Green AndAlso _
+                       bDATA(nXo - 1).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(3).Blue AndAlso _
                       bDATA(nXo).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Red AndAlso _
-                       iDATA(nXo).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Green AndAlso _
-                        iDATA(nXo).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Blue AndAlso _
+                       bDATA(nXo).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Green AndAlso _
+                        bDATA(nXo).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(4).Blue AndAlso _
                       bDATA(nXo + 1).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Red AndAlso _
-                       iDATA(nXo + 1).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Green AndAlso _
-                        iDATA(nXo + 1).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Blue AndAlso _
+                       bDATA(nXo + 1).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Green AndAlso _
+                        bDATA(nXo + 1).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(5).Blue AndAlso _
                     bDATA(nXo - 1 + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Red AndAlso _
-                     iDATA(nXo - 1 + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Green AndAlso _
-                      iDATA(nXo - 1 + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Blue AndAlso _
+                     bDATA(nXo - 1 + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Green AndAlso _
+                      bDATA(nXo - 1 + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(6).Blue AndAlso _
                      bDATA(nXo + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Red AndAlso _
-                      iDATA(nXo + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Green AndAlso _
-                       iDATA(nXo + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Blue AndAlso _
+                      bDATA(nXo + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Green AndAlso _
+                       bDATA(nXo + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(7).Blue AndAlso _
                     bDATA(nXo + 1 + m_Width).Red = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Red AndAlso _
-                     iDATA(nXo + 1 + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Green AndAlso _
-                      iDATA(nXo + 1 + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Blue Then
+                     bDATA(nXo + 1 + m_Width).Green = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Green AndAlso _
+                      bDATA(nXo + 1 + m_Width).Blue = oMatrix3x3xFilter.Matrix3x3xIN.n3xPixelsMatrix(8).Blue Then
 
                     bModifyColor = True
 
@@ -1671,7 +1671,7 @@ Friend NotInheritable Class cFilters
                 If rAbs < rMax Then
                     Alpha = Math.Atan2(Ys, Xs)
                     Beta = Alpha + rAbs / Koeff
-                    Xs = Lx / 2 + rAbs * Math.Cos(Beta)
+                    Xs = Lx / 2 - rAbs * Math.Cos(Beta)
                     Ys = Ly / 2 - rAbs * Math.Sin(Beta)
                     ' Source coordinates are clamped to the region, so pixels turned past an edge
                     ' repeat the edge colour.

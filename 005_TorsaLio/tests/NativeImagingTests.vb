@@ -167,7 +167,8 @@ Public Class NativeImagingTests
 
     ''' <summary>
     ''' A JPEG whose APP13 (Photoshop 8BIM resource 0x0404) holds an IPTC caption, written by the
-    ''' test: the plug-in load hands the IPTC record to the image, where IPTCGetValueString reads it.
+    ''' test: the plug-in load hands the IPTC record to the image, where IPTCGetValueString and
+    ''' IPTCGetValueBytes read it.
     ''' </summary>
     <Fact>
     Public Sub Iptc_CaptionOfAJpeg_IsRead()
@@ -193,6 +194,10 @@ Public Class NativeImagingTests
         Assert.Equal(1, imaging.IPTCCount(id))
         Assert.Equal(IPTCTags.IPTCTagCaption, imaging.IPTCGetID(id, 1))
         Assert.Equal("Harbour at dawn", imaging.IPTCGetValueString(id, 1).TrimEnd(Chr(0)))
+        Dim data() As Byte = Nothing
+        imaging.IPTCGetValueBytes(id, 1, data)
+        Assert.Equal(GdPictureStatus.OK, imaging.GetStat())
+        Assert.Equal("Harbour at dawn", Text.Encoding.ASCII.GetString(data).TrimEnd(Chr(0)))
     End Sub
 
     ''' <summary>
@@ -501,5 +506,54 @@ Public Class NativeImagingTests
         AssertNear(Color.Black, Pixel(id, 2, 7), 0)
         AssertNear(Color.Black, Pixel(id, 4, 4), 0)
         AssertNear(Color.White, Pixel(id, 6, 6), 0)
+    End Sub
+
+    ''' <summary>
+    ''' A pattern that turns a black 3 x 3 block into (0, 200, 200), on a black 4 x 3 image: the
+    ''' windows centred on (1, 1) and (2, 1) overlap and both match the source, so (3, 1) turns too.
+    ''' </summary>
+    <Fact>
+    Public Sub MatrixFilterFindsOverlappingMatchesInTheSource()
+        Dim id As Integer
+        Using bmp As New Bitmap(4, 3, PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.Clear(Color.Black)
+            End Using
+            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, bmp, False))
+        End Using
+        Track(id)
+        Dim pattern As New Matrix3x3xFilter()
+        pattern.Matrix3x3xIN.Initialize()
+        pattern.Matrix3x3xOUT.Initialize()
+        For i As Integer = 0 To 8
+            pattern.Matrix3x3xOUT.n3xPixelsMatrix(i).Green = 200
+            pattern.Matrix3x3xOUT.n3xPixelsMatrix(i).Blue = 200
+        Next
+        Dim filters As New cFilters()
+        filters.CheckLicense = False
+        Dim rect As New RECT() With {.Bottom = 3, .RightRect = 4}
+        Assert.Equal(GdPictureStatus.OK, filters.ApplyFilter(modFiltersDll.GdPictureFilter.fMATRIX, id, 0, rect, pattern))
+        AssertNear(Color.FromArgb(0, 200, 200), Pixel(id, 3, 1), 0)
+    End Sub
+
+    ''' <summary>
+    ''' FxSwirl (factor 1) on a 20 x 20 image whose pixel (x, y) is (10x, 10y, 100): (12, 0) turns
+    ''' about the centre on its own side and takes the colour of (17, 4), not the mirrored (1, 4).
+    ''' </summary>
+    <Fact>
+    Public Sub Swirl_TurnsEachPixelOnItsOwnSideOfTheCentre()
+        Dim id As Integer
+        Using bmp As New Bitmap(20, 20, PixelFormat.Format24bppRgb)
+            For y As Integer = 0 To 19
+                For x As Integer = 0 To 19
+                    bmp.SetPixel(x, y, Color.FromArgb(x * 10, y * 10, 100))
+                Next
+            Next
+            Assert.Equal(GdPictureStatus.OK, GdPictureBitmapManager.LoadFromBitmap(id, bmp, False))
+        End Using
+        Track(id)
+        LicenceMessage.AnswerWhenShown()
+        Assert.Equal(GdPictureStatus.OK, New GdPictureImaging().FxSwirl(id, 1))
+        AssertNear(Color.FromArgb(170, 40, 100), Pixel(id, 12, 0), 0)
     End Sub
 End Class

@@ -298,4 +298,38 @@ Public Class ViewerTests
         Assert.Equal(200, V.GetHScrollBarPosition())
         Assert.Equal(0, V.GetVScrollBarPosition())
     End Sub
+
+    <Fact>
+    Public Sub PageThumbnailAsBitmapKeepsNoImageInTheStore()
+        m_Host.Open(m_Host.MakeTiff("thumbbitmap.tif", Color.Red, Color.Lime))
+        ' Image ids grow by one, so the ids taken between two thumbnails are those of the bitmap call.
+        Dim first As Integer = V.GetPageThumbnail(30, 40, 2, Color.White)
+        GdPictureBitmapManager.DisposeImage(first)
+        Using bmp As Bitmap = V.GetPageThumbnailAsBitmap(30, 40, 2, Color.White)
+            Assert.Equal(Color.Lime.ToArgb(), bmp.GetPixel(20, 30).ToArgb())
+        End Using
+        Dim last As Integer = V.GetPageThumbnail(30, 40, 2, Color.White)
+        GdPictureBitmapManager.DisposeImage(last)
+        Assert.True(last > first + 1)
+        For id As Integer = first + 1 To last - 1
+            Assert.False(GdPictureBitmapManager.IsValidGdPictureImage(id), "image " & id & " is still held")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ByteArrayIcmLoadsAPictureTheWayFileIcmDoes()
+        ' libgdiplus converts no colours, so a run shows the ICM load by its decoder: GDI+'s ICM
+        ' load for a JPEG, where the plain load takes the plug-in.
+        Dim jpg As String = m_Host.MakeImageFile("icm.jpg", Color.Red, ImageFormat.Jpeg)
+        m_Host.Open(jpg)
+        Dim plain As PixelSource = GdPictureBitmapManager.oImgManager.GetGdPictureImage(V.GetNativeImage()).PixelSource
+        Assert.Equal(GdPictureStatus.OK, V.DisplayFromFile_Internal(jpg, "", True))
+        Dim fromFile As PixelSource = GdPictureBitmapManager.oImgManager.GetGdPictureImage(V.GetNativeImage()).PixelSource
+        Assert.NotEqual(plain, fromFile)
+        Assert.Equal(GdPictureStatus.OK, V.DisplayFromByteArrayICM(File.ReadAllBytes(jpg)))
+        Assert.Equal(fromFile, GdPictureBitmapManager.oImgManager.GetGdPictureImage(V.GetNativeImage()).PixelSource)
+        ' A PDF is shown as DisplayFromByteArray shows it.
+        Assert.Equal(GdPictureStatus.OK, V.DisplayFromByteArrayICM(File.ReadAllBytes(m_Host.MakePdf("icm.pdf", 2))))
+        Assert.Equal(2, V.PageCount)
+    End Sub
 End Class
