@@ -13,6 +13,14 @@ Public Class RotateScan0Tests
 
     Private ReadOnly m_Imaging As New TorreZoImaging
 
+    ''' <summary>The image CreateGdPictureImageFromDIB makes of the packed DIB in a global block.</summary>
+    Private Function ImageFromDib(ByVal arDib() As Byte) As Integer
+        Dim hDib As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(arDib.Length)
+        Runtime.InteropServices.Marshal.Copy(arDib, 0, hDib, arDib.Length)
+        ImageFromDib = m_Imaging.CreateGdPictureImageFromDIB(hDib)
+        Runtime.InteropServices.Marshal.FreeHGlobal(hDib)
+    End Function
+
     ''' <summary>
     ''' Turns the image 90, 270, 180 and 180 degrees; after each turn its top-left red mark (of a
     ''' W x H image) stands in the corner it was turned to, and the opposite corner stays white.
@@ -170,10 +178,7 @@ Public Class RotateScan0Tests
         Next
         Array.Copy(New Byte() {0, 0, 255, 0, 255, 0, 0, 0}, 0, arDib, 40, 8)
         Array.Copy(New Byte() {1, 0, 0, 1, 0, 1, 1, 0}, 0, arDib, 48, 8)
-        Dim hDib As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(arDib.Length)
-        Runtime.InteropServices.Marshal.Copy(arDib, 0, hDib, arDib.Length)
-        Dim nImage As Integer = m_Imaging.CreateGdPictureImageFromDIB(hDib)
-        Runtime.InteropServices.Marshal.FreeHGlobal(hDib)
+        Dim nImage As Integer = ImageFromDib(arDib)
         Assert.NotEqual(0, nImage)
         Assert.Equal(Color.Red.ToArgb, PixelOf(nImage, 0, 0).ToArgb)
         Assert.Equal(Color.Blue.ToArgb, PixelOf(nImage, 1, 0).ToArgb)
@@ -205,10 +210,7 @@ Public Class RotateScan0Tests
             BitConverter.GetBytes(arField(1)).CopyTo(arDib, arField(0))
         Next
         Array.Copy(New Byte() {0, 0, 255, 0, 255, 0, 0, 0}, 0, arDib, 52, 8)
-        Dim hDib As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(arDib.Length)
-        Runtime.InteropServices.Marshal.Copy(arDib, 0, hDib, arDib.Length)
-        Dim nImage As Integer = m_Imaging.CreateGdPictureImageFromDIB(hDib)
-        Runtime.InteropServices.Marshal.FreeHGlobal(hDib)
+        Dim nImage As Integer = ImageFromDib(arDib)
         Assert.NotEqual(0, nImage)
         Assert.Equal(Color.Red.ToArgb, PixelOf(nImage, 0, 0).ToArgb)
         Assert.Equal(Color.Blue.ToArgb, PixelOf(nImage, 1, 0).ToArgb)
